@@ -57,7 +57,7 @@ Partial Public Module InterPolation
         Try
 
             ' Hoehe aus dem 1/8-Grad-Raster
-            alth = math.AltitudeX_0125_smooth(latitude, longitude, datadir)
+            alth = AltitudeX_0125_smooth(latitude, longitude, datadir)
 
             ' Stations are filtered by their last year y2: before 2000, or from 2000 on.
             If Period_AdaptionR = 0 Then
@@ -337,8 +337,8 @@ L8:
                         ' station 67350 gets 60 added to its distance; in the band 60 above,
                         ' station 67240 does. A larger distance means less weight. Example: LaKoX
                         ' 600 puts the line at LaKoY ≈ 135.2.
-                        If math.NearCH(longitude, latitude) Then
-                            If math.InOutCH(LaKoX, LaKoY, datadir) Then
+                        If NearCH(longitude, latitude) Then
+                            If InOutCH(LaKoX, LaKoY, datadir) Then
                                 If LaKoX > 560 And LaKoX < 680 Then
                                     If LaKoY < (-97 + 0.387 * LaKoX) And LaKoY > (-97 + 0.387 * LaKoX - 60) Then
                                         If datRows(rowIdx)("wmonr") = "67350" Then cand_dh(d - 1) = dh + 60
@@ -347,8 +347,8 @@ L8:
                             End If
                         End If
 
-                        If math.NearCH(longitude, latitude) Then
-                            If math.InOutCH(LaKoX, LaKoY, datadir) Then
+                        If NearCH(longitude, latitude) Then
+                            If InOutCH(LaKoX, LaKoY, datadir) Then
                                 If LaKoX > 560 And LaKoX < 680 Then
                                     If LaKoY > (-97 + 0.387 * LaKoX) And LaKoY < (-97 + 0.387 * LaKoX + 60) Then
                                         If datRows(rowIdx)("wmonr") = "67240" Then cand_dh(d - 1) = dh + 60

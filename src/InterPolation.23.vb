@@ -93,7 +93,7 @@ Partial Public Module InterPolation
             Next
         Next
         Try
-            Dim infile As String = My.Computer.FileSystem.ReadAllText(importhourname, System.Text.Encoding.UTF8)
+            Dim infile As String = Microsoft.VisualBasic.FileIO.FileSystem.ReadAllText(importhourname, System.Text.Encoding.UTF8)
             importformat = 0
             lines = infile.Split(Chr(10))
             line = lines(0)
@@ -1150,6 +1150,40 @@ Partial Public Module InterPolation
             Throw New Exception("106")
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' In-memory form of Import_hourly_values: rows 0 to 3 of imp hold hourly Gh, dh, Ta and FF in
+    ''' the order of impdata4, one column per hour of the year. Rows whose first hour is -999 are
+    ''' not imported. The values go through the file import's own processing, and STyp 6 keeps them
+    ''' from being reset by the chain.
+    ''' </summary>
+    Friend Sub Import_hourly_values_dll(imp As mnd_class1.impdataH)
+        Dim names() As String = {"gh", "dh", "ta", "ff"}
+        Dim rows = Enumerable.Range(0, 4).Where(Function(r) imp.fd(r, 0) > -999).ToArray()
+        Dim sb As New System.Text.StringBuilder("mn" & vbLf & "m" & vbTab & "dm" & vbTab & "h")
+        For Each r In rows
+            sb.Append(vbTab & names(r))
+        Next
+        For m As Short = 0 To 11
+            For dofm As Short = 0 To DaysPerMonth(m) - 1
+                Dim dy As Short = dofm + tnr(m + 1, sy(m + 1))
+                For h As Short = 0 To 23
+                    sb.Append(vbLf & (m + 1) & vbTab & (dofm + 1) & vbTab & h)
+                    For Each r In rows
+                        sb.Append(vbTab & imp.fd(r, dy * 24 + h).ToString(System.Globalization.CultureInfo.InvariantCulture))
+                    Next
+                Next
+            Next
+        Next
+        Dim tmp As String = IO.Path.GetTempFileName()
+        Try
+            IO.File.WriteAllText(tmp, sb.ToString())
+            Import_hourly_values(tmp)
+        Finally
+            IO.File.Delete(tmp)
+        End Try
+        STyp = 6
     End Sub
 
 End Module

@@ -65,7 +65,7 @@ Partial Public Module InterPolation
 50:
             ' After a table switch the search restarts here, with DistMax reset to 200 and the
             ' yearly sum reset to 0.
-            Dim dt As DataTable = GetDataTable(Sql, "data")
+            Dim dt As DataTable = dbHelper.GetDataTable(Sql, "data")
             ghi(12) = 0
             DistMax = 200     'T4/10/06
             ' The box bounds are Short, so they are rounded to whole degrees.

@@ -2,10 +2,6 @@ Imports mnd_70.globaldefinitions
 
 Partial Public Module InterPolation
 
-    ''' <summary>
-    ''' Shared data-layer helper; every table in this routine is read through it.
-    ''' </summary>
-    Private ReadOnly dbHelper As MN8.Shared.DataLayer.DbHelper
 
     ''' <summary>
     ''' Fills ffi(0..11) with monthly mean wind speeds and ffi(12) with their yearly mean.

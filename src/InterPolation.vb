@@ -24,15 +24,15 @@ Partial Public Module InterPolation
         If globaldefinitions.STyp <> 1 Then globaldefinitions.SKuerzel = Left(globaldefinitions.SName, 4)
         ' LaKoX/LaKoY must be set here before the InOutCH checks below; outside the area they are
         ' zeroed.
-        If math.NearCH(globaldefinitions.longitude, globaldefinitions.latitude) Then
-            math.GeoKoord2()
+        If NearCH(globaldefinitions.longitude, globaldefinitions.latitude) Then
+            GeoKoord2()
         Else
             globaldefinitions.LaKoY = 0
             globaldefinitions.LaKoX = 0
         End If
         If globaldefinitions.STyp = 3 Then
-            If math.NearCH(globaldefinitions.longitude, globaldefinitions.latitude) Then
-                If math.InOutCH(globaldefinitions.LaKoX, globaldefinitions.LaKoY, globaldefinitions.datadir) Then
+            If NearCH(globaldefinitions.longitude, globaldefinitions.latitude) Then
+                If InOutCH(globaldefinitions.LaKoX, globaldefinitions.LaKoY, globaldefinitions.datadir) Then
                     globaldefinitions.STyp = 2
                     globaldefinitions.STypProv = 2
                 End If
@@ -88,8 +88,8 @@ Partial Public Module InterPolation
             Next
         End If
 
-        If math.NearCH(globaldefinitions.longitude, globaldefinitions.latitude) Then
-            If math.InOutCH(globaldefinitions.LaKoX, globaldefinitions.LaKoY, globaldefinitions.datadir) Then
+        If NearCH(globaldefinitions.longitude, globaldefinitions.latitude) Then
+            If InOutCH(globaldefinitions.LaKoX, globaldefinitions.LaKoY, globaldefinitions.datadir) Then
                 globaldefinitions.MNReg = SRegion(globaldefinitions.datadir, globaldefinitions.LaKoX, globaldefinitions.LaKoY)
                 globaldefinitions.Grossregion = GRegion(globaldefinitions.datadir, globaldefinitions.LaKoX, globaldefinitions.LaKoY)
             Else

@@ -1,6 +1,5 @@
 Partial Module mngen
 
-    Private ReadOnly cityDbHelper As MN8.Shared.DataLayer.DbHelper
 
 '#######################################################################################################################
     Sub ttdistr_ip_future(ByVal RadiusF As Single, ByVal nnF As Int16, ByVal urban_city As String, ByVal stadist1 As Single, ByVal stadist2 As Single, ByVal stadist3 As Single, ByVal stadist4 As Single, ByVal stadist5 As Single, ByVal stadist6 As Single, ByVal staname1 As String, ByVal staname2 As String, ByVal staname3 As String, ByVal staname4 As String, ByVal staname5 As String, ByVal staname6 As String)

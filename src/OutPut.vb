@@ -599,7 +599,7 @@ Module OutPut
             End If
             ' Commas and special signs are removed before truncating so the station line stays
             ' seven fields.
-            COUNTRY = math.clear_commas(math.clear_specialsigns(COUNTRY))
+            COUNTRY = clear_commas(clear_specialsigns(COUNTRY))
             If Len(COUNTRY) > 21 Then COUNTRY = Left(COUNTRY, 21)
             ' Elevation is truncated toward zero to whole metres.
             zs = Fix(altitude)
@@ -624,7 +624,7 @@ Module OutPut
                     For lauf = 0 To 23
                         hs = Sonne.get_hs(latitude, longitude, altitude, IZZone, IZRM, yearx, dofy, lauf, True)
                         sinhs = System.Math.Sin(hs)
-                        Hoi = math.LnTrm0(month_of_year + 1, 2) & "/" & math.LnTrm0(dofm + 1, 2) & "/" & Format(yearx, "0") & delimte & math.LnTrm0(lauf + 1, 2) & ":00" & delimte
+                        Hoi = LnTrm0(month_of_year + 1, 2) & "/" & LnTrm0(dofm + 1, 2) & "/" & Format(yearx, "0") & delimte & LnTrm0(lauf + 1, 2) & ":00" & delimte
 
                         ' By day the radiation source flags are 20 or 10; at night the flags and
                         ' extraterrestrial fields are 0.

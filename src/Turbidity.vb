@@ -215,7 +215,7 @@ Public Module Turbidity
         Dim atmp As Single
 
 
-        w = math.AltitudeMediumRes(lat, lon, datadirX)
+        w = AltitudeMediumRes(lat, lon, datadirX)
         Alt = CInt(myAltitude)
         k = System.Math.Exp((w - Alt) / 4000)
 
@@ -460,7 +460,7 @@ Public Module Turbidity
         Dim k As Single
         Dim w As Short, Alt As Short
 
-        w = math.AltitudeMediumRes(lat, lon, datadirX)
+        w = AltitudeMediumRes(lat, lon, datadirX)
         Alt = CInt(myAltitude)
         k = System.Math.Exp((w - Alt) / 6000)
         filenr = FreeFile()
@@ -523,7 +523,7 @@ Public Module Turbidity
     ''' <param name="Lon"></param>
     ''' <returns></returns>
     Public Function Get_Altitude(Lat As Double, Lon As Double, Optional dataDir As String = Nothing) As Single
-        Dim myDataDir = IIf(dataDir IsNot Nothing, dataDir, DataDirectory)
+        Dim myDataDir = IIf(dataDir IsNot Nothing, dataDir, globaldefinitions.datadir)
 
         Using altObj As New MN8.Shared.Helper.Altitude(myDataDir, Nothing)
             Return altObj.GetAltitude(Lat, Lon, True)
@@ -548,7 +548,7 @@ Public Module Turbidity
         Dim w As Short, Alt As Short
 
         'aop via scs
-        w = math.AltitudeMediumRes(lat, lon, datadirX)
+        w = AltitudeMediumRes(lat, lon, datadirX)
         Alt = CInt(myAltitude)
         ' The branch tests the shared altitude, while the exponent uses myAltitude. For example,
         ' below 2000 m a cell at 500 m and a site at 1500 m give exp(-1000/2700) ≈ 0.69. Above
@@ -620,7 +620,7 @@ Public Module Turbidity
         Dim elevationX As Object
         Dim M_XmlTxtReader As XmlTextReader
         Dim pfad As String
-        pfad = "https://api.example/api_v1?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" &
+        pfad = serviceurl & "?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" &
        KoTrm(lat, 3) & "&lon=" & KoTrm(lon, 3)
 
         elevationX = -999
@@ -663,7 +663,7 @@ Public Module Turbidity
     ''' </summary>
     Public Function active_key(ByVal keyX As String, ByVal lat As Single, ByVal lon As Single) As String
         Dim xmlX As String = ""
-        Dim pfad As String = "https://api.example/api_v1?key=" & keyX & "&service=meteonorm&action=altitude&lat=" & KoTrm(lat, 3) & "&lon=" & KoTrm(lon, 3) & "&format=xml"
+        Dim pfad As String = serviceurl & "?key=" & keyX & "&service=meteonorm&action=altitude&lat=" & KoTrm(lat, 3) & "&lon=" & KoTrm(lon, 3) & "&format=xml"
 
         Dim M_XmlTxtReader As XmlTextReader
         active_key = -999

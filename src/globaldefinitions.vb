@@ -139,6 +139,11 @@ Public Module globaldefinitions
     Public errorcode As Short
     Public LoginSucceeded As Boolean
     Public password As String
+    ''' <summary>
+    ''' The web service address, the part before "?", that active_key and get_xml_online_altitude
+    ''' (Turbidity.vb) ask.
+    ''' </summary>
+    Public serviceurl As String = "https://api.example/api_v1"
     '
     Public Timeperiod_coldest As Short = 12
     Public nighttimecooling_tempmax As Short = 21
@@ -744,3 +749,15 @@ Public Module globaldefinitions
     Public MonthlyImportDataQualityGh As Integer
     Public MonthlyImportDataQualityTa As Single
 End Module
+
+Namespace Global.enums
+    ''' <summary>
+    ''' The diffuse_model codes of the hourly beam split (Select at Mngen.11.vb).
+    ''' </summary>
+    Public Enum emdiffuseModel
+        DIRINT2 = 0
+        Dir_aus = 1
+        DirIntSkart = 2
+        Engerer = 3
+    End Enum
+End Namespace

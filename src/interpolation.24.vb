@@ -72,7 +72,7 @@ Partial Public Module InterPolation
         'read meta data
         Try
             'fileopen for text file name as imphourfile as actual station
-            Dim s As String = My.Computer.FileSystem.ReadAllText(importhourname, System.Text.Encoding.UTF8)
+            Dim s As String = Microsoft.VisualBasic.FileIO.FileSystem.ReadAllText(importhourname, System.Text.Encoding.UTF8)
 
             swictest = 0
             ' Splits on LF only, so CRLF files keep a trailing CR on each line. Val stops at it,

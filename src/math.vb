@@ -1,5 +1,6 @@
 Imports MN8.Shared
 
+Namespace ProjectMath
 Public Module math
 
     Public Function AltitudeX(ByVal datadirX As String, ByVal latitude As Single,
@@ -1060,3 +1061,4 @@ Public Module math
     End Function
 
 End Module
+End Namespace

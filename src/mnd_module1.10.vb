@@ -509,7 +509,7 @@ Partial Public Module mnd_module1
                     If tdsum > mnd_f366_5s.fd(0, lcx) Then tdsum = mnd_f366_5s.fd(0, lcx)
                     ' Daily humidity is recomputed from the two daily means instead of averaging
                     ' hourly rh.
-                    mnd_f366_5s.fd(1, lcx) = math.rhcalc(tdsum, mnd_f366_5s.fd(0, lcx))
+                    mnd_f366_5s.fd(1, lcx) = rhcalc(tdsum, mnd_f366_5s.fd(0, lcx))
                     mnd_f366_5s.fd(2, lcx) = ffsum / 24.0
                     mnd_f366_5s.fd(3, lcx) = ghsum / 24.0
                     mnd_f366_5s.fd(4, lcx) = dhsum / 24.0

@@ -165,9 +165,9 @@ Partial Public Module mnd_module1
 
                         ' Only a positive inclination uses the tilted plane; otherwise channel 5
                         ' repeats the horizontal value of channel 6.
-                        If inclination > 0 Then sd.fd(5, i) = mn8.shared.globaldefinitions.Gkh(dofy, hi) Else sd.fd(5, i) = mn8.shared.globaldefinitions.Gh(dofy, hi)
+                        If inclination > 0 Then sd.fd(5, i) = globaldefinitions.Gkh(dofy, hi) Else sd.fd(5, i) = globaldefinitions.Gh(dofy, hi)
 
-                        sd.fd(6, i) = mn8.shared.globaldefinitions.Gh(dofy, hi)
+                        sd.fd(6, i) = globaldefinitions.Gh(dofy, hi)
                     Next hi
                 Next dofm
 
@@ -307,19 +307,19 @@ lfound:
                         i = i + 1
                         'solarazimuth solaraltitude (SET DAY) 'Berechnen der stündlichen Werte Beschattungsfaktor td, Globalstrahlung th0
 
-                        sd.fd(0, i) = mn8.shared.globaldefinitions.Gh(dofy, hi)
-                        sd.fd(1, i) = mn8.shared.globaldefinitions.dh(dofy, hi)
-                        sd.fd(2, i) = mn8.shared.globaldefinitions.ta(dofy, hi)
-                        sd.fd(3, i) = mn8.shared.globaldefinitions.ff(dofy, hi)
-                        sd.fd(4, i) = mn8.shared.globaldefinitions.rh(dofy, hi)
+                        sd.fd(0, i) = globaldefinitions.Gh(dofy, hi)
+                        sd.fd(1, i) = globaldefinitions.dh(dofy, hi)
+                        sd.fd(2, i) = globaldefinitions.ta(dofy, hi)
+                        sd.fd(3, i) = globaldefinitions.ff(dofy, hi)
+                        sd.fd(4, i) = globaldefinitions.rh(dofy, hi)
                     Next hi
 
 
                 Next dofm
-                sd.fd(5, mjx) = mn8.shared.globaldefinitions.tli(mjx)
+                sd.fd(5, mjx) = globaldefinitions.tli(mjx)
 
             Next mjx
-            sd.fd(5, 12) = mn8.shared.globaldefinitions.tli(12)
+            sd.fd(5, 12) = globaldefinitions.tli(12)
 
             OutPut.Interpolation_quality_mnd()
 

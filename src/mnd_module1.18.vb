@@ -301,7 +301,7 @@ Partial Public Module mnd_module1
 
                             End If
 
-                            mn_fd.fd(4, i) = math.rhcalc(tdr, tar)
+                            mn_fd.fd(4, i) = rhcalc(tdr, tar)
 
                             ' The hourly precipitation is spread evenly over its 60 minutes.
                             ' Albedo and wind direction keep the hourly value for every minute.

@@ -208,7 +208,7 @@ Partial Public Module mnd_module1
                     dewSum /= 24
                     ' Relative humidity is derived from the daily mean dew point and the daily
                     ' mean temperature.
-                    result.fd(8, col) = math.rhcalc(dewSum, result.fd(7, col))
+                    result.fd(8, col) = rhcalc(dewSum, result.fd(7, col))
                     result.fd(9, col) /= 24
                     result.fd(10, col) /= 24
                     result.fd(11, col) /= 24

@@ -4,6 +4,7 @@ Imports RdmTools
 Imports System.IO
 
 Partial Public Module mnd_module1
+    Private Const fehlwert As Short = -999
     ''' <summary>
     ''' Returns a 5 x 14 grid. Columns 0 to 12 take indices 0 to 12 of tti, rri, snowmon, rhi and
     ''' rho, one row each. Column 13 of row 0 is the status: 0 on success, 12 if the database file

@@ -75,7 +75,7 @@ Partial Module mnd_module1
             longitude = lon
             altitude = alt
             ' An altitude of -999 or below means unknown, so it is looked up from the coordinates.
-            If altitude <= -999 Then altitude = Meteonorm8Library.Turbidity.Get_Altitude(latitude, longitude, datadir)
+            If altitude <= -999 Then altitude = Turbidity.Get_Altitude(latitude, longitude, datadir)
             ' A time zone below -12 means unknown, so it is derived from the coordinates.
             If tzone >= -12 Then
                 IZzoneProv = tzone

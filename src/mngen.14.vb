@@ -211,9 +211,9 @@ Partial Module mngen
                 End If
 
                 If ghdm(dofy) > 0 Then
-                    dp = gh_hdm + math.Gauss() * gh_hnm
+                    dp = gh_hdm + Gauss() * gh_hnm
                 Else
-                    dp = math.Gauss() * gh_hnm
+                    dp = Gauss() * gh_hnm
                 End If
 
                 If dofy > 0 Then

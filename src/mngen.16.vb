@@ -108,11 +108,11 @@ Partial Module mngen
 
             'weibull scale parameter and standard deviation
 
-            gamma_z = math.gamma_k(wshape)
+            gamma_z = gamma_k(wshape)
             wscale = globaldefinitions.ffi(mi) * gamma_z
             ' If this variance term is not positive, the standard deviation falls back to 3.
-            If 1 / math.gamma_k(wshape / 2) - (1 / gamma_z) ^ 2 > 0 Then
-                ffsd = System.Math.Sqrt(wscale ^ 2 * (1 / math.gamma_k(wshape / 2) - (1 / gamma_z) ^ 2))
+            If 1 / gamma_k(wshape / 2) - (1 / gamma_z) ^ 2 > 0 Then
+                ffsd = System.Math.Sqrt(wscale ^ 2 * (1 / gamma_k(wshape / 2) - (1 / gamma_z) ^ 2))
             Else
                 ffsd = 3
             End If
@@ -185,7 +185,7 @@ Partial Module mngen
                         wcorr = 0
                     End If
                     nums += 1
-                    rr = ffinc + norm_sd * math.Gauss()
+                    rr = ffinc + norm_sd * Gauss()
                     windloc = k1 * x1 + rr
                     x1 = windloc
                     If globaldefinitions.imp_ffd Then

@@ -180,7 +180,7 @@ Partial Module mngen
                            ' Under SHF the horizontal minute values are replaced by the tilt
                            ' routine's outputs, so the sums below use the replaced values.
                            If SHF Then
-                              ghmi(dofy, hi * 60 + mi) = ghmin
+                              ghmi(dofy, hi * 60 + mi) = globaldefinitions.ghmin
                               dhmi(dofy, hi * 60 + mi) = dhmin
                            End If
                         Else

@@ -7,8 +7,6 @@ Imports System.Data.SQLite
 Imports MN8.Shared
 
 Partial Module mngen
-    Private ReadOnly dbHelper As MN8.Shared.DataLayer.DbHelper
-    Private ReadOnly cityDbHelper As MN8.Shared.DataLayer.DbHelper
 
     Sub ttdistr_interpolate()
         'Interpoliert Stationswerte mit inverse distance weighter
@@ -379,14 +377,14 @@ label1:
                 tti(mon) += tdi_interp(mon)
                 tti(12) += tti(mon)
                 tdi_interp(12) += tdi_interp(mon)
-                rhi(mon) = math.rhcalc(tdi(mon), tti(mon))
+                rhi(mon) = rhcalc(tdi(mon), tti(mon))
             Next mon
             ' Slot 12 holds the annual mean of the twelve monthly slots.
             tti(12) /= 12
             tdi_interp(12) /= 12
 
             ''The correction here has already been applied in the past tti
-            rhi(12) = math.rhcalc(tdi(12), tti(12))
+            rhi(12) = rhcalc(tdi(12), tti(12))
         End If
 
         If rdtF(0) > 0.0 Then
@@ -434,13 +432,13 @@ label1:
                 ' tdi becomes the mean of its previous value and the TdfRH value of the adjusted
                 ' tti. rhi is then recomputed from both.
                 tdi(mon) = (tdi(mon) + tti_interpF(mon)) / 2
-                rhi(mon) = math.rhcalc(tdi(mon), tti(mon))
+                rhi(mon) = rhcalc(tdi(mon), tti(mon))
                 tdi(12) += tdi(mon)
             Next mon
             'average
             tdi(12) /= 12
             'average_rh
-            rhi(12) = math.rhcalc(tdi(12), tti(12))
+            rhi(12) = rhcalc(tdi(12), tti(12))
         End If
     End Sub
 

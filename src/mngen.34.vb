@@ -5,7 +5,6 @@ Imports MN8.Shared.DataLayer
 
 Partial Module mngen
 
-    Private ReadOnly dbHelper As MN8.Shared.DataLayer.DbHelper
 
     '
     '************************************************************************

@@ -19,11 +19,9 @@ Partial Module mngen
         ReDim kdm(12) '9.7.10
 
         Fr = FreeFile()
-        ChDrive(datadir)
-        ChDir(datadir)
         Try
             ' Record length 40 is 10 Singles, so one FileGet fills all of dz.
-            FileOpen(Fr, datadir & "\" & "KTDlup_csc.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared, 40)
+            FileOpen(Fr, datadir & "KTDlup_csc.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared, 40)
             '10.8.11
             Ran = Rnd(-(0.153))
             Select Case RandomSeed
