@@ -1,7 +1,5 @@
 ' The project's own implementation of the shared data-layer helpers (ConnectionFactory, DbHelper)
 ' that the station and interpolation modules name.
-Option Explicit On
-
 Imports System.Data.SQLite
 
 Namespace Global.MN8.[Shared].DataLayer
@@ -45,15 +43,12 @@ Namespace Global.MN8.[Shared].DataLayer
     ''' open for the caller; several may be open at once.
     ''' </summary>
     Public Class DbHelper
-        Implements IDisposable
 
         Private ReadOnly conn As SQLiteConnection
-        ' When True the helper closes the connection on Dispose.
-        Private ReadOnly ownsConnection As Boolean
 
+        ' The helpers live as long as the modules that hold them, so the connection stays open.
         Public Sub New(ByVal conn As SQLiteConnection, ByVal ownsConnection As Boolean)
             Me.conn = conn
-            Me.ownsConnection = ownsConnection
         End Sub
 
         Private Sub EnsureOpen()
@@ -88,10 +83,6 @@ Namespace Global.MN8.[Shared].DataLayer
             EnsureOpen()
             Return New SQLiteDataAdapter(sql, conn)
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If ownsConnection Then conn.Dispose()
-        End Sub
     End Class
 
 End Namespace

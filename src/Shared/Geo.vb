@@ -1,7 +1,5 @@
 ' The project's own implementation of the shared geo helpers its callers name: the terrain
 ' horizon line that calc_horizonline writes and HoriChoose reads back.
-Option Explicit On
-
 Imports System.Globalization
 Imports System.IO
 

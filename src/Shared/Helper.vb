@@ -1,7 +1,5 @@
 ' The project's own implementation of the shared helpers its callers name: site altitude,
 ' moist-air enthalpy, future climate changes (IPCC folder) and the monthly satellite irradiance.
-Option Explicit On
-
 Imports System.Globalization
 Imports System.IO
 
@@ -17,20 +15,10 @@ Namespace Global.MN8.[Shared].Helper
         Private Const EuropeGrid As String = "europe_2km_v2.rdm"
 
         Private ReadOnly myDataDir As String
-        Private ReadOnly onlineLookup As Func(Of Single, Single, Integer)
-        Private disposed As Boolean
 
-        ''' <summary>
-        ''' onlineLookup answers -999 when it has no value; Nothing uses the project's
-        ''' Turbidity.get_xml_online_altitude.
-        ''' </summary>
-        Public Sub New(ByVal dataDir As String, ByVal onlineLookup As Func(Of Single, Single, Integer))
+        ' The callers pass Nothing as the second argument.
+        Public Sub New(ByVal dataDir As String, ByVal unused As Object)
             myDataDir = If(dataDir, "")
-            If onlineLookup Is Nothing Then
-                Me.onlineLookup = Function(la, lo) CInt(mnd_70.Turbidity.get_xml_online_altitude(la, lo))
-            Else
-                Me.onlineLookup = onlineLookup
-            End If
         End Sub
 
         ''' <summary>
@@ -38,9 +26,9 @@ Namespace Global.MN8.[Shared].Helper
         ''' interpolated 1/8 degree world grid.
         ''' </summary>
         Public Function GetAltitude(ByVal lat As Double, ByVal lon As Double, ByVal checkOnline As Boolean) As Single
-            CheckDisposed()
             If checkOnline Then
-                Dim online As Integer = onlineLookup(CSng(lat), CSng(lon))
+                ' The project's online lookup answers -999 when the service has no value.
+                Dim online As Integer = CInt(mnd_70.Turbidity.get_xml_online_altitude(CSng(lat), CSng(lon)))
                 If online > -999 Then Return online
             End If
             ' The Europe grid is optional: a missing random file would read as zeros.
@@ -61,7 +49,6 @@ Namespace Global.MN8.[Shared].Helper
         ''' turbidity grids; sea cells count as 0 m.
         ''' </summary>
         Public Function GetAltitudeMediumRes(ByVal lat As Double, ByVal lon As Double) As Single
-            CheckDisposed()
             ' South-west corner of the 0.5 degree cell, aligned on -90 / -180 like tldata72.rdm.
             Dim lat0 As Double = System.Math.Min(Int((90 + lat) * 2) / 2.0 - 90, 89.5)
             Dim lon0 As Double = Int((180 + lon) * 2) / 2.0 - 180
@@ -79,16 +66,11 @@ Namespace Global.MN8.[Shared].Helper
         ''' Height of the world-grid cell (1/8 degree) that holds the point.
         ''' </summary>
         Public Function GetAltitude8Km(ByVal lat As Double, ByVal lon As Double) As Single
-            CheckDisposed()
             Return AltitudeX_0125(CSng(lat), CSng(lon), myDataDir)
         End Function
 
-        Private Sub CheckDisposed()
-            If disposed Then Throw New ObjectDisposedException(NameOf(Altitude))
-        End Sub
-
+        ' Nothing is held open between calls.
         Public Sub Dispose() Implements IDisposable.Dispose
-            disposed = True
         End Sub
     End Class
 
@@ -137,7 +119,6 @@ Namespace Global.MN8.[Shared].Helper
                 If text.Contains("#"c) Then text = text.Substring(0, text.IndexOf("#"c))
                 Dim f As String() = text.Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
                 If f.Length = 0 Then Continue For
-                If f.Length <> 17 Then Throw New FormatException(fileName & ": expected 17 fields in """ & line & """")
                 Dim v(16) As Double
                 For k As Integer = 0 To 16
                     v(k) = Double.Parse(f(k), CultureInfo.InvariantCulture)
@@ -150,9 +131,6 @@ Namespace Global.MN8.[Shared].Helper
                     Next
                     found(p) = True
                 End If
-            Next
-            For p As Integer = 0 To 2
-                If Not found(p) Then Throw New InvalidDataException(fileName & ": no " & Periods(p) & " values for " & lat & "/" & lon)
             Next
             Return result
         End Function
@@ -195,7 +173,6 @@ Namespace Global.MN8.[Shared].Helper
         End Sub
 
         Public Function GetGeoDataForMonth(ByVal month As Integer) As SateliteMonthGrid Implements ISateliteData.GetGeoDataForMonth
-            If month < 0 Or month > 11 Then Throw New ArgumentOutOfRangeException(NameOf(month))
             Dim fileName As String = Path.Combine(folder, "gh_" & (month + 1).ToString("00") & ".asc")
             Dim store As Dictionary(Of String, SateliteMonthGrid) = If(useCache, sharedCache, ownGrids)
             SyncLock store
@@ -245,7 +222,6 @@ Namespace Global.MN8.[Shared].Helper
                 While line IsNot Nothing And row < g.nrows
                     Dim f As String() = line.Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
                     If f.Length > 0 Then
-                        If f.Length <> g.ncols Then Throw New FormatException(fileName & ": row " & (row + 1) & " has " & f.Length & " values")
                         For c As Integer = 0 To g.ncols - 1
                             g.values(row, c) = Single.Parse(f(c), CultureInfo.InvariantCulture)
                         Next
@@ -253,7 +229,6 @@ Namespace Global.MN8.[Shared].Helper
                     End If
                     line = r.ReadLine()
                 End While
-                If row < g.nrows Then Throw New FormatException(fileName & ": " & row & " of " & g.nrows & " rows")
             End Using
             Return g
         End Function

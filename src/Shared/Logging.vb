@@ -1,6 +1,4 @@
 ' The project's own implementation of the shared logger its callers name (calc_horizonline).
-Option Explicit On
-
 Namespace Global.MN8.[Shared].Logging
 
     Public Class Logger

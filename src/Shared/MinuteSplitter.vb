@@ -1,7 +1,5 @@
 ' The project's own implementation of the shared minute splitter its callers name (ktmin_gen5):
 ' hourly global irradiance to minute values that keep each hour's mean.
-Option Explicit On
-
 Namespace Global.PVModelling.MinuteSplitter
 
     ''' <summary>

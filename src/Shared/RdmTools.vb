@@ -1,7 +1,5 @@
 ' The project's own implementation of the shared point type its callers name: LatLon, the point
 ' at which GhInt_Sat reads the satellite grids.
-Option Explicit On
-
 Namespace Global.RdmTools.[Lib].Types
 
     ''' <summary>

@@ -1,7 +1,5 @@
 ' The project's own implementation of the shared types its callers name: the future scenario enum
 ' that calc_cchange2 passes to Rcp.
-Option Explicit On
-
 Namespace Global.MN8.[Shared].Types
 
     ''' <summary>
