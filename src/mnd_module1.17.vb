@@ -293,8 +293,8 @@ Partial Module mnd_module1
                 syscooren.fd(0) = -Fix(ex.Message)
             End Try
             ' Index 12 follows the twelve months. The factor 8.76 is 8760 h / 1000, so 150 gives
-            ' 1314.
-            syscooren.fd(0) = ghi(12) * 8.76
+            ' 1314. A failed chain keeps its (negative) code.
+            If syscooren.fd(0) = 0 Then syscooren.fd(0) = ghi(12) * 8.76
 
             ' Unlike the minute series, this is the altitude after the lookup, not the argument.
             syscooren.fd(1) = altitude
