@@ -1,0 +1,97 @@
+' Job 2: monthly, daily and yearly values. The licensed entry points are tried behind the licence
+' check: the stand-in refuses the key (199), so their tests set what the entry point sets and run
+' the chain it runs.
+Public Class MonthlyValuesTests
+
+    Private Const Code As String = "YOUR-ACCESS-CODE"
+
+    ' The settings norvario_d and galnelio_year make before their chain (horizontal plane, 2005,
+    ' STyp 5, present-day periods), for a site at lat/lon.
+    Private Shared Sub SetLikeTheEntryPoints(lat As Single, lon As Single, alt As Single, tz As Single, seed As Short)
+        timesys = 0 : SHHIF = False : SIndex = 0 : SName = "test" : Fix_Albedo = -999
+        STyp = 5 : Formattyp = 1 : TL_varied = True : Tilt_model = 0 : diffuse_model = 0
+        tempvariante = 0 : yearx = 2005 : IZRMProv = -30 : gen_variante = 1
+        Period_Adaption = 1 : Period_AdaptionR = 1 : scenX = 0 : RandomSeed = seed
+        FlAziDeg = 0 : FlNeigDeg = 0 : SetPlane(FlNeigDeg, FlAziDeg)
+        datadir = TestSetup.DataPath : outputdir = datadir
+        If userdir = "" Then userdir = datadir
+        latitude = lat : longitude = lon : altitude = alt : IZzoneProv = tz : lokalProv = 1
+        SIndexProv = SIndex : STypProv = STyp
+        Monatsname_dll() : DayNrofMonth_dll()
+        TLxx_scs(datadir, 12, latitude, longitude, altitude)
+        Ta_WiMo = 0 : Ta_SoMo = 0 : Gh_WiMo = 0 : Gh_SoMo = 0 : Ta_extr = 0 : gh_extr = 0 : Ta_year = 0 : Gh_year = 0
+        For i = 0 To 13 : sy(i) = 0 : Next
+        set_location_params_dll()
+    End Sub
+
+    <Fact>
+    Public Sub Short_month_gives_monthly_and_yearly_values_of_a_site()
+        Dim r = mnd_module2.get_meteo_short_month(47.38, 8.54, 556, 1, 1, TestSetup.DataPath, "", 0, 0, -999, "", 0,
+                                                  1, 1, 0, 0, 1, 0, 1, Code, 1)
+        Assert.Equal(0, r.fd(0, 0))
+        For m = 0 To 11
+            Assert.InRange(r.fd(1, m), 20, 350)       ' Gh W/m2
+            Assert.InRange(r.fd(2, m), 5, r.fd(1, m)) ' Dh below Gh
+            Assert.InRange(r.fd(4, m), 30, 100)       ' rh %
+        Next
+        Assert.True(r.fd(3, 6) > r.fd(3, 0) + 10)     ' July warmer than January
+        Assert.InRange(r.fd(1, 12), 120, 150)         ' yearly Gh
+        Assert.InRange(r.fd(3, 12), 8, 13)            ' yearly Ta
+    End Sub
+
+    ' The code is checked in two ways: short_month throws after writing 13, ghrr_mon returns at
+    ' once; either way the values stay missing.
+    <Fact>
+    Public Sub Wrong_access_code_gives_13_and_no_values()
+        Dim r = mnd_module2.get_meteo_short_month(47.38, 8.54, 556, 1, 1, TestSetup.DataPath, "", 0, 0, -999, "", 0,
+                                                  1, 1, 0, 0, 1, 0, 1, "wrong", 1)
+        Assert.Equal(13, r.fd(0, 0))
+        Assert.Equal(-999, r.fd(1, 0))
+        Dim g = mnd_module2.get_meteo_ghrr_mon(-33.87, 151.21, 40, 10, TestSetup.DataPath, "wrong")
+        Assert.Equal(13, g.fd(0, 0))
+        Assert.Equal(-999, g.fd(0, 1))
+        Assert.Equal(-999, g.fd(1, 13))
+    End Sub
+
+    ' Daily values are means of the hourly year (norvario_d, etu_d): their monthly means must
+    ' match the monthly Gh of the same run, and the yearly temperature its annual mean.
+    <Fact>
+    Public Sub Daily_means_of_the_hourly_year_agree_with_its_monthly_values()
+        Assert.Equal(199, mnd_module1.get_meteo_norvario_d(-33.87, 151.21, 40, 10, 1, TestSetup.DataPath, 1, "CODEX_PLACEHOLDER_B", "key").fd(0, 365))
+        SetLikeTheEntryPoints(-33.87, 151.21, 40, 10, 1)
+        calculate_x()
+        Dim taYear As Double = 0
+        For m As Short = 0 To 11
+            Dim gh As Double = 0
+            For d = 0 To DaysPerMonth(m) - 1
+                Dim dy = d + tnr(m + 1, sy(m + 1))
+                For h = 0 To 23
+                    gh += globaldefinitions.Gh(dy, h) : taYear += ta(dy, h)
+                Next
+            Next
+            Assert.InRange(gh / (24 * DaysPerMonth(m)), ghi(m) * 0.99, ghi(m) * 1.01)
+        Next
+        Assert.InRange(taYear / 8760, tti(12) - 0.1, tti(12) + 0.1)
+    End Sub
+
+    ' galnelio_year writes -code when the monthly chain fails and must keep it rather than
+    ' overwrite it with ghi(12) * 8.76 (a site off the globe gave -8751, i.e. -999 * 8.76).
+    <Fact>
+    Public Sub Yearly_total_keeps_the_code_of_a_failed_chain()
+        Assert.Equal(199, mnd_module1.get_meteo_galnelio_year(47.38, 8.54, 556, 1, 1, TestSetup.DataPath, 1, "ACCESS-CODE-PLACEHOLDER-A", "key").fd(0))
+        Dim status As Single
+        SetLikeTheEntryPoints(95, 0, 0, 0, 1)
+        Try
+            calculate_xsg_mon()
+            status = 0
+        Catch ex As Exception
+            status = -Fix(ex.Message)
+        End Try
+        Assert.True(status < 0)
+        Assert.True(status > -999)
+        SetLikeTheEntryPoints(47.38, 8.54, 556, 1, 1)
+        calculate_xsg_mon()
+        Assert.InRange(ghi(12) * 8.76, 1000, 1400)    ' kWh/m2 a year in Zurich
+    End Sub
+
+End Class
