@@ -376,7 +376,7 @@ Partial Module mnd_module1
             End If
 
 
-            retvalx.fd(0, 8761) = 0.0
+            retvalx.fd(0, 26281) = 0.0
             Try
                 Dim iox As Long = -1
                 ' Each year is generated with its own seed, 1, 2 or 3. This entry point takes no
