@@ -401,14 +401,14 @@ Partial Public Module mnd_module1
 
             'Check License
             '------------------------------------------
+            globaldefinitions.latitude = lat
+            globaldefinitions.longitude = lon
             If Not mnd_module1.IsLicenseValid(key, lat, lon) Then
                 mn_fd.fd(10, 0) = 199
                 Return mn_fd
             End If
             '------------------------------------------
 
-            globaldefinitions.latitude = lat
-            globaldefinitions.longitude = lon
             globaldefinitions.altitude = alt
             If globaldefinitions.altitude <= -999 Then globaldefinitions.altitude =
         Turbidity.Get_Altitude(globaldefinitions.latitude, globaldefinitions.longitude, globaldefinitions.datadir)
