@@ -47,8 +47,8 @@ Partial Module mngen
             tbl_tx = "SELECT * FROM distr_4655_r85_ub" + urban_city
         End If
 
-        Dim tblxbt As Object = dbHelper.GetDataTable(tbl_t, "stations")
-        Dim tblxbtx As Object = dbHelper.GetDataTable(tbl_tx, "stations")
+        Dim tblxbt As Object = cityDbHelper.GetDataTable(tbl_t, "stations")
+        Dim tblxbtx As Object = cityDbHelper.GetDataTable(tbl_tx, "stations")
 
         endx = 100
         lat1 = CShort(Math.Round(latitude - 10, 0))
@@ -205,8 +205,8 @@ Partial Module mngen
         tbl_t = "SELECT * FROM " + base_tbl + "a" + urban_city
         tbl_tx = "SELECT * FROM " + base_tbl + "b" + urban_city
 
-        tblxbt2 = dbHelper.GetDataTable(tbl_t, "stations")
-        tblxbtx2 = dbHelper.GetDataTable(tbl_tx, "stations")
+        tblxbt2 = cityDbHelper.GetDataTable(tbl_t, "stations")
+        tblxbtx2 = cityDbHelper.GetDataTable(tbl_tx, "stations")
 
         endx = 100
         lat1 = CShort(Math.Round(latitude - 10, 0))
