@@ -107,8 +107,8 @@ Partial Module mngen
             ' every profile value shifts the profile onto the target.
             dtti = rdt(12 + imon * 26 - 1) - (tti(imon) + dko(imon))
             ta1(imon) = rdt(21 + imon * 26 - 1)
-            tddmin(imon) = rdt(13 + imon * 26 - 1)
-            tddmax(imon) = rdt(14 + imon * 26 - 1)
+            If Not imp_tdist Then tddmin(imon) = rdt(13 + imon * 26 - 1)
+            If Not imp_tdist Then tddmax(imon) = rdt(14 + imon * 26 - 1)
             For ptem = 0 To 6 'monthly temperatures at PVrise,PV1,PV2,PVfall,PV4,PVset
                 ' Points 0 and 6 written here are replaced by the two lines below.
                 tdm(ptem, imon) = rdt(4 + ptem + imon * 26) - dtti

@@ -78,8 +78,8 @@ Partial Module mngen
             ' mean matches tti. Example: a mean of 5.0 and tti 4.2 lower everything by 0.8.
             dtti = rdt(12 + imm * 26 - 1) - tti(imm)
             map_ave(imm) = rdt(21 + imm * 26 - 1)
-            tddmin(imm) = rdt(13 + imm * 26 - 1)
-            tddmax(imm) = rdt(14 + imm * 26 - 1)
+            If Not imp_tdist Then tddmin(imm) = rdt(13 + imm * 26 - 1)
+            If Not imp_tdist Then tddmax(imm) = rdt(14 + imm * 26 - 1)
 
             For istation = 0 To 6
                 tdm(istation, imm) = rdt(4 + istation + imm * 26) - dtti

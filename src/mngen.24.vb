@@ -229,8 +229,8 @@ Partial Module mngen
             ' dtti shifts every file temperature of this month so that avamin matches tti.
             dtti = avamin(mom) - tti(mom)
             ' Only this routine shifts these bounds and widens them by 4 on each side.
-            tddmin(mom) = rdt(13 + mom * 26 - 1) - dtti - 4
-            tddmax(mom) = rdt(14 + mom * 26 - 1) - dtti + 4
+            If Not imp_tdist Then tddmin(mom) = rdt(13 + mom * 26 - 1) - dtti - 4
+            If Not imp_tdist Then tddmax(mom) = rdt(14 + mom * 26 - 1) - dtti + 4
             For m = 0 To 6
                 tdm(m, mom) = rdt(4 + m + mom * 26) - dtti
             Next m
@@ -386,8 +386,8 @@ Partial Module mngen
         For mom = 0 To 11
             avamin(mom) = rdt(12 + mom * 26 - 1)
             dtti = avamin(mom) - tti(mom)
-            tddmin(mom) = rdt(13 + mom * 26 - 1)
-            tddmax(mom) = rdt(14 + mom * 26 - 1)
+            If Not imp_tdist Then tddmin(mom) = rdt(13 + mom * 26 - 1)
+            If Not imp_tdist Then tddmax(mom) = rdt(14 + mom * 26 - 1)
             For m = 0 To 6
                 tdm(m, mom) = rdt(4 + m + mom * 26) - dtti
             Next m

@@ -13,8 +13,6 @@ Partial Module mngen
     Dim dirk As Single
     Dim dirkHori As Single
     Dim ktdmax(0 To 365) As Single
-    Dim tddmin(0 To 11) As Single
-    Dim tddmax(0 To 11) As Single
     Dim tdm(0 To 6, 0 To 11) As Single
     Dim dtti As Single
     Dim ktx(0 To 365, 0 To 23) As Single
