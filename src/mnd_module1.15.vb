@@ -577,7 +577,8 @@ Endofsub:
         yearx = 2005
         IZRMProv = -30
         gen_variante = 1
-        horiname = Period_Adaption = 1
+        horiname = ""
+        Period_Adaption = 1
         Period_AdaptionR = 1
 
 
