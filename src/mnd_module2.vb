@@ -191,8 +191,7 @@ Public Module mnd_module2
                 Try
                     Import_hourly_values(imphname)
                 Catch ex As Exception
-                    Dim e1 As mnd_class1.f1232_168s = CType(Fix(ex.Message), mnd_class1.f1232_168s)
-                    fget1 = e1
+                    fget1.fd(0, 1231) = Fix(ex.Message)
                     Return fget1 '180514
                 End Try
             End If
@@ -488,8 +487,7 @@ Public Module mnd_module2
                 Try
                     Import_hourly_values(imphname)
                 Catch ex As Exception
-                    Dim e1 As mnd_class1.f527043_11s = CType(Fix(ex.Message), mnd_class1.f527043_11s)
-                    fget1 = e1
+                    fget1.fd(0, 527041) = Fix(ex.Message)
                     Return fget1 '180514
                 End Try
 
@@ -940,8 +938,7 @@ Public Module mnd_module2
                 Try
                     Import_hourly_values(imphname)
                 Catch ex As Exception
-                    Dim e1 As mnd_class1.f8784_31s = CType(Fix(ex.Message), mnd_class1.f8784_31s)
-                    fget1 = e1
+                    fget1.fd(29, 0) = Fix(ex.Message)
                     Return fget1 '180514
                 End Try
             End If
@@ -1216,8 +1213,7 @@ Public Module mnd_module2
                 Try
                     Import_hourly_values(imphname)
                 Catch ex As Exception
-                    Dim e1 As mnd_class1.f8784_21s = CType(Fix(ex.Message), mnd_class1.f8784_21s)
-                    fget1 = e1
+                    fget1.fd(20, 0) = Fix(ex.Message)
                     Return fget1 '180514
                 End Try
             End If
@@ -1470,8 +1466,7 @@ Public Module mnd_module2
                 Try
                     Import_hourly_values(imphname)
                 Catch ex As Exception
-                    Dim e1 As mnd_class1.f8784_2s = CType(Fix(ex.Message), mnd_class1.f8784_2s)
-                    fget1 = e1
+                    fget1.fd(1, 0) = Fix(ex.Message)
                     Return fget1 '180514
                 End Try
             End If
@@ -1825,8 +1820,7 @@ Public Module mnd_module2
                 Try
                     Import_hourly_values(imphname)
                 Catch ex As Exception
-                    Dim e1 As mnd_class1.f8764_4s = CType(Fix(ex.Message), mnd_class1.f8764_4s)
-                    fget1 = e1
+                    fget1.fd(3, 0) = Fix(ex.Message)
                     Return fget1 '180514
                 End Try
             End If
