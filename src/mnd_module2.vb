@@ -2218,8 +2218,8 @@ Public Module mnd_module2
                 ' below 5 forces surrounding type 3.
                 altitude = AltitudeX(datadir, latitude, longitude, True) '181122
                 If altitude < 5 Then lage = 3
-                If tzone >= -12 Then IZzoneProv = tzone Else IZZone = calc_timezone(datadir, latitude, longitude) : IZzoneProv = IZZone
             End If
+            If tzone >= -12 Then IZzoneProv = tzone Else IZZone = calc_timezone(datadir, latitude, longitude) : IZzoneProv = IZZone
 
             lokalProv = lage
             '********************************
@@ -2292,7 +2292,6 @@ Public Module mnd_module2
                     dofy = CShort(dofm + tnr(monx + 1, sy(monx + 1)))
                     For hi = 0 To 23
                         If SHF Then fget1.fd(0, id0h) = Gkh(dofy, hi) Else fget1.fd(0, id0h) = Gh(dofy, hi)
-                        fget1.fd(0, id0h) = Gh(dofy, hi)
                         fget1.fd(1, id0h) = ta(dofy, hi)
                         id0h = id0h + 1
                     Next hi
