@@ -40,11 +40,13 @@ Partial Public Module mnd_module1
         Call Sonne.SetPlane(FlNeigDeg, FlAziDeg)
         Try
 
-            result.Initialize()
+            ' Rows 7 to 91 hold the summaries of column 8760 (see below), so the array is made
+            ' 92 rows deep.
+            ReDim result.fd(91, 8760)
 
             ' Every column from 0 to 8760 starts at -999, so any hour or summary left unwritten
             ' reads as missing.
-            For ivar = 0 To 6
+            For ivar = 0 To 91
                 For istunde = 0 To 8760
                     result.fd(ivar, istunde) = -999.0
                 Next
