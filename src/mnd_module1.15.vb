@@ -180,7 +180,7 @@ Partial Public Module mnd_module1
             ' Index 12 of each summary array is the annual value and indices 0 to 11 are the
             ' months. Row 0 of this column is left for the status.
             result.fd(2, 8760) = BmMonth(12)
-            result.fd(3, 8760) = dhi(12)
+            result.fd(3, 8760) = DhMonth(12)
             result.fd(4, 8760) = tti(12)
             result.fd(5, 8760) = ddi(12)
             result.fd(6, 8760) = ffi(12)
@@ -191,7 +191,7 @@ Partial Public Module mnd_module1
             For monat = 0 To 11
                 result.fd(8 + monat, 8760) = ghi(monat)
                 result.fd(20 + monat, 8760) = BmMonth(monat)
-                result.fd(32 + monat, 8760) = dhi(monat)
+                result.fd(32 + monat, 8760) = DhMonth(monat)
                 result.fd(44 + monat, 8760) = tti(monat)
                 result.fd(56 + monat, 8760) = ddi(monat)
                 result.fd(68 + monat, 8760) = ffi(monat)
