@@ -1,6 +1,6 @@
 Imports System.IO
 
-Public Class HourlyYearTests
+Public Class HourlyEntryPointsTests
 
     Private Const Code As String = "YOUR-ACCESS-CODE"
 
