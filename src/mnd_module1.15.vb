@@ -40,11 +40,13 @@ Partial Public Module mnd_module1
         Call Sonne.SetPlane(FlNeigDeg, FlAziDeg)
         Try
 
-            result.Initialize()
+            ' Rows 7 to 91 hold the summaries of column 8760 (see below), so the array is made
+            ' 92 rows deep.
+            ReDim result.fd(91, 8760)
 
             ' Every column from 0 to 8760 starts at -999, so any hour or summary left unwritten
             ' reads as missing.
-            For ivar = 0 To 6
+            For ivar = 0 To 91
                 For istunde = 0 To 8760
                     result.fd(ivar, istunde) = -999.0
                 Next
@@ -178,7 +180,7 @@ Partial Public Module mnd_module1
             ' Index 12 of each summary array is the annual value and indices 0 to 11 are the
             ' months. Row 0 of this column is left for the status.
             result.fd(2, 8760) = BmMonth(12)
-            result.fd(3, 8760) = dhi(12)
+            result.fd(3, 8760) = DhMonth(12)
             result.fd(4, 8760) = tti(12)
             result.fd(5, 8760) = ddi(12)
             result.fd(6, 8760) = ffi(12)
@@ -189,7 +191,7 @@ Partial Public Module mnd_module1
             For monat = 0 To 11
                 result.fd(8 + monat, 8760) = ghi(monat)
                 result.fd(20 + monat, 8760) = BmMonth(monat)
-                result.fd(32 + monat, 8760) = dhi(monat)
+                result.fd(32 + monat, 8760) = DhMonth(monat)
                 result.fd(44 + monat, 8760) = tti(monat)
                 result.fd(56 + monat, 8760) = ddi(monat)
                 result.fd(68 + monat, 8760) = ffi(monat)
