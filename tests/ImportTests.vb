@@ -4,6 +4,15 @@ Imports System.IO
 ' Job 6: user data import. Monthly imports (check_importmon_variables*), the hourly import file
 ' (Import_hourly_values) and the in-memory hourly import (Import_hourly_values_dll).
 Public Class ImportTests
+    Implements IDisposable
+
+    ' Imports stay in the module state; entry points that take no import (get_meteo_batchs)
+    ' would carry them into the next test, so each test ends with an empty monthly import.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dim none As New mnd_class1.impdata : none.Initialize()
+        For r = 0 To 10 : For m = 0 To 11 : none.fd(r, m) = -999 : Next : Next
+        mnd_module2.check_importmon_variables(none)
+    End Sub
 
     Private Shared ReadOnly DaysIn() As Integer = {31, 28, 31, 30, 31, 30, 31, 31, 30, 31, 30, 31}
     Private Shared ReadOnly GhZ() As Single = {40, 70, 120, 160, 200, 220, 230, 190, 140, 90, 50, 35}
