@@ -1730,7 +1730,7 @@ Module Chain_algorithms
 
             Dim file As Short = FreeFile()
             yearx = 0
-            FileOpen(file, "p:\mcll_16_007\climdat_ekg\dmsites\dm_anomalies319_sortC.txt", OpenMode.Input)
+            FileOpen(file, datadir & "dm_anomalies319_sortC.txt", OpenMode.Input)
             ' Skips records until the site field reaches CInt(SName) and the year reaches the run
             ' year. The record read last becomes month 0.
             Do While Not EOF(file) And (dofy < CInt(SName) Or yearx < globaldefinitions.yearx)
