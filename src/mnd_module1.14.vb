@@ -204,6 +204,8 @@ Partial Public Module mnd_module1
                                                 Else
                                                     ppti = 0
                                                 End If
+                                            Else
+                                                ppti = 0 ' wet hour, dry next hour: its rain fell in minutes 0..29
                                             End If
 
                                         End If
@@ -344,6 +346,8 @@ Partial Public Module mnd_module1
                                             Else
                                                 ppti = 0
                                             End If
+                                        Else
+                                            ppti = 0 ' wet hour, dry next hour: its rain fell in minutes 0..29
                                         End If
                                     End If
                                 End If
