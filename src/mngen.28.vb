@@ -69,7 +69,7 @@ Partial Module mngen
             ' is swallowed and leaves unread rows at zero.
             FileOpen(aa, datadir & "ktmin_all_ESRA_WLD.txt", OpenMode.Input, OpenAccess.Read)
 
-            k = 0
+            k = -1
             For t = 0 To 9
                 For co = 0 To 4
                     For i = 0 To 2
