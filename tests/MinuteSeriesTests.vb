@@ -1,0 +1,95 @@
+Public Class MinuteSeriesTests
+
+    Private Shared Function NoImport() As mnd_class1.impdata
+        Dim d As New mnd_class1.impdata
+        d.Initialize()
+        For i = 0 To 10
+            For m = 0 To 11
+                d.fd(i, m) = -999
+            Next
+        Next
+        Return d
+    End Function
+
+    ' Zürich, horizontal plane 30° south, seed 1, year 2005, no import.
+    Private Shared Function MinuteYear(gv As Short, name As String, code As String) As mnd_class1.f527043_11s
+        Dim tl(12) As Single
+        Return mnd_module2.get_meteo_min("0", name, 47.38, 8.54, 556, 1, 1, NoImport(), TestSetup.DataPath, "", 1, False,
+                                         30, 0, -1, 0, 0, False, tl, "", 0, 1, 1, -1, -1, gv, 0,
+                                         0, 0, 0, 0, 0, 0, 0, 0, 1, "", 2005, 0, code)
+    End Function
+
+    ' Largest relative gap between an hour's minute mean (row 0) and its hourly value (row 2),
+    ' over hours of more than 100 W/m² (sunrise hours are left out: their early minutes are dark).
+    Private Shared Function WorstHourGap(r As mnd_class1.f527043_11s) As Double
+        Dim worst As Double = 0
+        For h = 0 To 8759
+            Dim g = r.fd(2, h * 60)
+            If g > 100 Then
+                Dim s As Double = 0
+                For i = 0 To 59
+                    s += r.fd(0, h * 60 + i)
+                Next
+                worst = Math.Max(worst, Math.Abs(s / 60 - g) / g)
+            End If
+        Next
+        Return worst
+    End Function
+
+    ' The job: minute series through the minute splitter (variant 11, ktmin_gen5); every minute of
+    ' the year is filled and each hour's minutes average to the hour.
+    <Fact>
+    Public Sub Minute_year_with_the_splitter_averages_to_each_hour()
+        Dim r = MinuteYear(11, "site", "YOUR-MINUTE-ACCESS-CODE")
+        Assert.Equal(0, r.fd(0, 527041))
+        For i = 0 To 525599
+            Assert.True(r.fd(0, i) >= 0, $"minute {i}: {r.fd(0, i)}")
+        Next
+        Assert.True(WorstHourGap(r) < 0.01)
+        Assert.InRange(r.fd(7, 172 * 1440 + 720), 5, 35) ' Ta on 21 June at noon
+    End Sub
+
+    ' The profile models read their tables from datadir: ktmin_gen6 (variant 1) gives broken-cloud
+    ' minutes from ktmin_all_ESRA_WLD.txt, ktmin_gen3 (variant 7) its bounds from
+    ' acsd_all4_mes_c.txt; both keep the yearly mean of the hours.
+    <Fact>
+    Public Sub Profile_models_vary_within_the_hour_and_keep_the_mean()
+        For Each v As Short In {1S, 7S}
+            Dim r = MinuteYear(v, "site", "YOUR-MINUTE-ACCESS-CODE")
+            Assert.Equal(0, r.fd(0, 527041))
+            Dim sm, sh As Double, varied As Integer = 0
+            For h = 0 To 8759
+                Dim lo As Single = 9999, hi As Single = 0
+                For i = 0 To 59
+                    Dim x = r.fd(0, h * 60 + i)
+                    sm += x
+                    lo = Math.Min(lo, x) : hi = Math.Max(hi, x)
+                Next
+                sh += r.fd(2, h * 60) * 60
+                If r.fd(2, h * 60) > 200 AndAlso hi - lo > 0.5 * r.fd(2, h * 60) Then varied += 1
+            Next
+            Assert.InRange(sm / sh, 0.98, 1.02)
+            Assert.True(varied > 100, $"variant {v}: {varied} hours with varying minutes")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Wrong_access_code_gives_13_and_no_minutes()
+        Dim r = MinuteYear(11, "site", "wrong")
+        Assert.Equal(13, r.fd(0, 527041))
+        Assert.Equal(-999, r.fd(0, 720))
+    End Sub
+
+    ' Variant 10 reads its monthly anomalies from datadir (it used a fixed drive path); the shipped
+    ' file has none, so the rain stays at the normals instead of dropping to the 0.1 floor.
+    <Fact>
+    Public Sub Variant_10_reads_its_anomalies_from_the_data_folder()
+        Dim plain = MinuteYear(1, "5", "YOUR-MINUTE-ACCESS-CODE")
+        Dim v10 = MinuteYear(10, "5", "YOUR-MINUTE-ACCESS-CODE")
+        Assert.Equal(0, v10.fd(0, 527041))
+        Dim rainPlain = plain.fd(8, 10052 + 12), rain10 = v10.fd(8, 10052 + 12)
+        Assert.True(rainPlain > 500)
+        Assert.InRange(rain10 / rainPlain, 0.8, 1.25)
+    End Sub
+
+End Class
