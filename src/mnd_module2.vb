@@ -1489,6 +1489,7 @@ Public Module mnd_module2
             Try
                 ' Formattyp is forced to 5 here, whatever format the caller passed.
                 Formattyp = 5 '130409 Multiformat 
+                ParamX(32) = 1 ' format 5 runs TiltMove (gn1, gn2) only when this flag is set
                 calculate_x()  '180607
                 '************************************************
             Catch ex As Exception
@@ -1498,7 +1499,8 @@ Public Module mnd_module2
             Dim id8760 As Long
             Dim monx As Short
             ' id8760 starts at 0 and is raised after each write, which gives the same columns
-            ' 0..8783 as the other hourly loops.
+            ' 0..8783 as the other hourly loops. Row 1, column 0 keeps the status, so gn2 of the
+            ' first hour is not written.
             id8760 = 0
             For monx = 0 To 11
                 dpm = CShort(DaysPerMonth(monx))
@@ -1506,7 +1508,7 @@ Public Module mnd_module2
                     dofy = CShort(dofm + tnr(monx + 1, sy(monx + 1)))
                     For hi = 0 To 23
                         fget1.fd(0, id8760) = gn1(dofy, hi)
-                        fget1.fd(1, id8760) = gn2(dofy, hi)
+                        If id8760 > 0 Then fget1.fd(1, id8760) = gn2(dofy, hi)
                         id8760 = id8760 + 1
                     Next hi
                 Next dofm
