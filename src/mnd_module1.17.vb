@@ -402,8 +402,9 @@ Partial Module mnd_module1
                 syscooren.fd(0) = -Fix(ex.Message)
             End Try
             ' Annual tilted value from index 12, scaled by 8760 h / 1000 like the horizontal
-            ' total.
-            syscooren.fd(0) = gkmonth(12) * 8.76
+            ' total; a horizontal plane has no tilted value and takes ghi(12), as in fenestra. A
+            ' negative error code from the chain stays in place.
+            If syscooren.fd(0) = 0 Then syscooren.fd(0) = If(FlNeigDeg > 0, gkmonth(12), ghi(12)) * 8.76
 
             syscooren.fd(1) = altitude
 

@@ -167,7 +167,7 @@ Partial Public Module mnd_module1
         Try
             SetPlane(FlNeigDeg, FlAziDeg)
             result.Initialize
-            For j = 0 To 4
+            For j = 0 To 34
                 For k = 0 To 13
                     result.fd(j, k) = fehlwert
                 Next
