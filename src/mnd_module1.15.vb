@@ -302,6 +302,7 @@ Endofsub:
 
             Call Sonne.Monatsname_dll()
             Call Sonne.DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             turbidity_dum = Turbidity.TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0

@@ -510,6 +510,7 @@ Partial Public Module mnd_module1
             DayNrofMonth_dll()
 
             Dim turb_file As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)      'ruft die Turbidity (gem. Angström) aus Datei turbldx.par
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
             scenX = 0
 
 

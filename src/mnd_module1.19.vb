@@ -386,6 +386,7 @@ Partial Public Module mnd_module1
 
 
             Dim fil12 As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             scenX = 0
             set_location_params_dll()
@@ -436,7 +437,7 @@ Partial Public Module mnd_module1
 
             ausgabePV.fd(1, 8760) = ghi(12)
             ausgabePV.fd(2, 8760) = BmMonth(12)
-            ausgabePV.fd(3, 8760) = gkmonth(12)
+            If inclination > 0 Then ausgabePV.fd(3, 8760) = gkmonth(12) Else ausgabePV.fd(3, 8760) = ghi(12)
             ausgabePV.fd(4, 8760) = tdi(12)
             ausgabePV.fd(5, 8760) = tti(12)
             ausgabePV.fd(6, 8760) = rri(12)
