@@ -15,7 +15,7 @@ Partial Public Module InterPolation
         Dim ttmin, ttmax As Single
         Dim statstring As String
         Dim firstyear As Boolean = True
-        Dim rechfld(13) As Single
+        Dim rechfld(12) As Single
         Dim deviation_d_gh, sumgauss As Single
         Dim deviation_d_tt As Single
         Dim SDX As Single
