@@ -10,9 +10,8 @@ Partial Public Module InterPolation
     ''' within 5 is copied directly and no weighting is done.
     ''' </summary>
     Sub gh_smm_interpolate()
-        ' Static, so values survive between calls. Slots 0-3 hold wmonr, lon, lat and alt. Slots
-        ' 4-127 hold data columns 7-130 of the table row.
-        Static rdyG(127) As Single
+        ' Fills the module's rdyG, which ReadStatistics reads. Slots 0-3 hold wmonr, lon, lat and
+        ' alt. Slots 4-127 hold data columns 7-130 of the table row.
         Dim stat As String
         Dim select_string As String
         Dim sort_string As String
