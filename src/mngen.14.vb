@@ -290,7 +290,7 @@ Partial Module mngen
                         If dofm = 28 Then tmp(dofm) = tdm(5, imm)
                         If dofm = 29 Then tmp(dofm) = (tdm(5, imm) + tdm(6, imm)) / 2
                     Else
-                        If dofm > 15 And dofm < 24 Then tmp(dofm) = tdm(3, imm) * ((24 - dofm) / 10) + tdm(4, imm) * ((dofm - 15) / 9)
+                        If dofm > 15 And dofm < 24 Then tmp(dofm) = tdm(3, imm) * ((24 - dofm) / 9) + tdm(4, imm) * ((dofm - 15) / 9)
                         If dofm = 24 Then tmp(dofm) = tdm(4, imm)
                         If dofm > 24 And dofm < 27 Then tmp(dofm) = tdm(4, imm) * ((27 - dofm) / 3) + tdm(5, imm) * ((dofm - 24) / 3)
                         If dofm = 27 Then tmp(dofm) = tdm(5, imm)
