@@ -410,14 +410,14 @@ Partial Module mngen
                                 If jj > 196 Then
                                     For n = 0 To 3
                                         If taday(n + jj - 4) <> tdm(6, 6) Then
-                                            taday(n + jj - 4) -= tshift
+                                            taday(n + jj - 4) += tshift
                                         End If
                                         If taday(n + jj - 4) > tdm(6, 6) Then taday(n + jj - 4) = tdm(6, 6)
                                     Next n
                                 Else
                                     For n = 0 To 3
                                         If taday(n + jj + 4) <> tdm(6, 6) Then
-                                            taday(n + jj + 4) -= tshift
+                                            taday(n + jj + 4) += tshift
                                         End If
                                         If taday(n + jj + 4) > tdm(6, 6) Then taday(n + jj + 4) = tdm(6, 6)
                                     Next n
