@@ -33,7 +33,7 @@ Public Class HourlyYearTests
                 ta += r.fd(2, k) / hours
             Next
             Assert.InRange(gh, globaldefinitions.ghi(m) * 0.95, globaldefinitions.ghi(m) * 1.05)
-            Assert.InRange(ta, globaldefinitions.tti(m) - 1.5, globaldefinitions.tti(m) + 1.5)
+            Assert.InRange(ta, globaldefinitions.tti(m) - 0.3, globaldefinitions.tti(m) + 0.3)
             first += hours
         Next
         ' The yearly means lie near the station's normals (129 W/m2, 9.7 C in data/).
