@@ -5,13 +5,7 @@ Public Class ClimateScenarioTests
 
     Private Shared Function RunYear(lat As Single, lon As Single, alt As Single, tz As Single, lage As Short,
                                     scenario As Short, year As Short, periodTT As Short) As Single()
-        Dim imp As New mnd_class1.impdata
-        imp.Initialize()
-        For i = 0 To 10
-            For m = 0 To 11
-                imp.fd(i, m) = -999
-            Next
-        Next
+        Dim imp = TestSetup.NoImport()
         Dim tl(12) As Single
         Dim st = mnd_module2.get_meteo_h("0", "t", lat, lon, alt, tz, lage, imp, TestSetup.DataPath, "", 0, False, 0, 0, -999, 5, 1,
                                          True, tl, "", scenario, periodTT, 1, 0, 0, 1, 0, 1, 1, 1, 1, 0, 0, 0, 0, 1, "", year, -30,

@@ -8,13 +8,7 @@ Public Class ClimateShiftTests
     ' Arguments in the entry point's order: Ta_WiMo, Ta_SoMo, Gh_WiMo, Gh_SoMo, Ta_extr, gh_extr, Ta_year, Gh_year.
     Private Shared Function RunYear(lat As Single, lon As Single, alt As Single, tz As Single, s As Short(),
                                     Optional code As String = "YOUR-ACCESS-CODE") As Short
-        Dim imp As New mnd_class1.impdata
-        imp.Initialize()
-        For i = 0 To 10
-            For m = 0 To 11
-                imp.fd(i, m) = -999
-            Next
-        Next
+        Dim imp = TestSetup.NoImport()
         Dim tl(12) As Single
         Return mnd_module2.get_meteo_h("0", "t", lat, lon, alt, tz, 1, imp, TestSetup.DataPath, "", 0, False, 0, 0, -999, 5, 1,
                                        True, tl, "", 0, 1, 1, 0, 0, 1, 0, s(0), s(1), s(2), s(3), s(4), s(5), s(6), s(7), 1, "",

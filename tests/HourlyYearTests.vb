@@ -1,29 +1,22 @@
 Public Class HourlyYearTests
 
-    Private Shared Function NoImport() As mnd_class1.impdata
-        Dim imp As New mnd_class1.impdata
-        imp.Initialize()
-        For i = 0 To 10
-            For j = 0 To 11
-                imp.fd(i, j) = -999
-            Next
-        Next
-        Return imp
-    End Function
-
-    Private Shared Function ShortYear(lat As Single, lon As Single, alt As Single, tz As Single, code As String) As mnd_class1.f8764_4s
+    Private Shared Function ShortYear(lat As Single, lon As Single, alt As Single, tz As Single, code As String,
+                                      Optional seed As Short = 1) As mnd_class1.f8764_4s
         Dim tl(12) As Single
-        Return mnd_module2.get_meteo_short("0", "site", lat, lon, alt, tz, 1, NoImport(), TestSetup.DataPath, "", 1, False, 0, 0, -999, 5, 0,
-                                           True, tl, "", 0, 1, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0, 0, 0, 0, 1, "", 2005, -30, code)
+        Return mnd_module2.get_meteo_short("0", "site", lat, lon, alt, tz, 1, TestSetup.NoImport(), TestSetup.DataPath, "", 1, False, 0, 0, -999, 5, 0,
+                                           True, tl, "", 0, 1, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0, 0, 0, 0, seed, "", 2005, -30, code)
     End Function
 
-    ' A site next to Zürich-Fluntern: every hour of the generated year holds a value, and each
-    ' month's hourly Gh and Ta come back to the monthly values interpolated from the stations.
+    ' A site next to Zürich-Fluntern: every hour of the generated year holds a value, each
+    ' month's hourly Gh and Ta come back to the monthly values interpolated from the stations, and
+    ' the year's lowest and highest hours come near the hourly extremes of the distribution
+    ' tables (the hour generator stretches the whole year toward extremes it misses).
     <Fact>
     Public Sub Hourly_year_reproduces_the_interpolated_monthly_climate()
         Dim r = ShortYear(47.38, 8.54, 556, 1, "YOUR-ACCESS-CODE")
         Assert.Equal(0, r.fd(3, 0))
         Dim first As Integer = 0
+        Dim lo As Single = 99, hi As Single = -99
         For m = 0 To 11
             Dim hours As Integer = DateTime.DaysInMonth(2005, m + 1) * 24
             Dim gh As Double = 0, ta As Double = 0
@@ -31,6 +24,8 @@ Public Class HourlyYearTests
                 Assert.True(r.fd(0, k) > -999 And r.fd(2, k) > -999, $"hour {k} missing")
                 gh += r.fd(0, k) / hours
                 ta += r.fd(2, k) / hours
+                lo = Math.Min(lo, r.fd(2, k))
+                hi = Math.Max(hi, r.fd(2, k))
             Next
             Assert.InRange(gh, globaldefinitions.ghi(m) * 0.95, globaldefinitions.ghi(m) * 1.05)
             Assert.InRange(ta, globaldefinitions.tti(m) - 0.3, globaldefinitions.tti(m) + 0.3)
@@ -39,6 +34,29 @@ Public Class HourlyYearTests
         ' The yearly means lie near the station's normals (129 W/m2, 9.7 C in data/).
         Assert.InRange(globaldefinitions.ghi(12), 120, 150)
         Assert.InRange(globaldefinitions.tti(12), 9, 11.5)
+        Assert.InRange(lo, globaldefinitions.thmini(12) - 1, globaldefinitions.thmini(12) + 1)
+        Assert.InRange(hi, globaldefinitions.thmaxi(12) - 1, globaldefinitions.thmaxi(12) + 1)
+    End Sub
+
+    ' The daily means of each month come back to tti. Months of 30 days used to lose about 1.3 %
+    ' of their mean (ranks 16-23 weighted over 10 and 9 steps), and south of 30 S the July
+    ' coldest-spell shift (seed 2 takes it) lowered the neighbouring days as well as the cold
+    ' spell, cooling July by about 0.4 K.
+    <Fact>
+    Public Sub Daily_means_of_every_month_match_tti()
+        Dim r = ShortYear(-33.87, 151.21, 40, 10, "YOUR-ACCESS-CODE", 2)
+        Assert.Equal(0, r.fd(3, 0))
+        mngen.TaGenDay2()
+        Dim first As Integer = 0
+        For m = 0 To 11
+            Dim n As Integer = DateTime.DaysInMonth(2005, m + 1)
+            Dim t As Double = 0
+            For d = first To first + n - 1
+                t += globaldefinitions.taday(d) / n
+            Next
+            Assert.InRange(t, globaldefinitions.tti(m) - 0.15, globaldefinitions.tti(m) + 0.15)
+            first += n
+        Next
     End Sub
 
     <Fact>

@@ -9,9 +9,7 @@ Public Class ImportTests
     ' Imports stay in the module state; entry points that take no import (get_meteo_batchs)
     ' would carry them into the next test, so each test ends with an empty monthly import.
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim none As New mnd_class1.impdata : none.Initialize()
-        For r = 0 To 10 : For m = 0 To 11 : none.fd(r, m) = -999 : Next : Next
-        mnd_module2.check_importmon_variables(none)
+        mnd_module2.check_importmon_variables(TestSetup.NoImport())
     End Sub
 
     Private Shared ReadOnly DaysIn() As Integer = {31, 28, 31, 30, 31, 30, 31, 31, 30, 31, 30, 31}

@@ -15,6 +15,20 @@ Friend Module TestSetup
     ''' </summary>
     Friend ReadOnly DataPath As String = Prepare()
 
+    ''' <summary>
+    ''' An entry point's monthly import with nothing imported: every cell -999.
+    ''' </summary>
+    Friend Function NoImport() As mnd_class1.impdata
+        Dim imp As New mnd_class1.impdata
+        imp.Initialize()
+        For i = 0 To 10
+            For j = 0 To 11
+                imp.fd(i, j) = -999
+            Next
+        Next
+        Return imp
+    End Function
+
     Private Function Prepare() As String
         Dim repo As String = AppContext.BaseDirectory
         Do Until Directory.Exists(Path.Combine(repo, "data")) AndAlso File.Exists(Path.Combine(repo, "src", "mnd70.vbproj"))

@@ -2,20 +2,9 @@ Public Class TiltedPlaneTests
 
     Private Const TiltCode As String = "5EE16664-14FC-4791-973F-D66D209714FB"
 
-    Private Shared Function NoImport() As mnd_class1.impdata
-        Dim d As New mnd_class1.impdata
-        d.Initialize()
-        For i = 0 To 10
-            For j = 0 To 11
-                d.fd(i, j) = -999
-            Next
-        Next
-        Return d
-    End Function
-
     Private Shared Function Tiltmove(code As String) As mnd_class1.f8784_2s
         Dim tl(12) As Single
-        Return mnd_module2.get_meteo_tiltmove("0", "Zurich", 47.38, 8.54, 556, 1, 1, NoImport(), TestSetup.DataPath, "",
+        Return mnd_module2.get_meteo_tiltmove("0", "Zurich", 47.38, 8.54, 556, 1, 1, TestSetup.NoImport(), TestSetup.DataPath, "",
                                               1, False, 30, 0, 0.2, 0, 0, False, tl, "", 0, 1, 1, -1, -1, 1, 0,
                                               0, 0, 0, 0, 0, 0, 0, 0, 1, "", 0, 0, code)
     End Function
