@@ -14,20 +14,6 @@ Public Class ClimateScenarioTests
         Return CType(globaldefinitions.tti.Clone(), Single())
     End Function
 
-    Private Shared Function HourlyYearMean() As Double
-        Dim sum As Double = 0
-        For d = 0 To 364
-            For h = 0 To 23
-                sum += globaldefinitions.ta(d, h)
-            Next
-        Next
-        Return sum / 8760
-    End Function
-
-    Private Shared Sub Near(expected As Double, actual As Double, Optional tol As Double = 0.02)
-        Assert.InRange(actual, expected - tol, expected + tol)
-    End Sub
-
     <Fact>
     Public Sub Scenario_year_moves_monthly_Ta_by_the_deltas_and_scenario_0_leaves_it()
         Dim baseline = RunYear(47.38, 8.54, 556, 1, 1, 0, 2005, 1)
@@ -38,10 +24,10 @@ Public Class ClimateScenarioTests
         Dim d2055 = {1.98, 1.96, 1.89, 1.8, 1.71, 1.64, 1.62, 1.64, 1.71, 1.8, 1.89, 1.96}
         For m = 0 To 11
             Assert.Equal(baseline(m), same(m), 3)
-            Near(baseline(m) + d2030(m) + (d2055(m) - d2030(m)) * 0.8, future(m))
+            TestSetup.Near(baseline(m) + d2030(m) + (d2055(m) - d2030(m)) * 0.8, future(m))
         Next
         ' The generated hours follow the moved months.
-        Near(future(12), HourlyYearMean(), 0.3)
+        TestSetup.Near(future(12), TestSetup.HourlyMean(globaldefinitions.ta), 0.3)
     End Sub
 
     <Fact>
@@ -52,7 +38,7 @@ Public Class ClimateScenarioTests
         Dim late = RunYear(-33.87, 151.21, 40, 10, 1, 2, 2120, 1)
         Dim d2080 = {2.26, 2.28, 2.32, 2.38, 2.44, 2.48, 2.5, 2.48, 2.44, 2.38, 2.32, 2.28}
         For m = 0 To 11
-            Near(baseline(m) + d2080(m), r85(m))
+            TestSetup.Near(baseline(m) + d2080(m), r85(m))
             Assert.Equal(baseline(m), late(m), 3)
         Next
     End Sub
@@ -79,9 +65,9 @@ Public Class ClimateScenarioTests
                 Dim present = RunYear(47.38, 8.54, 556, 1, lage, 0, 2005, 1)
                 Dim future = RunYear(47.38, 8.54, 556, 1, lage, 2, 2050, 1)
                 For m = 0 To 11
-                    Near(present(m) + d2055(m) + 0.2, future(m))
+                    TestSetup.Near(present(m) + d2055(m) + 0.2, future(m))
                 Next
-                Near(future(12), HourlyYearMean(), 0.3)
+                TestSetup.Near(future(12), TestSetup.HourlyMean(globaldefinitions.ta), 0.3)
             Next
         Finally
             globaldefinitions.FutureScenarioModel = globaldefinitions.FutureScenarioModelType.IPCC

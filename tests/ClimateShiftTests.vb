@@ -23,37 +23,23 @@ Public Class ClimateShiftTests
         Return CType(globaldefinitions.ghi.Clone(), Single())
     End Function
 
-    Private Shared Function HourlyMean(a As Single(,)) As Double
-        Dim sum As Double = 0
-        For d = 0 To 364
-            For h = 0 To 23
-                sum += a(d, h)
-            Next
-        Next
-        Return sum / 8760
-    End Function
-
-    Private Shared Sub Near(expected As Double, actual As Double, Optional tol As Double = 0.02)
-        Assert.InRange(actual, expected - tol, expected + tol)
-    End Sub
-
     <Fact>
     Public Sub Ta_extr_moves_every_month_to_the_cold_or_warm_year_and_no_extreme_leaves_the_year()
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 1S, 1S, 0S, 0S, 0S, 0S}))
         Dim baseline = Tti()
-        Dim baseHours = HourlyMean(globaldefinitions.ta)
+        Dim baseHours = TestSetup.HourlyMean(globaldefinitions.ta)
         ' Zürich's row: yearly spread 0.70, so the 10 % / 90 % years lie 0.90 below / above.
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 1S, 1S, 1S, 0S, 0S, 0S}))
         Dim cold = Tti()
-        Near(baseHours - 0.9, HourlyMean(globaldefinitions.ta), 0.1)
+        TestSetup.Near(baseHours - 0.9, TestSetup.HourlyMean(globaldefinitions.ta), 0.1)
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 1S, 1S, 1S, 0S, 2S, 0S}))
         Dim warm = Tti()
         ' A second extreme run starts again from the interpolated months: the shift does not stack.
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 1S, 1S, 1S, 0S, 2S, 0S}))
         Dim again = Tti()
         For m = 0 To 12
-            Near(baseline(m) - 0.9, cold(m))
-            Near(baseline(m) + 0.9, warm(m))
+            TestSetup.Near(baseline(m) - 0.9, cold(m))
+            TestSetup.Near(baseline(m) + 0.9, warm(m))
             Assert.Equal(warm(m), again(m), 3)
         Next
         ' Ta_year 1 with both selectors at 1 keeps every month; the next plain run is the baseline.
@@ -63,7 +49,7 @@ Public Class ClimateShiftTests
         For m = 0 To 12
             Assert.Equal(baseline(m), kept(m), 3)
         Next
-        Assert.Equal(baseHours, HourlyMean(globaldefinitions.ta), 3)
+        Assert.Equal(baseHours, TestSetup.HourlyMean(globaldefinitions.ta), 3)
         Assert.Equal(13S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 1S, 1S, 1S, 0S, 2S, 0S}, "wrong"))
     End Sub
 
@@ -75,23 +61,23 @@ Public Class ClimateShiftTests
         Dim zb = Tti()
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {0S, 2S, 1S, 1S, 1S, 0S, 1S, 0S}))
         Dim z = Tti()
-        Near(zb(0) - 1.282 * 1.97, z(0))
-        Near(zb(3) + 1.282 * 1.52, z(3))
-        Near(zb(9) - 1.282 * 1.52, z(9))
+        TestSetup.Near(zb(0) - 1.282 * 1.97, z(0))
+        TestSetup.Near(zb(3) + 1.282 * 1.52, z(3))
+        TestSetup.Near(zb(9) - 1.282 * 1.52, z(9))
         ' Sydney: January-March and October-December take the summer selector.
         Assert.Equal(0S, RunYear(-33.87, 151.21, 40, 10, {1S, 1S, 1S, 1S, 0S, 0S, 0S, 0S}))
         Dim sb = Tti()
         Assert.Equal(0S, RunYear(-33.87, 151.21, 40, 10, {0S, 2S, 1S, 1S, 1S, 0S, 1S, 0S}))
         Dim s = Tti()
-        Near(sb(0) + 1.282 * 0.81, s(0))
-        Near(sb(6) - 1.282 * 1.35, s(6))
-        Near(sb(11) + 1.282 * 0.84, s(11))
+        TestSetup.Near(sb(0) + 1.282 * 0.81, s(0))
+        TestSetup.Near(sb(6) - 1.282 * 1.35, s(6))
+        TestSetup.Near(sb(11) + 1.282 * 0.84, s(11))
         For Each y In {z, s}
             Dim sum As Double = 0
             For m = 0 To 11
                 sum += y(m)
             Next
-            Near(sum / 12, y(12))
+            TestSetup.Near(sum / 12, y(12))
         Next
     End Sub
 
@@ -100,16 +86,16 @@ Public Class ClimateShiftTests
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 1S, 1S, 0S, 0S, 0S, 0S}))
         Dim b = Ghi()
         Dim bt = Tti()
-        Dim bh = HourlyMean(globaldefinitions.Gh)
+        Dim bh = TestSetup.HourlyMean(globaldefinitions.Gh)
         ' Without an irradiance statistics table: the yearly choice is -/+10 %, the monthly -/+20 %.
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 1S, 1S, 0S, 1S, 0S, 2S}))
         Dim hi = Ghi()
-        Near(bh * 1.1, HourlyMean(globaldefinitions.Gh), 1)
+        TestSetup.Near(bh * 1.1, TestSetup.HourlyMean(globaldefinitions.Gh), 1)
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 2S, 0S, 0S, 1S, 0S, 1S}))
         Dim sel = Ghi()
         For m = 0 To 11
-            Near(b(m) * 1.1, hi(m), 0.05)
-            Near(b(m) * If(m >= 3 And m <= 8, 0.8, 1.2), sel(m), 0.05)
+            TestSetup.Near(b(m) * 1.1, hi(m), 0.05)
+            TestSetup.Near(b(m) * If(m >= 3 And m <= 8, 0.8, 1.2), sel(m), 0.05)
             ' gh_extr alone leaves the monthly temperatures.
             Assert.Equal(bt(m), globaldefinitions.tti(m), 3)
         Next
@@ -121,14 +107,14 @@ Public Class ClimateShiftTests
         ' Extreme.rdm, spread 0.5). Reading past that record used to fail and left the year at -999.
         Assert.Equal(0S, RunYear(0, 67.5, 0, 4, {1S, 1S, 1S, 1S, 0S, 0S, 0S, 0S}))
         Dim b = Tti()
-        Dim bh = HourlyMean(globaldefinitions.ta)
+        Dim bh = TestSetup.HourlyMean(globaldefinitions.ta)
         Assert.InRange(bh, 20, 35)
         Assert.Equal(0S, RunYear(0, 67.5, 0, 4, {1S, 1S, 1S, 1S, 1S, 0S, 2S, 0S}))
         ' Yearly choice: 1.282 (0.18 + 0.37 * 0.5) = 0.468.
         For m = 0 To 12
-            Near(b(m) + 0.468, globaldefinitions.tti(m))
+            TestSetup.Near(b(m) + 0.468, globaldefinitions.tti(m))
         Next
-        Near(bh + 0.468, HourlyMean(globaldefinitions.ta), 0.1)
+        TestSetup.Near(bh + 0.468, TestSetup.HourlyMean(globaldefinitions.ta), 0.1)
     End Sub
 
 End Class

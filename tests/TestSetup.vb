@@ -29,6 +29,23 @@ Friend Module TestSetup
         Return imp
     End Function
 
+    ''' <summary>
+    ''' Mean of an hourly year array over the 8760 hours of a common year.
+    ''' </summary>
+    Friend Function HourlyMean(a As Single(,)) As Double
+        Dim sum As Double = 0
+        For d = 0 To 364
+            For h = 0 To 23
+                sum += a(d, h)
+            Next
+        Next
+        Return sum / 8760
+    End Function
+
+    Friend Sub Near(expected As Double, actual As Double, Optional tol As Double = 0.02)
+        Assert.InRange(actual, expected - tol, expected + tol)
+    End Sub
+
     Private Function Prepare() As String
         Dim repo As String = AppContext.BaseDirectory
         Do Until Directory.Exists(Path.Combine(repo, "data")) AndAlso File.Exists(Path.Combine(repo, "src", "mnd70.vbproj"))
