@@ -190,7 +190,7 @@ Partial Public Module mnd_module1
                                 ' The hour's rain is split by its wet neighbours. Both neighbours
                                 ' wet spreads it evenly over 60 minutes. One wet side concentrates
                                 ' it into the 30 minutes on that side. Both neighbours dry puts it
-                                ' into the mid-hour minutes 21 to 39.
+                                ' into the mid-hour minutes 20 to 39 (20 minutes, each ppt / 20).
                                 If i >= 30 Then
                                     If ppt1 > 0 And ppts > 0 Then
                                         ppti = ppt(dofy, hi) / 60
@@ -199,7 +199,7 @@ Partial Public Module mnd_module1
                                             ppti = ppt(dofy, hi) / 30
                                         Else
                                             If ppt1 = 0 And ppts = 0 Then
-                                                If i > 20 And i <= 39 Then
+                                                If i >= 20 And i <= 39 Then
                                                     ppti = ppt(dofy, hi) / 20
                                                 Else
                                                     ppti = 0
@@ -218,7 +218,7 @@ Partial Public Module mnd_module1
                                             ppti = ppt(dofy, hi) / 30
                                         Else
                                             If ppt1 = 0 And ppts = 0 Then
-                                                If i > 20 And i <= 39 Then
+                                                If i >= 20 And i <= 39 Then
                                                     ppti = ppt(dofy, hi) / 20
                                                 Else
                                                     ppti = 0
@@ -321,7 +321,7 @@ Partial Public Module mnd_module1
                                         ppti = ppt(dofy, hi) / 30
                                     Else
                                         If ppt1 = 0 And ppts = 0 Then
-                                            If i > 20 And i <= 39 Then
+                                            If i >= 20 And i <= 39 Then
                                                 ppti = ppt(dofy, hi) / 20
                                             Else
                                                 ppti = 0
@@ -341,7 +341,7 @@ Partial Public Module mnd_module1
                                         ppti = ppt(dofy, hi) / 30
                                     Else
                                         If ppt1 = 0 And ppts = 0 Then
-                                            If i > 20 And i <= 39 Then
+                                            If i >= 20 And i <= 39 Then
                                                 ppti = ppt(dofy, hi) / 20
                                             Else
                                                 ppti = 0
