@@ -37,13 +37,18 @@ Public Class MinuteSeriesTests
     End Function
 
     ' The job: minute series through the minute splitter (variant 11, ktmin_gen5); every minute of
-    ' the year is filled and each hour's minutes average to the hour.
+    ' the year is filled, none above the extraterrestrial irradiance on the horizontal at that
+    ' day's noon (Spencer's declination, 1 % margin), and each hour's minutes average to the hour.
     <Fact>
     Public Sub Minute_year_with_the_splitter_averages_to_each_hour()
         Dim r = MinuteYear(11, "site", "YOUR-MINUTE-ACCESS-CODE")
         Assert.Equal(0, r.fd(0, 527041))
         For i = 0 To 525599
-            Assert.True(r.fd(0, i) >= 0, $"minute {i}: {r.fd(0, i)}")
+            Dim day = i \ 1440 + 1
+            Dim b = 2 * Math.PI * (day - 1) / 365
+            Dim decl = 0.006918 - 0.399912 * Math.Cos(b) + 0.070257 * Math.Sin(b) - 0.006758 * Math.Cos(2 * b) + 0.000907 * Math.Sin(2 * b)
+            Dim noonTop = 1.01 * 1367 * (1 + 0.034 * Math.Cos(2 * Math.PI * day / 365)) * Math.Cos(47.38 * Math.PI / 180 - decl)
+            Assert.True(r.fd(0, i) >= 0 AndAlso r.fd(0, i) <= noonTop, $"minute {i}: {r.fd(0, i)} (noon bound {noonTop:F0})")
         Next
         Assert.True(WorstHourGap(r) < 0.01)
         Assert.InRange(r.fd(7, 172 * 1440 + 720), 5, 35) ' Ta on 21 June at noon

@@ -25,7 +25,8 @@ Namespace Global.PVModelling.MinuteSplitter
     ''' covering h:00 to h+1:00 local standard time) into 60 minute values per hour. The minutes
     ''' follow a clear-sky curve times a clear-sky index that varies at random (seeded by the site)
     ''' around the hour's index, most for broken skies; each hour is then rescaled so that its
-    ''' mean equals the hourly value. Hours of 0 or below (night, -999 missing) are repeated.
+    ''' mean equals the hourly value, with no minute above the extraterrestrial irradiance on the
+    ''' horizontal. Hours of 0 or below (night, -999 missing) are repeated.
     ''' </summary>
     Public Class MinuteSplitter
         ' Linke turbidity of the clear-sky curve.
@@ -53,16 +54,17 @@ Namespace Global.PVModelling.MinuteSplitter
             If hourly Is Nothing Then Throw New InvalidOperationException("SetInputData first")
             Dim rnd As New Random(CInt(System.Math.Round(location.Latitude * 1000)) * 7919 Xor CInt(System.Math.Round(location.Longitude * 1000)))
             Dim result As New List(Of Double)(hourly.Count * 60)
-            Dim cs(59), v(59) As Double
+            Dim cs(59), v(59), cap(59) As Double
             Dim e As Double = 0
             For idx As Integer = 0 To hourly.Count - 1
                 Dim g As Double = hourly(idx)
                 Dim doy As Integer = (idx \ 24) Mod 365 + 1
                 Dim hour As Integer = idx Mod 24
-                Dim sumCs As Double = 0
+                Dim sumCs As Double = 0, sumCap As Double = 0
                 For i As Integer = 0 To 59
-                    cs(i) = ClearSky(doy, hour + (i + 0.5) / 60)
+                    cs(i) = ClearSky(doy, hour + (i + 0.5) / 60, cap(i))
                     sumCs += cs(i)
+                    sumCap += cap(i)
                 Next
                 If g <= 0 Or sumCs <= 0 Then
                     ' Night, missing, or light the clear-sky curve puts before sunrise: flat.
@@ -82,12 +84,27 @@ Namespace Global.PVModelling.MinuteSplitter
                     v(i) = km * cs(i)
                     sumV += v(i)
                 Next
+                Dim excess As Double = 0, headroom As Double = 0
                 For i As Integer = 0 To 59
                     If sumV > 0 Then
-                        result.Add(v(i) * g * 60 / sumV)
+                        v(i) = v(i) * g * 60 / sumV
                     Else
-                        result.Add(cs(i) * g * 60 / sumCs)
+                        v(i) = cs(i) * g * 60 / sumCs
                     End If
+                    ' No minute above the extraterrestrial irradiance on the horizontal: what lies
+                    ' above it goes to the minutes below it, in proportion to their headroom, so
+                    ' the hour keeps its mean (an hour above the bound's own mean follows its shape).
+                    If g * 60 >= sumCap Then
+                        v(i) = cap(i) * g * 60 / sumCap
+                    ElseIf v(i) > cap(i) Then
+                        excess += v(i) - cap(i) : v(i) = cap(i)
+                    Else
+                        headroom += cap(i) - v(i)
+                    End If
+                Next
+                For i As Integer = 0 To 59
+                    If excess > 0 Then v(i) += excess * (cap(i) - v(i)) / headroom
+                    result.Add(v(i))
                 Next
             Next
             Return result
@@ -103,9 +120,10 @@ Namespace Global.PVModelling.MinuteSplitter
         ''' <summary>
         ''' Clear-sky global horizontal irradiance (W/m²) at local standard time t (hours) of day
         ''' doy: sun position from Spencer's declination and equation of time, irradiance from the
-        ''' Kasten / Ineichen-Perez form with the site altitude.
+        ''' Kasten / Ineichen-Perez form with the site altitude; extraHorizontal gets the
+        ''' extraterrestrial irradiance on the horizontal at that time (0 with the sun down).
         ''' </summary>
-        Private Function ClearSky(ByVal doy As Integer, ByVal t As Double) As Double
+        Private Function ClearSky(ByVal doy As Integer, ByVal t As Double, ByRef extraHorizontal As Double) As Double
             Dim b As Double = 2 * System.Math.PI * (doy - 1) / 365
             Dim decl As Double = 0.006918 - 0.399912 * System.Math.Cos(b) + 0.070257 * System.Math.Sin(b) -
                                  0.006758 * System.Math.Cos(2 * b) + 0.000907 * System.Math.Sin(2 * b) -
@@ -116,9 +134,11 @@ Namespace Global.PVModelling.MinuteSplitter
             Dim omega As Double = (solarTime - 12) * 15 * System.Math.PI / 180
             Dim phi As Double = location.Latitude * System.Math.PI / 180
             Dim cosz As Double = System.Math.Sin(phi) * System.Math.Sin(decl) + System.Math.Cos(phi) * System.Math.Cos(decl) * System.Math.Cos(omega)
+            extraHorizontal = 0
             If cosz <= 0 Then Return 0
             Dim zDeg As Double = System.Math.Acos(cosz) * 180 / System.Math.PI
             Dim i0 As Double = 1367 * (1 + 0.033 * System.Math.Cos(2 * System.Math.PI * doy / 365))
+            extraHorizontal = i0 * cosz
             Dim am As Double = 1 / (cosz + 0.50572 * System.Math.Pow(96.07995 - zDeg, -1.6364))
             Dim fh1 As Double = System.Math.Exp(-location.Altitude / 8000)
             Dim fh2 As Double = System.Math.Exp(-location.Altitude / 1250)
