@@ -1,20 +1,9 @@
 Public Class MinuteSeriesTests
 
-    Private Shared Function NoImport() As mnd_class1.impdata
-        Dim d As New mnd_class1.impdata
-        d.Initialize()
-        For i = 0 To 10
-            For m = 0 To 11
-                d.fd(i, m) = -999
-            Next
-        Next
-        Return d
-    End Function
-
     ' Zürich, horizontal plane 30° south, seed 1, year 2005, no import.
     Private Shared Function MinuteYear(gv As Short, name As String, code As String) As mnd_class1.f527043_11s
         Dim tl(12) As Single
-        Return mnd_module2.get_meteo_min("0", name, 47.38, 8.54, 556, 1, 1, NoImport(), TestSetup.DataPath, "", 1, False,
+        Return mnd_module2.get_meteo_min("0", name, 47.38, 8.54, 556, 1, 1, TestSetup.NoImport(), TestSetup.DataPath, "", 1, False,
                                          30, 0, -1, 0, 0, False, tl, "", 0, 1, 1, -1, -1, gv, 0,
                                          0, 0, 0, 0, 0, 0, 0, 0, 1, "", 2005, 0, code)
     End Function
