@@ -50,8 +50,6 @@ Namespace Global.PVModelling.MinuteSplitter
         End Sub
 
         Public Function Run() As List(Of Double)
-            If location Is Nothing Then Throw New InvalidOperationException("SetLocationInfo first")
-            If hourly Is Nothing Then Throw New InvalidOperationException("SetInputData first")
             Dim rnd As New Random(CInt(System.Math.Round(location.Latitude * 1000)) * 7919 Xor CInt(System.Math.Round(location.Longitude * 1000)))
             Dim result As New List(Of Double)(hourly.Count * 60)
             Dim cs(59), v(59), cap(59) As Double
