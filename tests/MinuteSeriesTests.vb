@@ -67,6 +67,31 @@ Public Class MinuteSeriesTests
         Next
     End Sub
 
+    ' ktmin_gen6 scales a profile of minute clear-sky indices (ktmin_all_ESRA_WLD.txt) to the hour,
+    ' and diffuse_dirint splits each minute. Profiles of cloud minutes at 0.05 and clear minutes at 1
+    ' gave a minute diffuse of 38 W/m² against the hours' 68, and a beam a half too high; minutes
+    ' around the hour's index split like the hours. Each hour with the sun above 6° from its first
+    ' minute keeps its mean within the 2 % the rescaling promises (low sun: extraterrestrial caps).
+    <Fact>
+    Public Sub Gen6_minutes_split_like_the_hours_and_keep_each_hour()
+        Dim r = MinuteYear(1, "site", "YOUR-MINUTE-ACCESS-CODE")
+        Assert.Equal(0, r.fd(0, 527041))
+        Dim gm, dm As Double, off As Integer = 0
+        For h = 0 To 8759
+            Dim s As Double = 0
+            For i = 0 To 59
+                s += r.fd(0, h * 60 + i)
+                gm += r.fd(0, h * 60 + i) : dm += r.fd(3, h * 60 + i)
+            Next
+            Dim g = r.fd(2, h * 60)
+            If g > 100 AndAlso r.fd(1, h * 60) > 0.1 AndAlso Math.Abs(s / 60 - g) > 0.02 * g Then off += 1
+        Next
+        Dim dHour = TestSetup.HourlyMean(dh), gHour = TestSetup.HourlyMean(Gh)
+        Assert.InRange(dm / 525600 / dHour, 0.85, 1.1)
+        Assert.InRange((gm - dm) / 525600 / (gHour - dHour), 0.9, 1.2)
+        Assert.Equal(0, off)
+    End Sub
+
     <Fact>
     Public Sub Wrong_access_code_gives_13_and_no_minutes()
         Dim r = MinuteYear(11, "site", "wrong")
