@@ -61,13 +61,12 @@ Namespace Global.MN8.[Shared].Geo
         Private Const WorldCellM As Double = 111195.0 / 8
 
         Private ReadOnly myDataDir As String
-        ' Folder of a finer terrain model; the project has no reader for one, so it is not read.
-        Private ReadOnly myDtmDir As String
         Private ReadOnly hasEurope As Boolean
 
+        ' dtm3datadir names a finer terrain model; the project has no reader for one, so it is
+        ' not read.
         Public Sub New(ByVal datadir As String, ByVal dtm3datadir As String)
             myDataDir = If(datadir, "")
-            myDtmDir = dtm3datadir
             hasEurope = File.Exists(myDataDir & EuropeGrid)
         End Sub
 
