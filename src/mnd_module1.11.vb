@@ -281,6 +281,7 @@ lfound:
 
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
             Tl = Turbidity.TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0
 

@@ -124,6 +124,7 @@ Partial Public Module mnd_module1
             Call Monatsname_dll()
 
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
             Dim TLxx As Single = Turbidity.TLxx_scs(datadir, 12, latitude, longitude, altitude)
 
             scenX = scenario
@@ -403,6 +404,7 @@ Partial Public Module mnd_module1
 
 
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
             TLxx = Turbidity.TLxx_scs(datadir, 12, latitude, longitude, altitude)
 
             ' No scenario is used here: scenX is 0 and yearx stays 2005.
@@ -543,6 +545,7 @@ Partial Public Module mnd_module1
 
 
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
             TLxx = Turbidity.TLxx_scs(datadir, 12, latitude, longitude, altitude)
 
             scenX = 0

@@ -119,6 +119,7 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             TLxx_scs(datadir, 12, latitude, longitude, altitude)
 
@@ -510,6 +511,7 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             Dim sc As Single
 

@@ -125,6 +125,7 @@ Partial Public Module mnd_module1
 
             Call Sonne.Monatsname_dll()
             Call Sonne.DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             turbidity_dum = Turbidity.TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0
@@ -491,6 +492,7 @@ Endofsub:
 
             Call Sonne.Monatsname_dll()
             Call Sonne.DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             turbidity_dum = Turbidity.TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0
@@ -663,6 +665,7 @@ Endofsub:
 
             Call Sonne.Monatsname_dll()
             Call Sonne.DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             turbidity_dum = Turbidity.TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0

@@ -104,6 +104,7 @@ Partial Public Module mnd_module1
             SIndexProv = SIndex : STypProv = STyp
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             Dim turb_file As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)              'ruft die Turbidity (gem. Angström) aus Datei turbldx.par
             scenX = 0
@@ -347,6 +348,7 @@ Partial Public Module mnd_module1
 
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, 2005) ' 525600 minutes hold a common year: its day table, not the one an earlier call left
 
             Dim turb_file As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)              'ruft die Turbidity (gem. Angström) aus Datei turbldx.par
             scenX = 0

@@ -99,6 +99,7 @@ Partial Module mnd_module1
             STypProv = STyp
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             Dim tl7bis As Single
             tl7bis = TLxx_scs(datadir, 12, latitude, longitude, altitude)
@@ -505,6 +506,7 @@ Partial Module mnd_module1
             STypProv = STyp
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             Dim tl7bis As Single
             tl7bis = TLxx_scs(datadir, 12, latitude, longitude, altitude)

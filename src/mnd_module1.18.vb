@@ -435,6 +435,7 @@ Partial Public Module mnd_module1
             globaldefinitions.STypProv = globaldefinitions.STyp
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
+            globaldefinitions.sy = FillSYTable(0, globaldefinitions.yearx) ' the day table of yearx, not the one an earlier call left
             Dim tlk As Single
             tlk = Turbidity.TLxx_scs(globaldefinitions.datadir, 12, globaldefinitions.latitude, globaldefinitions.longitude, globaldefinitions.altitude)
             globaldefinitions.scenX = scenario
@@ -612,6 +613,7 @@ Turbidity.Get_Altitude(globaldefinitions.latitude, globaldefinitions.longitude, 
             globaldefinitions.STypProv = globaldefinitions.STyp
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
+            globaldefinitions.sy = FillSYTable(0, globaldefinitions.yearx) ' the day table of yearx, not the one an earlier call left
             Dim tlk As Single
             tlk = Turbidity.TLxx_scs(globaldefinitions.datadir, 12, globaldefinitions.latitude, globaldefinitions.longitude, globaldefinitions.altitude)
             globaldefinitions.scenX = 0

@@ -235,6 +235,7 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
 
             Dim fil12 As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
@@ -541,6 +542,7 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
 
             Dim fil12 As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)

@@ -370,6 +370,7 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
             Dim dc5_x As Single
             dc5_x = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0
@@ -489,6 +490,7 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
             Dim dc5_x As Single
             dc5_x = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0

@@ -121,6 +121,7 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             Dim Zone As Short
             Dim TLZ As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
@@ -289,6 +290,7 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             Dim Zone As Short
             Dim TLZ As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)

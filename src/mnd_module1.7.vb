@@ -408,6 +408,7 @@ Partial Public Module mnd_module1
         STypProv = STyp
         Monatsname_dll()
         DayNrofMonth_dll()
+        sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
         yo65 = TLxx_scs(datadir, 12, latitude, longitude, altitude)
         scenX = 0
         set_location_params_dll()

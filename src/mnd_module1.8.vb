@@ -445,6 +445,7 @@ Partial Public Module mnd_module1
 
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
             Dim Tl As Single
             Tl = Turbidity.TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0

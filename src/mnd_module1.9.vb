@@ -110,6 +110,7 @@ Partial Public Module mnd_module1
             '   šberprŸfung auf Schalttag
             Monatsname_dll()
             DayNrofMonth_dll()
+            sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
             Dim tl As Single
             tl = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0

@@ -91,4 +91,20 @@ Public Class HourlyEntryPointsTests
         Assert.Equal(-999, r.fd(91, 8760))
     End Sub
 
+    ' A leap-year call leaves its 366-day table in module state. The entry points after it walk
+    ' their own year, so column 8760 keeps the status and the yearly summary, as in a fresh process.
+    <Fact>
+    Public Sub Entry_points_after_a_leap_year_call_walk_their_own_year()
+        Dim tl(12) As Single
+        Assert.Equal(0S, mnd_module2.get_meteo_h("0", "t", 47.38, 8.54, 556, 1, 1, TestSetup.NoImport(), TestSetup.DataPath, "", 0, False, 0, 0, -999, 5, 1,
+                                                 True, tl, "", 0, 1, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0, 0, 0, 0, 1, "", 2004, -30, Code))
+        Dim d = mnd_module1.get_meteo_dallavio(47.38, 8.54, 556, 1, 1, TestSetup.DataPath, 1, "CODEX_PLACEHOLDER_3")
+        Assert.Equal(0, d.fd(0, 8760))
+        Dim e = mnd_module1.get_meteo_evrozo(47.38, 8.54, 556, 1, 1, TestSetup.DataPath, 1, 0, 0, 0, 0, 0, 0, 0, 0, 1, 0, 2005, "CODEX_PLACEHOLDER_1")
+        Assert.Equal(0, e.fd(0, 8760))
+        Assert.Equal(ghi(12), e.fd(1, 8760))
+        Assert.Equal(tti(12), e.fd(2, 8760))
+    End Sub
+
+
 End Class
