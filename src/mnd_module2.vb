@@ -219,9 +219,9 @@ Public Module mnd_module2
                 '=================================================================================================================================
                 Dim iaz As Long, iaz1 As Short : iaz1 = 0
 
-                ' The sweep table is zeroed before the plane sweep so that nothing left from an
-                ' earlier call remains in the slots the sweep fills.
-                For iaz1 = 0 To 165
+                ' All 167 rows of the sweep table (the plane rows, the temperature sums in 165 and the
+                ' minute counts in 166) are zeroed, so nothing from an earlier call remains.
+                For iaz1 = 0 To 166
                     For ih As Short = 0 To 1229
                         hist_schmiede(iaz1, ih) = 0
                     Next
@@ -2135,13 +2135,13 @@ Public Module mnd_module2
                 For i As Short = 0 To 12
                     fget1.fd(1, i) = ghhmonth(i) : fget1.fd(2, i) = dhhmonth(i)
                     fget1.fd(3, i) = tti(i) : fget1.fd(4, i) = rhi(i) : fget1.fd(5, i) = BmhMonth(i)
-                    fget1.fd(6, i) = gkmonth(i)
+                    fget1.fd(6, i) = If(FlNeigDeg > 0, gkmonth(i), ghhmonth(i))
                 Next
             Else
                 For i As Short = 0 To 12
                     fget1.fd(1, i) = ghi(i) : fget1.fd(2, i) = DhMonth(i)
                     fget1.fd(3, i) = tti(i) : fget1.fd(4, i) = rhi(i) : fget1.fd(5, i) = BmMonth(i)
-                    fget1.fd(6, i) = gkmonth(i)
+                    fget1.fd(6, i) = If(FlNeigDeg > 0, gkmonth(i), ghi(i))
                 Next
             End If
             ftrans = fget1

@@ -64,6 +64,8 @@ Partial Module mngen
         tsi(12) = 0
         ppi(12) = 0
         tpsi(12) = 0
+        enthmon(12) = 0
+        precwmon(12) = 0
 
         ' Standard-atmosphere pressure, using a 6.5 K/km lapse rate and the annual mean
         ' temperature. Example: altitude 1000 m and tti(12)=0 give 1013*0.9774^5.264, about 898

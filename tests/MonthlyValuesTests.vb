@@ -94,4 +94,33 @@ Public Class MonthlyValuesTests
         Assert.InRange(ghi(12) * 8.76, 1000, 1400)    ' kWh/m2 a year in Zurich
     End Sub
 
+    Private Shared Function ShortMonth(inclin As Short) As mnd_class1.f14_7s
+        Return mnd_module2.get_meteo_short_month(47.38, 8.54, 556, 1, 1, TestSetup.DataPath, "", inclin, 0, -999, "", 0,
+                                                 1, 1, 0, 0, 1, 0, 1, Code, 0)
+    End Function
+
+    ' Row 6 is the plane's irradiance: Gh itself on a horizontal plane, more than Gh on a plane
+    ' tilted 30 degrees to the south.
+    <Fact>
+    Public Sub Short_month_plane_irradiance_of_a_horizontal_and_a_tilted_plane()
+        Dim flat = ShortMonth(0)
+        For m = 0 To 12
+            Assert.Equal(flat.fd(1, m), flat.fd(6, m))
+        Next
+        Dim tilted = ShortMonth(30)
+        Assert.True(tilted.fd(6, 12) > tilted.fd(1, 12) + 10)
+    End Sub
+
+    ' The yearly enthalpy and precipitable water are the means of their months, also on a second
+    ' call in the process, where they used to add to what the first call left.
+    <Fact>
+    Public Sub Yearly_humidity_values_are_the_means_of_their_months()
+        ShortMonth(0)
+        ShortMonth(0)
+        TestSetup.Near(enthmon.Take(12).Average(), enthmon(12), 0.01)
+        TestSetup.Near(precwmon.Take(12).Average(), precwmon(12), 0.01)
+        Assert.InRange(enthmon(12), 15, 40)
+    End Sub
+
+
 End Class
