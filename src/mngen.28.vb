@@ -116,12 +116,11 @@ Partial Module mngen
 
             If ghi > 0 And hs > 0 Then
                 Dim temptypwind As Int16
-                ' Below 2 the wind class is 0. Otherwise ff for that day and hour decides: 1 from
-                ' 2 to under 6, else 2.
+                ' The caller's wind speed picks the class: 0 below 2, 1 from 2 to under 6, else 2.
                 If windspeed < 2 Then
                     temptypwind = 0
                 Else
-                    If ff(dofy, hi) >= 2 And ff(dofy, hi) < 6 Then
+                    If windspeed >= 2 And windspeed < 6 Then
                         temptypwind = 1
                     Else
                         temptypwind = 2

@@ -111,4 +111,18 @@ Public Class MinuteSeriesTests
         Assert.InRange(rain10 / rainPlain, 0.8, 1.25)
     End Sub
 
+    ' One hour's minutes take the profile class of the caller's wind speed (below 2, 2 to under 6,
+    ' 6 and above), whatever the module's hourly wind holds.
+    <Fact>
+    Public Sub Single_hour_minutes_take_the_wind_class_of_the_given_speed()
+        Dim minutes As Func(Of Single, Single()) = Function(ff As Single) mnd_module1.get_meteo_gallemex_min(47.38, 8.54, 556, 1, 1, TestSetup.DataPath, 1, 6, 21, 13,
+                                                                                 450, 10, ff, 4, "<ACCESS_CODE_3>", "").fd
+        Dim calm = minutes(1), light = minutes(3)
+        TestSetup.Near(450, light.Skip(1).Average(), 10)
+        Assert.Equal(light, minutes(5))
+        Assert.NotEqual(light, minutes(8))
+        Assert.NotEqual(light, calm)
+    End Sub
+
+
 End Class
