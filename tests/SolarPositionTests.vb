@@ -7,10 +7,7 @@ Public Class SolarPositionTests
     Public Sub Noon_altitude_at_the_summer_solstice_matches_the_declination()
         Dim sp = mnd_module2.get_solar_position(47.38, 8.54, 556, 1, -30, 2025, True)
         Dim first As Integer = 171 * 24
-        Dim best As Integer = first
-        For i = first To first + 23
-            If sp.fd(1, i) > sp.fd(1, best) Then best = i
-        Next
+        Dim best As Integer = TestSetup.HighestSun(sp.fd, first, 24)
         Assert.InRange(sp.fd(1, best) * 180 / Math.PI, 65.4, 66.3)
         Assert.Equal(12, best - first)
         Assert.InRange(sp.fd(0, best) * 180 / Math.PI, -5.0, 5.0)

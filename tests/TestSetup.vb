@@ -42,6 +42,18 @@ Friend Module TestSetup
         Return sum / 8760
     End Function
 
+    ''' <summary>
+    ''' Column of the highest sun (row 1 of a solar-position result) among count columns from
+    ''' first.
+    ''' </summary>
+    Friend Function HighestSun(sp As Single(,), first As Integer, count As Integer) As Integer
+        Dim best As Integer = first
+        For i = first To first + count - 1
+            If sp(1, i) > sp(1, best) Then best = i
+        Next
+        Return best
+    End Function
+
     Friend Sub Near(expected As Double, actual As Double, Optional tol As Double = 0.02)
         Assert.InRange(actual, expected - tol, expected + tol)
     End Sub
