@@ -231,7 +231,7 @@ Module Chain_algorithms
 
         Catch ex As Exception
             Dim errte As String = ex.Message
-            Throw New Exception()
+            Throw New Exception(ex.Message, ex)
 
         End Try
 
@@ -1480,7 +1480,7 @@ Module Chain_algorithms
         ' Groups the months into the four seasonal slots of the ...Mm arrays.
         For month As Short = 0 To 11
             Select Case month
-                Case 0, 1, 12
+                Case 0, 1, 11
                     mon = 0
                 Case 2, 3, 4
                     mon = 1
@@ -1642,7 +1642,7 @@ Module Chain_algorithms
 
         For month As Short = 0 To 11
             Select Case month
-                Case 0, 1, 12
+                Case 0, 1, 11
                     mon = 0
                 Case 2, 3, 4
                     mon = 1
@@ -1726,9 +1726,9 @@ Module Chain_algorithms
         ' yearx its year, which is why the run year is read as globaldefinitions.yearx.
         Dim dofy, yearx As Short
         Dim anomact(11), anomrr(11) As Single
+        Dim file As Short = FreeFile()
         Try
 
-            Dim file As Short = FreeFile()
             yearx = 0
             FileOpen(file, datadir & "dm_anomalies319_sortC.txt", OpenMode.Input)
             ' Skips records until the site field reaches CInt(SName) and the year reaches the run
@@ -1760,11 +1760,17 @@ Module Chain_algorithms
             FileClose(file)
 
         Catch ex2 As Exception
+            FileClose(file)
+            ' Without a full block of anomalies the year keeps its normals: no temperature
+            ' anomaly and rain factor 1.
+            For i = 0 To 11
+                anomact(i) = 0 : anomrr(i) = 1
+            Next
         End Try
 
         For month As Short = 0 To 11
             Select Case month
-                Case 0, 1, 12
+                Case 0, 1, 11
                     mon = 0
                 Case 2, 3, 4
                     mon = 1
@@ -1786,8 +1792,7 @@ Module Chain_algorithms
                     sdtt = sdTMm(mon) * (1 + (tti(month) - ttm(month)) * 0.05)
             End Select
 
-            ' If the file could not be read, anomact stays 0 and anomrr stays 0. Temperatures then
-            ' keep their baselines, and rain drops to the 0.1 × baseline floor.
+            ' anomact is added to the baseline temperature and anomrr scales the baseline rain.
             tti(month) = ttm(month) + anomact(month)
             tti(12) += tti(month)
 
@@ -2087,6 +2092,7 @@ wbr:
             ' Wraps the eastern edge past 180°. If ims then exceeds ime, the box crosses the
             ' antimeridian and the longitude test becomes an Or.
             If ime > 180 Then ime = ime - 360
+            If ims < -180 Then ims = ims + 360
 
             If ims > ime Then ' map passes +180 longitude
                 msql = "lat > " & jmns & " and lat < " & jmxe & " and (lon > " & ims & " or lon < " & ime & ")"
@@ -2139,6 +2145,8 @@ s21:
                     ' about 104.
                     sb2 = sla1 * Math.Sqrt((sa1 * 6378) ^ 2 + (0.1 * (Rs3(j)("alt") - altitude)) ^ 2)
 
+                Else
+                    sb2 = acsdmin
                 End If
 
 In1:
@@ -2344,6 +2352,7 @@ wbr:
             ims = CShort(longitude - mapw)
             ime = CShort(longitude + mapw)
             If ime > 180 Then ime = ime - 360
+            If ims < -180 Then ims = ims + 360
 
             If ims > ime Then ' map passes +180 longitude
                 msql = "lat > " & jmns & " and lat < " & jmxe & " and (lon > " & ims & " or lon < " & ime & ")"
@@ -2388,6 +2397,8 @@ s21:
                     sla1 = (1 + (0.1 * Math.Abs(latrad - ly1) * 57.29577951# * (1 + (sy1 + sy2) / 2)))
                     sb2 = sla1 * Math.Sqrt((sa1 * 6378) ^ 2 + (0.1 * (Rs3(j)("alt") - altitude)) ^ 2)
 
+                Else
+                    sb2 = acsdmin
                 End If
 
 In1:
@@ -2791,11 +2802,11 @@ s3:
         Next month
         m2(mon) = m2(mon) / 12
         bm2m(mon) = bm2m(mon) / 12
-        Stop
+        If System.Diagnostics.Debugger.IsAttached Then Stop
     End Sub
 
     ''' <summary>
-    ''' Daily ratios to GHmaxDy are written to a text file, then ranked and mapped so that each
+    ''' Daily ratios to GHmaxDy are written to a text file when a debugger is attached, then ranked and mapped so that each
     ''' day's hourly Gh and Bm are rescaled.
     ''' </summary>
     Sub adapt_stol_dx()
@@ -2890,13 +2901,15 @@ s3:
             abm_sort(weh) = weh
         Next weh
 
-        file = FreeFile()
-        FileOpen(file, "P:\MN70_10_002\data\ktc_adapation_day.txt", OpenMode.Output)
-        For weh = 0 To 365
-            PrintLine(file, agh_sort_0o_ofa(weh), abm_sort_0o_ofa(weh), agh_sort_0o_ofab(weh))
-        Next weh
-        FileClose(file)
-        Stop
+        If System.Diagnostics.Debugger.IsAttached Then
+            file = FreeFile()
+            FileOpen(file, "P:\MN70_10_002\data\ktc_adapation_day.txt", OpenMode.Output)
+            For weh = 0 To 365
+                PrintLine(file, agh_sort_0o_ofa(weh), abm_sort_0o_ofa(weh), agh_sort_0o_ofab(weh))
+            Next weh
+            FileClose(file)
+            Stop
+        End If
 
         agh_sort_0 = gh_sum_365.Clone
         agh_sort_0o = agh_sort_0o_ofa.Clone
@@ -2907,7 +2920,7 @@ s3:
         For weh = 0 To 365
             If abm_sort_0o_ofa(weh) > 0 Then
                 diff_peak = agh_sort_0o_ofab(weh) / abm_sort_0o_ofa(weh)
-                abm_sort_0(weh) = GHmaxDy(weh) * agh_sort_0o_ofa(weh) * diff_peak
+                abm_sort_0(weh) = GHmaxDy(agh_sort(weh)) * agh_sort_0o_ofa(weh) * diff_peak
             End If
         Next weh
         Array.Sort(agh_sort, abm_sort_0) ' must be sorted to period order too.
