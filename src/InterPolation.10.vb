@@ -92,6 +92,7 @@ Partial Public Module InterPolation
       ' After wrapping past 180, lonmin exceeds lonmax, and the OR filter takes stations on both
       ' sides of the date line.
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
       If lonmin > lonmax Then
         ' The bounds are strict, so a station lying exactly on a bound is excluded.
@@ -131,6 +132,7 @@ lArea0:    'Umgebungsgrösse 300 km
       lonmax = longitude + lontemp
 
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
       If lonmin > lonmax Then
         sqw = "lat > " + latmin.ToString + " and lat < " + latmax.ToString + " and (lon > " + lonmin.ToString + " or lon < " + lonmax.ToString + ")"
@@ -160,6 +162,7 @@ lArea1:    'Umgebungsgrösse 500 km
       lonmin = longitude - lontemp
       lonmax = longitude + lontemp
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
 
       If lonmin > lonmax Then
         sqw = "lat > " + latmin.ToString + " and lat < " + latmax.ToString + " and (lon > " + lonmin.ToString + " or lon < " + lonmax.ToString + ")"
@@ -190,6 +193,7 @@ lArea2:    'Umgebungsgrösse 1000 km
       lonmax = longitude + lontemp
 
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
       If lonmin > lonmax Then
         sqw = "lat > " + latmin.ToString + " and lat < " + latmax.ToString + " and (lon > " + lonmin.ToString + " or lon < " + lonmax.ToString + ")"
       Else
@@ -220,6 +224,7 @@ lArea3:    'Umgebungsgrösse 2000 km
       lonmax = longitude + lontemp
 
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
       If lonmin > lonmax Then
         sqw = "lat > " + latmin.ToString + " and lat < " + latmax.ToString + " and (lon > " + lonmin.ToString + " or lon < " + lonmax.ToString + ")"
       Else
@@ -249,6 +254,7 @@ lArea4:    'Umgebungsgrösse 3000 km
       lonmax = longitude + lontemp
 
       If lonmax > 180 Then lonmax = lonmax - 360
+      If lonmin < -180 Then lonmin = lonmin + 360
       If lonmin > lonmax Then
         sqw = "lat > " + latmin.ToString + " and lat < " + latmax.ToString + " and (lon > " + lonmin.ToString + " or lon < " + lonmax.ToString + ")"
       Else
@@ -324,6 +330,7 @@ lArea5:
             j = 1
             GoTo sec_1
           ElseIf ADT < Radius And tdi1 > -990 Then
+            If j > UBound(nnstation) Then ReDim Preserve nnstation(j), adt1(j), nndist(j), radhe2(j), nnlon(j), hesect(j)
             j = j + 1
             nnstation(j - 1) = CStr(stats(jcrit)("wmonr"))
             adt1(j - 1) = ADT
@@ -498,9 +505,12 @@ lArea5:
         tdi(12) = tdi(12) + tdi(l)
 
       Next l
-      ' The annual value is the mean of the twelve rounded monthly values, so a -999 month pulls
-      ' it down.
+      ' The annual value is the mean of the twelve rounded monthly values; a -999 month makes it
+      ' -999.
       tdi(12) = tdi(12) / 12
+      For l = 0 To 11
+        If tdi(l) < -990 Then tdi(12) = -999
+      Next l
       rhi(12) = rhcalc(tdi(12), tti(12))
 
       ' Bestimmung des Flags der gefundenen Stationen
@@ -529,6 +539,9 @@ sec_1:
       Next
 
       tdi(12) = tdi(12) / 12
+      For l = 0 To 11
+        If tdi(l) < -990 Then tdi(12) = -999
+      Next l
       rhi(12) = rhcalc(tdi(12), tti(12))
 
       NStatTdFlag = 99
