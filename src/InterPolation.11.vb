@@ -40,6 +40,7 @@ Partial Public Module InterPolation
         Dim longf1, windfak, distest1 As Single
         Dim TdEst As Single
         Dim l1 As Short
+        Dim tdMissing As Boolean = False
 
         Try
             Dim SQL = "SELECT * FROM dewpoint_tmy3"
@@ -69,6 +70,7 @@ TryAgain:
             ' When the east edge wraps past 180, longs1 ends up greater than longs2. The filter
             ' then uses OR to cover both sides of the dateline.
             If longs2 > 180 Then longs2 = longs2 - 360
+            If longs1 < -180 Then longs1 = longs1 + 360
             If longs1 > longs2 Then
                 ' This string is a DataTable.Select filter expression on dwdata, not SQL, even
                 ' though it reuses SQL2.
@@ -100,6 +102,7 @@ TryAgain300:
                     longs1 = longitude - longf1
                     longs2 = longitude + longf1
                     If longs2 > 180 Then longs2 = longs2 - 360
+                    If longs1 < -180 Then longs1 = longs1 + 360
                     If longs1 > longs2 Then
                         SQL2 = _
                                 "lat > " & latis1 & " and lat < " & latis2 & " and (lon > " & _
@@ -132,6 +135,7 @@ TryAgain500:
                         longs1 = longitude - longf1
                         longs2 = longitude + longf1
                         If longs2 > 180 Then longs2 = longs2 - 360
+                        If longs1 < -180 Then longs1 = longs1 + 360
                         If longs1 > longs2 Then
                             SQL2 =
                                     "lat > " & latis1 & " and lat < " & latis2 & " and (lon > " &
@@ -159,6 +163,7 @@ TryAgain1000:
                             longs1 = longitude - longf1
                             longs2 = longitude + longf1
                             If longs2 > 180 Then longs2 = longs2 - 360
+                            If longs1 < -180 Then longs1 = longs1 + 360
                             If longs1 > longs2 Then
                                 SQL2 =
                                         "lat > " & latis1 & " and lat < " & latis2 & " and (lon > " &
@@ -178,7 +183,7 @@ TryAgain2000:
                                 latis1 = latitude - 20
                                 latis2 = latitude + 20
                                 If Math.Cos(latrad) > 0.01 Then
-                                    longf1 = Math.Round(10 / Math.Cos((latrad)))
+                                    longf1 = Math.Round(20 / Math.Cos((latrad)))
                                     If longf1 > 179 Then longf1 = 179
                                 Else
                                     longf1 = 179
@@ -186,6 +191,7 @@ TryAgain2000:
                                 longs1 = longitude - longf1
                                 longs2 = longitude + longf1
                                 If longs2 > 180 Then longs2 = longs2 - 360
+                                If longs1 < -180 Then longs1 = longs1 + 360
                                 If longs1 > longs2 Then
                                     SQL2 =
                                             "lat > " & latis1 & " and lat < " & latis2 & " and (lon > " &
@@ -205,7 +211,7 @@ TryAgain3000:
                                     latis1 = latitude - 30
                                     latis2 = latitude + 30
                                     If Math.Cos(latrad) > 0.01 Then
-                                        longf1 = Math.Round(10 / Math.Cos((latrad)))
+                                        longf1 = Math.Round(30 / Math.Cos((latrad)))
                                         If longf1 > 179 Then longf1 = 179
                                     Else
                                         longf1 = 179
@@ -213,6 +219,7 @@ TryAgain3000:
                                     longs1 = longitude - longf1
                                     longs2 = longitude + longf1
                                     If longs2 > 180 Then longs2 = longs2 - 360
+                                    If longs1 < -180 Then longs1 = longs1 + 360
                                     If longs1 > longs2 Then
                                         SQL2 =
                                                 "lat > " & latis1 & " and lat < " & latis2 & " and (lon > " &
@@ -293,6 +300,8 @@ TryAgain3000:
                             distest3 = CType(row1(rowIndex)("td3"), Single)
                         End If
 
+                    Else
+                        distest3 = -999
                     End If
 
                     ' A valid station within 1 of the site is used alone, with no weighting.
@@ -308,7 +317,8 @@ TryAgain3000:
 
                     If dist2 < distest4 And distest3 > -990 Then
 
-                        ' The candidate arrays hold 121 entries (0..120).
+                        ' The candidate arrays hold 121 entries (0..120) and grow beyond that.
+                        If i > UBound(statlist) Then ReDim Preserve statlist(i), distlist1(i), latilist1(i), index2(i), longlist1(i), index1(i)
                         i = i + 1
                         statlist(i - 1) = CType(row1(rowIndex)("wmonr"), String)
                         distlist1(i - 1) = dist2
@@ -477,6 +487,7 @@ TryAgain3000:
                     Else
                         ' When no station had a usable value for this month, the result is -999.
                         TdEst = -999
+                        tdMissing = True
 
 
                     End If
@@ -486,12 +497,16 @@ TryAgain3000:
                 N = i
                 rhi(l1) = rhcalc(tdi(l1), tti(l1))
 
-                ' The annual value is the mean of the twelve rounded monthly values. Any month at
-                ' -999 is included in that mean unchanged.
+                ' The annual value is the mean of the twelve rounded monthly values. If any month
+                ' is -999, the annual values are set to -999 instead.
                 tdi(12) += tdi(l1)
             Next l1
             tdi(12) = tdi(12) / 12
             rhi(12) = rhcalc(tdi(12), tti(12))
+            If tdMissing Then
+                tdi(12) = -999
+                rhi(12) = -999
+            End If
             NStatTdFlag = i
 
             Exit Sub
@@ -513,11 +528,13 @@ TryAgainPolFlag200:
                 End If
 
                 tdi(l1) = Math.Round(distest3, 1)
+                If tdi(l1) < -990 Then tdMissing = True
                 tdi(12) += tdi(l1)
                 rhi(l1) = rhcalc(tdi(l1), tti(l1))
             Next l1
 
             tdi(12) = tdi(12) / 12
+            If tdMissing Then tdi(12) = -999
             rhi(12) = rhcalc(tdi(12), tti(12))
             NStatTdFlag = 99 ' Flag for Dewpoint calculated only for one station
 
