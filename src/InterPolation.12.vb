@@ -97,6 +97,9 @@ InterP_200:
       If maxlong > 180 Then
         maxlong = maxlong - 360
       End If
+      If minlong < -180 Then
+        minlong = minlong + 360
+      End If
       If (minlong > maxlong) Then
         selstr1 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
       Else
@@ -122,6 +125,9 @@ InterP_300:
       If maxlong > 180 Then
         maxlong = maxlong - 360
       End If
+      If minlong < -180 Then
+        minlong = minlong + 360
+      End If
       If (minlong > maxlong) Then
         selstr1 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
       Else
@@ -144,6 +150,9 @@ InterP_500:
       maxlong = longitude + dlat
       If maxlong > 180 Then
         maxlong = maxlong - 360
+      End If
+      If minlong < -180 Then
+        minlong = minlong + 360
       End If
       If (minlong > maxlong) Then
         selstr1 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
@@ -168,6 +177,9 @@ InterP_1000:
       If maxlong > 180 Then
         maxlong = maxlong - 360
       End If
+      If minlong < -180 Then
+        minlong = minlong + 360
+      End If
       If (minlong > maxlong) Then
         selstr1 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
       Else
@@ -181,7 +193,7 @@ InterP_2000:
       minlat = latitude - 20
       maxlat = latitude + 20
       If (Math.Cos(latrad) > 0.01) Then
-        dlat = Math.Round(10 / Math.Cos(latrad), 0)
+        dlat = Math.Round(20 / Math.Cos(latrad), 0)
         If dlat > 179 Then dlat = 179
       Else
         dlat = 179
@@ -190,6 +202,9 @@ InterP_2000:
       maxlong = longitude + dlat
       If maxlong > 180 Then
         maxlong = maxlong - 360
+      End If
+      If minlong < -180 Then
+        minlong = minlong + 360
       End If
       If (minlong > maxlong) Then
         selstr1 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
@@ -202,9 +217,9 @@ InterP_2000:
 InterP_3000:
       RR_Period = 3000
       minlat = latitude - 30
-      maxlat = latitude + 20
+      maxlat = latitude + 30
       If (Math.Cos(latrad) > 0.01) Then
-        dlat = Math.Round(10 / Math.Cos(latrad), 0)
+        dlat = Math.Round(30 / Math.Cos(latrad), 0)
         If dlat > 179 Then dlat = 179
       Else
         dlat = 179
@@ -213,6 +228,9 @@ InterP_3000:
       maxlong = longitude + dlat
       If maxlong > 180 Then
         maxlong = maxlong - 360
+      End If
+      If minlong < -180 Then
+        minlong = minlong + 360
       End If
       If (minlong > maxlong) Then
         selstr1 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
@@ -254,6 +272,8 @@ InterP_Still:
             If Abstd < RR_Period Then
               RR_Nachbar = Row(ir)("rr3")
             End If
+          Else
+            Continue Do
           End If
           ' A station within 1 km that has a valid rr3 is used alone. -999 marks missing data,
           ' hence the > -990 test.
@@ -266,6 +286,7 @@ InterP_Still:
             nstats = 1
             GoTo all_geo
           ElseIf Abstd < RR_Period And RR_Nachbar > -990 Then
+            If nstats > UBound(StationsNamen) Then ReDim Preserve StationsNamen(nstats), abstd0(nstats), breite(nstats), kwmo1(nstats), laenge(nstats), kwmo1_sort(nstats)
             nstats = nstats + 1
             StationsNamen(nstats - 1) = Row(ir)("wmonr")
             abstd0(nstats - 1) = Abstd
@@ -404,7 +425,7 @@ all_endall:
         End If
         rri(im0) = Math.Round(rrt, 1)
         nstations = nstats
-        rri(12) = rri(12) + rri(im0)
+        If rri(12) <> -999 Then rri(12) = If(rri(im0) = -999, -999, rri(12) + rri(im0))
         im0 = im0 + 1
       Loop While im0 <= 11
       ' The Exit Sub below skips the restore after the Try, so it is repeated here.
@@ -427,7 +448,7 @@ all_geo:
           rrt = -999.0
         End If
         rri(im0) = Math.Round(rrt, 1)
-        rri(12) = rri(12) + rri(im0)
+        If rri(12) <> -999 Then rri(12) = If(rri(im0) = -999, -999, rri(12) + rri(im0))
         im0 = im0 + 1
       Loop While im0 <= 11
       ' 99 marks a single-station copy. Otherwise NStatRRFlag is the station count, or 0 on
