@@ -69,9 +69,10 @@ Partial Public Module InterPolation
             End If
             distmin = CShort(longitude - delnorth)
             distmax = CShort(longitude + delnorth)
-            ' Past 180° the upper bound wraps to the negative side, and the test below then joins
+            ' Past ±180° a bound wraps to the other side, and the test below then joins
             ' the two longitude ranges with OR.
             If distmax > 180 Then distmax = CShort(distmax - 360)
+            If distmin < -180 Then distmin = CShort(distmin + 360)
             If distmin > distmax Then
                 stringval =
                     "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " & distmax & ")"
@@ -101,6 +102,7 @@ label0:
             distmin = CShort(longitude - delnorth)
             distmax = CShort(longitude + delnorth)
             If distmax > 180 Then distmax = CShort(distmax - 360)
+            If distmin < -180 Then distmin = CShort(distmin + 360)
             If distmin > distmax Then
                 stringval =
                     "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " & distmax & ")"
@@ -126,6 +128,7 @@ label1:
             distmin = CShort(longitude - delnorth)
             distmax = CShort(longitude + delnorth)
             If distmax > 180 Then distmax = CShort(distmax - 360)
+            If distmin < -180 Then distmin = CShort(distmin + 360)
             If distmin > distmax Then
                 stringval =
                     "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " & distmax &
@@ -153,6 +156,7 @@ label2:
             distmin = CShort(longitude - delnorth)
             distmax = CShort(longitude + delnorth)
             If distmax > 180 Then distmax = CShort(distmax - 360)
+            If distmin < -180 Then distmin = CShort(distmin + 360)
             If distmin > distmax Then
                 stringval =
                     "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " &
@@ -172,7 +176,7 @@ label3:
             latmin = CShort(latitude - 20)
             latmax = CShort(latitude + 20)
             If Math.Cos(latrad) > 0.01 Then
-                delnorth = CShort(10 / Math.Cos(latrad))
+                delnorth = CShort(20 / Math.Cos(latrad))
                 If delnorth > 179 Then delnorth = 179
             Else
                 delnorth = 179
@@ -180,6 +184,7 @@ label3:
             distmin = CShort(longitude - delnorth)
             distmax = CShort(longitude + delnorth)
             If distmax > 180 Then distmax = CShort(distmax - 360)
+            If distmin < -180 Then distmin = CShort(distmin + 360)
             If distmin > distmax Then
                 stringval =
                     "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " &
@@ -197,9 +202,9 @@ label3:
 label4:
             maxdist = 3000
             latmin = CShort(latitude - 30)
-            latmax = CShort(latitude + 20)
+            latmax = CShort(latitude + 30)
             If Math.Cos(latrad) > 0.01 Then
-                delnorth = CShort(10 / Math.Cos(latrad))
+                delnorth = CShort(30 / Math.Cos(latrad))
                 If delnorth > 179 Then delnorth = 179
             Else
                 delnorth = 179
@@ -207,6 +212,7 @@ label4:
             distmin = CShort(longitude - delnorth)
             distmax = CShort(longitude + delnorth)
             If distmax > 180 Then distmax = CShort(distmax - 360)
+            If distmin < -180 Then distmin = CShort(distmin + 360)
             If distmin > distmax Then
                 stringval =
                     "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " & distmax & ")"
@@ -258,6 +264,8 @@ label9:
                         ' Only the sd3 column is used to test validity. A station whose value is
                         ' -990 or below counts as missing for every month.
                         If adist < maxdist Then sd11 = row(i).Item("sd3")
+                    Else
+                        adist = maxdist
                     End If
 
                     ' A station within 1 distance unit stands for the site itself. Interpolation
@@ -271,6 +279,7 @@ label9:
                         statcount = 1
                         GoTo label15
                     ElseIf adist < maxdist And sd11 > -990 Then
+                        If statcount > UBound(wmons) Then ReDim Preserve wmons(statcount), dists(statcount), lats(statcount), alts(statcount), lons(statcount), altlist(statcount)
                         statcount = CShort(statcount + 1)
 
 
@@ -429,7 +438,7 @@ label5:
                 ' halves to even.
                 sdi(ii) = CShort(Math.Round(sd11, 1))
                 acount = statcount
-                sdi(12) = CShort(sdi(12) + sdi(ii))
+                If sdi(ii) < -990 Or sdi(12) < -990 Then sdi(12) = -999 Else sdi(12) = CShort(sdi(12) + sdi(ii))
                 ii = CShort(ii + 1)
             Loop Until ii > 11
             ' Number of stations used, at most 6.
@@ -478,7 +487,7 @@ label6:
                     sd11 = -999
                 End If
                 sdi(ii) = CShort(Math.Round(sd11, 1))
-                sdi(12) = CShort(sdi(12) + sdi(ii))
+                If sdi(ii) < -990 Or sdi(12) < -990 Then sdi(12) = -999 Else sdi(12) = CShort(sdi(12) + sdi(ii))
                 ii = CShort(ii + 1)
             Loop Until ii > 11
             ' 99 marks a single coinciding station.
