@@ -187,7 +187,7 @@ label2000:
             latMin = CShort(latitude - 20)
             latMax = CShort(latitude + 20)
             If Cos(latrad) > 0.01 Then
-                lonSpan = CSng(Round(10.0 / Cos(latrad), 0))
+                lonSpan = CSng(Round(20.0 / Cos(latrad), 0))
                 If (lonSpan > 179.0) Then lonSpan = 179
             Else
                 lonSpan = 179
@@ -211,7 +211,7 @@ label3000:
             latMin = CShort(latitude - 30)
             latMax = CShort(latitude + 30)
             If Cos(latrad) > 0.01 Then
-                lonSpan = CSng(Round(10.0 / Cos(latrad), 0))
+                lonSpan = CSng(Round(30.0 / Cos(latrad), 0))
                 If (lonSpan > 179.0) Then lonSpan = 179
             Else
                 lonSpan = 179
@@ -276,6 +276,8 @@ labelEval200:
                         ' station unusable.
                         If (dist < searchRadius) Then rdValue = CSng(rows(rowIndex)("rd3"))
 
+                    Else
+                        rdValue = -999
                     End If
 
                     ' A station within 1 km stands for the site itself: its twelve monthly values
@@ -293,7 +295,8 @@ labelEval200:
                     End If
 
                     If ((dist < searchRadius) And (rdValue > -990)) Then
-                        ' The candidate arrays hold at most 121 entries.
+                        ' The candidate arrays hold 121 entries and grow beyond that.
+                        If nStations > UBound(candIds) Then ReDim Preserve candIds(nStations), candDists(nStations), candLats(nStations), candAlts(nStations), candLons(nStations), selAlts(nStations)
                         nStations = CShort(nStations + 1)
                         candIds(nStations - 1) = CStr(rows(rowIndex)("wmonr"))
                         candDists(nStations - 1) = dist
@@ -438,7 +441,7 @@ labelMonth:
             If ((rri(monthIdx) > 1) And (rdi(monthIdx) = 0.0)) Then rdi(monthIdx) = CSng(rri(monthIdx) * 0.05)
 
             stationsUsed = nStations
-            rdi(12) += rdi(monthIdx)
+            If rdi(monthIdx) < -990 Or rdi(12) < -990 Then rdi(12) = -999 Else rdi(12) += rdi(monthIdx)
             monthIdx = CShort(monthIdx + 1)
             If (monthIdx <= 11) Then GoTo labelMonth
 
@@ -460,7 +463,7 @@ label8000:
                 End If
 
                 rdi(monthIdx) = CSng(Round(rdValue, 1))
-                rdi(12) += rdi(monthIdx)
+                If rdi(monthIdx) < -990 Or rdi(12) < -990 Then rdi(12) = -999 Else rdi(12) += rdi(monthIdx)
                 monthIdx = CShort(monthIdx + 1)
             Loop While (monthIdx <= 11)
 
