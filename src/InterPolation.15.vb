@@ -67,6 +67,9 @@ Partial Public Module InterPolation
             End If
             longmin = longitude - latrad0
             longmax = longitude + latrad0
+            If longmin < -180 Then
+                longmin += 360
+            End If
             ' This wraps the box across the antimeridian. For longitude 179 and half-width 2,
             ' longmax becomes -179, so longmin > longmax and the filter must use OR.
             If longmax > 180 Then
@@ -108,6 +111,9 @@ a0:         dlimax = 300
             End If
             longmin = longitude - latrad0
             longmax = longitude + latrad0
+            If longmin < -180 Then
+                longmin += 360
+            End If
             If longmax > 180 Then
                 longmax -= 360
             End If
@@ -140,6 +146,9 @@ again:      dlimax = 500
 
             longmin = longitude - latrad0
             longmax = longitude + latrad0
+            If longmin < -180 Then
+                longmin += 360
+            End If
             If longmax > 180 Then
                 longmax -= 360
             End If
@@ -167,6 +176,9 @@ fourth:     dlimax = 1000
             End If
             longmin = longitude - latrad0
             longmax = longitude + latrad0
+            If longmin < -180 Then
+                longmin += 360
+            End If
             If longmax > 180 Then
                 longmax -= 360
             End If
@@ -185,7 +197,7 @@ sixth:      dlimax = 2000
             latmin = latitude - 20
             latmax = latitude + 20
             If Math.Cos(latrad) > 0.01 Then
-                latrad0 = Math.Round(10.0 / Math.Cos(latrad), 0)
+                latrad0 = Math.Round(20.0 / Math.Cos(latrad), 0)
                 If latrad0 > 179.0 Then
                     latrad0 = 179.0
                 End If
@@ -194,6 +206,9 @@ sixth:      dlimax = 2000
             End If
             longmin = longitude - latrad0
             longmax = longitude + latrad0
+            If longmin < -180 Then
+                longmin += 360
+            End If
             If longmax > 180 Then
                 longmax = longmax - 360
             End If
@@ -210,9 +225,9 @@ sixth:      dlimax = 2000
             End If
 eighth:     dlimax = 3000
             latmin = latitude - 30
-            latmax = latitude + 20
+            latmax = latitude + 30
             If Math.Cos(latrad) > 0.01 Then
-                latrad0 = Math.Round(10.0 / Math.Cos(latrad), 0)
+                latrad0 = Math.Round(30.0 / Math.Cos(latrad), 0)
                 If latrad0 > 179.0 Then
                     latrad0 = 179.0
                 End If
@@ -221,6 +236,9 @@ eighth:     dlimax = 3000
             End If
             longmin = longitude - latrad0
             longmax = longitude + latrad0
+            If longmin < -180 Then
+                longmin += 360
+            End If
             If longmax > 180 Then
                 longmax = longmax - 360
             End If
@@ -244,6 +262,7 @@ first:
                 irow = -1
                 Do Until irow = varRowRes.Length - 1
                     irow = irow + 1
+                    fdd = -999.0F
                     If Not IsDBNull(varRowRes(irow).Item(4)) Then
                         'fin valeur manquante
                         lon1 = CSng(0.01745329 * CSng(varRowRes(irow)("lat")))
@@ -291,6 +310,9 @@ trois:              If sanct <= 1 And fdd > -990 Then
                     End If
 
                     If sanct < dlimax And fdd > -990 Then
+                        If i > UBound(nom) Then
+                            ReDim Preserve nom(i), yd(i), xd(i), toi(i), x(i), alti(i)
+                        End If
                         i = i + 1
                         nom(i - 1) = varRowRes(irow)("wmonr")
                         yd(i - 1) = sanct
@@ -425,14 +447,24 @@ cinq:
                 j = i
                 ' Monthly directions are summed as vectors weighted by ffi(m), so calm months
                 ' count less than windy ones.
-                ffx += ffi(m) * Math.Cos(ddi(m) * 0.01745329) ' making a vector average
-                ffy += ffi(m) * Math.Sin(ddi(m) * 0.01745329)
+                If ddi(m) > -990 Then
+                    ffx += ffi(m) * Math.Cos(ddi(m) * 0.01745329) ' making a vector average
+                    ffy += ffi(m) * Math.Sin(ddi(m) * 0.01745329)
+                End If
 
             Next
 
             'filtre sur le ffi
             If ffi(12) <= 0 Then
-                ddi(12) = CShort(ddi(12) = ddi(12) / 12.0)
+                ' Without a usable annual speed the annual value is the mean of the valid months.
+                j = 0
+                For m = 0 To 11
+                    If ddi(m) > -990 Then
+                        ddi(12) += ddi(m)
+                        j += 1
+                    End If
+                Next
+                If j > 0 Then ddi(12) = CShort(ddi(12) / j) Else ddi(12) = -999
             Else
                 If ffy > 0 Then
                     ' For ffy > 0, 90 - atan(ffx/ffy) equals the vector angle. With ffx 0 and ffy
@@ -468,13 +500,23 @@ dd1:        For m = 0 To 11
                     fdd = -999.0F
                 End If
                 ddi(m) = Math.Round(fdd, 1)
-                ffx += ffi(m) * Math.Cos(ddi(m) * 0.01745329) ' making a vector average
-                ffy += ffi(m) * Math.Sin(ddi(m) * 0.01745329)
+                If ddi(m) > -990 Then
+                    ffx += ffi(m) * Math.Cos(ddi(m) * 0.01745329) ' making a vector average
+                    ffy += ffi(m) * Math.Sin(ddi(m) * 0.01745329)
+                End If
 r2:         Next
 
             'filtre sur le ffi
             If ffi(12) <= 0 Then
-                ddi(12) = CShort(ddi(12) = ddi(12) / 12.0)
+                ' Without a usable annual speed the annual value is the mean of the valid months.
+                j = 0
+                For m = 0 To 11
+                    If ddi(m) > -990 Then
+                        ddi(12) += ddi(m)
+                        j += 1
+                    End If
+                Next
+                If j > 0 Then ddi(12) = CShort(ddi(12) / j) Else ddi(12) = -999
             Else
                 If ffy > 0 Then
                     ddi(12) = Math.Round((90 - 57.29577951 * Math.Atan(ffx / ffy)))
