@@ -106,7 +106,11 @@ Partial Public Module InterPolation
 
         ' ffi(12) is still the 12-month sum here, because it is only divided at the end.
         If mnd_70.ffi(12) <= 0 Then
-            mnd_70.ddi(12) = CShort(mnd_70.ddi(12) = mnd_70.ddi(12) / 12)
+            mnd_70.ddi(12) = 0
+            For Dx = 0 To 11
+                mnd_70.ddi(12) = mnd_70.ddi(12) + mnd_70.ddi(Dx)
+            Next
+            mnd_70.ddi(12) = CShort(mnd_70.ddi(12) / 12)
         Else
             If mnd_70.ffei(12) > 0 Then
                 mnd_70.ddi(12) = CShort(90 - 57.29577951 * System.Math.Atan(mnd_70.ffni(12) / mnd_70.ffei(12)))
@@ -180,7 +184,7 @@ Partial Public Module InterPolation
                 SKuerzel = "SMAD"
 
             Case 106 'Altdorf
-                DRYNr = 2
+                DRYNr = 1
                 Nummer = 14
                 SHHF = True
                 SKuerzel = "ALTD"
