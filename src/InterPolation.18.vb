@@ -82,6 +82,8 @@ Partial Public Module InterPolation
                     taday(bod1) = 0
                     tdday(bod1) = 0
                     ghdm(bod1) = 0
+                    ' The previous day's rain day is counted while im still holds that day's month.
+                    If bod1 > 0 And niederschlag > 10 Then rdi(im) = rdi(im) + 1 'mm
                     im = 0
                     ' This maps the 1-based day of a 365-day year to a month index 0 to 11, using
                     ' cumulative day counts.
@@ -112,11 +114,8 @@ Partial Public Module InterPolation
                             im = 11
                     End Select
                     ' A day's precipitation total is only complete once the next day starts, so
-                    ' counting happens here from the second day on.
+                    ' it is counted above, before im changes, from the second day on.
                     If bod1 > 0 Then ' d.h. ab 2. Januar
-                        If niederschlag > 10 Then  'mm
-                            rdi(im) = rdi(im) + 1
-                        End If
                         If taminday(bod1) < minti(im) Then minti(im) = taminday(bod1)
                         If tamaxday(bod1) > maxti(im) Then maxti(im) = tamaxday(bod1)
                         tamindm(im) = tamindm(im) + taminday(bod1)
@@ -235,7 +234,7 @@ Partial Public Module InterPolation
                     If ta(bod1, by) < taminday(bod1) Then taminday(bod1) = ta(bod1, by)
                     If ta(bod1, by) > tamaxday(bod1) Then tamaxday(bod1) = ta(bod1, by)
                     rhody(bod1) = rhody(bod1) + albedo(bod1, hi)
-                    niederschlag = niederschlag + ppt(bod1, by)
+                    If ppt(bod1, by) >= 0 Then niederschlag = niederschlag + ppt(bod1, by)
                     ffei(im) = ffei(im) + FFE(bod1, by)
                     ffni(im) = ffni(im) + FFN(bod1, by)
                     tti(im) = tti(im) + ta(bod1, by)
@@ -356,7 +355,7 @@ Partial Public Module InterPolation
             irdmon(12) = irdmon(12) + irdmon(im)
             irvmon(12) = irvmon(12) + irvmon(im)
             bgi(12) = -999
-            rri(12) = rri(12) + rri(im)
+            If rri(im) < 0 Or rri(12) < 0 Then rri(12) = -999 Else rri(12) = rri(12) + rri(im)
             sdi(12) = -999 'muss zu Beginn der Clear-Sky-Simulation auf 0 gesetzt werden
             ' Direction comes from the mean east and north components. E 1, N 1 gives 90 - 45 =
             ' 45. E -1, N 1 gives 270 + 45 = 315. When both are zero, ddi is left unchanged.
