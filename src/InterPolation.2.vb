@@ -46,6 +46,7 @@ Partial Public Module InterPolation
         Dim flaghhor(12) As Single
         Dim rNear, rFar, dp1 As Single
         Dim fsat(11) As Single
+        Dim nGhMonths As Short
 
         Gh_share_satellite = 0
 
@@ -95,6 +96,7 @@ L0:
             lonMin = CShort(longitude - lnb1)
             lonMax = CShort(longitude + lnb1)
             If lonMax > 180 Then lonMax = lonMax - 360
+            If lonMin < -180 Then lonMin = lonMin + 360
 
             ' Once lonMax passes 180 it wraps to negative, which makes lonMin > lonMax. The filter
             ' then uses OR to take both sides of the date line.
@@ -131,6 +133,7 @@ L1:
             lonMin = CShort(longitude - lnb1)
             lonMax = CShort(longitude + lnb1)
             If lonMax > 180 Then lonMax = lonMax - 360
+            If lonMin < -180 Then lonMin = lonMin + 360
 
             If lonMin > lonMax Then
                 sSQL2 = "lat > " & latMin & " and lat < " & latMax & " and (lon > " & lonMin & " or lon < " & lonMax & ")"
@@ -160,6 +163,7 @@ L2:
             lonMin = CShort(longitude - lnb1)
             lonMax = CShort(longitude + lnb1)
             If lonMax > 180 Then lonMax = lonMax - 360
+            If lonMin < -180 Then lonMin = lonMin + 360
 
             If lonMin > lonMax Then
                 sSQL2 = "lat > " & latMin & " and lat < " & latMax & " and (lon > " & lonMin & " or lon < " & lonMax & ")"
@@ -189,6 +193,7 @@ L3:
             lonMin = CShort(longitude - lnb1)
             lonMax = CShort(longitude + lnb1)
             If lonMax > 180 Then lonMax = lonMax - 360
+            If lonMin < -180 Then lonMin = lonMin + 360
 
             If lonMin > lonMax Then
                 sSQL2 = "lat > " & latMin & " and lat < " & latMax & " and (lon > " & lonMin & " or lon < " & lonMax & ")"
@@ -227,6 +232,7 @@ L4:
             lonMin = CShort(longitude - lnb1)
             lonMax = CShort(longitude + lnb1)
             If lonMax > 180 Then lonMax = lonMax - 360
+            If lonMin < -180 Then lonMin = lonMin + 360
 
             If lonMin > lonMax Then
                 sSQL2 = "lat > " & latMin & " and lat < " & latMax & " and (lon > " & lonMin & " or lon < " & lonMax & ")"
@@ -250,6 +256,7 @@ L8:
                 rowIdx = -1
                 Do Until rowIdx = datRows.Length - 1
                     rowIdx = rowIdx + 1
+                    fi = 0
 
                     If IsDBNull(datRows(rowIdx)(4)) = False Then
 
@@ -406,6 +413,7 @@ L8:
             lonMin = CShort(longitude - lnb1)
             lonMax = CShort(longitude + lnb1)
             If lonMax > 180 Then lonMax = lonMax - 360
+            If lonMin < -180 Then lonMin = lonMin + 360
 
             If lonMin > lonMax Then
                 sSQL2 = "lat > " & latMin & " and lat < " & latMax & " and (lon > " & lonMin & " or lon < " & lonMax & ")"
@@ -421,6 +429,7 @@ L8:
                 rowIdx = -1
                 Do Until rowIdx = datRows.Length - 1
                     rowIdx = rowIdx + 1
+                    dh = SearchRadiusUser
 
                     If IsDBNull(datRows(rowIdx)(4)) = False Then
 
@@ -879,6 +888,11 @@ L8:
                 Next j1
             End If
 
+            ' A missing month falls back to zonal means.
+            For j1 = 0 To 11
+                If ghi(j1) <= -99 Then GoTo L18
+            Next j1
+
             Exit Sub
 
             '--------------------------------------------------------------------------
@@ -955,7 +969,7 @@ L15:        ' Station unmittelbar am Standort
                             If ghex(0) = 0 Then ghStat = 0
                         End If
 
-                        If G_Hh_D(j1, 0) > 0 Then
+                        If G_Hh_D(j1, 0) > 0 And ghStat > 0 Then
                             ghStat = G_Hh_D(j1, 0) * ghStat
                         End If
 
@@ -967,7 +981,7 @@ L15:        ' Station unmittelbar am Standort
                                 If ghex(0) = 0 Then ghStat = 0
                             End If
 
-                            If G_Hh_D(j1, 0) > 0 Then
+                            If G_Hh_D(j1, 0) > 0 And ghStat > 0 Then
                                 ghStat = G_Hh_D(j1, 0) * ghStat
                             End If
                         End If
@@ -982,26 +996,34 @@ L15:        ' Station unmittelbar am Standort
 
                     If stRows.Length > 0 Then
 
-                        ghStat = stRows(0)("gh_" & (j1 + 1))
+                        If IsDBNull(stRows(0)("gh_" & (j1 + 1))) Then
+                            ghStat = -999
+                        Else
+                            ghStat = stRows(0)("gh_" & (j1 + 1))
+                        End If
 
                         If ghStat < 0 Then
                             ghex(0) = Sonne.GetGhex(j1, st_lat(0), st_lon(0))
                             If ghex(0) = 0 Then ghStat = 0
                         End If
 
-                        If G_Hh_D(j1, 0) > 0 Then
+                        If G_Hh_D(j1, 0) > 0 And ghStat > 0 Then
                             ghStat = G_Hh_D(j1, 0) * ghStat
                         End If
 
                         If ghStat < 0 And stRows.Length > 1 Then
-                            ghStat = stRows(1)("gh" & (j1 + 1))
+                            If IsDBNull(stRows(1)("gh_" & (j1 + 1))) Then
+                                ghStat = -999
+                            Else
+                                ghStat = stRows(1)("gh_" & (j1 + 1))
+                            End If
 
                             If ghStat < 0 Then
                                 ghex(0) = Sonne.GetGhex(j1, st_lat(0), st_lon(0))
                                 If ghex(0) = 0 Then ghStat = 0
                             End If
 
-                            If G_Hh_D(j1, 0) > 0 Then
+                            If G_Hh_D(j1, 0) > 0 And ghStat > 0 Then
                                 ghStat = G_Hh_D(j1, 0) * ghStat
                             End If
                         End If
@@ -1011,10 +1033,13 @@ L15:        ' Station unmittelbar am Standort
                 End If
 
                 ghi(j1) = Round(ghStat, 1)
-                ghi(12) += ghi(j1)
+                If ghi(j1) > -99 Then
+                    ghi(12) += ghi(j1)
+                    nGhMonths += 1
+                End If
             Next j1
 
-            ghi(12) = ghi(12) / 12
+            If nGhMonths > 0 Then ghi(12) = ghi(12) / nGhMonths Else ghi(12) = -999
 
             NStatGhFlag = 99
 
