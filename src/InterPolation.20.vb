@@ -206,6 +206,7 @@ Partial Public Module InterPolation
             ' gewogen verdeling voor het hele jaar
             sumgauss = 0
             For i1 = 0 To 11
+                i2 = i1 : If latitude <= 0 Then i2 = i1 + 6 : If i2 > 11 Then i2 = i1 - 6
                 sumgauss += rechfld(i2 + 1) / ghiori(i1)
             Next
             sumgauss /= 12
@@ -264,7 +265,7 @@ Partial Public Module InterPolation
             ' gewogen verdeling voor het hele jaar
             sumgauss = 0
             For i1 = 0 To 11
-                sumgauss += rechfld(i2 + 1)
+                sumgauss += rechfld(i1 + 1)
             Next
             sumgauss /= 12
             deviation_d_tt = 0.18 + 0.37 * sumgauss
