@@ -174,7 +174,7 @@ Partial Public Module InterPolation
 
     Public Function snowlast_at(datadirX As String, lat As Single, lon As Single, alt As Single) As Single
         Dim ff, isn, lat0, lon0 As Short
-        Dim ixxx(1289) As Short
+        Dim ixxx(1092) As Short
         Dim xxs As Single
         Dim ysnow(8) As Single
         Dim bg As Single = 0
