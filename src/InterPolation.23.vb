@@ -309,7 +309,7 @@ Partial Public Module InterPolation
                                     ff(dofy, hi) = Val(spb(n))
                                 Case "pp"
                                     prs(dofy, hi) = CSng(Val(spb(n))) * bmef
-                                Case "aod"
+                                Case "ad"
                                     aot_daily(dofy) = Val(spb(n))
                                 Case "dd"
                                     dd(dofy, hi) = Val(spb(n))
@@ -644,7 +644,6 @@ Partial Public Module InterPolation
                             Sonnenwinkel(hi, True)
                             If (hs < -0.0873) And (Bm(dofy, hi) = -999) Then
                                 Bm(dofy, hi) = 0
-                                anz_werte(m, 2) += 1
                             End If
                             ' Beam is capped at 1.3 times (Gcs - gdif) / sinhs. With the sun down
                             ' it cannot be positive.
@@ -912,7 +911,7 @@ Partial Public Module InterPolation
             If tdi(12) <> -999 Then tdi(12) = tdi(12) / 12 Else tdi(12) = -999
             If tti(12) <> -999 Then tti(12) = tti(12) / 12 Else tti(12) = -999
             If ffi(12) <> -999 Then ffi(12) = ffi(12) / 12 Else ffi(12) = -999
-            If ddi(12) <> -999 Then
+            If ffei(12) <> -999 And ffni(12) <> -999 Then
                 ffei(12) = ffei(12) / 12
                 ffni(12) = ffni(12) / 12
 
