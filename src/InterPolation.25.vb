@@ -94,7 +94,7 @@ Partial Public Module InterPolation
         Dim xs As Single
         Dim yt As Single
 
-        xs1 = 0 : xt2 = 0
+        xs1 = 0 : ys1 = 0 : xt2 = 0 : yt2 = 0 : x1 = 0 : xs = 0
         hi = 11
         Do
             ' Scanning upward from 11, the last hour above 220 and the first hour at or below 180
@@ -120,11 +120,15 @@ Partial Public Module InterPolation
         ' Both slopes are hours per irradiance unit, so each side's result is the hour at which
         ' the series crosses 200, measured minus clear-sky. For example, maxima of 300 at hour 16
         ' and 150 at hour 17 give 16 + 100/150 = 16.67.
-        dx1 = (xs1 - ys1) / (xs - x1)
-        dx2 = (xt2 - yt2) / (yt - y1)
-        yx1 = ys1 - dx1 * (x1 - 200) - (yt2 - dx2 * (y1 - 200))
+        If x1 > 0 Then
+            dx1 = (xs1 - ys1) / (xs - x1)
+            dx2 = (xt2 - yt2) / (yt - y1)
+            yx1 = ys1 - dx1 * (x1 - 200) - (yt2 - dx2 * (y1 - 200))
+        Else
+            yx1 = 0
+        End If
 
-        xs1 = 0 : xt2 = 0
+        xs1 = 0 : ys1 = 0 : xt2 = 0 : yt2 = 0 : x1 = 0 : xs = 0
         hi = 11
         ' Same bracketing, scanning downward from 11 for the morning rise. Hour 1 is never
         ' examined, because the loop stops once hi reaches 1.
@@ -147,9 +151,13 @@ Partial Public Module InterPolation
             End If
             hi -= 1S
         Loop Until hi = 1S
-        dx1 = (xs1 - ys1) / (xs - x1)
-        dx2 = (xt2 - yt2) / (yt - y1)
-        yx2 = ys1 - dx1 * (x1 - 200) - (yt2 - dx2 * (y1 - 200))
+        If x1 > 0 Then
+            dx1 = (xs1 - ys1) / (xs - x1)
+            dx2 = (xt2 - yt2) / (yt - y1)
+            yx2 = ys1 - dx1 * (x1 - 200) - (yt2 - dx2 * (y1 - 200))
+        Else
+            yx2 = 0
+        End If
         ' The afternoon and morning offsets are averaged, so a symmetric widening or narrowing of
         ' the day cancels out.
         import_time_diff_winter = (yx1 + yx2) / 2
@@ -307,9 +315,10 @@ Partial Public Module InterPolation
 again:
             lonmin = CShort(longitude - r)
             lonmax = CShort(longitude + r)
-            ' When the window crosses +180, it is wrapped, and the longitude test becomes an OR
+            ' When the window crosses +180 or -180, it is wrapped, and the longitude test becomes an OR
             ' across the date line.
             If lonmax > 180 Then lonmax = CShort(lonmax - 360)
+            If lonmin < -180 Then lonmin = CShort(lonmin + 360)
             If lonmin > lonmax Then
                 sstr = "lat > " & i21 & " and lat < " & ia1 & " and (lon > " & lonmin & " or lon < " & lonmax & ")"
             Else
@@ -344,6 +353,8 @@ again:
                         ' difference. For example, 30 km apart and 200 higher gives Sqrt(900 +
                         ' 400) = 36.1.
                         dsigm = CSng(Math.Sqrt((6378 * r) ^ 2 + (0.1 * (dt(ia1).Item("alt") - altitude)) ^ 2))
+                    Else
+                        dsigm = maxdist
                     End If
 
                     ' A station within 5 is copied as is and the jump to LL2 skips interpolation.
@@ -410,7 +421,7 @@ again:
                     r = 179
                 End If
                 GoTo again
-            Else
+            ElseIf maxdist < 4000 Then
                 maxdist = 4000
                 i21 = CShort(latitude - 40)
                 ia1 = CShort(latitude + 40)
@@ -421,6 +432,10 @@ again:
                     r = 179
                 End If
                 GoTo again
+            Else
+                ' No station within 4000: the nearest distance stays 100000, so ReadStatistics
+                ' takes the regional record.
+                dist_tt1(0) = nearestdist_tt
             End If
 
             For i2 = 0S To i - 1S
