@@ -40,7 +40,7 @@ Partial Public Module InterPolation
         Dim Deltah As Object
         Dim MonthNr As Short
         Dim GhInt_Sat_iProfile, D_h_Alt_Sat_Stat, GHInt_Stat, Ghi_MEAN_STAT_SAT As Single
-        Dim IStat As Short
+        Dim IStat, nGhMonths As Short
         Dim IMo As Short
         Dim number As Double
         Dim HelpStatGEO(12, 6) As Single
@@ -81,6 +81,7 @@ Partial Public Module InterPolation
                 Lon_Grad_hilf = 179
             End If
             Lon_Min = longitude - Lon_Grad_hilf
+            If Lon_Min < -180 Then Lon_Min = Lon_Min + 360
             Lon_Max = longitude + Lon_Grad_hilf
             If Lon_Max > 180 Then Lon_Max = Lon_Max - 360
 
@@ -127,6 +128,7 @@ Partial Public Module InterPolation
                 Lon_Grad_hilf = 179
             End If
             Lon_Min = longitude - Lon_Grad_hilf
+            If Lon_Min < -180 Then Lon_Min = Lon_Min + 360
             Lon_Max = longitude + Lon_Grad_hilf
             If Lon_Max > 180 Then Lon_Max = Lon_Max - 360
 
@@ -162,6 +164,7 @@ Partial Public Module InterPolation
                 Lon_Grad_hilf = 179
             End If
             Lon_Min = longitude - Lon_Grad_hilf
+            If Lon_Min < -180 Then Lon_Min = Lon_Min + 360
             Lon_Max = longitude + Lon_Grad_hilf
             If Lon_Max > 180 Then Lon_Max = Lon_Max - 360
 
@@ -190,6 +193,7 @@ Partial Public Module InterPolation
                 Lon_Grad_hilf = 179
             End If
             Lon_Min = longitude - Lon_Grad_hilf
+            If Lon_Min < -180 Then Lon_Min = Lon_Min + 360
             Lon_Max = longitude + Lon_Grad_hilf
             If Lon_Max > 180 Then Lon_Max = Lon_Max - 360
 
@@ -217,6 +221,7 @@ Partial Public Module InterPolation
                 Lon_Grad_hilf = 179
             End If
             Lon_Min = longitude - Lon_Grad_hilf
+            If Lon_Min < -180 Then Lon_Min = Lon_Min + 360
             Lon_Max = longitude + Lon_Grad_hilf
             If Lon_Max > 180 Then Lon_Max = Lon_Max - 360
 
@@ -237,6 +242,7 @@ Partial Public Module InterPolation
             If row.Length > 0 Then
 
                 For My_row = 0 To row.Length - 1
+                    Flag = 0
                     If IsDBNull(row(My_row).Item(4)) = False Then
                         Phi1 = 0.01745329 * CSng(row(My_row).Item("lat"))
                         Lambda1 = 0.01745329 * CSng(row(My_row).Item("lon"))
@@ -595,8 +601,8 @@ Partial Public Module InterPolation
                                         NotPossFlag = 0
                                     Else
                                         ghi(MonthNr) = -999
-                                        ' -11988 is 12 × -999, so the yearly mean ends at -999
-                                        ' only if no later month adds to it.
+                                        ' -11988 (12 × -999) outweighs the later months, so
+                                        ' the yearly mean stays negative and counts as missing.
                                         ghi(12) = -11988
                                     End If
                                 End If
@@ -609,12 +615,12 @@ Partial Public Module InterPolation
                 Else
                     ghi(MonthNr) = Round(Ghex_Stat_final, 1)
                 End If
-                ' Missing months are left out of the sum, but the yearly divisor stays 12.
-                If ghi(MonthNr) > -99 Then ghi(12) = ghi(12) + ghi(MonthNr)
+                ' Missing months are left out of the sum and of the yearly divisor.
+                If ghi(MonthNr) > -99 Then ghi(12) = ghi(12) + ghi(MonthNr) : nGhMonths = nGhMonths + 1
 
             Next MonthNr
 
-            ghi(12) = ghi(12) / 12
+            If nGhMonths > 0 Then ghi(12) = ghi(12) / nGhMonths Else ghi(12) = -999
 
             NStatGhFlag = NStatProf1
             ' Code 90 marks that the nearest station lies beyond MaxDist below 62° latitude.
@@ -681,19 +687,19 @@ Partial Public Module InterPolation
                 If RowsAltM.Length > 0 Then
                     Ghex_Stat_final = CSng(RowsAltM(0).Item("gh" & CStr(MonthNr + 1)))
                     ' A negative month becomes 0 only where GetGhex at the station is 0. Otherwise
-                    ' it stays negative and still enters the yearly sum.
+                    ' it stays negative and is left out of the yearly sum.
                     If Ghex_Stat_final < 0 Then
                         Ghex_Stat(0) = CSng(GetGhex(MonthNr, Lat_Stat(0), Long_Stat(0)))
                         If Ghex_Stat(0) = 0 Then Ghex_Stat_final = 0
                     End If
-                    If HelpStatGEO(MonthNr, 0) > 0 Then Ghex_Stat_final = HelpStatGEO(MonthNr, 0) * Ghex_Stat_final
+                    If HelpStatGEO(MonthNr, 0) > 0 And Ghex_Stat_final > 0 Then Ghex_Stat_final = HelpStatGEO(MonthNr, 0) * Ghex_Stat_final
                 Else
                     Ghex_Stat_final = -999
                 End If
                 ghi(MonthNr) = Round(Ghex_Stat_final, 1)
-                ghi(12) = ghi(12) + ghi(MonthNr)
+                If ghi(MonthNr) >= 0 Then ghi(12) = ghi(12) + ghi(MonthNr) : nGhMonths = nGhMonths + 1
             Next MonthNr
-            ghi(12) = ghi(12) / 12
+            If nGhMonths > 0 Then ghi(12) = ghi(12) / nGhMonths Else ghi(12) = -999
             NStatGhFlag = 99
 
         Catch ex As Exception
