@@ -96,7 +96,7 @@ Partial Public Module InterPolation
                             GhEst(0) = ghij(1, 1)
                             GhEst(1) = ghij(2, 1)
                             GhEst(2) = ghij(2, 2)
-                            GhEst(3) = ghij(2, 1)
+                            GhEst(3) = ghij(1, 2)
                         End If
                     Else
                         If globaldefinitions.latitude >= latdown1 And globaldefinitions.latitude < latleft1 Then
@@ -114,7 +114,7 @@ Partial Public Module InterPolation
                             DistEst(2) = Sqrt(((globaldefinitions.latitude - latup1) ^ 2 + (globaldefinitions.longitude - lonleft1) ^ 2))
                             DistEst(3) = Sqrt(((globaldefinitions.latitude - latup1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
                             GhEst(0) = ghij(1, 1)
-                            GhEst(1) = ghij(2, 1)
+                            GhEst(1) = ghij(0, 1)
                             GhEst(2) = ghij(0, 2)
                             GhEst(3) = ghij(1, 2)
                         End If
