@@ -232,6 +232,7 @@ DbWasZu:
                 lonSpan = 179
             End If
             s = longitude - lonSpan
+            If s < -180 Then s = s + 360
             signlon = longitude + lonSpan
             If signlon > 180 Then
                 signlon = signlon - 360
@@ -267,6 +268,7 @@ ExpandZ1:
                 lonSpan = 179
             End If
             s = longitude - lonSpan
+            If s < -180 Then s = s + 360
             signlon = longitude + lonSpan
             If signlon > 180 Then
                 signlon = signlon - 360
@@ -295,6 +297,7 @@ ExpandZ2:
                 lonSpan = 179
             End If
             s = longitude - lonSpan
+            If s < -180 Then s = s + 360
             signlon = longitude + lonSpan
             If signlon > 180 Then
                 signlon = signlon - 360
@@ -323,6 +326,7 @@ ExpandZ3:
                 lonSpan = 179
             End If
             s = longitude - lonSpan
+            If s < -180 Then s = s + 360
             signlon = longitude + lonSpan
             If signlon > 180 Then
                 signlon = signlon - 360
@@ -351,6 +355,7 @@ ExpandZ4:
                 lonSpan = 179
             End If
             s = longitude - lonSpan
+            If s < -180 Then s = s + 360
             signlon = longitude + lonSpan
             If signlon > 180 Then
                 signlon = signlon - 360
@@ -379,6 +384,7 @@ ExpandZ5:
                 lonSpan = 179
             End If
             s = longitude - lonSpan
+            If s < -180 Then s = s + 360
             signlon = longitude + lonSpan
             If signlon > 180 Then
                 signlon = signlon - 360
@@ -441,6 +447,8 @@ dbok:
                             tt44 = CSng(sr(c)("tt11"))
                         End If
 
+                    Else
+                        Continue Do
                     End If
 
                     ' A station within 1 km whose six sampled months (odd columns tt1..tt11) are
@@ -787,6 +795,7 @@ noStations:  'no stations
 
         NearestStationTa(0) = 0
         ZonalMean_TT()
+        NStatTaFlag = 0
 
         nearestTa = 20000
 
