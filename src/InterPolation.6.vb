@@ -184,6 +184,7 @@ repeatZone:
             ' repeat1Flag is only set after Period_Adaption has been forced to 0, so this restart
             ' always loads mn80xt_tt_6190. It also overrides any earlier table switch.
             If repeat1Flag = True Then
+                sql_si_MN70 = "SELECT * FROM mn80xt_stations"
                 If Period_Adaption = 0 Then
                     sql_tt_MN70 = "SELECT * FROM mn80xt_tt_6190"
                 ElseIf Period_Adaption = 1 Then
@@ -193,7 +194,7 @@ repeatZone:
                 End If
             End If
             dbTemp = dbHelper.GetDataTable(sql_tt_MN70, "data")
-            dbStat = New DataTable(sql_si_MN70, "stations") 'Speicher reservieren für Temperaturverlauf
+            dbStat = dbHelper.GetDataTable(sql_si_MN70, "stations") 'Speicher reservieren für Temperaturverlauf
             ' tti(12) accumulates the monthly values, so it must start at zero on every pass.
             tti(12) = 0
             w_range = 200
@@ -214,6 +215,7 @@ repeatZone:
             ' An east edge past 180 is wrapped to a negative value. minlon > maxlon then means the
             ' box crosses the antimeridian and needs the OR filter.
             If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
+            If minlon < -180 Then minlon = CType(minlon + 360, Short)
             If minlon > maxlon Then
                 sql_si_MN70 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlon & " or lon < " & maxlon & ")" 'Länge
             Else
@@ -252,6 +254,7 @@ Schritt1: 'try with another w_range
             minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
             maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
             If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
+            If minlon < -180 Then minlon = CType(minlon + 360, Short)
             If minlon > maxlon Then
                 sql_si_MN70 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlon & " or lon < " & maxlon & ")" 'Länge
             Else
@@ -286,6 +289,7 @@ Schritt2: 'try with another w_range
             minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
             maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
             If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
+            If minlon < -180 Then minlon = CType(minlon + 360, Short)
             If minlon > maxlon Then
                 sql_si_MN70 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlon & " or lon < " & maxlon & ")" 'Länge
             Else
@@ -311,6 +315,7 @@ Schritt3: 'try with another w_range
                 minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
                 maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
                 If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
+                If minlon < -180 Then minlon = CType(minlon + 360, Short)
                 If minlon > maxlon Then
                     sql_si_MN70 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlon & " or lon < " & maxlon & ")" 'Länge
                 Else
@@ -334,6 +339,7 @@ Schritt4: 'try with another w_range
                     minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
                     maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
                     If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
+                    If minlon < -180 Then minlon = CType(minlon + 360, Short)
                     If minlon > maxlon Then
                         sql_si_MN70 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlon & " or lon < " & maxlon & ")" 'Länge
                     Else
@@ -358,6 +364,7 @@ Schritt5: 'try with another w_range
                         minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
                         maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
                         If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
+                        If minlon < -180 Then minlon = CType(minlon + 360, Short)
                         If minlon > maxlon Then
                             sql_si_MN70 = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlon & " or lon < " & maxlon & ")" 'Länge
                         Else
@@ -376,6 +383,7 @@ Auswahl:
                 Do Until nrows = usedRows.Length - 1
                     nrows = nrows + 1
                     ' Rows with a null in column 4 skip the distance computation.
+                    entf = w_range
                     If IsDBNull(usedRows(nrows).Item(4)) = False Then
                         alfarad = 0.01745329 * CSng(usedRows(nrows).Item("lat"))
                         lambdarad = 0.01745329 * CSng(usedRows(nrows).Item("lon"))
@@ -695,6 +703,7 @@ Entfernung:
         Next m
         NearestStationTa(0) = CStr(0)
         ZonalMean_TT()
+        NStatTaFlag = 0
         nearestTa = 20000
 
     End Sub
