@@ -222,6 +222,7 @@ Partial Public Module InterPolation
             Else
                 FileOpen(rn, datadir & "zonalmean_high_tt.txt", OpenMode.Input)
                 breitenkreis = CShort(Math.Floor((latitude + 90) / 5))
+                If breitenkreis = 36 Then breitenkreis = 35
                 For i = 0 To 11
                     For j = 0 To 35
                         Input(rn, tmp)
@@ -266,9 +267,9 @@ Partial Public Module InterPolation
 
                         If j = breitenkreis Then ghi(i) = tmp
                     Next j
-                    ' The test uses tmp, which after the inner loop holds the month's last column
-                    ' value. Once the sum is -999 it stays -999 for the remaining months.
-                    If tmp > -100 And ghi(12) > -100 Then
+                    ' The test uses ghi(i), the month's value for the selected band.
+                    ' Once the sum is -999 it stays -999 for the remaining months.
+                    If ghi(i) > -100 And ghi(12) > -100 Then
                         ghi(12) = ghi(12) + ghi(i)
                     Else
                         ghi(12) = -999
@@ -282,7 +283,7 @@ Partial Public Module InterPolation
                         Input(rn, tmp)
                         If j = breitenkreis Then ghi(i) = tmp
                     Next j
-                    If tmp > -100 And ghi(12) > -100 Then
+                    If ghi(i) > -100 And ghi(12) > -100 Then
                         ghi(12) = ghi(12) + ghi(i)
                     Else
                         ghi(12) = -999
