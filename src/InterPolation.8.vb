@@ -12,7 +12,7 @@ Partial Public Module InterPolation
 
         Dim distanz, ffgeo As Single
         Dim reloadneeded As Boolean
-        Dim NumberStat, i, j, struct, lage, m, m2, west, south, north, east As Short
+        Dim NumberStat, i, j, struct, lage, m, m2, west, south, north, east, nvalid As Short
         Dim lat0102, lon0102, cos_lat0102, cos_latrad, cos_lon0102, cos_lonrad, vvm, sin_lonrad, sin_lon0102, sin_latrad, sin_lat0102, cy1, mp, favv As Single
         Dim lage2(6) As Short
         Dim rowIdx As Integer
@@ -77,6 +77,7 @@ Reload:
             ' When the box crosses the dateline, east wraps to a negative value. west > east then
             ' selects the OR form of the longitude filter.
             If east > 180 Then east = east - 360
+            If west < -180 Then west = west + 360
             If west > east Then filterExpr = "lat > " & south & " and lat < " & north & " and (lon > " & west & " or lon < " & east & ")" Else filterExpr = "lat > " & south & " and lat < " & north & " and lon > " & west & " and lon < " & east
             filter2 = filterExpr
             sorted2 = "wmonr DESC"
@@ -95,6 +96,7 @@ Reload:
                 End If
                 west = longitude - dlt : east = longitude + dlt
                 If east > 180 Then east = east - 360
+                If west < -180 Then west = west + 360
                 If west > east Then filterExpr = "lat > " & south & " and lat < " & north & " and (lon > " & west & " or lon < " & east & ")" Else filterExpr = "lat > " & south & " and lat < " & north & " and lon > " & west & " and lon < " & east
                 filter2 = filterExpr
                 sorted2 = "wmonr DESC"
@@ -113,6 +115,7 @@ VL5:
             End If
             west = longitude - dlt : east = longitude + dlt
             If east > 180 Then east = east - 360
+            If west < -180 Then west = west + 360
             If west > east Then filterExpr = "lat > " & south & " and lat < " & north & " and (lon > " & west & " or lon < " & east & ")" Else filterExpr = "lat > " & south & " and lat < " & north & " and lon > " & west & " and lon < " & east
             filter2 = filterExpr
             sorted2 = "wmonr DESC"
@@ -130,6 +133,7 @@ VKB1:
             End If
             west = longitude - dlt : east = longitude + dlt
             If east > 180 Then east = east - 360
+            If west < -180 Then west = west + 360
             If west > east Then filterExpr = "lat > " & south & " and lat < " & north & " and (lon > " & west & " or lon < " & east & ")" Else filterExpr = "lat > " & south & " and lat < " & north & " and lon > " & west & " and lon < " & east
             filter2 = filterExpr
             sorted2 = "wmonr DESC"
@@ -147,6 +151,7 @@ VKB2:
             End If
             west = longitude - dlt : east = longitude + dlt
             If east > 180 Then east = east - 360
+            If west < -180 Then west = west + 360
             If west > east Then filterExpr = "lat > " & south & " and lat < " & north & " and (lon > " & west & " or lon < " & east & ")" Else filterExpr = "lat > " & south & " and lat < " & north & " and lon > " & west & " and lon < " & east
             filter2 = filterExpr
             sorted2 = "wmonr DESC"
@@ -155,7 +160,7 @@ VKB2:
 
 VKB3:
             favv = 3000
-            south = latitude - 30 : north = latitude + 20
+            south = latitude - 30 : north = latitude + 30
             If Math.Cos(latrad) > 0.01 Then
                 dlt = Math.Round(10 / Math.Cos(latrad))
                 If dlt > 179 Then dlt = 179
@@ -164,6 +169,7 @@ VKB3:
             End If
             west = longitude - dlt : east = longitude + dlt
             If east > 180 Then east = east - 360
+            If west < -180 Then west = west + 360
             If west > east Then filterExpr = "lat > " & south & " and lat < " & north & " and (lon > " & west & " or lon < " & east & ")" Else filterExpr = "lat > " & south & " and lat < " & north & " and lon > " & west & " and lon < " & east
             filter2 = filterExpr
             sorted2 = "wmonr DESC"
@@ -176,6 +182,7 @@ VKS:
                 rowIdx = -1
                 Do Until rowIdx = FindRow2.Length - 1
                     rowIdx = rowIdx + 1
+                    distanz = favv
                     If Not IsDBNull(FindRow2(rowIdx)(4)) Then
                         lat0102 = 0.01745329 * FindRow2(rowIdx)("lat")
                         lon0102 = 0.01745329 * FindRow2(rowIdx)("lon")
@@ -216,6 +223,7 @@ VKS:
                         NumberStat = 1
                         GoTo KL8
                     ElseIf distanz < favv And ffgeo > -990 Then
+                        If NumberStat > UBound(code) Then ReDim Preserve code(NumberStat), lat(NumberStat), alt(NumberStat), distance(NumberStat), lon_diff(NumberStat), alt2(NumberStat)
                         NumberStat = NumberStat + 1
                         code(NumberStat - 1) = FindRow2(rowIdx)("wmonr")
                         distance(NumberStat - 1) = distanz
@@ -362,9 +370,9 @@ VKB4:
                 End If
                 ffi(month) = Math.Round(ffgeo, 1)
                 struct = NumberStat
-                ffi(12) = ffi(12) + ffi(month)
+                If ffi(month) > -990 Then ffi(12) = ffi(12) + ffi(month) : nvalid = nvalid + 1
             Next
-            ffi(12) = ffi(12) / 12
+            If nvalid > 0 Then ffi(12) = ffi(12) / nvalid Else ffi(12) = -999
             NStatFFFlag = NumberStat
 
 
@@ -385,9 +393,9 @@ KL8:        'Auto erweiterung, bei wind. 1 Station
                 Else : ffgeo = -999
                 End If
                 ffi(month) = Math.Round(ffgeo, 1)
-                ffi(12) = ffi(12) + ffi(month)
+                If ffi(month) > -990 Then ffi(12) = ffi(12) + ffi(month) : nvalid = nvalid + 1
             Next
-            ffi(12) = ffi(12) / 12
+            If nvalid > 0 Then ffi(12) = ffi(12) / nvalid Else ffi(12) = -999
             NStatFFFlag = 99
 
         Catch ex As Exception
