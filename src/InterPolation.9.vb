@@ -93,6 +93,9 @@ RadiusGeo200:
 			If (lonmax > 180) Then
 				lonmax = lonmax - 360
 			End If
+			If (lonmin < -180) Then
+				lonmin = lonmin + 360
+			End If
 			' After the wrap above, lonmin > lonmax means the box crosses 180 degrees, so the
 			' two longitude limits are joined with OR.
 			If (lonmin > lonmax) Then
@@ -137,6 +140,9 @@ RadiusGeo400:
 			If (lonmax > 180) Then
 				lonmax = lonmax - 360
 			End If
+			If (lonmin < -180) Then
+				lonmin = lonmin + 360
+			End If
 			If (lonmin > lonmax) Then
 				sqlstringstations = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ")"
 			Else
@@ -174,6 +180,9 @@ RadiusGeo600:
 			If (lonmax > 180) Then
 				lonmax = lonmax - 360
 			End If
+			If (lonmin < -180) Then
+				lonmin = lonmin + 360
+			End If
 			If (lonmin > lonmax) Then
 				sqlstringstations = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ")"
 			Else
@@ -205,6 +214,9 @@ RadiusGeo800:
 			If (lonmax > 180) Then
 				lonmax = lonmax - 360
 			End If
+			If (lonmin < -180) Then
+				lonmin = lonmin + 360
+			End If
 			If (lonmin > lonmax) Then
 				sqlstringstations = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ")"
 			Else
@@ -224,7 +236,7 @@ RadiusGeo1600:
 			latmin = latitude - 20
 			latmax = latitude + 20
 			If (Math.Cos(latrad) > 0.01) Then
-				tollerance2 = Math.Round(10.0 / Math.Cos(latrad), 0)
+				tollerance2 = Math.Round(20.0 / Math.Cos(latrad), 0)
 				If (tollerance2 > 179) Then
 					tollerance2 = 179
 				End If
@@ -235,6 +247,9 @@ RadiusGeo1600:
 			lonmax = longitude + tollerance2
 			If (lonmax > 180) Then
 				lonmax = lonmax - 360
+			End If
+			If (lonmin < -180) Then
+				lonmin = lonmin + 360
 			End If
 			If (lonmin > lonmax) Then
 				sqlstringstations = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ")"
@@ -253,9 +268,9 @@ RadiusGeo1600:
 RadiusGeo2400:
 			radiushl = 3000.0
 			latmin = latitude - 30
-			latmax = latitude + 20
+			latmax = latitude + 30
 			If (Math.Cos(latrad) > 0.01) Then
-				tollerance2 = Math.Round(10.0 / Math.Cos(latrad), 0)
+				tollerance2 = Math.Round(30.0 / Math.Cos(latrad), 0)
 				If (tollerance2 > 179) Then
 					tollerance2 = 179
 				End If
@@ -266,6 +281,9 @@ RadiusGeo2400:
 			lonmax = longitude + tollerance2
 			If (lonmax > 180) Then
 				lonmax = lonmax - 360
+			End If
+			If (lonmin < -180) Then
+				lonmin = lonmin + 360
 			End If
 			If (lonmin > lonmax) Then
 				sqlstringstations = "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ")"
@@ -314,6 +332,8 @@ RadiusGeo3000:
 						If gama < radiushl Then
 							calcff = Rows(wrow).Item("ff3")
 						End If
+					Else
+						gama = radiushl
 					End If
 					' A station at weighted distance 1 or less is taken as the site itself.
 					' Its monthly values are used unchanged, and the flag is set to 99.
@@ -328,6 +348,14 @@ RadiusGeo3000:
 					End If
 					If ((gama < radiushl) And (calcff > -990)) Then
 						stationsanz = stationsanz + 1
+						If (stationsanz > abstand.Length) Then
+							ReDim Preserve stationstmnr(stationsanz - 1)
+							ReDim Preserve abstand(stationsanz - 1)
+							ReDim Preserve stationslatitude(stationsanz - 1)
+							ReDim Preserve stationsaltitude(stationsanz - 1)
+							ReDim Preserve stationslongitude(stationsanz - 1)
+							ReDim Preserve altitudestations(stationsanz - 1)
+						End If
 						stationstmnr(stationsanz - 1) = Rows(wrow).Item("wmonr")
 						abstand(stationsanz - 1) = gama
 						stationslatitude(stationsanz - 1) = Rows(wrow).Item("lat")
@@ -425,6 +453,7 @@ next10_0:
 				End If
 			Next
 			Dim gpi As Short = GetLageF(lokal, altitude)
+			Dim nvalid As Short = 0
 			For f = 0 To 11
 				penalty = 0
 				corff = 0.0
@@ -487,11 +516,18 @@ next10_0:
 				End If
 				ffi(f) = Math.Round(calcff, 1)
 				kw = stationsanz
-				ffi(12) += ffi(f)
+				If (ffi(f) > -990) Then
+					ffi(12) += ffi(f)
+					nvalid += 1
+				End If
 			Next
-			' ffi(12) holds the sum of the twelve monthly values and becomes the yearly mean
+			' ffi(12) holds the sum of the valid monthly values and becomes the yearly mean
 			' here.
-			ffi(12) = ffi(12) / 12
+			If (nvalid > 0) Then
+				ffi(12) = ffi(12) / nvalid
+			Else
+				ffi(12) = -999
+			End If
 			' Number of stations used. 99 marks a single station at the site, and 0 marks no
 			' stations or an error.
 			NStatFFFlag = stationsanz
@@ -513,9 +549,16 @@ next9_0:
 					calcff = -999
 				End If
 				ffi(f) = Math.Round(calcff, 1)
-				ffi(12) += ffi(f)
+				If (ffi(f) > -990) Then
+					ffi(12) += ffi(f)
+					nvalid += 1
+				End If
 			Next
-			ffi(12) = ffi(12) / 12
+			If (nvalid > 0) Then
+				ffi(12) = ffi(12) / nvalid
+			Else
+				ffi(12) = -999
+			End If
 			NStatFFFlag = 99
 
 		Catch ex As Exception
