@@ -47,9 +47,9 @@ Partial Public Module InterPolation
         globaldefinitions.Grossregion = globaldefinitions.GrossregionProv
         globaldefinitions.lokal = globaldefinitions.lokalProv
         globaldefinitions.IZZone = globaldefinitions.IZzoneProv
-        ' This overwrites STyp from STypProv, so the type-3-to-2 change above survives only
-        ' because it also sets STypProv.
-        globaldefinitions.STyp = globaldefinitions.STypProv
+        ' This overwrites STyp from STypProv unless STyp is 17, so the type-3-to-2 change above
+        ' survives only because it also sets STypProv.
+        If globaldefinitions.STyp <> 17 Then globaldefinitions.STyp = globaldefinitions.STypProv
 
         globaldefinitions.dhimp = False
         ' VB And binds tighter than Or, so this reads (STypProv > 1 And (< 4 Or > 7)) Or Formattyp
