@@ -276,7 +276,7 @@ Partial Module mngen
             If imp_tad = False Then
                 ' dofy is now the month's last day. temax is its distance from the boundary
                 ' target, the mean of this and the next month's dkm.
-                temax = taday(dofy - 1) - (dkm(imon) + dkm(imon + 1)) / 2
+                temax = taday(dofy) - (dkm(imon) + dkm(imon + 1)) / 2
                 If Math.Abs(dkm(imon) - dkm(imon + 1)) > 4 Or qtna > 3 Then
                     udt = 4
                 Else
@@ -486,7 +486,7 @@ Partial Module mngen
                                 For itage = 0 To 3    'Sommer: vom Maximum nach Minimum
                                     If taday(itage + itmi - 4) = tdm(6, 6) Then
                                     Else
-                                        taday(itage + itmi - 4) = taday(itage + itmi - 4) - m3
+                                        taday(itage + itmi - 4) = taday(itage + itmi - 4) + m3
                                     End If
                                     If taday(itage + itmi - 4) > tdm(6, 6) Then
                                         taday(itage + itmi - 4) = tdm(6, 6)
@@ -498,7 +498,7 @@ Partial Module mngen
                                 For itage = 0 To 3    'Sommer: vom Maximum nach Minimum
                                     If taday(itage + itmi + 4) = tdm(6, 6) Then
                                     Else
-                                        taday(itage + itmi + 4) = taday(itage + itmi + 4) - m3
+                                        taday(itage + itmi + 4) = taday(itage + itmi + 4) + m3
                                     End If
                                     If taday(itage + itmi + 4) > tdm(6, 6) Then
                                         taday(itage + itmi + 4) = tdm(6, 6)
