@@ -175,7 +175,7 @@ Partial Module mngen
                             sn = ksd / (kmax - kmin)
                             mu = (dp - kmin) / (kmax - kmin)
                             mu1 = mu * (0.01 + 0.98 * Exp(-60 * Pow(sn, 3.3)))
-                            mu2 = (mu - 1) * (0.01 + 0.98 * Exp(-Pow(11, Pow(sn, 2)))) + 1
+                            mu2 = (mu - 1) * (0.01 + 0.98 * Exp(-11 * Pow(sn, 2))) + 1
                             ' The mixture weight keeps the mean at mu, since wt*mu1+(1-wt)*mu2
                             ' equals mu.
                             wt = (mu2 - mu) / (mu2 - mu1)
@@ -267,8 +267,13 @@ Partial Module mngen
                             ' kept and only the order comes from the noise and trend.
                             Array.Copy(zms, zms1, 60)
                             Array.Sort(zms1, py)
+                            ' pz(i) takes the noise rank of minute i; the loop below reads it
+                            ' before resetting it.
                             For i = 0 To 59
-                                smp = ztx(py(i))
+                                pz(py(i)) = i
+                            Next i
+                            For i = 0 To 59
+                                smp = ztx(pz(i))
                                 ' The trend runs from the previous hour's clearness to the current
                                 ' one, then on to the next. For i=0, trd=(dp+df)/2; for i=59,
                                 ' trd=dp+29/60*(dg-dp).
@@ -282,12 +287,15 @@ Partial Module mngen
                             Next i
                             Array.Copy(ztms, ztm, 60)
                             Array.Sort(ztm, pz)
+                            For i = 0 To 59
+                                py(pz(i)) = i
+                            Next i
                             zid = 0
                             Call Sonnenwinkel(hi, True)
                             hi0 = sinhs
                             For i = 0 To 59
                                 Call Sonnenwinkel(hi + i / 60, False)
-                                zkt(i) = ztx(pz(i))
+                                zkt(i) = ztx(py(i))
                                 If zkt(i) > kmax Then zkt(i) = kmax
                                 If zkt(i) > zim * sinhs * sunpart Then zkt(i) = zim * sinhs * sunpart
                                 If i = 0 Then
@@ -312,6 +320,7 @@ Partial Module mngen
                             zid = zid / 60
                             zie = zkt(59)
                         Else
+                            zid = 0
                             For i = 0 To 59
                                 ghmi(dofy, hi * 60 + i) = 0
                                 dhmi(dofy, hi * 60 + i) = 0
