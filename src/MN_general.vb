@@ -87,6 +87,11 @@ Partial Module mngen
         maxdist = 0.0
         For sa = 0 To nnF - 1
             stadistr = stadist(sa) / RadiusF
+            If stadistr = 0 Then
+                centr = True
+                i = sa
+                Exit For
+            End If
             maxdist += (1 - stadistr) ^ 2 / stadistr ^ 2
         Next sa
 
@@ -96,10 +101,12 @@ Partial Module mngen
         For j = 4 To 333 - 1
             F1i = 0
             For sa = 0 To nnF - 1
+                If centr Then Exit For
                 stadistr = stadist(sa) / RadiusF
                 zform = (1 - stadistr) ^ 2 / stadistr ^ 2 / maxdist
                 F1i += val(sa, j) * zform
             Next sa
+            If centr Then F1i = val(i, j)
             rdtF(j) = F1i
         Next j
     End Sub
@@ -282,7 +289,7 @@ Partial Module mngen
                     Else
                         ' The year's last hour and first hour have no neighbour, so the hour's own
                         ' value is used and that half hour stays flat.
-                        If dofy < 365 Then
+                        If m < 11 Or dofm < dpm - 1 Then
                             zihk = ta(dofy + 1, 0)    'naechste zeitl. Stunde in K
                         Else
                             zihk = ta(dofy, hi)    'naechste zeitl. Stunde in K
@@ -308,7 +315,7 @@ Partial Module mngen
                             fl = fl - ghmi(dofy, hi * 60 + i - 60) / 60
                         Else
                             If dofy > 0 Then
-                                fl = fl - ghmi(dofy - 1, 23 * 60 + i - 60) / 60
+                                fl = fl - ghmi(dofy - 1, 24 * 60 + i - 60) / 60
                             End If
                         End If
                         gk = gk + ghmi(dofy, hi * 60 + i) / 30
@@ -316,7 +323,7 @@ Partial Module mngen
                             gk = gk - ghmi(dofy, hi * 60 + i - 30) / 30
                         Else
                             If dofy > 0 Then
-                                gk = gk - ghmi(dofy - 1, 23 * 60 + i - 30) / 30
+                                gk = gk - ghmi(dofy - 1, 24 * 60 + i - 30) / 30
                             End If
                         End If
                         gk2 = gk2 + ghmi(dofy, hi * 60 + i) / 5
@@ -324,10 +331,10 @@ Partial Module mngen
                             gk2 = gk2 - ghmi(dofy, hi * 60 + i - 5) / 5
                         Else
                             If dofy > 0 Then
-                                gk2 = gk2 - ghmi(dofy - 1, 23 * 60 + i - 5) / 5
+                                gk2 = gk2 - ghmi(dofy - 1, 24 * 60 + i - 5) / 5
                             End If
                         End If
-                        zihg = gk2 * 0.75 + ghmi(dofy, hi) * 0.25
+                        zihg = gk2 * 0.75 + ghmi(dofy, hi * 60 + i) * 0.25
 
                         ' The hourly ta stands for minute 30. Earlier minutes lean toward the
                         ' previous hour, later ones toward the next: with previous 10 and current
