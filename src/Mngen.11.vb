@@ -41,6 +41,9 @@ Partial Module mngen
             gkmonth(12) = 0
             DkMonth(12) = 0
             BmhMonth(12) = 0
+            bkmonth(12) = 0
+            ghhmonth(12) = 0
+            DhhMonth(12) = 0
             kh(12) = 0
             SetAlbedoN()
             iGMD = 0
@@ -50,6 +53,10 @@ Partial Module mngen
                 BmMonth(iGMD) = 0
                 gkmonth(iGMD) = 0
                 DkMonth(iGMD) = 0
+                bkmonth(iGMD) = 0
+                BmhMonth(iGMD) = 0
+                ghhmonth(iGMD) = 0
+                DhhMonth(iGMD) = 0
                 kh(iGMD) = 0
                 For dofy = tnr(iGMD + 1, sy(iGMD + 1)) + 1 - 1 To tnr(iGMD + 2, sy(iGMD + 2)) - 1
                     SetDay(dofy)
@@ -88,7 +95,7 @@ Partial Module mngen
                                 Bh = -999
                             Else
                                 ' Looks ahead to the next hour's Gh and Zs. For hour 23 this reads
-                                ' hour 0 of the next day. On day 365 it falls back to hour 0 of
+                                ' hour 0 of the next day. On the last day it falls back to hour 0 of
                                 ' the same day.
                                 Select Case hi
                                     Case 0 To 22
@@ -98,7 +105,7 @@ Partial Module mngen
                                     Case 23
                                         SetDay(dofy + 1)
                                         SetHour(0, True)
-                                        If dofy < 365 Then
+                                        If dofy < tnr(13, sy(13)) - 1 Then
                                             TaupDummy(2) = Gh(dofy + 1, 0)
                                         Else
                                             TaupDummy(2) = Gh(dofy, 0)
@@ -171,8 +178,12 @@ Partial Module mngen
                         End If
                         ' Shifts the current hour into the previous slot before the next hour is
                         ' read.
-                        TaupDummy(0) = TaupDummy(1)
-                        Zsdummy(0) = Zsdummy(1)
+                        TaupDummy(0) = Gh(dofy, hi)
+                        If Gh(dofy, hi) = -999 Then
+                            Zsdummy(0) = -999
+                        Else
+                            Zsdummy(0) = Zs
+                        End If
 
                     Next hi
                 Next dofy
@@ -187,6 +198,10 @@ Partial Module mngen
                         ghmonth(iGMD) = 0
                         DHMonth(iGMD) = 0
                         BmMonth(iGMD) = 0
+                        bkmonth(iGMD) = 0
+                        BmhMonth(iGMD) = 0
+                        ghhmonth(iGMD) = 0
+                        DhhMonth(iGMD) = 0
                         ' The month's hours are taken out of the annual count before recounting,
                         ' so they are not counted twice.
                         kh(12) -= kh(iGMD)
@@ -212,6 +227,18 @@ Partial Module mngen
                                     BmMonth(iGMD) = BmMonth(iGMD) + Bm(dofy, hi)
                                     kh(iGMD) += 1
                                     kh(12) += 1
+                                    If SHF Then
+                                        BmValue = Bm(dofy, hi)
+                                        HorizonhourHorizonMode(Gh(dofy, hi), dh(dofy, hi), BmValue, rhody(dofy))
+                                        ghhmonth(iGMD) = ghhmonth(iGMD) + ghhori(dofy, hi)
+                                        DhhMonth(iGMD) = DhhMonth(iGMD) + dhhori(dofy, hi)
+                                        BmhMonth(iGMD) = BmhMonth(iGMD) + BMh(dofy, hi)
+                                        bkz(dofy, hi) = Gkh(dofy, hi) - Dkh(dofy, hi)
+                                    Else
+                                        BmhMonth(iGMD) = BmhMonth(iGMD) + Bm(dofy, hi)
+                                        bkz(dofy, hi) = Gh(dofy, hi) - dh(dofy, hi)
+                                    End If
+                                    bkmonth(iGMD) = bkmonth(iGMD) + bkz(dofy, hi)
                                 End If
                             Next hi
                         Next dofy
