@@ -49,8 +49,8 @@ Module OutPut
             distee = System.Math.Sqrt((dran * 6378) ^ 2)
             Return distee
         Catch ex As Exception
-            ' An exception before the distance is set returns 0 km.
-            Return distee
+            ' An exception leaves the distance unknown, which counts as far from any station.
+            Return 9999
         End Try
     End Function
 
@@ -243,15 +243,15 @@ Module OutPut
                     Next mr2
                     FileClose(es)
                 Catch ex As Exception
-
+                    FileClose(es)
                 End Try
                 ' The grid is 1/3 degree: column = round((lon+180)·3), row = round((lat+62)·3), so
                 ' rows span 62° S to 62° N; lon 10, lat 45 gives column 570, row 321.
                 cr = CShort(Fix((longitude + 180) * 3 + 0.5))
                 Dim cp As Short = CShort(Fix((latitude + 62) * 3 + 0.5))
                 ' Longitude wraps around; latitude clamps to the edge rows.
-                If cr < 0 Then cr = cr + 1079
-                If cr > 1079 Then cr = cr - 1079
+                If cr < 0 Then cr = cr + 1080
+                If cr > 1079 Then cr = cr - 1080
                 If cp < 0 Then cp = 0
                 If cp > 371 Then cp = 371
                 albw1 = auicht(cr, cp)
@@ -347,10 +347,11 @@ Module OutPut
         Dim jR As Short
         Dim streps As String
         Dim id As Integer
+        Dim Writer2 As StreamWriter = Nothing
         Try
 
             Dim d2H As New FileStream(hoursavename, FileMode.Create, FileAccess.Write, FileShare.Write)
-            Dim Writer2 As New StreamWriter(d2H)
+            Writer2 = New StreamWriter(d2H)
 
             ' Monthly ground temperature as a sine around tti(12) with amplitude 0.3·(tti(7) −
             ' tti(1)); month index 0 maps to phase 7, so the minimum falls at index 2 and the
@@ -545,6 +546,7 @@ Module OutPut
 
         Catch ex As Exception
             ' Every failure is reported as message "131"; the original exception is not kept.
+            If Writer2 IsNot Nothing Then Writer2.Close()
             Throw New Exception("131")
         End Try
     End Sub
@@ -726,7 +728,8 @@ Module OutPut
             Writer2.Close()
 
         Catch ex As Exception
-
+            Writer2.Close()
+            Throw New Exception(ex.Message)
         End Try
     End Sub
 
@@ -736,13 +739,14 @@ Module OutPut
     ''' the parameters, not the module values.
     ''' </summary>
     Sub Write_Standardoutput(ByVal hoursavename As String, ByVal flneigdeg As Single, ByVal shf As Boolean)
+        Dim O8 As StreamWriter = Nothing
 
         Try
 
             Dim moy, Mo As Short
             Dim fullstring, hourline, sepa As String
             Dim O7 As New FileStream(hoursavename, FileMode.Create, FileAccess.Write, FileShare.Write)
-            Dim O8 As New StreamWriter(O7)
+            O8 = New StreamWriter(O7)
             Mo = 0
             sepa = vbTab
             For moy = 0 To 11
@@ -766,6 +770,7 @@ Module OutPut
             O8.Flush()
             O8.Close()
         Catch ex As Exception
+            If O8 IsNot Nothing Then O8.Close()
             Throw New Exception(ex.Message)
         End Try
     End Sub
