@@ -99,10 +99,10 @@ Module spectral
                             lmuair + (0.00136 * ba ^ 2 - 0.02615 * ba + 0.9249 - 0.095 * beta ^ 2 + 0.0016 * beta + 0.0035)
                         Else
                             wvt = 1
-                            ' Below ba = 1 the value computed at wvt = 1 is scaled in proportion
-                            ' to ba.
+                            ' Below ba = 1 the value computed at wvt = 1 blends linearly towards
+                            ' 1, so G = 1 at ba = 0.
                             G = ba * ((0.0019 * wvt - 0.0292 * wvt - 0.1213 + 0.2234 * beta ^ 2 - 0.1843 * beta + 0.0279) * _
-                            lmuair + (0.00136 * wvt ^ 2 - 0.02615 * wvt + 0.9249 - 0.095 * beta ^ 2 + 0.0016 * beta + 0.0035))
+                            lmuair + (0.00136 * wvt ^ 2 - 0.02615 * wvt + 0.9249 - 0.095 * beta ^ 2 + 0.0016 * beta + 0.0035)) + (1 - ba)
                         End If
                         fg = bn / G
                         eg = -0.1063 * beta ^ 2 - 0.0052 * beta + 0.0529 + (0.4188 * beta ^ 2 - 0.1048 * beta - 0.0383) * lmuair + _
@@ -241,7 +241,7 @@ Module spectral
                         fb2 = 0.3357 * DEB ^ 2 - 1.2984 * DEB + 1.9627 + (1.4198 * DEB ^ 2 - 4.2814 * DEB + 2.8617) * lbm + (-0.2542 * DEB ^ 2 + 1.0208 * DEB - 0.7665) * lbm ^ 2
                         gcuvb(dofy, hi) = fb1 * PSEB * fb2 / (1 + 0.03344 * Cos(dayang - 0.048869))
                         a2b = 1.6425 * DEB ^ 2 - 4.8207 * DEB + 4.1782 + (-0.1471 * DEB ^ 2 + 0.4699 * DEB - 0.3228) * sinhsp + (0.0076 * DEB ^ 2 - 0.0262 * DEB + 0.0186) * sinhsp ^ 2
-                        gcuve(dofy, hi) = fb1 * rb0 * a2b * (1 + 0.03344 * Cos(dayang - 0.048869))
+                        gcuve(dofy, hi) = fb1 * rb0 * a2b / (1 + 0.03344 * Cos(dayang - 0.048869))
                         fb4 = (0.045 * beta ^ 2 - 0.121 * beta - 0.0269) * mr ^ 2 + (-0.24 * beta ^ 2 + 0.2255 * beta + 0.2983) * mr + (-1.9625 * beta ^ 2 + 1.771 * beta + 0.1608)
                         If fb4 > 1 Then fb4 = 1
                         If fb4 < 0 Then
@@ -571,13 +571,13 @@ Module spectral
         Next
         ' The year needs at least 11 valid months; otherwise all annual values are -999.
         If m1 > 10 Then
-            Guvam(12) = Guvam(12) / 12
-            duvam(12) = duvam(12) / 12
-            guvbm(12) = guvbm(12) / 12
-            duvbm(12) = duvbm(12) / 12
-            guvem(12) = guvem(12) / 12
-            duvem(12) = duvem(12) / 12
-            Guvemm(12) = Guvemm(12) / 12
+            Guvam(12) = Guvam(12) / m1
+            duvam(12) = duvam(12) / m1
+            guvbm(12) = guvbm(12) / m1
+            duvbm(12) = duvbm(12) / m1
+            guvem(12) = guvem(12) / m1
+            duvem(12) = duvem(12) / m1
+            Guvemm(12) = Guvemm(12) / m1
         Else
             Guvam(12) = -999
             duvam(12) = -999
@@ -596,6 +596,7 @@ Module spectral
         ' Loads the Epsilons, F1 and F2 tables that Tilt_UVA and Tilt_UVB depend on.
         InitTilt()
         m1 = 0
+        Guvim(12) = 0 : Duvim(12) = 0
 
         SetAlbedoN()
 
@@ -666,6 +667,7 @@ Module spectral
 
         InitTilt()
         m1 = 0
+        guvibm(12) = 0 : duvibm(12) = 0
 
         SetAlbedoN()
 
