@@ -254,9 +254,9 @@ Public Module Turbidity
                 atmp = System.Math.Round(wv12(Lon2 - 1) * k, 3)
                 wv = atmp
             End If
-            ' Values below 1, not only those below zero, become 0.001. The wvdbi entries,
+            ' Values of zero or below become 0.001. The wvdbi entries,
             ' including the mean in slot 12, stay unclamped.
-            If wv < 1 Then
+            If wv <= 0 Then
                 wv = 0.001
             End If
             If wv > 20 Then
@@ -618,7 +618,7 @@ Public Module Turbidity
         Dim xmlX, coverage As String
         'elevation
         Dim elevationX As Object
-        Dim M_XmlTxtReader As XmlTextReader
+        Dim M_XmlTxtReader As XmlTextReader = Nothing
         Dim pfad As String
         pfad = serviceurl & "?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" &
        KoTrm(lat, 3) & "&lon=" & KoTrm(lon, 3)
@@ -653,6 +653,9 @@ Public Module Turbidity
             Loop
             M_XmlTxtReader.Close()
         Catch ex As Exception
+            If M_XmlTxtReader IsNot Nothing Then
+                M_XmlTxtReader.Close()
+            End If
             elevationX = -999
         End Try
         Return elevationX
