@@ -98,6 +98,8 @@ Public Module horizont
         Dim clocou(8) As Int16
 
         HorPt = 0
+        SHFGT5 = False
+        SHF = False
         Try
             Fih = FreeFile()
             FileOpen(Fih, horiname, OpenMode.Input, OpenAccess.Read)
@@ -249,10 +251,13 @@ Public Module horizont
         Exit Sub
 Sort_No_Oki:
         FileClose(Fih)
+        ' No points, cleared arrays of the full size: tasasu_num and the lookups need them.
+        HorPt = 0
+        SHF = False
         SHFGT5 = False
         shfgt15 = False
-        AzHor = Nothing
-        HHor = Nothing
+        ReDim AzHor(360)
+        ReDim HHor(360)
     End Sub
 
     ''' <summary>
@@ -568,30 +573,33 @@ Sort_No_Oki:
         coverage_yn = "no"
 
         Dim tr As XmlTextReader = New XmlTextReader(strurl)
-        tr.WhitespaceHandling = WhitespaceHandling.Significant
-        tr.XmlResolver = Nothing
-        While tr.Read
-            If tr.Name = "coverage" Then coverage_yn = tr.ReadString()
-            If tr.Name = "value_azimuth" Then
-                Dim aziText As String = tr.ReadString()
-                If anzz <= horisg.GetUpperBound(0) Then
-                    ' Val is stored in Int16, so fractional values are rounded.
-                    horisg(anzz) = Val(aziText)
-                    anzz += 1
+        Try
+            tr.WhitespaceHandling = WhitespaceHandling.Significant
+            tr.XmlResolver = Nothing
+            While tr.Read
+                If tr.Name = "coverage" Then coverage_yn = tr.ReadString()
+                If tr.Name = "value_azimuth" Then
+                    Dim aziText As String = tr.ReadString()
+                    If anzz <= horisg.GetUpperBound(0) Then
+                        ' Val is stored in Int16, so fractional values are rounded.
+                        horisg(anzz) = Val(aziText)
+                        anzz += 1
+                    End If
                 End If
-            End If
-            If tr.Name = "value_elevation" Then
-                Dim eleText As String = tr.ReadString()
-                If hori1 <= horisn.GetUpperBound(0) Then
-                    horisn(hori1) = Val(eleText)
-                    hori1 += 1
+                If tr.Name = "value_elevation" Then
+                    Dim eleText As String = tr.ReadString()
+                    If hori1 <= horisn.GetUpperBound(0) Then
+                        horisn(hori1) = Val(eleText)
+                        hori1 += 1
+                    End If
                 End If
-            End If
-        End While
-        ' The elevation count sets the number of points. Azimuths and elevations are paired by
-        ' their order.
-        anzz = hori1
-        tr.Close()
+            End While
+            ' The elevation count sets the number of points. Azimuths and elevations are paired
+            ' by their order.
+            anzz = hori1
+        Finally
+            tr.Close()
+        End Try
         If anzz > 3 And coverage_yn = "yes" Then
             Try
                 Fih = FreeFile()
