@@ -54,8 +54,8 @@ Partial Public Module InterPolation
 
             ' Twelve cells per degree, with rows counted down from the north. Example: latitude 45
             ' gives 12*6.7412=80.9, so i1=191-80=111. Longitude 2 gives i2=Int(95.03)=95.
-            i1 = 191 - Int(12 * (latitude - 38.2588))
-            i2 = Int(12 * (longitude + 5.91898))
+            i1 = 191 - Int(12 * (lat - 38.2588))
+            i2 = Int(12 * (lon + 5.91898))
             ' The margins keep i1±1 and i2±1 inside the file and the row array.
             If i2 < 5 Or i2 > 190 Or i1 < 5 Or i1 > 186 Then
                 snowlast = -999
@@ -191,16 +191,16 @@ Partial Public Module InterPolation
                 End Select
                 ' For this odf, the zone depends only on latitude and replaces the tindex result.
                 If odf(ix) = 83 Then
-                    If latitude < 43.25 Then sd(ix) = 0.55
-                    If latitude >= 43.25 And latitude < 43.6 Then sd(ix) = 0.65
-                    If latitude >= 43.6 Then sd(ix) = 0.45
+                    If lat < 43.25 Then sd(ix) = 0.55
+                    If lat >= 43.25 And lat < 43.6 Then sd(ix) = 0.65
+                    If lat >= 43.6 Then sd(ix) = 0.45
                 End If
                 ' The three altitude terms meet at the band edges: 45 at 500 m and 195 at 1000 m.
                 ' Example: 800 m adds (240-105)/100=1.35. Nothing is added at or below 200 m or
                 ' above 2000 m.
-                If altitude > 200 And altitude <= 500 Then sd(ix) += (0.15 * altitude - 30) / 100
-                If altitude > 500 And altitude <= 1000 Then sd(ix) += (0.3 * altitude - 105) / 100
-                If altitude > 1000 And altitude <= 2000 Then sd(ix) += (0.45 * altitude - 255) / 100
+                If alt > 200 And alt <= 500 Then sd(ix) += (0.15 * alt - 30) / 100
+                If alt > 500 And alt <= 1000 Then sd(ix) += (0.3 * alt - 105) / 100
+                If alt > 1000 And alt <= 2000 Then sd(ix) += (0.45 * alt - 255) / 100
             Next
             snowlast = 0
             ' Taking the largest of the five samples means a site near a zone border gets the
