@@ -65,6 +65,8 @@ Partial Public Module InterPolation
                 taday(dofy) = -999
                 rrday(dofy) = -999
                 prsday(dofy) = -999
+                tdday(dofy) = -999
+                rhday(dofy) = -999
             Next dofm
         Next Month
 
@@ -254,10 +256,8 @@ Partial Public Module InterPolation
                 End If
 
 
-                ' The flags are -1 or 0, so the bitwise Or is nonzero if any is set. Pressure
-                ' alone does not enter this loop; its count then stays 0 and its monthly mean
-                ' becomes -999.
-                If (i_td Or i_ta Or i_rr Or i_ff Or inrh) <> 0 Then
+                ' The flags are -1 or 0, so the bitwise Or is nonzero if any is set.
+                If (i_td Or i_ta Or i_rr Or i_ff Or inrh Or i_pp) <> 0 Then
 
                     'AT: reset of layercounters
                     cnt_temp(Month, 3) = 0
@@ -266,6 +266,7 @@ Partial Public Module InterPolation
                     tti(Month) = 0.0
                     cnt_temp(Month, 5) = 0
                     rri(Month) = 0
+                    rdi(Month) = 0
                     cnt_temp(Month, 6) = 0
                     ffi(Month) = 0
 
@@ -499,7 +500,11 @@ Partial Public Module InterPolation
                         For dofm = 0 To l1 - 1
                             dofy = tnr(Month + 1, sy(Month + 1)) + dofm
                             ' Overwrites any rh read from the file. Equal td and ta give 100.
-                            rhday(dofy) = ep(tdday(dofy)) / ep(taday(dofy)) * 100
+                            If tdday(dofy) > -100 And taday(dofy) > -100 Then
+                                rhday(dofy) = ep(tdday(dofy)) / ep(taday(dofy)) * 100
+                            Else
+                                rhday(dofy) = -999
+                            End If
                         Next dofm
                     Next Month
                 Else
