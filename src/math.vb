@@ -138,15 +138,15 @@ Public Module math
 
         ' Row numbers grow southward, so third index 0 holds the row one cell south and index 2
         ' the row one cell north. The first index 0, 1, 2 is west, centre, east.
-        elevDat(0, 1) = elevBufc(nBreite - 2)
+        elevDat(0, 1) = elevBufc((nBreite + 2878) Mod 2880)
         elevDat(1, 1) = elevBufc(nBreite - 1)
-        elevDat(2, 1) = elevBufc(nBreite)
-        elevDat(0, 0) = elevBufn(nBreite - 2)
+        elevDat(2, 1) = elevBufc(nBreite Mod 2880)
+        elevDat(0, 0) = elevBufn((nBreite + 2878) Mod 2880)
         elevDat(1, 0) = elevBufn(nBreite - 1)
-        elevDat(2, 0) = elevBufn(nBreite)
-        elevDat(0, 2) = elevBufs(nBreite - 2)
+        elevDat(2, 0) = elevBufn(nBreite Mod 2880)
+        elevDat(0, 2) = elevBufs((nBreite + 2878) Mod 2880)
         elevDat(1, 2) = elevBufs(nBreite - 1)
-        elevDat(2, 2) = elevBufs(nBreite)
+        elevDat(2, 2) = elevBufs(nBreite Mod 2880)
 
         distx = (180 + Lon) * 8 - Int((180 + Lon) * 8)
         disty = (90 + Lat) * 8 - Int((90 + Lat) * 8)
@@ -280,7 +280,7 @@ Public Module math
         Dim Row As Int16
         Dim DateiNr As Int16
         Const RecSize As Short = 72
-        Dim RegBuf(RecSize) As Int16
+        Dim RegBuf(RecSize - 1) As Int16
         Dim SLand As Int16
 
         ' -1 means inside. It stays -1 if the file cannot be read.
@@ -302,7 +302,7 @@ Public Module math
             FileOpen(DateiNr, datadirX & "SRegRast.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared,
                      RecSize * 2)
 
-            FileGet(DateiNr, RegBuf, Row)
+            FileGet(DateiNr, RegBuf, Row + 1)
             SLand = RegBuf(Col)
 
             If SLand = 0 Then InOutCH = 0
