@@ -30,7 +30,7 @@ Partial Public Module InterPolation
         Dim stoff As String
         Dim v1, v2 As Single
         Dim sqlt As String
-        Dim ifx2 As SQLiteDataReader
+        Dim ifx2 As SQLiteDataReader = Nothing
         Dim wahl_tt As String = ""
         Dim wahl_rr As String = ""
         Dim wahl_dd As Single
@@ -54,9 +54,9 @@ Partial Public Module InterPolation
                     sqlt = "SELECT * FROM radiation_tmy3 WHERE wmonr = " & SIndex
                 Else
                     If Period_AdaptionR = 0 Then
-                        sqlt = "SELECT * FROM mn80xt_gh WHERE wmonr = " & SIndex & " AND y2 <= 2000 "
+                        sqlt = "SELECT * FROM mn80xt_gh WHERE wmonr = " & SIndex & " AND y2 <= 1998 "
                     Else
-                        sqlt = "SELECT * FROM mn80xt_gh WHERE wmonr = " & SIndex & " AND y2 > 1999 "
+                        sqlt = "SELECT * FROM mn80xt_gh WHERE wmonr = " & SIndex & " AND y2 > 1998 "
                     End If
                 End If
 
@@ -89,6 +89,7 @@ Partial Public Module InterPolation
                         GHi2(merk, iii) = -999
                     Next
                 End If
+                ifx2.Close()
 
                 If STyp = 8 Then
                     sqlt = "SELECT * FROM temperature_tmy3 WHERE wmonr = " & SIndex
@@ -112,6 +113,7 @@ Partial Public Module InterPolation
                         TTi2(merk, iii) = -999
                     Next
                 End If
+                ifx2.Close()
                 ' In this branch wind speed must be read before wind direction. The direction
                 ' average below weights each month by FFi2.
                 If STyp = 8 Then
@@ -135,6 +137,7 @@ Partial Public Module InterPolation
                         FFi2(merk, iii) = -999
                     Next
                 End If
+                ifx2.Close()
                 If STyp = 8 Then
                     sqlt = "SELECT * FROM winddirection_tmy3 WHERE wmonr = " & SIndex
                 Else
@@ -151,7 +154,7 @@ Partial Public Module InterPolation
                         For merk = 0 To 11
                             monthKey = merk + 1
                             DDi2(merk, iii) = CSng(ifx2("dd" + monthKey))
-                            DDi2(12, iii) += DDi2(merk, iii)
+                            If DDi2(12, iii) <> -999 Then DDi2(12, iii) += DDi2(merk, iii)
                             ' A month adds to the vector sum only when both its direction and its
                             ' speed are present.
                             If DDi2(merk, iii) > -900 And FFi2(merk, iii) > -900 And DDi2(12, iii) <> -999 Then
@@ -193,6 +196,7 @@ Partial Public Module InterPolation
                         DDi2(merk, iii) = -999
                     Next
                 End If
+                ifx2.Close()
                 sqlt = "SELECT * FROM mn80xt_rr" + wahl_rr + " WHERE wmonr = " & SIndex
                 ifx2 = dbHelper.GetReader(sqlt)
                 If ifx2.HasRows Then
@@ -211,6 +215,7 @@ Partial Public Module InterPolation
                         RRi2(merk, iii) = -999
                     Next
                 End If
+                ifx2.Close()
                 sqlt = "SELECT * FROM mn80xt_sd WHERE wmonr = " & SIndex
                 ifx2 = dbHelper.GetReader(sqlt)
                 If ifx2.HasRows Then
@@ -227,6 +232,7 @@ Partial Public Module InterPolation
                         Sdi2(merk, iii) = -999
                     Next
                 End If
+                ifx2.Close()
                 If STyp = 8 Then
                     sqlt = "SELECT * FROM dewpoint_tmy3 WHERE wmonr = " & SIndex
                 Else
@@ -249,6 +255,7 @@ Partial Public Module InterPolation
                         Tdi2(merk, iii) = -999
                     Next
                 End If
+                ifx2.Close()
                 sqlt = "SELECT * FROM mn80xt_rd WHERE wmonr = " & SIndex
                 ifx2 = dbHelper.GetReader(sqlt)
                 If ifx2.HasRows Then
@@ -353,12 +360,13 @@ Partial Public Module InterPolation
                 ifx2 = dbHelper.GetReader(sqlt)
                 If ifx2.HasRows Then
                     Do While ifx2.Read()
+                        DDi2(12, iii) = 0
                         v1 = 0
                         v2 = 0
                         For merk = 0 To 11
                             monthKey = merk + 1
                             DDi2(merk, iii) = CSng(ifx2("dd" + monthKey))
-                            DDi2(12, iii) += DDi2(merk, iii)
+                            If DDi2(12, iii) <> -999 Then DDi2(12, iii) += DDi2(merk, iii)
                             If DDi2(merk, iii) > -900 And FFi2(merk, iii) > -900 And DDi2(12, iii) <> -999 Then
                                 v2 = CSng(FFi2(merk, iii) * Cos(DDi2(merk, iii) * 0.01745329) + v2) 'Nordrichtung
                                 v1 = CSng(FFi2(merk, iii) * Sin(DDi2(merk, iii) * 0.01745329) + v1) 'Ostrichtung
@@ -481,6 +489,7 @@ Partial Public Module InterPolation
                 End If
             Case 2
         End Select
+        If ifx2 IsNot Nothing Then ifx2.Close()
         SIF = -1
     End Sub
 End Module
