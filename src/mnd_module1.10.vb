@@ -39,7 +39,7 @@ Partial Public Module mnd_module1
         yearx = 2005
         IZRMProv = -30
         gen_variante = 1
-        outputdir = datadir
+        outputdir = datapath
         horiname = ""
         Period_Adaption = 1
         Period_AdaptionR = 1
@@ -153,8 +153,8 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' A failure in calculate_x is reported through its message text, which is
                 ' converted to a number and truncated to become the status. The hourly loop below
-                ' still runs afterwards.
-                mnd_f8761_12s.fd(0, 8760) = Fix(ex.Message)
+                ' still runs afterwards. A message that is not numeric leaves -999 as the status.
+                If IsNumeric(ex.Message) Then mnd_f8761_12s.fd(0, 8760) = Fix(ex.Message) Else mnd_f8761_12s.fd(0, 8760) = -999.0
             End Try
 
             ' ii starts at -1 and is incremented before each write, so the first hour lands in
@@ -231,7 +231,7 @@ Partial Public Module mnd_module1
         yearx = 2005
         IZRMProv = -30
         gen_variante = 1
-        outputdir = datadir
+        outputdir = datapath
         horiname = ""
         Period_Adaption = 1
         Period_AdaptionR = 1
@@ -327,7 +327,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                mnd_f8761_5s.fd(0, 8760) = Fix(ex.Message)
+                If IsNumeric(ex.Message) Then mnd_f8761_5s.fd(0, 8760) = Fix(ex.Message) Else mnd_f8761_5s.fd(0, 8760) = -999.0
             End Try
 
             ' Same hour walk as the 12-row variant: 365 days give columns 0 to 8759.
@@ -379,7 +379,7 @@ Partial Public Module mnd_module1
         yearx = 2005
         IZRMProv = -30
         gen_variante = 1
-        outputdir = datadir
+        outputdir = datapath
         horiname = ""
         Period_Adaption = 1
         Period_AdaptionR = 1
@@ -476,7 +476,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                mnd_f366_5s.fd(0, 365) = Fix(ex.Message)
+                If IsNumeric(ex.Message) Then mnd_f366_5s.fd(0, 365) = Fix(ex.Message) Else mnd_f366_5s.fd(0, 365) = -999.0
             End Try
 
             ' lcx is advanced once per day, from 0 up to 364.
@@ -550,7 +550,7 @@ Partial Public Module mnd_module1
         yearx = 2005
         IZRMProv = -30
         gen_variante = 1
-        outputdir = datadir
+        outputdir = datapath
         horiname = ""
         Period_Adaption = 1
         Period_AdaptionR = 1
@@ -646,7 +646,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                mnd_f14_5s.fd(0, 13) = Fix(ex.Message)
+                If IsNumeric(ex.Message) Then mnd_f14_5s.fd(0, 13) = Fix(ex.Message) Else mnd_f14_5s.fd(0, 13) = -999.0
             End Try
 
             ' The monthly values come straight from the month arrays at indices 0 to 11; no hourly
