@@ -31,7 +31,7 @@ Partial Public Module mnd_module1
         yearx = 2005 'Ignored if 13 Baseline years are set
         IZRMProv = -30
         gen_variante = 1
-        outputdir = datadir
+        outputdir = datapath
         horiname = ""
         'Adaption variante m-4 auf 1 festsetzen. Ist 1 Jahr der gleiche Datensatz, und Ist 13 Jahre die Periodenangepassten Daten.
         Period_Adaption = 1        'Wert 0 setzen wenn ich keine Jahressumme vorgegeben habe, das Jahr hat sich der datensatz selber periodenangepasst. Files werden ohne zwischenspeicher direkt erzeugt (*_Hist.dat)
@@ -137,7 +137,7 @@ Partial Public Module mnd_module1
             Try
                 Chain_algorithms.calculate_x()
             Catch ex As Exception
-                sd.fd(0, 8760) = Fix(ex.Message)
+                If IsNumeric(ex.Message) Then sd.fd(0, 8760) = Fix(ex.Message) Else sd.fd(0, 8760) = -999
             End Try
             ' i starts at -1, so the first increment gives row 0. 365 days × 24 = 8760 rows end at
             ' 8759, leaving row 8760 for the footer.
@@ -293,7 +293,7 @@ lfound:
             Try
                 Chain_algorithms.calculate_x()
             Catch ex As Exception
-                sd.fd(0, 8761) = Fix(ex.Message)
+                If IsNumeric(ex.Message) Then sd.fd(0, 8761) = Fix(ex.Message) Else sd.fd(0, 8761) = -999
             End Try
             i = -1
 
@@ -454,7 +454,7 @@ lfound:
                 ' gets the message read as a number.
                 sd = mngen.ktmin_gen6_selhours(monX, dayX, hourX, GhX, TdX, FFx, TlX)
             Catch ex As Exception
-                sd.fd(0) = Fix(ex.Message)
+                If IsNumeric(ex.Message) Then sd.fd(0) = Fix(ex.Message) Else sd.fd(0) = -999
             End Try
 
             rd = sd
