@@ -156,7 +156,7 @@ Partial Public Module mnd_module1
             Catch exc As Exception
                 ' The exception message is read as a number and becomes the status code. The
                 ' status stays 0 when calculate_x returns normally.
-                pa376.fd(0, 8760) = Fix(exc.Message)
+                pa376.fd(0, 8760) = StatusFromException(exc)
             End Try
 
             Dim i As Long, mon As Short, g As Single
@@ -415,7 +415,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch exc As Exception
-                pa37.fd(0, 8760) = Fix(exc.Message)
+                pa37.fd(0, 8760) = StatusFromException(exc)
             End Try
 
             ' The EPW file is written only when outpath is longer than two characters. The name is
@@ -555,7 +555,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch exc As Exception
-                pa37.fd(0, 8760) = Fix(exc.Message)
+                pa37.fd(0, 8760) = StatusFromException(exc)
             End Try
 
             Dim i, mon As Short
@@ -594,7 +594,7 @@ Partial Public Module mnd_module1
         ' Code zur Angabe der Schneelast und Windlast eines Standorts
         Dim pa3 As New mnd_class1.pa3, i As Short
 
-        outputdir = datadir
+        outputdir = datapath
         ' The coordinates are divided by 1000 before chkoord2. The latitude and longitude used
         ' below are module values and are not set from the parameters here.
         LaKoY = lakoyt / 1000
@@ -605,7 +605,7 @@ Partial Public Module mnd_module1
         Try
 
             pa3.Initialize()
-            For i = 0 To 2
+            For i = 0 To 3
                 pa3.fd(i) = -999
             Next i
 
@@ -640,7 +640,7 @@ Partial Public Module mnd_module1
                 pa3.fd(3) = windlast
 
             Catch exc As Exception
-                pa3.fd(0) = Fix(exc.Message)
+                pa3.fd(0) = StatusFromException(exc)
             End Try
 
 
@@ -652,6 +652,14 @@ Partial Public Module mnd_module1
             Exit Function
         End Try
 
+    End Function
+
+    ' Reads the exception message as a numeric status code. A message that is not a number
+    ' gives -999, the value that marks an unfilled slot.
+    Friend Function StatusFromException(exc As Exception) As Double
+        Dim code As Double
+        If Double.TryParse(exc.Message, code) Then Return Fix(code)
+        Return -999
     End Function
 
 End Module
