@@ -30,7 +30,7 @@ Partial Public Module mnd_module1
         yearx = 2005
         IZRMProv = -30
         gen_variante = 1
-        outputdir = datadir
+        outputdir = datapath
         horiname = ""
         Period_Adaption = 1
         Period_AdaptionR = 1
@@ -190,6 +190,7 @@ Partial Public Module mnd_module1
             get_meteo_jalrotix = f8761_jalrotix1
 
         Catch ex As Exception
+            If f8761_jalrotix1.fd(0, 8760) = 0 Then f8761_jalrotix1.fd(0, 8760) = -999
             get_meteo_jalrotix = f8761_jalrotix1
         End Try
 
@@ -212,7 +213,7 @@ Partial Public Module mnd_module1
         yearx = 2005
         IZRMProv = -30
         gen_variante = 1
-        outputdir = datadir
+        outputdir = datapath
         horiname = ""
         Period_Adaption = 1
         Period_AdaptionR = 1
@@ -352,6 +353,7 @@ Partial Public Module mnd_module1
             get_meteo_jaltatro = f2_26_jaltatro1
 
         Catch ex As Exception
+            If f2_26_jaltatro1.fd(0, 0) = 0 Then f2_26_jaltatro1.fd(0, 0) = -999
             get_meteo_jaltatro = f2_26_jaltatro1
         End Try
 
