@@ -181,7 +181,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' The exception message is read as a numeric status code, and Fix drops any
                 ' fraction, e.g. "7.9" gives 7. A message that is not a number throws again here
-                ' and ends in the outer Catch, with the status still 0.
+                ' and ends in the outer Catch.
                 mn_fd.fd(0, 527040) = CSng(Fix(ex.Message))
             End Try
 
@@ -217,14 +217,14 @@ Partial Public Module mnd_module1
 
                     For globaldefinitions.hi = 0 To 23
                         ' The neighbour values for interpolation cross midnight, so after hour 23
-                        ' comes hour 0 of the next day. Only on day index 365 does the current
-                        ' hour stand in, which makes the last half hour flat.
+                        ' comes hour 0 of the next day. Only on the last day of the year does the
+                        ' current hour stand in, which makes the last half hour flat.
                         If globaldefinitions.hi < 23 Then
                             tad = globaldefinitions.ta(globaldefinitions.dofy, globaldefinitions.hi + 1)
                             ffa = globaldefinitions.ff(globaldefinitions.dofy, globaldefinitions.hi + 1)
                             tda = globaldefinitions.td(globaldefinitions.dofy, globaldefinitions.hi + 1)
                         Else
-                            If globaldefinitions.dofy < 365 Then
+                            If globaldefinitions.dofy < 364 + globaldefinitions.sy(mt + 1) Then
                                 tad = globaldefinitions.ta(globaldefinitions.dofy + 1, 0)
                                 ffa = globaldefinitions.ff(globaldefinitions.dofy + 1, 0)
                                 tda = globaldefinitions.td(globaldefinitions.dofy + 1, 0)
@@ -333,8 +333,9 @@ Partial Public Module mnd_module1
 
         Catch ex As Exception
 
-            ' Any other exception returns the array as filled so far, with the status cell
-            ' unchanged. A status of 0 alone does not show that every cell was written.
+            ' Any other exception returns the array as filled so far. A status still at 0 is
+            ' set to -999, so it does not read as success.
+            If mn_fd.fd IsNot Nothing AndAlso mn_fd.fd(0, 527040) = 0 Then mn_fd.fd(0, 527040) = -999
             Return mn_fd
         End Try
 
@@ -510,6 +511,7 @@ Partial Public Module mnd_module1
 
         Catch ex As Exception
 
+            If mn_fd.fd IsNot Nothing AndAlso mn_fd.fd(10, 0) = 0 Then mn_fd.fd(10, 0) = -999
             Return mn_fd
         End Try
 
@@ -657,6 +659,7 @@ Turbidity.Get_Altitude(globaldefinitions.latitude, globaldefinitions.longitude, 
 
         Catch ex As Exception
 
+            If mn_fd.fd IsNot Nothing AndAlso mn_fd.fd(0, 8760) = 0 Then mn_fd.fd(0, 8760) = -999
             Return mn_fd
         End Try
 
