@@ -147,6 +147,7 @@ Partial Public Module mnd_module1
             ausgabePV.fd(2, 13) = ghi(12)
             Return ausgabePV
         Catch
+            If ausgabePV.fd(0, 13) = 0 Then ausgabePV.fd(0, 13) = -999
 
             Return ausgabePV
 
@@ -282,6 +283,7 @@ Partial Public Module mnd_module1
             ausgabePV.fd(0, 4) = ghi(12)
             Return ausgabePV
         Catch
+            If ausgabePV.fd(0, 0) = 0 Then ausgabePV.fd(0, 0) = -999
 
             Return ausgabePV
 
@@ -448,6 +450,7 @@ Partial Public Module mnd_module1
             ausgabePV.fd(10, 8760) = rho(12)
             Return ausgabePV
         Catch
+            If ausgabePV.fd(0, 8760) = 0 Then ausgabePV.fd(0, 8760) = -999
 
             Return ausgabePV
 
@@ -585,6 +588,7 @@ Partial Public Module mnd_module1
             ausgabePV.fd(4, 8760) = ghi(12)
             Return ausgabePV
         Catch
+            If ausgabePV.fd IsNot Nothing AndAlso ausgabePV.fd(0, 8760) = 0 Then ausgabePV.fd(0, 8760) = -999
 
             Return ausgabePV
 
