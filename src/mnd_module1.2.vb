@@ -218,17 +218,18 @@ Partial Public Module mnd_module1
                     result.fd(15, col) = hs_meanD(dofy)
                 Next
             Next
-            ' The reported years depend only on the temperature period flag.
+            ' The temperature years follow the temperature period flag; the radiation years are
+            ' the radiation period actually used.
             If Period_Adaption = 0 Then
                 result.fd(0, 365) = 1961
                 result.fd(1, 365) = 1990
-                result.fd(2, 365) = 1961
-                result.fd(3, 365) = 1990
+                result.fd(2, 365) = beginnPG
+                result.fd(3, 365) = endPG
             Else
                 result.fd(0, 365) = 2000
                 result.fd(1, 365) = 2009
-                result.fd(2, 365) = 1991
-                result.fd(3, 365) = 2010
+                result.fd(2, 365) = beginnPG
+                result.fd(3, 365) = endPG
             End If
             ' Index 12 of the monthly arrays holds the annual value.
             result.fd(1, 366) = bgi(12)
@@ -252,6 +253,7 @@ Partial Public Module mnd_module1
             result.fd(15, 366) = tt_din
             Return result
         Catch ex As Exception
+            If result.fd(0, 366) = 0 Then result.fd(0, 366) = -999
             Return result
         End Try
     End Function
