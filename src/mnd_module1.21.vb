@@ -178,6 +178,7 @@ Partial Public Module mnd_module1
             get_meteo_sellarel.fd(6, 8760) = ddi(12)
             get_meteo_sellarel.fd(7, 8760) = rri(12)
         Catch ex As Exception
+            If get_meteo_sellarel.fd(0, 8760) = 0 Then get_meteo_sellarel.fd(0, 8760) = -999
         End Try
     End Function
 #End Region
@@ -344,6 +345,7 @@ Partial Public Module mnd_module1
 
 
         Catch ex As Exception
+            If get_meteo_sellarel_m.fd(0, 13) = 0 Then get_meteo_sellarel_m.fd(0, 13) = -999
         End Try
     End Function
 #End Region
@@ -494,6 +496,7 @@ Partial Public Module mnd_module1
             Call Interpolation_quality_mnd()
 
         Catch ex As Exception
+            If get_meteo_batchs.fd(0, 13) = 0 Then get_meteo_batchs.fd(0, 13) = -999
         End Try
 
     End Function
