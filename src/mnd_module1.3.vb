@@ -422,14 +422,12 @@ Partial Module mnd_module1
             If Period_Adaption = 0 Then
                 result.fd(0, 525600) = 1961
                 result.fd(1, 525600) = 1990
-                result.fd(2, 525600) = 1961
-                result.fd(3, 525600) = 1990
             Else
                 result.fd(0, 525600) = 2000
                 result.fd(1, 525600) = 2009
-                result.fd(2, 525600) = 1991
-                result.fd(3, 525600) = 2010
             End If
+            result.fd(2, 525600) = beginnPG
+            result.fd(3, 525600) = endPG
 
             ' Index 12 of the monthly arrays, after months 0 to 11, supplies the annual values for
             ' the header row.
@@ -455,7 +453,7 @@ Partial Module mnd_module1
 
             Return result
         Catch ex As Exception
-
+            If result.fd IsNot Nothing AndAlso result.fd(0, 525601) = 0 Then result.fd(0, 525601) = -999
             Return result
         End Try
     End Function
