@@ -145,10 +145,13 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                ' The exception message is read as the error number, so it has to be numeric text.
-                ' A non-numeric message makes this conversion throw, and the outer Catch then
-                ' returns the table with status 0.
-                daten_pvd.fd(0, 8761) = CSng(Fix(ex.Message))
+                ' The exception message is read as the error number when it is numeric text.
+                ' A non-numeric message leaves the status at -999, the marker for no value.
+                If IsNumeric(ex.Message) Then
+                    daten_pvd.fd(0, 8761) = CSng(Fix(ex.Message))
+                Else
+                    daten_pvd.fd(0, 8761) = -999
+                End If
             End Try
             i0 = -1
             ' With 365 days the loop writes rows 0 to 8759 (365 × 24 = 8760), which leaves rows
@@ -354,7 +357,11 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                fdr.fd(11, 0) = CSng(Fix(ex.Message))
+                If IsNumeric(ex.Message) Then
+                    fdr.fd(11, 0) = CSng(Fix(ex.Message))
+                Else
+                    fdr.fd(11, 0) = -999
+                End If
             End Try
 
             i0 = -1
@@ -563,7 +570,11 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                daten_ga_h.fd(10, 0) = CSng(Fix(ex.Message))
+                If IsNumeric(ex.Message) Then
+                    daten_ga_h.fd(10, 0) = CSng(Fix(ex.Message))
+                Else
+                    daten_ga_h.fd(10, 0) = -999
+                End If
             End Try
 
             i0 = -1
