@@ -182,7 +182,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' The exception message is converted to a number with Fix and stored as the
                 ' status. A message that is not numeric makes the conversion throw, and the outer
-                ' handler then returns x as it stands.
+                ' handler then returns x with the status -999.
                 x.fd(11, 0) = Fix(ex.Message)
             End Try
 
@@ -201,7 +201,7 @@ Partial Public Module mnd_module1
                             ta_next = ta(dofy, hi + 1)
                             ff_next = ff(dofy, hi + 1)
                         Else
-                            If dofy < 365 Then
+                            If dofy < 364 Then
                                 ta_next = ta(dofy + 1, 0)
                                 ff_next = ff(dofy + 1, 0)
                             Else
@@ -331,6 +331,7 @@ Partial Public Module mnd_module1
             Return outpar
 
         Catch ex As Exception
+            If x.fd IsNot Nothing AndAlso x.fd(11, 0) = 0 Then x.fd(11, 0) = -999
             outpar = x
             Return outpar
         End Try
@@ -530,6 +531,7 @@ Partial Public Module mnd_module1
             Return outpar
 
         Catch ex As Exception
+            If x.fd IsNot Nothing AndAlso x.fd(13, 0) = 0 Then x.fd(13, 0) = -999
             outpar = x
             Return outpar
         End Try
