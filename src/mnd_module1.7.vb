@@ -178,7 +178,7 @@ Partial Public Module mnd_module1
                             hto = ta(dofy, hi + 1)
                             dto = ff(dofy, hi + 1)
                         Else
-                            If dofy < 365 Then
+                            If dofy < 364 Then
                                 hto = ta(dofy + 1, 0)
                                 dto = ff(dofy + 1, 0)
                             Else
@@ -315,6 +315,7 @@ Partial Public Module mnd_module1
             get_meteo_ixdalin_min.fd(14, 13) = tt_10ymax
 
         Catch ex As Exception
+            If get_meteo_ixdalin_min.fd(14, 0) = 0 Then get_meteo_ixdalin_min.fd(14, 0) = -999
         End Try
     End Function
 
@@ -418,7 +419,11 @@ Partial Public Module mnd_module1
         Try
             calculate_x()
         Catch ex As Exception
-            get_meteo_ixdalin_thermo.fd(0, 8760) = Fix(ex.Message)
+            If IsNumeric(ex.Message) Then
+                get_meteo_ixdalin_thermo.fd(0, 8760) = Fix(ex.Message)
+            Else
+                get_meteo_ixdalin_thermo.fd(0, 8760) = -999
+            End If
         End Try
 
         Dim mo As Int16
