@@ -146,7 +146,11 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' On failure the status becomes the exception message converted to a number,
                 ' replacing the 0 set just before.
-                RT.fd(0, 525600) = Fix(ex.Message)
+                If IsNumeric(ex.Message) Then
+                    RT.fd(0, 525600) = Fix(ex.Message)
+                Else
+                    RT.fd(0, 525600) = -999
+                End If
             End Try
 
             ' Starts at -1 because it is incremented before each write, so the first minute lands
@@ -167,7 +171,7 @@ Partial Public Module mnd_module1
                         If hi < 23 Then
                             a2 = ta(dofy, hi + 1)
                         Else
-                            If dofy < 365 Then
+                            If dofy < 364 + sy(i4 + 1) Then
                                 a2 = ta(dofy + 1, 0)
                             Else
                                 a2 = ta(dofy, hi)
@@ -336,7 +340,11 @@ Partial Public Module mnd_module1
             Try
                 calculate_xsg_mon()
             Catch ex As Exception
-                RT.fd(0) = Fix(ex.Message)
+                If IsNumeric(ex.Message) Then
+                    RT.fd(0) = Fix(ex.Message)
+                Else
+                    RT.fd(0) = -999
+                End If
             End Try
 
             For iii = 0 To 12
@@ -457,7 +465,11 @@ Partial Public Module mnd_module1
                 calculate_x() '######################################
 
             Catch ex As Exception
-                RT.fd(0, 8761) = Fix(ex.Message)
+                If IsNumeric(ex.Message) Then
+                    RT.fd(0, 8761) = Fix(ex.Message)
+                Else
+                    RT.fd(0, 8761) = -999
+                End If
             End Try
             jjj = -1
             For i4 = 0 To 11
