@@ -123,7 +123,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' The exception message is read as a number and becomes the status. A non-numeric
                 ' message makes this line throw; the outer handler then returns the series at -999
-                ' with status 0.
+                ' with status -999.
                 ventout.fd(0, 525601) = Fix(ex.Message)
             End Try
             Try
@@ -145,7 +145,7 @@ Partial Public Module mnd_module1
                             fm = ff(dofy, hi + 1)
                             dm = td(dofy, hi + 1)
                         Else
-                            If dofy < 365 Then
+                            If dofy < 364 Then
                                 tm = ta(dofy + 1, 0)
                                 fm = ff(dofy + 1, 0)
                                 dm = td(dofy + 1, 0)
@@ -262,6 +262,7 @@ Partial Public Module mnd_module1
 
             get_meteo_valentin_min = ventout
         Catch ex As Exception
+            If ventout.fd IsNot Nothing AndAlso ventout.fd(0, 525601) = 0 Then ventout.fd(0, 525601) = -999
             get_meteo_valentin_min = ventout
         End Try
     End Function
@@ -538,6 +539,7 @@ Partial Public Module mnd_module1
             get_meteo_carrier = ventout
 
         Catch ex As Exception
+            If ventout.fd IsNot Nothing AndAlso ventout.fd(5, 0) = 0 Then ventout.fd(5, 0) = -999
             get_meteo_carrier = ventout
         End Try
     End Function
