@@ -252,7 +252,7 @@ Partial Public Module mnd_module1
 
 
         Catch ex As Exception
-
+            If site_data.fd(0) = 0 Then site_data.fd(0) = -999
             Return site_data
 
         End Try
@@ -498,24 +498,24 @@ Partial Public Module mnd_module1
                 site_data.fd(0, 38) = CSng(Fix(ex.Message))
             End Try
 
-            ' Rows 0-1 and rows 2-3 are chosen by Period_Adaption alone in both branches.
+            ' Rows 0-1 follow Period_Adaption and rows 2-3 follow the radiation period.
             If globaldefinitions.Period_Adaption = 0 Then
 
                 site_data.fd(0, 37) = 1961
 
                 site_data.fd(1, 37) = 1990
 
-                site_data.fd(2, 37) = 1961
+                site_data.fd(2, 37) = beginnPG
 
-                site_data.fd(3, 37) = 1990
+                site_data.fd(3, 37) = endPG
             Else
                 site_data.fd(0, 37) = 2000
 
                 site_data.fd(1, 37) = 2009
 
-                site_data.fd(2, 37) = 1991
+                site_data.fd(2, 37) = beginnPG
 
-                site_data.fd(3, 37) = 2010
+                site_data.fd(3, 37) = endPG
             End If
 
             ' Yearly values sit at index 12 of each monthly array. Here they are written one row
@@ -543,7 +543,7 @@ Partial Public Module mnd_module1
             Return site_data
 
         Catch ex As Exception
-
+            If site_data.fd(0, 38) = 0 Then site_data.fd(0, 38) = -999
             Return site_data
 
         End Try
@@ -784,17 +784,17 @@ Partial Public Module mnd_module1
 
                 site_data.fd(1, 13) = 1990
 
-                site_data.fd(2, 13) = 1961
+                site_data.fd(2, 13) = beginnPG
 
-                site_data.fd(3, 13) = 1990
+                site_data.fd(3, 13) = endPG
             Else
                 site_data.fd(0, 13) = 2000
 
                 site_data.fd(1, 13) = 2009
 
-                site_data.fd(2, 13) = 1991
+                site_data.fd(2, 13) = beginnPG
 
-                site_data.fd(3, 13) = 2010
+                site_data.fd(3, 13) = endPG
             End If
 
             site_data.fd(1, 14) = globaldefinitions.bgi(12)
@@ -817,7 +817,7 @@ Partial Public Module mnd_module1
             Return site_data
 
         Catch ex As Exception
-
+            If site_data.fd(0, 14) = 0 Then site_data.fd(0, 14) = -999
             Return site_data
 
         End Try
