@@ -138,7 +138,11 @@ Public Module mnd_module_spec
                 calculate_xs()
             Catch ex As Exception
                 testvar = ex.Message
-                get_meteo_test_h.fd(0, 0) = Fix(testvar)
+                If IsNumeric(testvar) Then
+                    get_meteo_test_h.fd(0, 0) = Fix(testvar)
+                Else
+                    get_meteo_test_h.fd(0, 0) = -999
+                End If
             End Try
 
             ' ci is raised before each write, so hour values fill slots 1..8760 (365 x 24) and
@@ -166,6 +170,7 @@ Public Module mnd_module_spec
                 Next
             Next
         Catch ex As Exception
+            If get_meteo_test_h.fd(0, 0) = 0 Then get_meteo_test_h.fd(0, 0) = -999
         End Try
     End Function
     ''' <summary>
@@ -294,7 +299,11 @@ Public Module mnd_module_spec
                 calculate_xs()
             Catch ex As Exception
                 testvar = ex.Message
-                get_meteo_test_mon.fd(0, 0) = Fix(testvar)
+                If IsNumeric(testvar) Then
+                    get_meteo_test_mon.fd(0, 0) = Fix(testvar)
+                Else
+                    get_meteo_test_mon.fd(0, 0) = -999
+                End If
             End Try
 
             For j = 0 To 12
