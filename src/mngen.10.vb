@@ -148,7 +148,7 @@ Partial Module mngen
 									dgr = dgr / 24
 								Loop Until Math.Abs(dgr / ghdm(dofy) - 1) < 0.05 Or Math.Abs(dgr - ghdm(dofy)) < 1 _
 									Or i > MAXREP And dgr / GHmaxDy(dofy) <= 1.05 And dgr / GHmaxDy(dofy) > 0.02 And (Math.Abs(dgr / ghdm(dofy) - 1) < 0.1 Or Math.Abs(dgr - ghdm(dofy)) < 2) _
-									Or (i > 100 And dgr / GHmaxDy(dofy) <= 1.05 And dgr / GHmaxDy(dofy) >= 0.02 And Math.Abs(dgr / ghdm(dofy)) - 1 < 0.2 Or Math.Abs(dgr - ghdm(dofy)) < 3 Or i > 1200)
+									Or (i > 100 And dgr / GHmaxDy(dofy) <= 1.05 And dgr / GHmaxDy(dofy) >= 0.02 And Math.Abs(dgr / ghdm(dofy) - 1) < 0.2 Or Math.Abs(dgr - ghdm(dofy)) < 3 Or i > 1200)
 								' A day still off by more than 2 % is scaled as a whole, e.g. ghdm
 								' 120 and dgr 100 multiply every hour by 1.2.
 								If Math.Abs((dgr - ghdm(dofy)) / ghdm(dofy)) > 0.02 Then
@@ -329,7 +329,6 @@ UpdateG:
 			' z1 and z2 are shifted by one index, so slots 0 and tm+1 stand in for the
 			' neighbouring days at the month edges.
 			z2(0) = z2(1)
-			nb(0, z2(0)) = nb(0, z1(1))
 			z1(tm + 1) = z1(tm)
 			nb(tm, z1(tm - 1 + 1)) = nb(tm - 1, z1(tm - 1 + 1))
 
@@ -349,7 +348,7 @@ UpdateG:
 							If tgz = -999 Or mt = -999 Then
 								nb(dofm, hi) = -999
 							Else
-								If dofm > 1 Then
+								If dofm > 0 Then
 									nb(dofm, hi) = (tgz - mt) * ((24 - z2(dofm - 1 + 1) + hi) / (24 - z2(dofm - 1 + 1) + z1(dofm + 1))) + mt
 								Else
 									nb(dofm, hi) = (tgz - mt) * ((24 - z2(dofm + 1) + hi) / (24 - z2(dofm + 1) + z1(dofm + 1))) + mt
