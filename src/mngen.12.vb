@@ -28,6 +28,9 @@ Partial Module mngen
             gkmonth(12) = 0.0#
             DkMonth(12) = 0.0#
             BmhMonth(12) = 0.0#
+            bkmonth(12) = 0.0#
+            ghhmonth(12) = 0.0#
+            dhhmonth(12) = 0.0#
 
             countstunden(12) = 0
             Sonne.SetAlbedoN()
@@ -39,6 +42,10 @@ Partial Module mngen
                 BmMonth(mo) = 0.0#
                 gkmonth(mo) = 0.0#
                 DkMonth(mo) = 0.0#
+                bkmonth(mo) = 0.0#
+                BmhMonth(mo) = 0.0#
+                ghhmonth(mo) = 0.0#
+                dhhmonth(mo) = 0.0#
                 countstunden(mo) = 0
                 For dofy = tnr(mo + 1, sy(mo + 1)) + 1 - 1 To tnr(mo + 2, sy(mo + 2)) - 1
 
@@ -89,7 +96,7 @@ Partial Module mngen
                                     Case 23
                                         Sonne.SetDay(dofy + 1)
                                         Sonne.SetHour(0, True)
-                                        If dofy < 365 Then
+                                        If dofy < tnr(13, sy(13)) - 1 Then
                                             tau1(2) = Gh(dofy + 1, 0)
                                         Else
                                             tau1(2) = Gh(dofy, 0)
@@ -161,11 +168,11 @@ Partial Module mngen
                             If SHF Then tagcount = tagcount + 1 'SHF
 
                         End If
-                        ' The current slot becomes the previous one every hour. tau1(1) is only
-                        ' set on model hours, so after other hours the previous slot keeps the
-                        ' last model hour.
-                        tau1(0) = tau1(1)
-                        zenit(0) = zenit(1)
+                        ' This hour becomes the previous one for the next hour, whether it was
+                        ' modelled or measured. Every hour except a missing one (Gh -999) has set
+                        ' Zs to this hour above.
+                        tau1(0) = Gh(dofy, hi)
+                        zenit(0) = Zs
                     Next hi
                     If (SHF And tagcount > 20) Then
                     End If
@@ -182,6 +189,10 @@ Partial Module mngen
                         ghmonth(mo) = 0.0#
                         DhMonth(mo) = 0.0#
                         BmMonth(mo) = 0.0#
+                        bkmonth(mo) = 0.0#
+                        BmhMonth(mo) = 0.0#
+                        ghhmonth(mo) = 0.0#
+                        dhhmonth(mo) = 0.0#
                         ' Take this month's hours back out of the annual counter before
                         ' recounting, so they are not counted twice.
                         countstunden(12) -= countstunden(mo)
@@ -203,6 +214,12 @@ Partial Module mngen
                                     If sinhs > 0 Then
                                         Bm(dofy, hi) = (Gh(dofy, hi) - dh(dofy, hi)) / sinhs
                                     End If
+                                    If SHF Then
+                                        bm0 = Bm(dofy, hi)
+                                        Call Horizonhour(Gh(dofy, hi), dh(dofy, hi), bm0, rhody(dofy))
+                                    Else
+                                        BMh(dofy, hi) = Bm(dofy, hi)
+                                    End If
                                 End If
 
                                 'Zähler der auswertbaren Globalstrahlungswerte
@@ -212,6 +229,16 @@ Partial Module mngen
                                     BmMonth(mo) = BmMonth(mo) + Bm(dofy, hi)
                                     countstunden(mo) = countstunden(mo) + 1
                                     countstunden(12) = countstunden(12) + 1 'Jahreszähler
+                                    If SHF Then 'SHF
+                                        ghhmonth(mo) = ghhmonth(mo) + Gkh(dofy, hi)
+                                        dhhmonth(mo) = dhhmonth(mo) + Dkh(dofy, hi)
+                                        BmhMonth(mo) = BmhMonth(mo) + BMh(dofy, hi)
+                                        bkz(dofy, hi) = Gkh(dofy, hi) - Dkh(dofy, hi)
+                                    Else
+                                        BmhMonth(mo) = BmhMonth(mo) + Bm(dofy, hi)
+                                        bkz(dofy, hi) = Gh(dofy, hi) - dh(dofy, hi)
+                                    End If
+                                    bkmonth(mo) = bkmonth(mo) + bkz(dofy, hi)
                                 End If
                             Next hi
                         Next dofy
