@@ -23,6 +23,7 @@ Partial Module mngen
         Dim mon, mmn As Short                   'monthly loop variable
         Dim Tn, Tx, TnMon, TxMon As Single 'daily min and max dew point, monthly sums
         Dim avtd As Single         'aver. of td
+        Dim nhr As Short           'hours with temperature
         Dim y2, z1, z2 As Single
 
         '***********************************************
@@ -297,7 +298,7 @@ Partial Module mngen
                         If k > 97 Then k = 97
                         If k < 25 Then k = 25
                         If ta(dofy + 1, tat(dofy + 1)) <> -999 Then
-                            If td(dofy + 1, 5) > -50 And td(dofy + 1, tat(dofy + 1)) < 50 Then
+                            If td(dofy + 1, tat(dofy + 1)) > -50 And td(dofy + 1, tat(dofy + 1)) < 50 Then
                                 dc = td(dofy + 1, tat(dofy + 1))
                             Else
                                 dc = TdfRH(ta(dofy + 1, tat(dofy + 1)), k)
@@ -308,7 +309,7 @@ Partial Module mngen
                             dc = TdfRH(ta(dofy + 1, tat(dofy + 1) + 1), k)
                         Else
                             If dofy > 1 Then
-                                If ta(dofy, 5) <> -999 Then
+                                If ta(dofy, tat(dofy + 1)) <> -999 Then
                                     dc = TdfRH(ta(dofy, tat(dofy + 1)), k)
                                 Else
                                     dc = TdfRH(tti(mon) - 5, k)
@@ -390,7 +391,7 @@ Partial Module mngen
                                         Case Is = tat(dofy)
                                             astr = d
                                         Case Is > tat(dofy)
-                                            If (dofy < 365) Then
+                                            If (dofy < 364) Then
                                                 'dofy+1
                                                 astr = d + (dc - d) * (hi - tat(dofy + 1)) / 24
                                             Else
@@ -539,17 +540,22 @@ Partial Module mngen
 60:
                     Next hi
 
-                    ' With imported daily dew points, the 24 hours are shifted together when their
-                    ' mean is off by more than 0.2 K. They are then capped at air temperature
-                    ' again.
+                    ' With imported daily dew points, the hours with a temperature are shifted
+                    ' together when their mean is off by more than 0.2 K. They are then capped at
+                    ' air temperature again.
                     If imp_tdd Then
                         avtd = 0
+                        nhr = 0
                         For hi = 0 To 23
-                            avtd = avtd + td(dofy, hi)
+                            If ta(dofy, hi) <> -999 Then
+                                avtd = avtd + td(dofy, hi)
+                                nhr = nhr + 1
+                            End If
                         Next hi
-                        avtd = avtd / 24
-                        If Abs(avtd - tdday(dofy)) > 0.2 Then
+                        If nhr > 0 Then avtd = avtd / nhr
+                        If nhr > 0 And Abs(avtd - tdday(dofy)) > 0.2 Then
                             For hi = 0 To 23
+                                If ta(dofy, hi) = -999 Then Continue For
                                 td(dofy, hi) = td(dofy, hi) - (avtd - tdday(dofy))
                                 If td(dofy, hi) > ta(dofy, hi) Then td(dofy, hi) = ta(dofy, hi)
                                 rh(dofy, hi) = rhcalc(td(dofy, hi), ta(dofy, hi))
@@ -654,7 +660,7 @@ Partial Module mngen
                         TxMon = TxMon / NODY
                         TnMon = TnMon / NODY
                     Else
-                        errp = -999
+                        errp = 0
                     End If
                 Loop
 
@@ -700,7 +706,7 @@ Partial Module mngen
                 Else
                     z1 = 1013 * Pow(1 - 6.5 * (altitude / 1000) / (303.15), 5.264)
                 End If
-                If dofy < 365 Then
+                If dofy < 364 Then
                     If taday(dofy + 1) > -999 And ktdy(dofy + 1) > 0 Then
 
                         y2 = 1013 * Pow(1 - 6.5 * (altitude / 1000) / (taday(dofy + 1) + 288.15), 5.264) + (ktdy(dofy + 1) - ktm(mon)) * 20
