@@ -107,10 +107,10 @@ Partial Module mngen
 
             rb = SunShine(hi + 0.5, dofy)
             Erdif = DH * Erbc * rb * Erhop / ks
-            ' beam is scaled by rb before dirk is formed, so dirk here carries rb twice;
-            ' Horizonhour forms dirk first and so differs.
-            beam = beam * rb
+            ' dirk is formed before beam is scaled by rb, so rb enters dirk once, as in
+            ' Horizonhour.
             dirk = beam * Erhop * rb
+            beam = beam * rb
             ' rhox * rriso must not equal 1 or this divides by zero.
             gk = (dirk + rdiso * (1 - Erbc) * DH + Erdif) / (1 - rhox * rriso)
             ghhori(dofy, hi) = gk
@@ -248,7 +248,7 @@ Partial Module mngen
                 If o100m < wks1 Then Exit For
             Next
             ' Keeps whichever of the last two steps lands closer to ep(tdx).
-            If Abs(o100m - wks1) < Abs(odpsy - prsx * (tax - opsy + 0.1) * 0.00066 * (1 + 0.00115 * (opsy + 0.1)) - wks1) Then
+            If Abs(o100m - wks1) < Abs(ep(opsy + 0.1) - prsx * (tax - opsy + 0.1) * 0.00066 * (1 + 0.00115 * (opsy + 0.1)) - wks1) Then
                 rtpsy = opsy
             Else
                 rtpsy = opsy + 0.1
