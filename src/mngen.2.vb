@@ -28,6 +28,9 @@ Partial Module mngen
             DkNhMonth(12) = 0
             DkMonth(12) = 0
             BmhMonth(12) = 0
+            ghhmonth(12) = 0
+            dhhmonth(12) = 0
+            bkmonth(12) = 0
             DAYS(12) = 0
 
             Call SetAlbedoN()
@@ -39,6 +42,10 @@ Partial Module mngen
                 gknhmonth(month) = 0
                 DkNhMonth(month) = 0
                 DkMonth(month) = 0
+                BmhMonth(month) = 0
+                ghhmonth(month) = 0
+                dhhmonth(month) = 0
+                bkmonth(month) = 0
                 DAYS(month) = 0
                 dpm = DaysPerMonth(month)
                 For dofm = 0 To dpm - 1
@@ -116,11 +123,11 @@ Partial Module mngen
                                             anw(2) = Zs
                                         Case 23
                                             ' At hour 23 the next hour is hour 0 of the next day.
-                                            ' On day 365, hour 0 of the same day is used. SetDay
-                                            ' is reset to dofy afterwards.
+                                            ' On the last day, hour 0 of the same day is used.
+                                            ' SetDay is reset to dofy afterwards.
                                             Call SetDay(dofy + 1)
                                             Call SetHour(0, True)
-                                            If dofy < 365 Then
+                                            If month < 11 Or dofm < dpm - 1 Then
                                                 ghw(2) = Gh(dofy + 1, 0)
                                             Else
                                                 ghw(2) = Gh(dofy, 0)
@@ -210,11 +217,11 @@ Partial Module mngen
                             bkz(dofy, hi) = BMh(dofy, hi) * sinhs
                             bkmonth(month) = bkmonth(month) + bkz(dofy, hi)
                         End If
-                        ' The current hour becomes the previous hour for the next step. The arrays
-                        ' are not reset inside the loops, so this carries across day and month
-                        ' boundaries.
-                        ghw(0) = ghw(1)
-                        anw(0) = anw(1)
+                        ' This hour becomes the previous hour for the next step, across day and
+                        ' month boundaries, whether it was modelled, measured or night.
+                        Call SetHour(hi, True)
+                        ghw(0) = Gh(dofy, hi)
+                        anw(0) = Zs
                     Next
                 Next
                 ' The yearly sums take the monthly sums before the division below. They therefore
@@ -255,6 +262,7 @@ Partial Module mngen
                     gknhmonth(month) = -999
                     DkNhMonth(month) = -999
                     DkMonth(month) = -999
+                    BmhMonth(month) = -999
                     bkmonth(month) = -999
                 End If
             Next
