@@ -85,7 +85,7 @@ Partial Module mngen
             If (STyp = 1 Or STyp = 2 Or STyp = 3 Or STyp = MAXREP) And maxdist > 10 And Not shfgt15 Then
                 'Shift directions based on location
                 sumper = mmm * 45 - 12.5 - ddi(j)
-                If sumper > 180 Then sumper = 360 - sumper
+                If sumper > 180 Then sumper = sumper - 360
                 If sumper < -180 Then sumper = 360 + sumper
                 ' Fix truncates toward zero, so an offset under 45 degrees rotates nothing.
                 shr1 = CShort(Fix(sumper / 45))
