@@ -147,7 +147,7 @@ Partial Module mngen
                     ' korvp = AVGAbk() at the last high sun hour of the current day.
                     '*****************************************************************************
                     If hi < ircs(dofm + 1) Then
-                        If maxvr = -999 Or c3 = -999 Then
+                        If Rnsl = -999 Or svc1 = -999 Then
                             AVGA(dofm + 1, hi) = -999
                             AVGAbk(dofm + 1, hi) = -999
                         Else
@@ -161,7 +161,7 @@ Partial Module mngen
                         End If
                     End If
                     If hi > ircsbk(dofm + 1) Then
-                        If c2 = -999 Or minvl = -999 Then
+                        If svc2 = -999 Or Rnsr = -999 Then
                             AVGA(dofm + 1, hi) = -999
                             AVGAbk(dofm + 1, hi) = -999
                         Else
