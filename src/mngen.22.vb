@@ -129,6 +129,8 @@ Partial Module mngen
             tsi(dz) = 0
             tskymon(dz) = 0
             irumon(dz) = 0
+            irdmon(dz) = 0
+            irvmon(dz) = 0
             rbilmon(dz) = 0
             precwmon(dz) = 0
             irday = 0
