@@ -24,6 +24,7 @@ Partial Module mngen
                 dr = 1
                 For d = 0 To 11
                     dpm = DaysPerMonth(d)
+                    dofy = tnr(d + 1, sy(d + 1))
                     Call SetDay(dofy)
                     wsha = Wss()
                     sdic(d) = 0 : sdich(d) = 0
@@ -76,6 +77,7 @@ Partial Module mngen
             If sdi(3) > -900 And sdi(9) > -900 Then
             For d = 0 To 11
                 dpm = DaysPerMonth(d)
+                dofy = tnr(d + 1, sy(d + 1))
                 Call SetDay(dofy)
                 ' One wsha serves all days of the month.
                 wsha = Wss()
@@ -157,7 +159,7 @@ Partial Module mngen
                                 ymax = ymax + 0.01
                             End If
                         Else
-                            If sdic(d) > (sdi(d) * 1.5) Then
+                            If (sdic(d) * 1.5) < sdi(d) Then
                                 ymax = ymax - 0.02
                             Else
                                 ymax = ymax - 0.01
@@ -347,7 +349,7 @@ Partial Module mngen
 
                             If SHFGT5 Then
                                 shb2 = horizont.SunShine(hi + 0.5, dofy)
-                                sdhor(dofy, hi) = shb2 * dr * 60
+                                sdhor(dofy, hi) = shb2 * sd(dofy, hi)
                                 sdich(d) += sdhor(dofy, hi)
                             Else
                                 sdich(d) += sd(dofy, hi)
@@ -368,9 +370,9 @@ Partial Module mngen
                         Else
                             sdi(d) = CShort(sdic(d))
                         End If
-                        ' For the first month a missing year value starts from that month rather
-                        ' than adding to -999.
-                        If d = 0 And sdi(12) = -999 Then
+                        ' For the first filled month a missing year value starts from that month
+                        ' rather than adding to -999.
+                        If sdi(12) = -999 Then
                             sdi(12) = sdi(d)
                         Else
                             sdi(12) += sdi(d)
