@@ -106,13 +106,13 @@ Partial Module mngen
 
         For mo = 0 To 11
             dpm = DaysPerMonth(mo)
-            Call SetDay(dofy)
             ghlumm(mo) = 0
             dhlumm(mo) = 0
             ghparm(mo) = 0
             lm = 0
             For dofm = 0 To dpm - 1
                 dofy = dofm + tnr(mo + 1, sy(mo + 1))
+                Call SetDay(dofy)
                 For hi = 0 To 23
                     ' This must run before hs, Zs and am are read below.
                     Call SetHour(hi, True)
@@ -121,7 +121,7 @@ Partial Module mngen
                     If hs > 0.017 And dh(dofy, hi) > 0 Then
                         ' For example, td 10 gives Exp(0.625), about 1.87.
                         d = Exp(0.07 * td(dofy, hi) - 0.075)
-                        Zs2 = 1.014 * Zs ^ 3
+                        Zs2 = 1.041 * Zs ^ 3
                         If SHF Then
                             ' For example, a ratio of 2 with Zs2 1.014 gives 4.014 / 2.014, about
                             ' 1.99, which is class 4.
@@ -326,7 +326,7 @@ Partial Module mngen
                 Else
                     If mo > 0 Then
                         'Interpolate linear between months
-                        taday(dofy) = (dofm - 15) / (tnr(mo, sy(mo)) - tnr(mo - 1, sy(mo - 1))) * (tti(mo) - tti(mo + 1)) + tti(mo)
+                        taday(dofy) = (dofm - 15) / (tnr(mo, sy(mo)) - tnr(mo - 1, sy(mo - 1))) * (tti(mo) - monm(mo - 1)) + tti(mo)
                     Else
                         'Interpolate linear between months
                         taday(dofy) = (dofm - 15) / 31 * (tti(mo) - tti(11)) + tti(mo)
