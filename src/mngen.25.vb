@@ -211,13 +211,13 @@ Partial Module mngen
                             S3pk = S3pk + 1
                             If S3pk = 1 Then 'Minimumbereich normieren
                                 T3rsmMax = 0.231 + 0.458 * a4s
-                                ' The dofy < 365 test keeps dofy + 1 inside Ta1.
-                                If dofy < 365 Then
+                                ' The last day of the year has no next day in Ta1, so it takes the Else branch.
+                                If Month < 11 Or dofm < DaysN - 1 Then
                                     Tdyo1 = Max(Ta1(dofy), Ta1(dofy + 1))
                                 Else
                                     Tdyo1 = TaDayMin
                                 End If
-                                If dofy < 365 Then
+                                If Month < 11 Or dofm < DaysN - 1 Then
                                     ' This slope aims at the next day's minimum, spread over the
                                     ' rest of today plus the next morning's mS3_max hours. If hour
                                     ' 23 would end below the higher of today's and tomorrow's
@@ -436,9 +436,9 @@ Partial Module mngen
         Next
 
         ' With both neighbours, delrh is the RMS of the two steps of w. A neighbour that is
-        ' missing or has a zenith of 85 degrees or more is dropped, and with both missing no
+        ' missing or has a zenith of 85 degrees or more is dropped, and with both dropped no
         ' correction is added.
-        If I2(0) < -990 And I2(2) < -990 Then
+        If (I2(0) < -990 Or Zdgas(0) >= 85) And (I2(2) < -990 Or Zdgas(2) >= 85) Then
             delrh = 0
         ElseIf I2(0) < -990 Or Zdgas(0) >= 85 Then
             delrh = Abs(w(2) - w(1))
@@ -649,7 +649,7 @@ Partial Module mngen
             Dim GamaS As Single = Acos(CosTheta) * 57.29577951
             ' With CosTheta clamped at 0, a sun behind the plane gives exactly 90 degrees, so the
             ' circumsolar term is skipped.
-            If GamaS < 90 Then
+            If GamaS < 90 And sinhs > 0 Then
                 diff4 = VG * CosTheta / sinhs + diff4
             End If
             RrK = rhox * RrIso * Gh
@@ -697,8 +697,7 @@ Partial Module mngen
 
         ' VFFSB is only set, and only read, under MitHori.
         If MitHori Then
-            dirk = beam * CosTheta * VFFSB
-            beam = beam * VFFSB
+            dirk = beam * CosTheta
         Else
             If sinhs <= 0 Then
                 dirk = 0
@@ -710,7 +709,7 @@ Partial Module mngen
 
         Dim VG As Single = (Gh - DH) / I0(dofy)
         Dim VG1 As Single = Min(VG, 1)
-        Dim Va As Single = Max(CosTheta / sinhs, 0)
+        Dim Va As Single = If(sinhs > 0, Max(CosTheta / sinhs, 0), 0)
         ' The three diffuse weights VG1, Vb and 1 - VG1 - Vb always add up to 1. Example: VG1 =
         ' 0.1 gives Vb = 0.1 and 0.8 for the isotropic part, and from VG1 = 0.15 upward Vb is 0.
         Dim Vb As Single = Max(0.3 - 2 * VG1, 0)
