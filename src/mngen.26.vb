@@ -129,7 +129,7 @@ Partial Module mngen
             If sinhsx > 1 Then sinhsx = 1
             If sinhsx < 0 Then sinhsx = 0
             Dim Kdh00 = (DH * F1x * Sunshine * sinhsx / sinhss)
-            b1 = (rt * sinhsx * Sunshine)
+            b1 = (rt * sinhsx)
 
             Dim diffct As Single
             diffct = rdiso0 * (1.0 - F1x)
@@ -198,6 +198,12 @@ Partial Module mngen
             ghxd0 = Gh
 
         End If
+        If MitHori = False Then
+            dirkHori = dirk
+            Kdh0Hori = KDh0
+            ghx = Gh
+            b1 = beam * sinhs
+        End If
 
         Dim F1F2b() As Single
         ' The three returned coefficients stand in for rdiso, rriso and sinflneig in the unshaded
@@ -257,7 +263,7 @@ Partial Module mngen
 
 
         ' A horizontal plane reports the clamped plane values. Otherwise ghx and b1 are used, and
-        ' both keep their default 0 when MitHori is False.
+        ' they hold Gh and the unshaded horizontal beam when MitHori is False.
         If FlNeigDeg = 0.0 Then
             ghmin = gkminHori
             dhmin = dkminHori
@@ -386,7 +392,7 @@ Partial Module mngen
             If sinhsx > 1 Then sinhsx = 1
             If sinhsx < 0 Then sinhsx = 0
             Dim b1 = DH * F1x * Sunshine
-            b2 = (beam * sinhsx * Sunshine)
+            b2 = (beam * sinhsx)
             Dim diffct As Single
             diffct = rdiso0 * (1.0 - F1x)
 
@@ -508,7 +514,8 @@ Partial Module mngen
         b = (Gh - DH) / I0(dofy)
 
         Dim a As Single = Math.Min(b, 1.0)
-        Dim cnotha As Single = Math.Max((CosTheta / sinhs), 0.0)
+        Dim cnotha As Single = 0.0
+        If sinhs > 0.0 Then cnotha = Math.Max((CosTheta / Math.Max(sinhs, 0.087)), 0.0)
         ' Horizon brightening share is nonzero only while a < 0.15.
         Dim cnothb As Single = Math.Max(0.3 - (2.0 * a), 0.0)
 
