@@ -48,6 +48,7 @@ Partial Module mngen
             FileClose(txt)
         Catch
             FileClose(txt)
+            Throw New Exception("4")
         End Try
 
 
@@ -126,6 +127,7 @@ Partial Module mngen
                             ' hourly mean. The acceptance bar drops by 0.004 per retry, e.g. 0.8
                             ' after 25 tries, and the loop stops after 100 tries.
                             Do While ktold < 0.9 - ress * 0.004 And ress < 100
+                                sum = 0
                                 For j1 = 0 To 11
                                     '2.     Hour loop
                                     'calculation for each hour
@@ -210,10 +212,10 @@ Partial Module mngen
                                             End If
 
                                         Next i
-                                        ' The last minute of this hour seeds the first draw of the
+                                        ' The last written minute of this hour seeds the first draw of the
                                         ' next hour, so the chain runs on across hours, half days
                                         ' and days.
-                                        altk = ktc(59)
+                                        If sinhs * sunpart > 0 Then altk = ktc(59)
                                     Else
                                         For i = 0 To 59
                                             ghmi(dofy, hi * 60 + i) = 0
@@ -233,6 +235,7 @@ Partial Module mngen
                                 ress = ress + 1
                             Loop
                         Else
+                            sum = 0
                             For j1 = 0 To 11
                                 hi = j * 12 + j1
                                 For i = 0 To 59
@@ -387,6 +390,7 @@ Partial Module mngen
 
         Catch
             FileClose(txt)
+            Throw New Exception("4")
         End Try
         Try
 
@@ -500,7 +504,7 @@ Partial Module mngen
                                         If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, MAXREP) = 0 Then
                                             If SkyType1 < 3 Then SkyType1 += 1
                                             If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, MAXREP) = 0 Then
-                                                If SkyType1 < 3 Then kT1 += 1
+                                                If kT1 < 9 Then kT1 += 1
                                             End If
                                         End If
                                     End If
