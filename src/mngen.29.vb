@@ -158,9 +158,9 @@ Partial Module mngen
                                 Case 23
                                     Sonne.SetDay(dofy + 1)
                                     Sonne.SetHour(0, True)
-                                    ' Day 365 is the last index, so it reuses its own hour 0 as
-                                    ' the next hour.
-                                    If (dofy < 365) Then
+                                    ' The last day of the year reuses its own hour 0 as the next
+                                    ' hour.
+                                    If (imon < 11 Or dofm < dpm - 1) Then
                                         S0dmm(2) = Gh(dofy + 1, 0)
                                     Else
                                         S0dmm(2) = Gh(dofy, 0)
@@ -224,8 +224,9 @@ Partial Module mngen
                     ' Shift the current hour into the previous-hour slot in every branch. The
                     ' window carries across days and months, so hour 0 sees the prior day's hour
                     ' 23; only the very first hour sees -999.
-                    S0dmm(0) = S0dmm(1)
-                    dirh(0) = dirh(1)
+                    Sonne.SetHour(hi, True)
+                    S0dmm(0) = Gh(dofy, hi)
+                    dirh(0) = Zs
                 Next hi
             Next dofm
             If (STyp = 7 And dhimp) Then
@@ -242,6 +243,7 @@ Partial Module mngen
                     dpm = Sonne.DaysPerMonth(imon)
                     For dofm = 0 To dpm - 1
                         dofy = dofm + tnr(imon + 1, sy(imon + 1))
+                        Sonne.SetDay(dofy)
                         For hi = 0 To 23
                             Sonne.SetHour(hi, True)
                             dh(dofy, hi) = dh(dofy, hi) * dj
@@ -251,8 +253,11 @@ Partial Module mngen
                                 Bm(dofy, hi) = Beam_max1
                                 dh(dofy, hi) = Gh(dofy, hi) - Bm(dofy, hi) * sinhs
                             End If
-                            DhMonth(imon) = DhMonth(imon) + dh(dofy, hi)
-                            BmMonth(imon) = BmMonth(imon) + Bm(dofy, hi)
+                            Bb = Bm(dofy, hi)
+                            If (Gh(dofy, hi) > -5) Then
+                                DhMonth(imon) = DhMonth(imon) + dh(dofy, hi)
+                                BmMonth(imon) = BmMonth(imon) + Bm(dofy, hi)
+                            End If
                             Select Case Tilt_model
                                 Case 0
                                     TiltPerez(Gh(dofy, hi), dh(dofy, hi), Bb, SHF, rhody(dofy))
@@ -263,9 +268,11 @@ Partial Module mngen
                                 Case 3
                                     tiltskart(Gh(dofy, hi), dh(dofy, hi), Bb, SHF, rhody(dofy))
                             End Select
-                            gkmonth(imon) = gkmonth(imon) + Gkh(dofy, hi)
-                            DkMonth(imon) = DkMonth(imon) + Dkh(dofy, hi)
-                            BmhMonth(imon) = BmhMonth(imon) + BMh(dofy, hi)
+                            If (Gh(dofy, hi) > -5) Then
+                                gkmonth(imon) = gkmonth(imon) + Gkh(dofy, hi)
+                                DkMonth(imon) = DkMonth(imon) + Dkh(dofy, hi)
+                                BmhMonth(imon) = BmhMonth(imon) + BMh(dofy, hi)
+                            End If
                         Next hi
                     Next dofm
                 End If
@@ -301,11 +308,15 @@ Partial Module mngen
             DhMonth(12) = DhMonth(12) / mi(12)
             BmMonth(12) = BmMonth(12) / mi(12)
             gkmonth(12) = gkmonth(12) / mi(12)
+            DkMonth(12) = DkMonth(12) / mi(12)
+            BmhMonth(12) = BmhMonth(12) / mi(12)
         Else
             ghmonth(12) = -999
             DhMonth(12) = -999
             BmMonth(12) = -999
             gkmonth(12) = -999
+            DkMonth(12) = -999
+            BmhMonth(12) = -999
         End If
 
     End Sub
@@ -395,7 +406,7 @@ Partial Module mngen
                     FlAziDeg = daziAll + mm * 15 - 45
 
                     ' Row index packs tilt step i (tilt = i*5) and azimuth step mm as i + mm*18;
-                    ' the decode below uses Mod 18 and \ 18, so both must change together. With m1
+                    ' the decode below uses (index - 1) Mod 18 and \ 18, so both must change together. With m1
                     ' = 18 and mm = 6 the index reaches 126.
                     get_stopt(i + mm * 18)
                 Next mm
@@ -419,9 +430,9 @@ Partial Module mngen
         ' not fixed.
         Array.Sort(GkmSort, GkmOrd)
 
-        FlNeigDeg = (GkmOrd(126) Mod 18) * 5
+        FlNeigDeg = (((GkmOrd(126) - 1) Mod 18) + 1) * 5
         If (SHFGT5) Then
-            FlAziDeg = daziAll + (GkmOrd(126) \ 18) * 15 - 45
+            FlAziDeg = daziAll + ((GkmOrd(126) - 1) \ 18) * 15 - 45
         Else
             FlAziDeg = daziAll
         End If
