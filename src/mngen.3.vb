@@ -87,7 +87,7 @@ Partial Module mngen
                                             Call Sonne.SetHour(0, True)
                                             ' For the last day there is no following day, so hour
                                             ' 0 of the same day stands in as the next-hour value.
-                                            If dofy < 365 Then DN(2) = Gh(dofy + 1, 0) Else DN(2) = Gh(dofy, 0)
+                                            If deZ < 11 Or dofm < dpm - 1 Then DN(2) = Gh(dofy + 1, 0) Else DN(2) = Gh(dofy, 0)
                                             Zs2(2) = Zs
                                             Call Sonne.SetDay(dofy)
                                     End Select
@@ -150,8 +150,9 @@ Partial Module mngen
                         ' DN(0) and Zs2(0) carry the previous hour into the next iteration, across
                         ' day and month boundaries. At the first hour of the year they are still
                         ' -999.
-                        DN(0) = DN(1)
-                        Zs2(0) = Zs2(1)
+                        Call Sonne.SetHour(hi, True)
+                        DN(0) = Gh(dofy, hi)
+                        Zs2(0) = Zs
                     Next hi
                 Next dofm
                 ' The yearly totals take the raw monthly sums, so this must run before the monthly
@@ -167,6 +168,7 @@ Partial Module mngen
                     bkmonth(deZ) /= Manz(deZ)
                 Else
                     ghmonth(deZ) = -999.0! : DhMonth(deZ) = -999.0! : BmMonth(deZ) = -999.0! : gkmonth(deZ) = -999.0! : DkMonth(deZ) = -999.0!
+                    BmhMonth(deZ) = -999.0!
                     bkmonth(deZ) = -999.0!
                 End If
             Next deZ
@@ -319,7 +321,7 @@ Partial Module mngen
             If xx < 0 Then xx = 0
             circFlat = DH * f1mu * ThetaHori * xx / lage
 
-            bhHori = beam * xx * ThetaHori
+            bhHori = beam * xx
 
 
             ' Dividing by (1 - rhox * RrIso0) includes repeated reflection between ground and sky.
