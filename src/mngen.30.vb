@@ -352,9 +352,9 @@ Partial Module mngen
                                     SetDay(dofy + 1)
                                     SetHour(0, True)
 
-                                    ' From day 365 on, hour 0 of the same day stands in for the
+                                    ' On the last day, hour 0 of the same day stands in for the
                                     ' next day's value.
-                                    If dofy < 365 Then
+                                    If dofy < tnr(13, sy(13)) - 1 Then
                                         GhLast(2) = Gh(dofy + 1, 0)
                                     Else
                                         GhLast(2) = Gh(dofy, 0)
@@ -510,8 +510,8 @@ Partial Module mngen
                         End If
 
                         ' The window shifts after every hour, whichever branch ran.
-                        GhLast(0) = GhLast(1)
-                        SoalLast(0) = SoalLast(1)
+                        GhLast(0) = Gh(dofy, hi)
+                        SoalLast(0) = Zs
 
                     Next hi
                 Next dofy
@@ -527,6 +527,7 @@ Partial Module mngen
                         Gn1Month(m) = 0
                         Gn2Month(m) = 0
                         For dofy = tnr(m + 1, sy(m + 1)) + 1 - 1 To tnr(m + 2, sy(m + 2)) - 1
+                            SetDay(dofy)
                             For hi = 0 To 23
                                 SetHour(hi, True)
                                 dh(dofy, hi) = CSng(dh(dofy, hi) * fh)
@@ -540,6 +541,7 @@ Partial Module mngen
                                     Bm(dofy, hi) = bhImp
                                     dh(dofy, hi) = Gh(dofy, hi) - Bm(dofy, hi) * sinhs
                                 End If
+                                BmcTerm = Bm(dofy, hi)
                                 If hs <= 0 Then
                                     gn1(dofy, hi) = 0
                                     gn2(dofy, hi) = 0
@@ -570,6 +572,9 @@ Partial Module mngen
                                         rdiso = horizont.RdZZ_numint()
                                         rriso = 1 - rdiso
                                     End If
+                                    Dim sgkSv As Single = Gkh(dofy, hi)
+                                    Dim sdkSv As Single = Dkh(dofy, hi)
+                                    Dim bmhSv As Single = BMh(dofy, hi)
                                     Select Case Tilt_model
                                         Case 0
                                             TiltPerez(Gh(dofy, hi), dh(dofy, hi), BmcTerm, SHF, rhody(dofy))
@@ -581,12 +586,18 @@ Partial Module mngen
                                             tiltskart(Gh(dofy, hi), dh(dofy, hi), BmcTerm, SHF, rhody(dofy))
                                     End Select
                                     gn1(dofy, hi) = Gkh(dofy, hi)
+                                    Gkh(dofy, hi) = sgkSv
+                                    Dkh(dofy, hi) = sdkSv
+                                    BMh(dofy, hi) = bmhSv
                                     ' Ausrichtung auf Südhorizont für aktuelles Datum berechnen
                                     SetPlane(90 - 57.29577951 * hs, 57.29577951 * Azs)
                                     If SHF Then
                                         rdiso = horizont.RdZZ_numint()
                                         rriso = 1 - rdiso
                                     End If
+                                    sgkSv = Gkh(dofy, hi)
+                                    sdkSv = Dkh(dofy, hi)
+                                    bmhSv = BMh(dofy, hi)
                                     Select Case Tilt_model
                                         Case 0
                                             TiltPerez(Gh(dofy, hi), dh(dofy, hi), BmcTerm, SHF, rhody(dofy))
@@ -598,6 +609,13 @@ Partial Module mngen
                                             tiltskart(Gh(dofy, hi), dh(dofy, hi), BmcTerm, SHF, rhody(dofy))
                                     End Select
                                     gn2(dofy, hi) = Gkh(dofy, hi)
+                                    Gkh(dofy, hi) = sgkSv
+                                    Dkh(dofy, hi) = sdkSv
+                                    BMh(dofy, hi) = bmhSv
+                                End If
+                                If Gh(dofy, hi) > -5 Then
+                                    Gn1Month(m) = Gn1Month(m) + gn1(dofy, hi)
+                                    Gn2Month(m) = Gn2Month(m) + gn2(dofy, hi)
                                 End If
                             Next hi
                         Next dofy
