@@ -150,9 +150,9 @@ Partial Module mnd_module1
                 calculate_x()
             Catch exx As Exception
                 ' The status code is parsed from the exception message as a number. A non-numeric
-                ' message makes Fix throw, and the outer handler then returns the table as filled
-                ' so far. After a recorded failure, the hourly rows below are still filled.
-                retvalx.fd(0, 8761) = Fix(exx.Message)
+                ' message gives -999. After a recorded failure, the hourly rows below are still
+                ' filled.
+                retvalx.fd(0, 8761) = StatusFromException(exx)
             End Try
 
 
@@ -205,18 +205,18 @@ Partial Module mnd_module1
                     Next hi
                 Next dofm
             Next monatx
-            ' All four period years in row 8760 depend only on Period_Adaption, not on
-            ' Period_AdaptionR.
+            ' The temperature years in row 8760 follow Period_Adaption and the radiation years
+            ' follow the radiation period.
             If Period_Adaption = 0 Then
                 retvalx.fd(0, 8761 - 1) = 1961.0
                 retvalx.fd(1, 8761 - 1) = 1990.0
-                retvalx.fd(2, 8761 - 1) = 1961.0
-                retvalx.fd(3, 8761 - 1) = 1990.0
+                retvalx.fd(2, 8761 - 1) = beginnPG
+                retvalx.fd(3, 8761 - 1) = endPG
             Else
                 retvalx.fd(0, 8761 - 1) = 2000.0
                 retvalx.fd(1, 8761 - 1) = 2009.0
-                retvalx.fd(2, 8761 - 1) = 1991.0
-                retvalx.fd(3, 8761 - 1) = 2010.0
+                retvalx.fd(2, 8761 - 1) = beginnPG
+                retvalx.fd(3, 8761 - 1) = endPG
             End If
             ' Columns 1 to 15 take element 12 of each monthly array, which comes after the month
             ' slots 0 to 11. Column 0 keeps the status and column 13 stays -999.
@@ -431,19 +431,19 @@ Partial Module mnd_module1
                 Next
 
             Catch exx As Exception
-                retvalx.fd(0, 26281) = Fix(exx.Message)
+                retvalx.fd(0, 26281) = StatusFromException(exx)
             End Try
 
             If Period_Adaption = 0 Then
                 retvalx.fd(0, 26281 - 1) = 1961.0
                 retvalx.fd(1, 26281 - 1) = 1990.0
-                retvalx.fd(2, 26281 - 1) = 1961.0
-                retvalx.fd(3, 26281 - 1) = 1990.0
+                retvalx.fd(2, 26281 - 1) = beginnPG
+                retvalx.fd(3, 26281 - 1) = endPG
             Else
                 retvalx.fd(0, 26281 - 1) = 2000.0
                 retvalx.fd(1, 26281 - 1) = 2009.0
-                retvalx.fd(2, 26281 - 1) = 1991.0
-                retvalx.fd(3, 26281 - 1) = 2010.0
+                retvalx.fd(2, 26281 - 1) = beginnPG
+                retvalx.fd(3, 26281 - 1) = endPG
             End If
             ' Summaries come from the arrays as left by the third calculation.
             retvalx.fd(1, 26281) = bgi(12)
