@@ -130,9 +130,8 @@ Partial Public Module mnd_module1
                 calculate_x()
             Catch ex As Exception
                 ' The exception message is read as the numeric status, and generation still runs
-                ' afterwards. A non-numeric message raises inside this handler and ends in the
-                ' outer Catch.
-                get_meteo_folsom_min.fd(0, 525601) = Fix(ex.Message)
+                ' afterwards. A non-numeric message gives -999.
+                get_meteo_folsom_min.fd(0, 525601) = StatusFromException(ex)
             End Try
             Try
                 If gen_variante = 7 Then
@@ -170,7 +169,7 @@ Partial Public Module mnd_module1
                             If hi < 23 Then
                                 ppt1 = ppt(dofy, hi + 1)
                             Else
-                                If dofy < 365 Then
+                                If dofy < 364 Then
                                     ppt1 = ppt(dofy + 1, 0)
                                 Else
                                     ppt1 = ppt(dofy, hi)
@@ -262,7 +261,7 @@ Partial Public Module mnd_module1
 
                     For hi = 0 To 23
 
-                        ' For dofy of 365 or more, the current hour stands in for the missing next
+                        ' On dofy 364, the last day, the current hour stands in for the missing next
                         ' hour. At dofy 0 hour 0, it likewise stands in for the previous hour.
                         If hi < 23 Then
                             at2 = ta(dofy, hi + 1)
@@ -271,7 +270,7 @@ Partial Public Module mnd_module1
                             td2 = td(dofy, hi + 1)
                             ppt1 = ppt(dofy, hi + 1)
                         Else
-                            If dofy < 365 Then
+                            If dofy < 364 Then
                                 at2 = ta(dofy + 1, 0)
                                 rh2g = ff(dofy + 1, 0)
                                 td2 = td(dofy + 1, 0)
@@ -524,7 +523,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' As in the minute routine, the message text becomes the numeric status, and the
                 ' hourly copy still runs afterwards.
-                get_meteo_callavex.fd(0, 8760) = Fix(ex.Message)
+                get_meteo_callavex.fd(0, 8760) = StatusFromException(ex)
             End Try
 
             k = -1
