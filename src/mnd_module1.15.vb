@@ -142,10 +142,9 @@ Partial Public Module mnd_module1
                 Call calculate_x()
 
             Catch ex As Exception
-                ' Fix reads the exception message as a number, so only a numeric message becomes
-                ' the status code. Any other message makes Fix throw, and the outer Catch then
-                ' returns the rows as they stand.
-                result.fd(0, 8760) = Fix(ex.Message)
+                ' Only a numeric exception message becomes the status code. Any other message
+                ' gives -999.
+                result.fd(0, 8760) = StatusFromException(ex)
 
             End Try
 
@@ -336,7 +335,7 @@ Endofsub:
                 Call calculate_x()
 
             Catch ex As Exception
-                result.fd(0, 8760) = Fix(ex.Message)
+                result.fd(0, 8760) = StatusFromException(ex)
 
             End Try
 
@@ -507,7 +506,7 @@ Endofsub:
                 Call calculate_x()
 
             Catch ex As Exception
-                result.fd(0, 8760) = Fix(ex.Message)
+                result.fd(0, 8760) = StatusFromException(ex)
 
             End Try
 
@@ -680,7 +679,7 @@ Endofsub:
                 Call calculate_x()
 
             Catch ex As Exception
-                result.fd(0, 8760) = Fix(ex.Message)
+                result.fd(0, 8760) = StatusFromException(ex)
 
             End Try
 
