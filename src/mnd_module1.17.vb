@@ -119,7 +119,7 @@ Partial Module mnd_module1
                 Call calculate_x()
             Catch ex As Exception
                 ' The exception message is read as a number and used as the status code.
-                syscooren.fd(0, 525600) = Fix(ex.Message)
+                syscooren.fd(0, 525600) = StatusFromException(ex)
             End Try
             Try
                 ' Model 7 and model 11 select their own generators, and any other value falls back
@@ -151,7 +151,7 @@ Partial Module mnd_module1
                         ' At hour 23 the next value is the first hour of the following day.
                         If hi < 23 Then
                             ta7 = ta(dofy, hi + 1)
-                        ElseIf dofy < 365 Then
+                        ElseIf dofy < 364 Then
                             ta7 = ta(dofy + 1, 0)
                         Else
                             ta7 = ta(dofy, hi)
@@ -291,7 +291,7 @@ Partial Module mnd_module1
             Try
                 Call calculate_xsg_mon()
             Catch ex As Exception
-                syscooren.fd(0) = -Fix(ex.Message)
+                If IsNumeric(ex.Message) Then syscooren.fd(0) = -Fix(ex.Message) Else syscooren.fd(0) = -999
             End Try
             ' Index 12 follows the twelve months. The factor 8.76 is 8760 h / 1000, so 150 gives
             ' 1314. A failed chain keeps its (negative) code.
@@ -400,7 +400,7 @@ Partial Module mnd_module1
             Try
                 Call calculate_xsg()
             Catch ex As Exception
-                syscooren.fd(0) = -Fix(ex.Message)
+                If IsNumeric(ex.Message) Then syscooren.fd(0) = -Fix(ex.Message) Else syscooren.fd(0) = -999
             End Try
             ' Annual tilted value from index 12, scaled by 8760 h / 1000 like the horizontal
             ' total; a horizontal plane has no tilted value and takes ghi(12), as in fenestra. A
@@ -517,7 +517,7 @@ Partial Module mnd_module1
             Try
                 Call calculate_x()
             Catch ex As Exception
-                syscooren.fd(0, 8760) = Fix(ex.Message)
+                syscooren.fd(0, 8760) = StatusFromException(ex)
             End Try
 
 
