@@ -111,9 +111,9 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                ' The exception message must be numeric text; Fix drops the fraction, so "14.7"
-                ' gives 14. The arrays are still copied below after a failure.
-                result.fd(0, 13) = Fix(ex.Message)
+                ' A numeric exception message has its fraction dropped, so "14.7" gives 14; any
+                ' other message gives -999. The arrays are still copied below after a failure.
+                result.fd(0, 13) = StatusFromException(ex)
             End Try
 
             bmsum = 0
@@ -230,7 +230,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                result.fd(0, 13) = Fix(ex.Message)
+                result.fd(0, 13) = StatusFromException(ex)
             End Try
 
             bmsum = 0
@@ -379,7 +379,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                result.fd(0, 8760) = Fix(ex.Message)
+                result.fd(0, 8760) = StatusFromException(ex)
             End Try
             ' k is increased before each write, so the first hour lands in column 0. With 31 days
             ' in January, 1 February 00:00 lands in column 31 x 24 = 744.
@@ -499,7 +499,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                result.fd(0, 8760) = Fix(ex.Message)
+                result.fd(0, 8760) = StatusFromException(ex)
             End Try
             k = -1
             For i6 = 0 To 11
