@@ -261,7 +261,7 @@ Public Module mnd_module2
                 ' code, like the "13" and "101" thrown in this module; Fix stores the whole-number
                 ' part. The copy steps below still run, so a failed calculation returns whatever
                 ' the shared arrays hold.
-                fget1.fd(0, 1231) = Fix(ex.Message) '140225
+                fget1.fd(0, 1231) = StatusFromException(ex) '140225
             End Try
 
             ' Only rows 0..166 and columns 0..1229 come from the sweep table. Columns 1230 and
@@ -274,12 +274,12 @@ Public Module mnd_module2
             Next
 
             ' Column 1230, rows 0..3: temperature begin and end, then radiation begin and end. For
-            ' STyp 5 all four years depend on Period_Adaption alone, so flag 0 reports 1961–1990
-            ' for radiation as well.
+            ' STyp 5 the temperature years follow Period_Adaption and the radiation years the
+            ' radiation period.
             If STyp = 3 Or STyp = 10 Then
                 fget1.fd(0, 1230) = beginnPT : fget1.fd(1, 1230) = endPT : fget1.fd(2, 1230) = beginnPG : fget1.fd(3, 1230) = endPG
             ElseIf STyp = 5 Then
-                If Period_Adaption = 0 Then fget1.fd(0, 1230) = 1961 : fget1.fd(1, 1230) = 1990 : fget1.fd(2, 1230) = 1961 : fget1.fd(3, 1230) = 1990 Else fget1.fd(0, 1230) = 2000 : fget1.fd(1, 1230) = 2009 : fget1.fd(2, 1230) = 1991 : fget1.fd(3, 1230) = 2010 '130810/130729    
+                If Period_Adaption = 0 Then fget1.fd(0, 1230) = 1961 : fget1.fd(1, 1230) = 1990 : fget1.fd(2, 1230) = beginnPG : fget1.fd(3, 1230) = endPG Else fget1.fd(0, 1230) = 2000 : fget1.fd(1, 1230) = 2009 : fget1.fd(2, 1230) = beginnPG : fget1.fd(3, 1230) = endPG '130810/130729    
             Else
                 fget1.fd(0, 1230) = beginnPT : fget1.fd(1, 1230) = endPT : fget1.fd(2, 1230) = beginnPG : fget1.fd(3, 1230) = endPG '130729
             End If
@@ -528,7 +528,7 @@ Public Module mnd_module2
             Catch ex As Exception
                 ' On failure the numeric code from the exception message is stored. The minute
                 ' copy below still runs over the shared arrays.
-                fget1.fd(0, 527041) = Fix(ex.Message) '140225
+                fget1.fd(0, 527041) = StatusFromException(ex) '140225
             End Try
 
             Dim idmin, imin As Long
@@ -582,7 +582,7 @@ Public Module mnd_module2
             If STyp = 3 Or STyp = 10 Then
                 fget1.fd(0, 527040) = beginnPT : fget1.fd(1, 527040) = endPT : fget1.fd(2, 527040) = beginnPG : fget1.fd(3, 527040) = endPG
             ElseIf STyp = 5 Then
-                If Period_Adaption = 0 Then fget1.fd(0, 527040) = 1961 : fget1.fd(1, 527040) = 1990 : fget1.fd(2, 527040) = 1961 : fget1.fd(3, 527040) = 1990 Else fget1.fd(0, 527040) = 2000 : fget1.fd(1, 527040) = 2009 : fget1.fd(2, 527040) = 1991 : fget1.fd(3, 527040) = 2010 '130810/130729    
+                If Period_Adaption = 0 Then fget1.fd(0, 527040) = 1961 : fget1.fd(1, 527040) = 1990 : fget1.fd(2, 527040) = beginnPG : fget1.fd(3, 527040) = endPG Else fget1.fd(0, 527040) = 2000 : fget1.fd(1, 527040) = 2009 : fget1.fd(2, 527040) = beginnPG : fget1.fd(3, 527040) = endPG '130810/130729    
             Else
                 fget1.fd(0, 527040) = beginnPT : fget1.fd(1, 527040) = endPT : fget1.fd(2, 527040) = beginnPG : fget1.fd(3, 527040) = endPG '130729
             End If
@@ -768,7 +768,7 @@ Public Module mnd_module2
                 Catch ex As Exception
                     ' An import failure returns the numeric code from the exception message at
                     ' once, without calculating.
-                    fget0 = Fix(ex.Message)
+                    fget0 = StatusFromException(ex)
                     Return fget0 '180514
                 End Try
             End If
@@ -789,7 +789,7 @@ Public Module mnd_module2
             Catch ex As Exception
                 ' 0 means calculate_x finished; any other value is the code from the exception
                 ' message.
-                fget0 = Fix(ex.Message)
+                fget0 = StatusFromException(ex)
             End Try
 
             Return fget0
@@ -962,7 +962,7 @@ Public Module mnd_module2
                 '*************************************************************************
             Catch ex As Exception
                 ' On failure the numeric code goes to row 29, column 0. The hour copy still runs.
-                fget1.fd(29, 0) = Fix(ex.Message)
+                fget1.fd(29, 0) = StatusFromException(ex)
             End Try
             '*************************************************************************
             Dim ya As Long
@@ -1025,7 +1025,7 @@ Public Module mnd_module2
             If STyp = 3 Or STyp = 10 Then
                 fget1.fd(29, 1) = beginnPT : fget1.fd(29, 2) = endPT : fget1.fd(29, 3) = beginnPG : fget1.fd(29, 4) = endPG
             ElseIf STyp = 5 Then
-                If Period_Adaption = 0 Then fget1.fd(29, 1) = 1961 : fget1.fd(29, 2) = 1990 : fget1.fd(29, 3) = 1961 : fget1.fd(29, 4) = 1990 Else fget1.fd(29, 1) = 2000 : fget1.fd(29, 2) = 2009 : fget1.fd(29, 3) = 1991 : fget1.fd(29, 4) = 2010 '130810/130729    
+                If Period_Adaption = 0 Then fget1.fd(29, 1) = 1961 : fget1.fd(29, 2) = 1990 : fget1.fd(29, 3) = beginnPG : fget1.fd(29, 4) = endPG Else fget1.fd(29, 1) = 2000 : fget1.fd(29, 2) = 2009 : fget1.fd(29, 3) = beginnPG : fget1.fd(29, 4) = endPG '130810/130729    
             Else
                 fget1.fd(29, 1) = beginnPT : fget1.fd(29, 2) = endPT : fget1.fd(29, 3) = beginnPG : fget1.fd(29, 4) = endPG '130729
             End If
@@ -1233,7 +1233,7 @@ Public Module mnd_module2
                 '*************************************************************************
             Catch ex As Exception
                 ' On failure the numeric code goes to row 20, column 0. The hour copy still runs.
-                fget1.fd(20, 0) = Fix(ex.Message)
+                fget1.fd(20, 0) = StatusFromException(ex)
             End Try
 
             Dim id0h As Long
@@ -1276,7 +1276,7 @@ Public Module mnd_module2
                 fget1.fd(20, 1) = beginnPT : fget1.fd(20, 2) = endPT : fget1.fd(20, 3) = beginnPG : fget1.fd(20, 4) = endPG
             ElseIf STyp = 5 Then
 
-                If Period_Adaption = 0 Then fget1.fd(20, 1) = 1961 : fget1.fd(20, 2) = 1990 : fget1.fd(20, 3) = 1961 : fget1.fd(20, 4) = 1990 Else fget1.fd(20, 1) = 2000 : fget1.fd(20, 2) = 2009 : fget1.fd(20, 3) = 1991 : fget1.fd(20, 4) = 2010 '130810/130729
+                If Period_Adaption = 0 Then fget1.fd(20, 1) = 1961 : fget1.fd(20, 2) = 1990 : fget1.fd(20, 3) = beginnPG : fget1.fd(20, 4) = endPG Else fget1.fd(20, 1) = 2000 : fget1.fd(20, 2) = 2009 : fget1.fd(20, 3) = beginnPG : fget1.fd(20, 4) = endPG '130810/130729
             Else
                 fget1.fd(20, 1) = beginnPT : fget1.fd(20, 2) = endPT : fget1.fd(20, 3) = beginnPG : fget1.fd(20, 4) = endPG
             End If
@@ -1488,7 +1488,7 @@ Public Module mnd_module2
                 calculate_x()  '180607
                 '************************************************
             Catch ex As Exception
-                fget1.fd(1, 0) = Fix(ex.Message)
+                fget1.fd(1, 0) = StatusFromException(ex)
             End Try
 
             Dim id8760 As Long
@@ -1657,7 +1657,7 @@ Public Module mnd_module2
                 Catch ex As Exception
                     ' An import failure returns the numeric code from the exception message
                     ' without calculating.
-                    fget0 = Fix(ex.Message)
+                    fget0 = StatusFromException(ex)
                     Return fget0 '180514
                 End Try
             End If
@@ -1676,7 +1676,7 @@ Public Module mnd_module2
                 calculate_x()  '180607
                 '*************************************************************
             Catch ex As Exception
-                fget0 = Fix(ex.Message)
+                fget0 = StatusFromException(ex)
             End Try
 
             Return fget0
@@ -1843,7 +1843,7 @@ Public Module mnd_module2
                 calculate_xs()  '180607
                 '******************************
             Catch ex As Exception
-                fget1.fd(3, 0) = Fix(ex.Message)
+                fget1.fd(3, 0) = StatusFromException(ex)
             End Try
             Dim id8760 As Long
             Dim monx As Short
@@ -1991,7 +1991,7 @@ Public Module mnd_module2
                 calculate_xs()  '180607
                 '**********************************************
             Catch ex As Exception
-                fget1.fd(0) = Fix(ex.Message)
+                fget1.fd(0) = StatusFromException(ex)
             End Try
             '5 temp data for MN8
             If SHF = True Then
@@ -2127,7 +2127,7 @@ Public Module mnd_module2
                 'set parameter calc_short=0 if hourly resolution needed. otherwise short time mode
                 If calc_short = 1 Then calculate_xs() Else calculate_x() '180607
             Catch ex As Exception
-                fget1.fd(0, 0) = Fix(ex.Message)
+                fget1.fd(0, 0) = StatusFromException(ex)
             End Try
             ' Column i holds month i for i = 0..11, and column 12 holds the annual value. SHF
             ' selects the hourly-based sums for radiation, diffuse and beam.
@@ -2275,7 +2275,7 @@ Public Module mnd_module2
                 calculate_xs()  '180607
                 '******************************
             Catch ex As Exception
-                fget1.fd(0, 0) = Fix(ex.Message)
+                fget1.fd(0, 0) = StatusFromException(ex)
             End Try
 
             ' The hour index starts at 1 because column 0 of row 0 holds the status code.
@@ -2998,7 +2998,7 @@ Public Module mnd_module2
                 calculate_xsgr_mon()  '180607
 
             Catch ex As Exception
-                fget1.fd(0, 0) = Fix(ex.Message)
+                fget1.fd(0, 0) = StatusFromException(ex)
             End Try
 
             ' Columns 1..13 hold months 0..11 and then the annual value; column 0 of row 0 is the
@@ -3107,7 +3107,7 @@ Public Module mnd_module2
                 calculate_xstr_mon()  '180607
 
             Catch ex As Exception
-                fget1.fd(0, 0) = Fix(ex.Message)
+                fget1.fd(0, 0) = StatusFromException(ex)
             End Try
 
             ' Columns 1..13 hold months 0..11 and then the annual value; column 0 of row 0 is the
