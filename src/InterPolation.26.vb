@@ -61,7 +61,7 @@ Partial Public Module InterPolation
             dt = dbHelper.GetDataTable(select_string, "data")
             ' The first pass searches a 400 radius within a latitude band of plus or minus 5
             ' degrees.
-            nearestdist_tt = 100000.0#
+            nearestdist_gh = 100000.0#
             distk = 400.0#
             lats2 = CShort(latitude - 5)
             lats1 = CShort(latitude + 5)
@@ -118,6 +118,8 @@ Partial Public Module InterPolation
                             ' Altitude difference counts at one tenth. For example, 30 ground
                             ' apart and altitude differing by 400 gives sqrt(900 + 1600) = 50.
                             radiuss = Sqrt((hulpe * 6378) ^ 2 + (0.1 * (rows(irow)("alt") - altitude)) ^ 2)
+                        Else
+                            radiuss = distk
                         End If
                         ' GoTo 2 skips both the lookup and the weighting, leaving nearest = this
                         ' station.
@@ -193,7 +195,7 @@ Partial Public Module InterPolation
                     Else
                         dlon = 179
                     End If
-                Else
+                ElseIf distk < 9000 Then
                     distk = 9000
                     lats2 = CShort(latitude - 60)
                     lats1 = CShort(latitude + 60)
@@ -203,6 +205,11 @@ Partial Public Module InterPolation
                     Else
                         dlon = 179
                     End If
+                Else
+                    ' No station within 9000: the nearest distance stays 100000, so ReadStatistics
+                    ' takes the regional record.
+                    distx(0) = nearestdist_gh
+                    Exit Do
                 End If
 
             Loop
