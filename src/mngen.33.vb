@@ -96,6 +96,9 @@ Partial Module mngen
         If T1001t12loMax > 180 Then
             T1001t12loMax = T1001t12loMax - 360
         End If
+        If T1001t12loMin < -180 Then
+            T1001t12loMin = T1001t12loMin + 360
+        End If
 
         ' When the eastern bound wraps past 180, min exceeds max and the band must be joined with
         ' "or". Example: longitude 175, diff 10 gives lon > 165 or lon < -175.
@@ -151,6 +154,9 @@ Partial Module mngen
             T1001t12loMax = CShort(System.Math.Round(longitude + myLonDiff, 0))
             If T1001t12loMax > 180 Then
                 T1001t12loMax = T1001t12loMax - 360
+            End If
+            If T1001t12loMin < -180 Then
+                T1001t12loMin = T1001t12loMin + 360
             End If
 
             If T1001t12loMin > T1001t12loMax Then

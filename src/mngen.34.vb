@@ -65,6 +65,7 @@ Partial Module mngen
         ' Wraps the eastern edge past 180. At longitude 175 with half-width 20, lon2 becomes -165,
         ' so the filter uses "lon > 155 or lon < -165".
         If lon2 > 180 Then lon2 = CShort(lon2 - 360) 'changed 5/20/02
+        If lon1 < -180 Then lon1 = CShort(lon1 + 360)
         If lon1 > lon2 Then
             filt1 = "lat > " + CStr(lat1) + " and lat < " + CStr(lat2) + " and (lon > " + CStr(lon1) + " or lon < " + CStr(lon2) + ")"
         Else
@@ -219,6 +220,7 @@ Partial Module mngen
         lon1 = CShort(Math.Round(longitude - ddst, 0))
         lon2 = CShort(Math.Round(longitude + ddst, 0))
         If lon2 > 180 Then lon2 = CShort(lon2 - 360) 'changed 5/20/02
+        If lon1 < -180 Then lon1 = CShort(lon1 + 360)
         If lon1 > lon2 Then
             filt1 = "lat > " + CStr(lat1) + " and lat < " + CStr(lat2) + " and (lon > " + CStr(lon1) + " or lon < " + CStr(lon2) + ")"
         Else
