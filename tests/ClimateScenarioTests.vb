@@ -90,4 +90,21 @@ Public Class ClimateScenarioTests
         Assert.Equal(151.21F, globaldefinitions.longitude)
     End Sub
 
+    ' A site exactly at a city-table station (Zürich-Fluntern, 66600) reaches ttdistr_ip_future with
+    ' distance 0: its weight divided by zero and every monthly Ta became NaN.
+    <Fact>
+    Public Sub City_branch_at_the_station_itself_gives_finite_months()
+        globaldefinitions.FutureScenarioModel = globaldefinitions.FutureScenarioModelType.ClimateFitCity
+        Try
+            Dim future = RunYear(47.378, 8.566, 556, 1, 4, 2, 2050, 1)
+            For m = 0 To 12
+                Assert.False(Single.IsNaN(future(m)), $"month {m}")
+            Next
+            Dim present = RunYear(47.378, 8.566, 556, 1, 4, 0, 2005, 1)
+            TestSetup.Near(present(0) + 1.98 + 0.2, future(0))
+        Finally
+            globaldefinitions.FutureScenarioModel = globaldefinitions.FutureScenarioModelType.IPCC
+        End Try
+    End Sub
+
 End Class

@@ -179,4 +179,17 @@ Public Class FileOutputTests
         Assert.Equal(TestSetup.DataPath, outputdir)
     End Sub
 
+    ' An outpath whose folder does not exist: the CSV cannot be written and no values are
+    ' copied, so the status must not read 0 (done).
+    <Fact>
+    Public Sub Batch_and_google_with_an_unwritable_outpath_do_not_report_success()
+        Dim missing As String = Path.Combine(Path.GetTempPath(), "mnd70-missing-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Dim b = mnd_module1.get_meteo_batchs("Zurich", 47.38, 8.54, 556, 1, 1, TestSetup.DataPath, 1, 0, 0, missing, 33, BatchCode)
+        Assert.Equal(-999.0F, b.fd(2, 12))
+        Assert.NotEqual(0.0F, b.fd(0, 13))
+        Dim g = mnd_module1.get_meteo_google("Zurich", 47.38, 8.54, 556, 1, 1, TestSetup.DataPath, missing, 1, "<ACCESS_CODE_1>")
+        Assert.Equal(-999.0F, g.fd(1, 12))
+        Assert.NotEqual(0.0F, g.fd(0, 13))
+    End Sub
+
 End Class

@@ -122,5 +122,59 @@ Public Class MonthlyValuesTests
         Assert.InRange(enthmon(12), 15, 40)
     End Sub
 
+    ' gen_variante 10 with no anomaly block for the site (a name that is not a number, as the
+    ' entry points give) keeps the normals; it dropped the rain to the 0.1 floor (1144 -> 117).
+    <Fact>
+    Public Sub Anomaly_variant_without_anomalies_for_the_site_keeps_the_normal_rain()
+        SetLikeTheEntryPoints(47.38, 8.54, 556, 1, 1)
+        calculate_x()
+        Dim normal As Single = rri(12)
+        SetLikeTheEntryPoints(47.38, 8.54, 556, 1, 1)
+        gen_variante = 10
+        calculate_x()
+        Assert.InRange(rri(12), normal - 1, normal + 1)
+    End Sub
+
+    <Fact>
+    Public Sub A_site_1500_km_west_of_its_only_station_finds_it_at_the_2000_km_step()
+        SetLikeTheEntryPoints(42, -106, 200, -7, 1)
+        SdInterPolGeo()
+        Assert.Equal(1S, NStatSDFlag)
+        Assert.InRange(sdi(0), 1, 400)
+        RDInterPolGeo()
+        Assert.Equal(1S, NStatRDFlag)
+        DDInterPolGeo()
+        Assert.InRange(ddi(0), 0, 360)
+    End Sub
+
+    <Fact>
+    Public Sub Each_reference_year_station_reads_its_own_record()
+        Dim records As New HashSet(Of Short)
+        For index As Short = 101 To 122
+            SIndex = index : DRYNummer() : records.Add(DRYNr)
+        Next
+        SIndex = 0
+        Assert.Equal(22, records.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Zonal_mean_temperature_at_the_pole_above_50_m_reads_the_last_band()
+        datadir = TestSetup.DataPath
+        latitude = 90 : altitude = 100
+        For i = 0 To 12 : tti(i) = -999 : Next
+        InterPolation.ZonalMean_TT()
+        For i = 0 To 11
+            Assert.InRange(tti(i), -60.0F, 10.0F)
+        Next
+        Assert.InRange(tti(12), -60.0F, 0.0F)
+    End Sub
+
+    <Fact>
+    Public Sub Daily_temperature_distribution_finds_a_station_across_the_date_line()
+        SetLikeTheEntryPoints(-40, -170, 0, -11, 1)
+        Dim worker As New Threading.Thread(Sub() ttdistr_interpolate()) With {.IsBackground = True}
+        worker.Start()
+        Assert.True(worker.Join(60000))
+    End Sub
 
 End Class

@@ -99,4 +99,33 @@ Public Class TiltedPlaneTests
         Assert.InRange(south / gh, 0.5, 0.9)
     End Sub
 
+    ' Hay model at sunrise/sunset: global and diffuse positive but the sun at the horizon
+    ' (sinhs 0) while the plane faces it. The circumsolar term divided by sinhs and gave NaN.
+    <Fact>
+    Public Sub Hay_tilted_value_is_finite_with_the_sun_at_the_horizon()
+        Try
+            Sonne.SetPlane(30, 0)
+            dofy = 100 : hi = 6 : sinhs = 0 : cosHs = 1 : Azs = 0
+            mngen.tilthay(20, 20, 0, False, 0.2)
+            Assert.False(Single.IsNaN(Gkh(100, 6)) OrElse Single.IsInfinity(Gkh(100, 6)))
+        Finally
+            Sonne.SetPlane(FlNeigDeg, FlAziDeg)
+        End Try
+    End Sub
+
+    ' tiltskart with the sun on the horizon: the circumsolar term divided by sinhs = 0 and the
+    ' tilted global was infinite.
+    <Fact>
+    Public Sub Skartveit_tilt_is_finite_with_the_sun_on_the_horizon()
+        Dim neig As Single = FlNeigDeg, azi As Single = FlAziDeg
+        Try
+            Sonne.SetDay(80) : Sonne.SetPlane(30, 0)
+            dofy = 80 : hi = 6 : sinhs = 0 : cosHs = 1 : Azs = 0
+            mngen.tiltskart(100, 50, 0, False, 0.2)
+            Assert.InRange(Gkh(80, 6), 0.0F, 100.0F)
+        Finally
+            Sonne.SetPlane(neig, azi)
+        End Try
+    End Sub
+
 End Class
