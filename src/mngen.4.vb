@@ -216,9 +216,9 @@ Partial Module mngen
 		End If
 
 		'is.norm (J=1)
-		If SGAM(0) < -990 And SGAM(2) < -990 Then
-			' With both neighbours missing, the variability bin is fixed at 6 and the averaging is
-			' skipped.
+		If (SGAM(0) < -990 Or EL(0) >= 85) And (SGAM(2) < -990 Or EL(2) >= 85) Then
+			' With both neighbours missing or at 85 degrees or more, the variability bin is fixed at 6
+			' and the averaging is skipped.
 			K = 6
 			GoTo l80
 		End If

@@ -117,7 +117,7 @@ Partial Module mngen
         If Z_ < 0.0 Then Return 0.0
 
         'Check for values of G3=-999 and G_3=-999
-        If (fAMG(0) < -990.0 And fAMG(2) < -990.0) Then
+        If ((fAMG(0) < -990.0 Or GN(0) >= 85.0) And (fAMG(2) < -990.0 Or GN(2) >= 85.0)) Then
             ' Bin 6 means no neighbour step is available to measure variability.
             indort = 6
         Else
