@@ -104,7 +104,7 @@ Partial Module mngen
 			If help1 > 1 Then help1 = 1
 			If help1 < 0 Then help1 = 0
 			Dim sdf As Single = DH * a1 * s1 * help1 / sinhs
-			Dim difk1 As Single = beam * help1 * s1
+			Dim difk1 As Single = beam * help1
 			' The divisor 1 - rhox * RrIso0 must stay nonzero.
 			ghor = (difk1 + rdiso0 * (1 - a1) * DH + sdf) / (1 - rhox * RrIso0) ' rdiso, 0 nicht mosaiksonnengewichtet
 			ghhori(dofy, hi) = ghor
