@@ -66,7 +66,7 @@ Partial Module mngen
         Try
             ' The file holds 10 ratio intervals x 5 sun-height classes x 3 wind classes x 20
             ' repetitions. Each row has three skipped values, then 60 minute indices. A read error
-            ' is swallowed and leaves unread rows at zero.
+            ' gives error 4.
             FileOpen(aa, datadir & "ktmin_all_ESRA_WLD.txt", OpenMode.Input, OpenAccess.Read)
 
             k = -1
@@ -89,6 +89,7 @@ Partial Module mngen
             FileClose(aa)
         Catch
             FileClose(aa)
+            Throw New Exception("4")
         End Try
 
 
