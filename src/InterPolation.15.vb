@@ -457,14 +457,7 @@ cinq:
             'filtre sur le ffi
             If ffi(12) <= 0 Then
                 ' Without a usable annual speed the annual value is the mean of the valid months.
-                j = 0
-                For m = 0 To 11
-                    If ddi(m) > -990 Then
-                        ddi(12) += ddi(m)
-                        j += 1
-                    End If
-                Next
-                If j > 0 Then ddi(12) = CShort(ddi(12) / j) Else ddi(12) = -999
+                ddi(12) = MeanOfValidMonthlyDirections()
             Else
                 If ffy > 0 Then
                     ' For ffy > 0, 90 - atan(ffx/ffy) equals the vector angle. With ffx 0 and ffy
@@ -509,14 +502,7 @@ r2:         Next
             'filtre sur le ffi
             If ffi(12) <= 0 Then
                 ' Without a usable annual speed the annual value is the mean of the valid months.
-                j = 0
-                For m = 0 To 11
-                    If ddi(m) > -990 Then
-                        ddi(12) += ddi(m)
-                        j += 1
-                    End If
-                Next
-                If j > 0 Then ddi(12) = CShort(ddi(12) / j) Else ddi(12) = -999
+                ddi(12) = MeanOfValidMonthlyDirections()
             Else
                 If ffy > 0 Then
                     ddi(12) = Math.Round((90 - 57.29577951 * Math.Atan(ffx / ffy)))
@@ -555,5 +541,20 @@ ninth:
 
 
 #End Region
+
+    ''' <summary>
+    ''' Mean of the monthly directions ddi(0..11) that are present, or -999 when none is.
+    ''' </summary>
+    Private Function MeanOfValidMonthlyDirections() As Short
+        Dim sum As Integer = 0, n As Integer = 0
+        For m = 0 To 11
+            If ddi(m) > -990 Then
+                sum += ddi(m)
+                n += 1
+            End If
+        Next
+        If n > 0 Then Return CShort(sum / n)
+        Return -999
+    End Function
 
 End Module

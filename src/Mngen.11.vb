@@ -157,21 +157,7 @@ Partial Module mngen
 
                         ' Every hour with valid Gh is counted, including night hours with Gh 0.
                         If Gh(dofy, hi) > -5 Then
-                            ghmonth(iGMD) = ghmonth(iGMD) + Gh(dofy, hi)
-                            DHMonth(iGMD) = DHMonth(iGMD) + dh(dofy, hi)
-                            BmMonth(iGMD) = BmMonth(iGMD) + Bm(dofy, hi)
-                            kh(iGMD) += 1
-                            kh(12) += 1
-                            If SHF Then
-                                ghhmonth(iGMD) = ghhmonth(iGMD) + ghhori(dofy, hi)
-                                DhhMonth(iGMD) = DhhMonth(iGMD) + dhhori(dofy, hi)
-                                BmhMonth(iGMD) = BmhMonth(iGMD) + BMh(dofy, hi)
-                                bkz(dofy, hi) = Gkh(dofy, hi) - Dkh(dofy, hi)
-                            Else
-                                BmhMonth(iGMD) = BmhMonth(iGMD) + Bm(dofy, hi)
-                                bkz(dofy, hi) = Gh(dofy, hi) - dh(dofy, hi)
-                            End If
-                            bkmonth(iGMD) = bkmonth(iGMD) + bkz(dofy, hi)
+                            AddHourToMonthSumsHorizonMode(iGMD, kh)
                             If SHF Then
                                 Reihe += 1
                             End If
@@ -222,23 +208,11 @@ Partial Module mngen
                                     End If
                                 End If
                                 If Gh(dofy, hi) > -5 Then
-                                    ghmonth(iGMD) = ghmonth(iGMD) + Gh(dofy, hi)
-                                    DHMonth(iGMD) = DHMonth(iGMD) + dh(dofy, hi)
-                                    BmMonth(iGMD) = BmMonth(iGMD) + Bm(dofy, hi)
-                                    kh(iGMD) += 1
-                                    kh(12) += 1
                                     If SHF Then
                                         BmValue = Bm(dofy, hi)
                                         HorizonhourHorizonMode(Gh(dofy, hi), dh(dofy, hi), BmValue, rhody(dofy))
-                                        ghhmonth(iGMD) = ghhmonth(iGMD) + ghhori(dofy, hi)
-                                        DhhMonth(iGMD) = DhhMonth(iGMD) + dhhori(dofy, hi)
-                                        BmhMonth(iGMD) = BmhMonth(iGMD) + BMh(dofy, hi)
-                                        bkz(dofy, hi) = Gkh(dofy, hi) - Dkh(dofy, hi)
-                                    Else
-                                        BmhMonth(iGMD) = BmhMonth(iGMD) + Bm(dofy, hi)
-                                        bkz(dofy, hi) = Gh(dofy, hi) - dh(dofy, hi)
                                     End If
-                                    bkmonth(iGMD) = bkmonth(iGMD) + bkz(dofy, hi)
+                                    AddHourToMonthSumsHorizonMode(iGMD, kh)
                                 End If
                             Next hi
                         Next dofy
@@ -309,5 +283,25 @@ Partial Module mngen
 
     End Sub
 
-
+    ''' <summary>
+    ''' Adds hour hi of day dofy to the sums of month and to its hour count in hours (slot 12
+    ''' counts the year). With SHF the horizon values make up the horizontal sums and the beam.
+    ''' </summary>
+    Private Sub AddHourToMonthSumsHorizonMode(month As Short, hours() As Short)
+        ghmonth(month) = ghmonth(month) + Gh(dofy, hi)
+        DHMonth(month) = DHMonth(month) + dh(dofy, hi)
+        BmMonth(month) = BmMonth(month) + Bm(dofy, hi)
+        hours(month) += 1
+        hours(12) += 1
+        If SHF Then
+            ghhmonth(month) = ghhmonth(month) + ghhori(dofy, hi)
+            DhhMonth(month) = DhhMonth(month) + dhhori(dofy, hi)
+            BmhMonth(month) = BmhMonth(month) + BMh(dofy, hi)
+            bkz(dofy, hi) = Gkh(dofy, hi) - Dkh(dofy, hi)
+        Else
+            BmhMonth(month) = BmhMonth(month) + Bm(dofy, hi)
+            bkz(dofy, hi) = Gh(dofy, hi) - dh(dofy, hi)
+        End If
+        bkmonth(month) = bkmonth(month) + bkz(dofy, hi)
+    End Sub
 End Module

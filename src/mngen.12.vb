@@ -148,23 +148,7 @@ Partial Module mngen
 
                         'Zähler der auswertbaren Globalstrahlungswerte
                         If Gh(dofy, hi) > -5 Then
-                            ghmonth(mo) = ghmonth(mo) + Gh(dofy, hi)
-                            DhMonth(mo) = DhMonth(mo) + dh(dofy, hi)
-                            BmMonth(mo) = BmMonth(mo) + Bm(dofy, hi)
-                            countstunden(mo) = countstunden(mo) + 1
-                            countstunden(12) = countstunden(12) + 1 'Jahreszähler
-                            If SHF Then 'SHF
-                                ghhmonth(mo) = ghhmonth(mo) + Gkh(dofy, hi)
-                                dhhmonth(mo) = dhhmonth(mo) + Dkh(dofy, hi)
-                                BmhMonth(mo) = BmhMonth(mo) + BMh(dofy, hi)
-                                ' Beam on the horizontal is global minus diffuse, using the shaded
-                                ' values when SHF is on.
-                                bkz(dofy, hi) = Gkh(dofy, hi) - Dkh(dofy, hi)
-                            Else
-                                BmhMonth(mo) = BmhMonth(mo) + Bm(dofy, hi)
-                                bkz(dofy, hi) = Gh(dofy, hi) - dh(dofy, hi)
-                            End If
-                            bkmonth(mo) = bkmonth(mo) + bkz(dofy, hi)
+                            AddHourToMonthSums(mo, countstunden)
                             If SHF Then tagcount = tagcount + 1 'SHF
 
                         End If
@@ -224,21 +208,7 @@ Partial Module mngen
 
                                 'Zähler der auswertbaren Globalstrahlungswerte
                                 If Gh(dofy, hi) > -5 Then
-                                    ghmonth(mo) = ghmonth(mo) + Gh(dofy, hi)
-                                    DhMonth(mo) = DhMonth(mo) + dh(dofy, hi)
-                                    BmMonth(mo) = BmMonth(mo) + Bm(dofy, hi)
-                                    countstunden(mo) = countstunden(mo) + 1
-                                    countstunden(12) = countstunden(12) + 1 'Jahreszähler
-                                    If SHF Then 'SHF
-                                        ghhmonth(mo) = ghhmonth(mo) + Gkh(dofy, hi)
-                                        dhhmonth(mo) = dhhmonth(mo) + Dkh(dofy, hi)
-                                        BmhMonth(mo) = BmhMonth(mo) + BMh(dofy, hi)
-                                        bkz(dofy, hi) = Gkh(dofy, hi) - Dkh(dofy, hi)
-                                    Else
-                                        BmhMonth(mo) = BmhMonth(mo) + Bm(dofy, hi)
-                                        bkz(dofy, hi) = Gh(dofy, hi) - dh(dofy, hi)
-                                    End If
-                                    bkmonth(mo) = bkmonth(mo) + bkz(dofy, hi)
+                                    AddHourToMonthSums(mo, countstunden)
                                 End If
                             Next hi
                         Next dofy
@@ -312,4 +282,29 @@ Partial Module mngen
             Throw New Exception(ex.Message)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Adds hour hi of day dofy to the sums of month and to its hour count in hours (slot 12
+    ''' counts the year).
+    ''' </summary>
+    Private Sub AddHourToMonthSums(month As Short, hours() As Short)
+        ghmonth(month) = ghmonth(month) + Gh(dofy, hi)
+        DhMonth(month) = DhMonth(month) + dh(dofy, hi)
+        BmMonth(month) = BmMonth(month) + Bm(dofy, hi)
+        hours(month) = hours(month) + 1
+        hours(12) = hours(12) + 1 'Jahreszähler
+        If SHF Then 'SHF
+            ghhmonth(month) = ghhmonth(month) + Gkh(dofy, hi)
+            dhhmonth(month) = dhhmonth(month) + Dkh(dofy, hi)
+            BmhMonth(month) = BmhMonth(month) + BMh(dofy, hi)
+            ' Beam on the horizontal is global minus diffuse, using the shaded values when SHF
+            ' is on.
+            bkz(dofy, hi) = Gkh(dofy, hi) - Dkh(dofy, hi)
+        Else
+            BmhMonth(month) = BmhMonth(month) + Bm(dofy, hi)
+            bkz(dofy, hi) = Gh(dofy, hi) - dh(dofy, hi)
+        End If
+        bkmonth(month) = bkmonth(month) + bkz(dofy, hi)
+    End Sub
+
 End Module
