@@ -154,7 +154,7 @@ Partial Public Module mnd_module1
                 ' A failure in calculate_x is reported through its message text, which is
                 ' converted to a number and truncated to become the status. The hourly loop below
                 ' still runs afterwards. A message that is not numeric leaves -999 as the status.
-                If IsNumeric(ex.Message) Then mnd_f8761_12s.fd(0, 8760) = Fix(ex.Message) Else mnd_f8761_12s.fd(0, 8760) = -999.0
+                mnd_f8761_12s.fd(0, 8760) = StatusFromException(ex)
             End Try
 
             ' ii starts at -1 and is incremented before each write, so the first hour lands in
@@ -327,7 +327,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then mnd_f8761_5s.fd(0, 8760) = Fix(ex.Message) Else mnd_f8761_5s.fd(0, 8760) = -999.0
+                mnd_f8761_5s.fd(0, 8760) = StatusFromException(ex)
             End Try
 
             ' Same hour walk as the 12-row variant: 365 days give columns 0 to 8759.
@@ -476,7 +476,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then mnd_f366_5s.fd(0, 365) = Fix(ex.Message) Else mnd_f366_5s.fd(0, 365) = -999.0
+                mnd_f366_5s.fd(0, 365) = StatusFromException(ex)
             End Try
 
             ' lcx is advanced once per day, from 0 up to 364.
@@ -646,7 +646,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then mnd_f14_5s.fd(0, 13) = Fix(ex.Message) Else mnd_f14_5s.fd(0, 13) = -999.0
+                mnd_f14_5s.fd(0, 13) = StatusFromException(ex)
             End Try
 
             ' The monthly values come straight from the month arrays at indices 0 to 11; no hourly

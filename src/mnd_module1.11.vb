@@ -137,7 +137,7 @@ Partial Public Module mnd_module1
             Try
                 Chain_algorithms.calculate_x()
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then sd.fd(0, 8760) = Fix(ex.Message) Else sd.fd(0, 8760) = -999
+                sd.fd(0, 8760) = StatusFromException(ex)
             End Try
             ' i starts at -1, so the first increment gives row 0. 365 days × 24 = 8760 rows end at
             ' 8759, leaving row 8760 for the footer.
@@ -293,7 +293,7 @@ lfound:
             Try
                 Chain_algorithms.calculate_x()
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then sd.fd(0, 8761) = Fix(ex.Message) Else sd.fd(0, 8761) = -999
+                sd.fd(0, 8761) = StatusFromException(ex)
             End Try
             i = -1
 
@@ -454,7 +454,7 @@ lfound:
                 ' gets the message read as a number.
                 sd = mngen.ktmin_gen6_selhours(monX, dayX, hourX, GhX, TdX, FFx, TlX)
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then sd.fd(0) = Fix(ex.Message) Else sd.fd(0) = -999
+                sd.fd(0) = StatusFromException(ex)
             End Try
 
             rd = sd

@@ -654,11 +654,10 @@ Partial Public Module mnd_module1
 
     End Function
 
-    ' Reads the exception message as a numeric status code. A message that is not a number
-    ' gives -999, the value that marks an unfilled slot.
+    ' Reads the exception message as a numeric status code, truncated. A message that is not a
+    ' number gives -999, the value that marks an unfilled slot.
     Friend Function StatusFromException(exc As Exception) As Double
-        Dim code As Double
-        If Double.TryParse(exc.Message, code) Then Return Fix(code)
+        If IsNumeric(exc.Message) Then Return Fix(exc.Message)
         Return -999
     End Function
 

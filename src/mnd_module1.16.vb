@@ -121,7 +121,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' An exception here only changes the status slot. The arrays are still copied into
                 ' the output.
-                If IsNumeric(ex.Message) Then outfd.fd(0, 8760) = Fix(ex.Message) Else outfd.fd(0, 8760) = -999
+                outfd.fd(0, 8760) = StatusFromException(ex)
             End Try
 
 
@@ -366,7 +366,7 @@ Partial Public Module mnd_module1
                 calculate_x()
 
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then outfd.fd(0, 525600) = Fix(ex.Message) Else outfd.fd(0, 525600) = -999
+                outfd.fd(0, 525600) = StatusFromException(ex)
             End Try
 
 
@@ -525,7 +525,7 @@ Partial Public Module mnd_module1
                 calculate_x()
 
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then outfd.fd(0, 8760) = Fix(ex.Message) Else outfd.fd(0, 8760) = -999
+                outfd.fd(0, 8760) = StatusFromException(ex)
             End Try
             Dim accu_Gh As Single = 0, toll_ppt As Single = 0
             Dim idx_min As Long = -1

@@ -147,11 +147,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' The exception message is read as the error number when it is numeric text.
                 ' A non-numeric message leaves the status at -999, the marker for no value.
-                If IsNumeric(ex.Message) Then
-                    daten_pvd.fd(0, 8761) = CSng(Fix(ex.Message))
-                Else
-                    daten_pvd.fd(0, 8761) = -999
-                End If
+                daten_pvd.fd(0, 8761) = StatusFromException(ex)
             End Try
             i0 = -1
             ' With 365 days the loop writes rows 0 to 8759 (365 × 24 = 8760), which leaves rows
@@ -357,11 +353,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then
-                    fdr.fd(11, 0) = CSng(Fix(ex.Message))
-                Else
-                    fdr.fd(11, 0) = -999
-                End If
+                fdr.fd(11, 0) = StatusFromException(ex)
             End Try
 
             i0 = -1
@@ -570,11 +562,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_x()
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then
-                    daten_ga_h.fd(10, 0) = CSng(Fix(ex.Message))
-                Else
-                    daten_ga_h.fd(10, 0) = -999
-                End If
+                daten_ga_h.fd(10, 0) = StatusFromException(ex)
             End Try
 
             i0 = -1

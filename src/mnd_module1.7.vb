@@ -419,11 +419,7 @@ Partial Public Module mnd_module1
         Try
             calculate_x()
         Catch ex As Exception
-            If IsNumeric(ex.Message) Then
-                get_meteo_ixdalin_thermo.fd(0, 8760) = Fix(ex.Message)
-            Else
-                get_meteo_ixdalin_thermo.fd(0, 8760) = -999
-            End If
+            get_meteo_ixdalin_thermo.fd(0, 8760) = StatusFromException(ex)
         End Try
 
         Dim mo As Int16

@@ -146,11 +146,7 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 ' On failure the status becomes the exception message converted to a number,
                 ' replacing the 0 set just before.
-                If IsNumeric(ex.Message) Then
-                    RT.fd(0, 525600) = Fix(ex.Message)
-                Else
-                    RT.fd(0, 525600) = -999
-                End If
+                RT.fd(0, 525600) = StatusFromException(ex)
             End Try
 
             ' Starts at -1 because it is incremented before each write, so the first minute lands
@@ -340,11 +336,7 @@ Partial Public Module mnd_module1
             Try
                 calculate_xsg_mon()
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then
-                    RT.fd(0) = Fix(ex.Message)
-                Else
-                    RT.fd(0) = -999
-                End If
+                RT.fd(0) = StatusFromException(ex)
             End Try
 
             For iii = 0 To 12
@@ -465,11 +457,7 @@ Partial Public Module mnd_module1
                 calculate_x() '######################################
 
             Catch ex As Exception
-                If IsNumeric(ex.Message) Then
-                    RT.fd(0, 8761) = Fix(ex.Message)
-                Else
-                    RT.fd(0, 8761) = -999
-                End If
+                RT.fd(0, 8761) = StatusFromException(ex)
             End Try
             jjj = -1
             For i4 = 0 To 11

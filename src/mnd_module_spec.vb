@@ -128,8 +128,6 @@ Public Module mnd_module_spec
 
             set_location_params_dll()
 
-            Dim testvar As String
-
             ' False stores 0, the success status. A failed calculation replaces it with the
             ' exception message converted to a number.
             get_meteo_test_h.fd(0, 0) = False
@@ -137,12 +135,7 @@ Public Module mnd_module_spec
             Try
                 calculate_xs()
             Catch ex As Exception
-                testvar = ex.Message
-                If IsNumeric(testvar) Then
-                    get_meteo_test_h.fd(0, 0) = Fix(testvar)
-                Else
-                    get_meteo_test_h.fd(0, 0) = -999
-                End If
+                get_meteo_test_h.fd(0, 0) = StatusFromException(ex)
             End Try
 
             ' ci is raised before each write, so hour values fill slots 1..8760 (365 x 24) and
@@ -290,20 +283,13 @@ Public Module mnd_module_spec
 
             set_location_params_dll()
 
-            Dim testvar As String
-
             ' 0 means success. A failed calculation stores its message converted to a number.
             get_meteo_test_mon.fd(0, 0) = False
 
             Try
                 calculate_xs()
             Catch ex As Exception
-                testvar = ex.Message
-                If IsNumeric(testvar) Then
-                    get_meteo_test_mon.fd(0, 0) = Fix(testvar)
-                Else
-                    get_meteo_test_mon.fd(0, 0) = -999
-                End If
+                get_meteo_test_mon.fd(0, 0) = StatusFromException(ex)
             End Try
 
             For j = 0 To 12
