@@ -289,7 +289,7 @@ Partial Module mngen
                     Else
                         ' The year's last hour and first hour have no neighbour, so the hour's own
                         ' value is used and that half hour stays flat.
-                        If m < 11 Or dofm < dpm - 1 Then
+                        If dofy < tnr(13, sy(13)) - 1 Then
                             zihk = ta(dofy + 1, 0)    'naechste zeitl. Stunde in K
                         Else
                             zihk = ta(dofy, hi)    'naechste zeitl. Stunde in K

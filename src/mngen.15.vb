@@ -238,12 +238,12 @@ Partial Module mngen
                             ismax = ismax + 1
                             If (ismax = 1) Then
                                 slopDt = 0.231 + 0.458 * dfdh
-                                If (dofy < MnD.tnr(12, MnD.sy(12)) + Sonne.DaysPerMonth(11) - 1) Then
+                                If (dofy < MnD.tnr(13, MnD.sy(13)) - 1) Then
                                     tmini4 = Max(RTmin(dofy), RTmin(dofy + 1))
                                 Else
                                     tmini4 = ti1
                                 End If
-                                If (dofy < MnD.tnr(12, MnD.sy(12)) + Sonne.DaysPerMonth(11) - 1) Then
+                                If (dofy < MnD.tnr(13, MnD.sy(13)) - 1) Then
                                     ' Falls linearly from the previous hour to tomorrow's minimum,
                                     ' reached at tomorrow's FirstHourTask. Example: 15 at hour 17,
                                     ' next minimum 5, hi 18, FirstHourTask 6 gives -10/12 = -0.83

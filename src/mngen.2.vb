@@ -127,7 +127,7 @@ Partial Module mngen
                                             ' SetDay is reset to dofy afterwards.
                                             Call SetDay(dofy + 1)
                                             Call SetHour(0, True)
-                                            If month < 11 Or dofm < dpm - 1 Then
+                                            If dofy < tnr(13, sy(13)) - 1 Then
                                                 ghw(2) = Gh(dofy + 1, 0)
                                             Else
                                                 ghw(2) = Gh(dofy, 0)

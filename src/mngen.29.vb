@@ -160,7 +160,7 @@ Partial Module mngen
                                     Sonne.SetHour(0, True)
                                     ' The last day of the year reuses its own hour 0 as the next
                                     ' hour.
-                                    If (imon < 11 Or dofm < dpm - 1) Then
+                                    If dofy < tnr(13, sy(13)) - 1 Then
                                         S0dmm(2) = Gh(dofy + 1, 0)
                                     Else
                                         S0dmm(2) = Gh(dofy, 0)

@@ -87,7 +87,7 @@ Partial Module mngen
                                             Call Sonne.SetHour(0, True)
                                             ' For the last day there is no following day, so hour
                                             ' 0 of the same day stands in as the next-hour value.
-                                            If deZ < 11 Or dofm < dpm - 1 Then DN(2) = Gh(dofy + 1, 0) Else DN(2) = Gh(dofy, 0)
+                                            If dofy < tnr(13, sy(13)) - 1 Then DN(2) = Gh(dofy + 1, 0) Else DN(2) = Gh(dofy, 0)
                                             Zs2(2) = Zs
                                             Call Sonne.SetDay(dofy)
                                     End Select
