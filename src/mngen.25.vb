@@ -212,12 +212,12 @@ Partial Module mngen
                             If S3pk = 1 Then 'Minimumbereich normieren
                                 T3rsmMax = 0.231 + 0.458 * a4s
                                 ' The last day of the year has no next day in Ta1, so it takes the Else branch.
-                                If Month < 11 Or dofm < DaysN - 1 Then
+                                If dofy < tnr(13, sy(13)) - 1 Then
                                     Tdyo1 = Max(Ta1(dofy), Ta1(dofy + 1))
                                 Else
                                     Tdyo1 = TaDayMin
                                 End If
-                                If Month < 11 Or dofm < DaysN - 1 Then
+                                If dofy < tnr(13, sy(13)) - 1 Then
                                     ' This slope aims at the next day's minimum, spread over the
                                     ' rest of today plus the next morning's mS3_max hours. If hour
                                     ' 23 would end below the higher of today's and tomorrow's
