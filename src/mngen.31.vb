@@ -60,7 +60,7 @@ Partial Module mngen
                                 ' Where the check fails, the current minute's value stands in for
                                 ' its neighbor, so no index leaves 0..1439 and no other day is
                                 ' read.
-                                If hi * 60 + i - 1 > 0 Then
+                                If hi * 60 + i - 1 >= 0 Then
                                     l(0) = ghmi(dofy, hi * 60 + i - 1)
                                 Else
                                     l(0) = ghmi(dofy, hi * 60 + i)
@@ -178,6 +178,7 @@ Partial Module mngen
                                         dhmi(dofy, hi * 60 + i) = dhmin
                                         dhmihori(dofy, hi * 60 + i) = dhminhori
                                     Else
+                                        If sinhs > 0.01 Then m1 = (ghmi(dofy, hi * 60 + i) - dhmi(dofy, hi * 60 + i)) / sinhs Else m1 = 0
                                         ghminohori(dofy, hi * 60 + i) = ghmi(dofy, hi * 60 + i)
                                         dhminohori(dofy, hi * 60 + i) = dhmi(dofy, hi * 60 + i)
                                         gkmi(dofy, hi * 60 + i) = ghmi(dofy, hi * 60 + i)
@@ -187,6 +188,7 @@ Partial Module mngen
                                     dhmi(dofy, hi * 60 + i) = 0
                                     gkmi(dofy, hi * 60 + i) = 0
                                     dkmi(dofy, hi * 60 + i) = 0
+                                    m1 = 0
                                 End If
 
                                 DhMonth(m) += dhmi(dofy, hi * 60 + i)
