@@ -57,7 +57,7 @@ Partial Module mngen
                      If sinhs > 0 Then
                         ' DirInt_min takes neighbouring minutes. Where no earlier or later minute
                         ' exists within the day, the current value is repeated.
-                        If hi * 60 + mi - 1 > 0 Then
+                        If hi * 60 + mi - 1 >= 0 Then
                            GHmin(0) = ghmi(dofy, hi * 60 + mi - 1)
                         Else
                            GHmin(0) = ghmi(dofy, hi * 60 + mi)
@@ -125,6 +125,12 @@ Partial Module mngen
                      Sonne.SetHour(hi + mi / 60.0, False)
 
                      If sinhs > 0 Then
+                        If sinhs > 0.01 Then
+                           dmp = (ghmi(dofy, hi * 60 + mi) - dhmi(dofy, hi * 60 + mi)) / sinhs
+                        Else
+                           dmp = 0
+                        End If
+
                         If ghmi(dofy, hi * 60 + mi) > 0 Then
                            Dim kt As Single = (1 - (dhmi(dofy, hi * 60 + mi) / ghmi(dofy, hi * 60 + mi))) / (1 - (gdif(dofy, hi) / Gcs(dofy, hi)))
                            kt = kt * 1.15
@@ -159,13 +165,6 @@ Partial Module mngen
 
                               Azs = Sign(ws) * Acos(cosazs)
 
-
-                              If sinhs > 0.01 Then
-                                 dmp = (ghmi(dofy, hi * 60 + mi) - dhmi(dofy, hi * 60 + mi)) / sinhs
-                              Else
-                                 dmp = 0
-                              End If
-
                               Tilt_minute_Perez(ghmi(dofy, hi * 60 + mi), dhmi(dofy, hi * 60 + mi), calc_iteration(dofy, hi * 60 + mi), SHF, rhody(dofy), hi + mi / 60.0)
 
                               ' The tilt results arrive in module fields, so they must be read
@@ -187,6 +186,7 @@ Partial Module mngen
                            dhmi(dofy, hi * 60 + mi) = 0
                            gkmi(dofy, hi * 60 + mi) = 0
                            dkmi(dofy, hi * 60 + mi) = 0
+                           dmp = 0
                         End If
 
                         DhMonth(mon) += dhmi(dofy, hi * 60 + mi)
@@ -264,10 +264,10 @@ Partial Module mngen
       'read TD data for minimum and maximum values of all parameters
 
       For coli = 0 To 11
-         dpmm(coli) = rdt(25 + coli * 26) - dtti
+         dpmm(coli) = rdt(25 + coli * 26)
          ' After these three lines dpmm(coli) always equals tdi(coli). dtti is the offset that
-         ' does this, and it shifts the four extremes below by the same amount. Example: rdt 12,
-         ' old dtti 0, tdi 10 gives dtti 2, mean 10, and a minimum of 5 becomes 3.
+         ' does this, and it shifts the four extremes below by the same amount. Example: rdt 12
+         ' and tdi 10 give dtti 2, mean 10, and a minimum of 5 becomes 3.
          dtti = dpmm(coli) - tdi(coli)
          dpmm(coli) = dpmm(coli) - dtti
 
