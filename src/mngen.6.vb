@@ -152,8 +152,8 @@ Partial Module mngen
             itd = 4
         Else
             EK1 = Math.Exp(-0.075 + 0.07 * TD)
-            itd = 1
-            ' Starts at 1, so known dew points land in columns 1 to 3.
+            itd = 0
+            ' Starts at 0, so known dew points land in columns 0 to 3.
             Do While (itd < 3 And EK1 >= RT(itd))
                 itd += 1
             Loop
@@ -289,18 +289,20 @@ Partial Module mngen
         Try
             FileOpen(FN, CMTabName, OpenMode.Random, OpenAccess.Read, OpenShare.Shared)
             ' Each of the 252 random-access records holds five Singles, one per dew-point column
-            ' of CMx.
+            ' of CMx. A missing file is opened empty, so it fails like a short one: a record read
+            ' past the end is a read failure.
             For Rec = 1 To 252
                 FileGet(FN, r_CMx, Rec)
+                If EOF(FN) Then Throw New Exception("4")
                 For i = 0 To 4
                     CMx(i, Rec - 1) = r_CMx(i)
                 Next
             Next
             FileClose(FN)
         Catch ex As Exception
-            ' On a read failure the file is closed and CMx keeps whatever records were already
-            ' loaded.
+            ' On a read failure the file is closed and the caller gets error 4.
             FileClose(FN)
+            Throw New Exception("4")
         End Try
 
     End Sub
