@@ -376,7 +376,7 @@ L4:
                             For hi = 0 To 23
                                 ghmpi(i) = ghmpi(i) - ghmp(dofy, hi)
                                 ghmp(dofy, hi) = ghmp(dofy, hi) * (ghdm(dofy) / ktdy_ghex)
-                                If (ghmp(dofy, hi)) < 0.02 * I0look * sinhs * sunpart Then ghmp(dofy, hi) = 0.02 * I0look * sinhs * sunpart '19.11.10
+                                If (ghmp(dofy, hi)) < 0.02 * g0h(dofy, hi) Then ghmp(dofy, hi) = 0.02 * g0h(dofy, hi) '19.11.10
                                 ' In this pass the 8 % clear-sky floor comes after the cap, so the
                                 ' floor wins.
                                 If ghmp(dofy, hi) > Gcs(dofy, hi) * 1.04 Then ghmp(dofy, hi) = Gcs(dofy, hi) * 1.04
