@@ -157,7 +157,7 @@ Partial Module mngen
 
                                         If maxGH < 0.05 And codVK < 0 Then
                                             If 0.08 * GCorrNew(dofm, CInt(codhmax)) - GCorr(dofm, CInt(codhmax)) < 0 Then
-                                                cfez = CSng(Abs(0.08 * GCorrNew(dofm, CInt(codhmax)) - GCorr(dofm, CInt(codhmax))) / codVK)
+                                                cfez = CSng(Abs(0.08 * GCorrNew(dofm, CInt(codhmax)) - GCorr(dofm, CInt(codhmax))) / Abs(codVK))
                                             End If
                                         End If
 
