@@ -185,7 +185,7 @@ Partial Module mngen
                             ' pass.
                             Do Until Abs(ghc / Gh(dofy, hi) - 1) < 0.05 Or Abs(ghc - Gh(dofy, hi)) < 1 Or _
                                      (j > MAXREP And (Abs(ghc / Gh(dofy, hi) - 1) < 0.1 Or Abs(ghc - Gh(dofy, hi)) < 2)) Or _
-                                     (j > 100 And Abs(ghc / Gh(dofy, hi)) - 1 < 0.2 Or Abs(ghc - Gh(dofy, hi)) < 3 Or j > 200)
+                                     (j > 100 And (Abs(ghc / Gh(dofy, hi) - 1) < 0.2 Or Abs(ghc - Gh(dofy, hi)) < 3)) Or j > 200
                                 ghc = 0
 
                                 i = 0
