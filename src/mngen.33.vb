@@ -204,6 +204,8 @@ Partial Module mngen
                         ' of altitude difference. Example: 30 km apart with an altitude difference
                         ' of 500 gives sqrt(900 + 2500) = 58.3 km.
                         rdist_ = System.Math.Sqrt(System.Math.Pow(rb1 * 6378, 2) + (0.1 * (warray(ista)("alt") - altitude)) ^ 2)
+                    Else
+                        Continue Do
                     End If
                     ' A station within 0.1 km is copied as is and weighting is skipped. This also
                     ' keeps the weights from dividing by a near-zero distance.
@@ -266,7 +268,8 @@ Partial Module mngen
             Else
 
                 ' No station found: widen first to 3000 km and 30 degrees, then to 5000 km and 45
-                ' degrees. ndist also rescales the weights.
+                ' degrees. ndist also rescales the weights. With none within 5000 km the search
+                ' ends, and the distribution below stays 0.
                 If ndist < 3000 Then
                     ndist = 3000
                     T1001t12laMin = CShort(System.Math.Round(latitude - 30, 0))
@@ -281,6 +284,7 @@ Partial Module mngen
                         myLonDiff = 179
                     End If
                 Else
+                    If ndist >= 5000 Then Exit Do
                     ndist = 5000
                     T1001t12laMin = CShort(System.Math.Round(latitude - 45, 0))
                     T1001t12laMax = CShort(System.Math.Round(latitude + 45, 0))
