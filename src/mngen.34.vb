@@ -94,6 +94,8 @@ Partial Module mngen
                     ' tenth of the altitude difference. For example, 50 km and an altitude
                     ' difference of 300 give sqrt(2500 + 900), about 58.3.
                     out = Sqrt((cmm * 6378) ^ 2 + (0.1 * (rd(l)("alt") - altitude)) ^ 2)
+                Else
+                    out = endx
                 End If
                 ' A station at the site itself is copied unweighted, and interpolation is skipped.
                 If out <= 0.1 Then
@@ -244,6 +246,8 @@ Partial Module mngen
                     If cmm < 0.0 Then cmm = -cmm
                     If cmm > (PI / 2) Then cmm = cmm - (PI / 2)
                     out = Sqrt((cmm * 6378) ^ 2 + (0.1 * (rd(l)("alt") - altitude)) ^ 2)
+                Else
+                    out = endx
                 End If
                 If out <= 0.1 Then
                     statl(0) = CStr(rd(l)("wmonr"))
