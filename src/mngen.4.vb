@@ -254,10 +254,10 @@ l80:
 		If TD < -990 Then
 			L = 4
 		Else
-			' Example: TD = 10 gives PW = Exp(0.625), about 1.87, so L stays 1. A missing dew
+			' Example: TD = 10 gives PW = Exp(0.625), about 1.87, so L ends at 1. A missing dew
 			' point uses L = 4.
 			PW = Exp(-0.075 + 0.07 * TD)
-			L = 1
+			L = 0
 			Do While L < 3 And PW >= WA(L)
 				L += 1
 			Loop
