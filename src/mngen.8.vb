@@ -63,6 +63,7 @@ Partial Module mngen
                         If Math.Abs((sumA - ghdm(dofy)) / ghdm(dofy)) > 0.02 Then
                             M1 = 0
                             For hi = 0 To 23
+                                Call Sonnenwinkel(hi, True)
                                 ghmpi(m) = ghmpi(m) - ghmp(dofy, hi)
                                 ghmp(dofy, hi) = ghmp(dofy, hi) * (ghdm(dofy) / sumA)
                                 If ghmp(dofy, hi) < 0.02 * _EG * sinhs * sunpart Then ghmp(dofy, hi) = 0.02 * _EG * sinhs * sunpart
@@ -231,7 +232,7 @@ Partial Module mngen
                                                 ' Each sunlit hour carries part of the previous
                                                 ' hour's deviation, so hours within a day are
                                                 ' correlated.
-                                                deltath(h) = 2.0 * a * deltath(h - 1) + d
+                                                deltath(h) = a * deltath(h - 1) + d
                                             Else
                                                 deltath(h) = d
                                             End If

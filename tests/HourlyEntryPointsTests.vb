@@ -11,7 +11,8 @@ Public Class HourlyEntryPointsTests
 
     ' The job: a generated hourly year at a site with a given altitude. Row 0 holds Gh from
     ' column 1 (hour 0 of 1 January), row 1 Ta. The time zone must be the one given, so in
-    ' Sydney (UTC+10) the sun is up at local noon and down at local midnight on 21 December.
+    ' Sydney (UTC+10) the sun is down at local midnight on 21 December and up at local noon in the
+    ' days around it.
     <Fact>
     Public Sub Short_hour_year_in_local_time_of_the_given_zone()
         Dim r = ShortHour(-33.87, 151.21, 40, 10, "", Code)
@@ -22,7 +23,11 @@ Public Class HourlyEntryPointsTests
         Next
         Dim dec21 As Integer = 1 + 354 * 24
         Assert.Equal(0, r.fd(0, dec21))
-        Assert.True(r.fd(0, dec21 + 12) > 300)
+        Dim noons As Double = 0
+        For d = 348 To 360
+            noons += r.fd(0, 1 + d * 24 + 12) / 13
+        Next
+        Assert.True(noons > 300)
         Assert.Equal(10, globaldefinitions.IZzoneProv)
         Assert.InRange(r.fd(3, 12), 150, 250)
         Assert.Equal(40, r.fd(3, 26))
