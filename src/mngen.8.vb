@@ -290,7 +290,7 @@ Partial Module mngen
                                     auxghpdm = auxghpdm / 24
                                 Loop Until Math.Abs(auxghpdm / ghdm(dofy) - 1) < 0.05 Or Math.Abs(auxghpdm - ghdm(dofy)) < 1 Or _
                                     hg > MAXREP And auxghpdm / GHmaxDy(dofy) <= 1.05 And auxghpdm / GHmaxDy(dofy) > 0.02 And (Math.Abs(auxghpdm / ghdm(dofy) - 1) < 0.1 Or Math.Abs(auxghpdm - ghdm(dofy)) < 2) Or _
-                                    (hg > 100 And auxghpdm / GHmaxDy(dofy) <= 1.05 And auxghpdm / GHmaxDy(dofy) >= 0.02 And Math.Abs(auxghpdm / ghdm(dofy) - 1) < 0.2 Or Math.Abs(auxghpdm - ghdm(dofy)) < 3 Or hg > 1200)
+                                    (hg > 100 And auxghpdm / GHmaxDy(dofy) <= 1.05 And auxghpdm / GHmaxDy(dofy) >= 0.02 And (Math.Abs(auxghpdm / ghdm(dofy) - 1) < 0.2 Or Math.Abs(auxghpdm - ghdm(dofy)) < 3)) Or hg > 1200
 
                                 ' A remaining error above 2% is removed by scaling the day's
                                 ' indices in proportion.
