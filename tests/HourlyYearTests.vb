@@ -59,6 +59,20 @@ Public Class HourlyYearTests
         Next
     End Sub
 
+    ' Without the beam coefficient table (cmtable.rdm) the year stops with the generator's read
+    ' error 4, not with status 0 and an empty or stale table. Opening the missing table leaves an
+    ' empty file in its place, which the move back replaces.
+    <Fact>
+    Public Sub Missing_beam_coefficient_table_gives_4()
+        Dim table As String = IO.Path.Combine(TestSetup.DataPath, "cmtable.rdm")
+        IO.File.Move(table, table & ".away")
+        Try
+            Assert.Equal(4, ShortYear(47.38, 8.54, 556, 1, "YOUR-ACCESS-CODE").fd(3, 0))
+        Finally
+            IO.File.Move(table & ".away", table, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Wrong_access_code_gives_13_and_no_data()
         Dim r = ShortYear(47.38, 8.54, 556, 1, "WRONG")

@@ -42,6 +42,24 @@ Public Class MinuteSeriesTests
         Assert.True(WorstHourGap(r) < 0.01)
         Assert.InRange(r.fd(7, 172 * 1440 + 720), 5, 35) ' Ta on 21 June at noon
     End Sub
+    ' The minute split's beam means (BmMonth) do not depend on the plane: a horizontal plane
+    ' without horizon gives the monthly and yearly beam of a tilted one (it summed the beam left
+    ' over from the first pass).
+    <Fact>
+    Public Sub Minute_beam_means_of_a_horizontal_plane_match_a_tilted_one()
+        Dim beam = Function(inclin As Short) As Single()
+                       Dim tl(12) As Single
+                       Dim r = mnd_module2.get_meteo_min("0", "site", 47.38, 8.54, 556, 1, 1, TestSetup.NoImport(), TestSetup.DataPath, "", 1, False,
+                                                         inclin, 0, -1, 0, 0, False, tl, "", 0, 1, 1, -1, -1, 11, 0,
+                                                         0, 0, 0, 0, 0, 0, 0, 0, 1, "", 2005, 0, "YOUR-MINUTE-ACCESS-CODE")
+                       Assert.Equal(0, r.fd(0, 527041))
+                       Return CType(globaldefinitions.BmMonth.Clone(), Single())
+                   End Function
+        Dim tilted = beam(30), horizontal = beam(0)
+        For m = 0 To 12
+            Assert.InRange(horizontal(m), tilted(m) * 0.999, tilted(m) * 1.001)
+        Next
+    End Sub
 
     ' The profile models read their tables from datadir: ktmin_gen6 (variant 1) gives broken-cloud
     ' minutes from ktmin_all_ESRA_WLD.txt, ktmin_gen3 (variant 7) its bounds from

@@ -177,4 +177,12 @@ Public Class MonthlyValuesTests
         Assert.True(worker.Join(60000))
     End Sub
 
+    <Fact>
+    Public Sub Daily_temperature_distribution_ends_with_no_station_within_5000_km()
+        SetLikeTheEntryPoints(-50, -120, 0, -8, 1)
+        Dim worker As New Threading.Thread(Sub() ttdistr_interpolate()) With {.IsBackground = True}
+        worker.Start()
+        Assert.True(worker.Join(60000))
+    End Sub
+
 End Class
