@@ -139,6 +139,13 @@ Partial Module mngen
 
                                     If bemi(dofy, hi * 60 + i) > 8 Then bemi(dofy, hi * 60 + i) = 8
                                     If bemi(dofy, hi * 60 + i) < 0 Then bemi(dofy, hi * 60 + i) = 0
+                                    ' Below 0.01 the division would blow up small differences, so
+                                    ' the beam is set to 0 instead.
+                                    If sinhs > 0.01 Then
+                                        m1 = (ghmi(dofy, hi * 60 + i) - dhmi(dofy, hi * 60 + i)) / sinhs
+                                    Else
+                                        m1 = 0
+                                    End If
                                     ' The tilt step runs for tilted surfaces, and for horizontal
                                     ' ones only when shading is on.
                                     If FlNeigDeg > 0 Or (FlNeigDeg = 0 And SHF) Then
@@ -154,13 +161,6 @@ Partial Module mngen
                                         ' Sign(ws) is zero when ws is zero, and the azimuth is
                                         ' then 0.
                                         Azs = Sign(ws) * Acos(csTemp)
-                                        ' Below 0.01 the division would blow up small differences,
-                                        ' so the beam is set to 0 instead.
-                                        If sinhs > 0.01 Then
-                                            m1 = (ghmi(dofy, hi * 60 + i) - dhmi(dofy, hi * 60 + i)) / sinhs
-                                        Else
-                                            m1 = 0
-                                        End If
                                         'Hinzufügen indirekte Strahlung
                                         Tilt_minute_Perez_Horizon_Mode(ghmi(dofy, hi * 60 + i), dhmi(dofy, hi * 60 + i), dssred(dofy, hi * 60 + i), SHF, rhody(dofy), hi + i / 60)
                                         gknhmi(dofy, hi * 60 + i) = gkmin
@@ -178,7 +178,6 @@ Partial Module mngen
                                         dhmi(dofy, hi * 60 + i) = dhmin
                                         dhmihori(dofy, hi * 60 + i) = dhminhori
                                     Else
-                                        If sinhs > 0.01 Then m1 = (ghmi(dofy, hi * 60 + i) - dhmi(dofy, hi * 60 + i)) / sinhs Else m1 = 0
                                         ghminohori(dofy, hi * 60 + i) = ghmi(dofy, hi * 60 + i)
                                         dhminohori(dofy, hi * 60 + i) = dhmi(dofy, hi * 60 + i)
                                         gkmi(dofy, hi * 60 + i) = ghmi(dofy, hi * 60 + i)
