@@ -169,20 +169,23 @@ Public Class MonthlyValuesTests
         Assert.InRange(tti(12), -60.0F, 0.0F)
     End Sub
 
-    <Fact>
-    Public Sub Daily_temperature_distribution_finds_a_station_across_the_date_line()
-        SetLikeTheEntryPoints(-40, -170, 0, -11, 1)
+    ' Runs the daily temperature distribution search for a site; False if it is still searching
+    ' after a minute.
+    Private Shared Function DistributionSearchEnds(lat As Single, lon As Single, tz As Single) As Boolean
+        SetLikeTheEntryPoints(lat, lon, 0, tz, 1)
         Dim worker As New Threading.Thread(Sub() ttdistr_interpolate()) With {.IsBackground = True}
         worker.Start()
-        Assert.True(worker.Join(60000))
+        Return worker.Join(60000)
+    End Function
+
+    <Fact>
+    Public Sub Daily_temperature_distribution_finds_a_station_across_the_date_line()
+        Assert.True(DistributionSearchEnds(-40, -170, -11))
     End Sub
 
     <Fact>
     Public Sub Daily_temperature_distribution_ends_with_no_station_within_5000_km()
-        SetLikeTheEntryPoints(-50, -120, 0, -8, 1)
-        Dim worker As New Threading.Thread(Sub() ttdistr_interpolate()) With {.IsBackground = True}
-        worker.Start()
-        Assert.True(worker.Join(60000))
+        Assert.True(DistributionSearchEnds(-50, -120, -8))
     End Sub
 
 End Class
