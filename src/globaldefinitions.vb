@@ -752,7 +752,7 @@ End Module
 
 Namespace Global.enums
     ''' <summary>
-    ''' The diffuse_model codes of the hourly beam split (Select at Mngen.11.vb).
+    ''' The diffuse_model codes of the hourly beam split (Select at mngen.DiffuseBeam2HorizonMode.vb).
     ''' </summary>
     Public Enum emdiffuseModel
         DIRINT2 = 0
