@@ -1,4 +1,3 @@
-Imports RdmTools.Lib.GenericTools.RdmMath
 Imports MN8.Shared.DataLayer
 
 ''' <summary>

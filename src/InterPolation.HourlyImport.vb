@@ -1,8 +1,5 @@
-Imports RDF
 Imports Microsoft.VisualBasic.FileIO
-Imports MeteoLib
 Imports System.Math
-Imports Rand
 Imports VB = Microsoft.VisualBasic
 Partial Public Module InterPolation
     Friend Sub Import_hourly_values(importhourname As String)

@@ -3,8 +3,6 @@ Imports System.io
 Imports MN8.Shared.DataLayer
 Imports MN8.Shared
 Imports System.Math
-Imports PVModelling.MinuteSplitter.ClassiFY
-Imports RdmTools.TheoEngine.SkyState
 Imports System.xml
 
 Partial Module InterPolation

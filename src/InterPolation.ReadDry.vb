@@ -1,10 +1,8 @@
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
-Imports mnd_70.generic_type_dev
 Imports System.Data.SQLite
 
 
-Imports RDF.Objects
 
 Partial Public Module InterPolation
 

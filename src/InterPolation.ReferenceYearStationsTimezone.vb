@@ -2,8 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports PVModelling
-Imports RDF_File_System
-Imports Plant
 
 Partial Public Module InterPolation
 

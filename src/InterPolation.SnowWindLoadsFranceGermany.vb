@@ -1,8 +1,4 @@
 Imports System.Math
-Imports MNC.mnc_databasereader
-Imports soil
-Imports MNC.gridded
-Imports MNC
 Partial Public Module InterPolation
     ''' <summary>
     ''' Returns the largest snow value over five grid cells around the site, or -999 when the site

@@ -1,4 +1,3 @@
-Imports mnd8
 
 Partial Public Module InterPolation
 

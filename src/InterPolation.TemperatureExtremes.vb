@@ -1,5 +1,3 @@
-Imports mnd8.globaldefinitions
-Imports mnd8.tools
 Imports MN8.Shared
 Imports MN8.Shared.DataLayer
 

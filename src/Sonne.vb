@@ -1,4 +1,3 @@
-Imports mn8.globaldefinitions
 
 ''' <summary>
 ''' Sun geometry and clear-sky irradiance for one site. Results are written to shared module and

@@ -1,5 +1,4 @@
 Imports System
-Imports System.Windows.Forms
 Imports Microsoft.VisualBasic
 Imports System.Math
 Imports mnd_70.spectral

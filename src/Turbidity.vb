@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 Imports System.Xml
-Imports MN8.Shared.Directories
 
 Public Module Turbidity
     ''' <summary>

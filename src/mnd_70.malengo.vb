@@ -1,6 +1,5 @@
 Imports System.Math
 Imports MN8.Shared.DataLayer
-Imports MN8.Shared.DataModels
 Imports PVModelling.MinuteSplitter
 Imports System.Data.SQLite
 Imports RdmTools.Lib

@@ -1,5 +1,3 @@
-Imports MN8.Shared.globaldefinitions
-Imports MN8.Shared.Utilities
 Partial Public Module mnd_module1
 
     ''' <summary>

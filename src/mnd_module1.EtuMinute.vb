@@ -1,8 +1,4 @@
 Imports System.IO
-Imports RDMTools.colors
-Imports RDMTools.RDM
-Imports Meteonorm8Library
-Imports Meteonorm8Library.globaldefinitions
 
 Partial Module mnd_module1
 

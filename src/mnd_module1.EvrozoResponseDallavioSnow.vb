@@ -1,4 +1,3 @@
-Imports mnd_70.DB
 Imports MN8.Shared
 
 Partial Public Module mnd_module1

@@ -1,9 +1,6 @@
 Imports mnd_70.mnd_class1
 Imports MN8.Shared
-Imports MN8.Shared.SaisonModule
-Imports MN8.Shared.wmoModule
 Imports RdmTools.Lib
-Imports PV.Model.Utilities
 
 Partial Public Module mnd_module1
 

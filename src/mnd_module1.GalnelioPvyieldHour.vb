@@ -1,5 +1,4 @@
 Imports System.IO
-Imports mn8_shared
 Imports System.Data.SQLite
 Imports mnd_70.mnd_class1
 Imports PVModelling.MinuteSplitter

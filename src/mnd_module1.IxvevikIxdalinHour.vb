@@ -1,7 +1,4 @@
 Imports MN8.Shared
-Imports mnd_01.mnd_class1
-Imports mnd_80.mnd_model1
-Imports RdmToolsLib.R_63_Module
 
 Partial Public Module mnd_module1
     ''' <summary>

@@ -1,11 +1,9 @@
 Imports MN8.Shared
 Imports System.IO
 Imports System.Data.SQLite
-Imports Microsoft.VisualBasic.ApplicationServices
 Imports PVModelling.MinuteSplitter
 Imports Microsoft.VisualBasic.DateAndTime
 Imports RdmTools.Lib
-Imports RdmTools.Lib.Math
 
 Partial Public Module mnd_module1
 

@@ -1,4 +1,3 @@
-Imports MN8.Worldwide.Engine
 Imports System.IO
 
 Partial Public Module mnd_module1

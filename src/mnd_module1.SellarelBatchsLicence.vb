@@ -1,4 +1,3 @@
-Imports MN8.Common
 Imports System.IO
 
 Partial Public Module mnd_module1

@@ -2,16 +2,10 @@ Imports System.Data.SQLite
 Imports System.IO
 Imports mnd_70.chain_algorithms
 Imports mnd_70.globaldefinitions
-Imports mnd_70.gts7
-Imports mnd_70.higher_functions
 Imports mnd_70.mnd_class1
-Imports mnd_70.smoothing
 Imports PVModelling.MinuteSplitter
-Imports RdmTools_Lib
 Imports System.Security.Cryptography
 Imports System.Numerics
-Imports RdmTools_Lib.RdmTools.Common.Forms
-Imports RdmTools_Lib.RdmTools.Geo.Meteonorm7
 Imports MN8.Shared
 
 Partial Public Module mnd_module1

@@ -1,4 +1,3 @@
-Imports Core.Enums
 Imports System.Data.SQLite
 Imports MN8.Shared.DataLayer
 

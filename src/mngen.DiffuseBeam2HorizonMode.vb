@@ -1,6 +1,3 @@
-Imports PVModelling.Tools
-Imports PVModelling.Tools.Math
-Imports PVModelling.MN.CalculationCore.Beam
 Imports System.Math
 Partial Module mngen
 

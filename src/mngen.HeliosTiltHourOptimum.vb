@@ -1,4 +1,3 @@
-Imports mn8.Shared.Utils
 
 Partial Module mngen
 

@@ -1,5 +1,4 @@
 Imports PVModelling.MinuteSplitter
-Imports RDF.globaldefinitions
 
 Partial Module mngen
 

@@ -1,4 +1,3 @@
-Imports MN8.Profiles
 
 
 Partial Module mngen

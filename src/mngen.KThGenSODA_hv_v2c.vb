@@ -1,6 +1,5 @@
 Imports System.Math
 Imports MN8.Shared
-Imports mnd8.Sonne
 
 Partial Module mngen
 

@@ -1,10 +1,8 @@
 Imports System.Runtime.CompilerServices
 Imports mnd_70.globaldefinitions
-Imports mnd_70.InputOutput
 Imports mnd_70.Sonne
 Imports PVModelling
 Imports PVModelling.MinuteSplitter
-Imports RDF
 Partial Module mngen
 	Public Sub KThGenSODA_hv_v3()
 		Dim g_rx, tz, tvz, m, mx As Single

@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports MN8.Shared.globaldefinitions
 
 Partial Module mngen
 

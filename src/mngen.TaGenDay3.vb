@@ -1,8 +1,6 @@
 Option Strict Off
 Option Explicit On
-Imports OBNOREX.Tools
 Imports MN8.Shared
-Imports MN8.Shared.math
 Imports RdmTools.Lib
 Imports System.Data.OleDb
 Partial Module mngen

@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 Imports MN8.Shared
-Imports MN8.Shared.Interfaces
 
 Partial Module mngen
 

@@ -3,8 +3,6 @@ Imports System.Math
 Imports RdmTools.Lib
 
 Imports mnd_70.globaldefinitions
-Imports mnd_70.shade
-Imports mnd_70.TimeRoutinen
 Imports MN8.Shared
 
 Partial Module mngen
