@@ -2114,8 +2114,8 @@ s21:
                 If Not IsDBNull(Rs3(j).Item(4)) Then
 
                     'Abstand
-                    ly1 = 0.01745329 * CSng(Rs3(j)("lat"))
-                    lx1 = 0.01745329 * CSng(Rs3(j)("lon"))
+                    ly1 = DGTORD * CSng(Rs3(j)("lat"))
+                    lx1 = DGTORD * CSng(Rs3(j)("lon"))
                     sx1 = Math.Sin(lx1)
                     cx1 = Math.Cos(lx1)
 
@@ -2137,7 +2137,7 @@ s21:
                     If sa1 > Math.PI / 2 Then sa1 = sa1 - Math.PI / 2 ' f~r amerikanische stationen notwendig
                     ' Latitude penalty factor is 1 + 0.1 × |Δlat in degrees| × (1 + mean sine of
                     ' latitude). Example: stations 2° apart near 45° give about 1.34.
-                    sla1 = (1 + (0.1 * Math.Abs(latrad - ly1) * 57.29577951# * (1 + (sy1 + sy2) / 2)))
+                    sla1 = (1 + (0.1 * Math.Abs(latrad - ly1) * RDTODG * (1 + (sy1 + sy2) / 2)))
                     ' Effective distance combines the great-circle km (radius 6378) with one tenth
                     ' of the altitude difference, then multiplies by the penalty. Example: 100 km
                     ' at equal latitude plus 300 m of altitude difference gives sqrt(100² + 30²),
@@ -2374,8 +2374,8 @@ s21:
                 If Not IsDBNull(Rs3(j).Item(4)) Then
 
                     'Abstand
-                    ly1 = 0.01745329 * CSng(Rs3(j)("lat"))
-                    lx1 = 0.01745329 * CSng(Rs3(j)("lon"))
+                    ly1 = DGTORD * CSng(Rs3(j)("lat"))
+                    lx1 = DGTORD * CSng(Rs3(j)("lon"))
                     sx1 = Math.Sin(lx1)
                     cx1 = Math.Cos(lx1)
 
@@ -2393,7 +2393,7 @@ s21:
                     sa1 = 2 * Math.Asin(sa1 / 2)
                     If sa1 < 0 Then sa1 = -sa1
                     If sa1 > Math.PI / 2 Then sa1 = sa1 - Math.PI / 2 ' f~r amerikanische stationen notwendig
-                    sla1 = (1 + (0.1 * Math.Abs(latrad - ly1) * 57.29577951# * (1 + (sy1 + sy2) / 2)))
+                    sla1 = (1 + (0.1 * Math.Abs(latrad - ly1) * RDTODG * (1 + (sy1 + sy2) / 2)))
                     sb2 = sla1 * Math.Sqrt((sa1 * 6378) ^ 2 + (0.1 * (Rs3(j)("alt") - altitude)) ^ 2)
 
                 Else
@@ -3189,8 +3189,8 @@ s3:
                     Call SetHour(hi, True)
                     If hs > hs_max Then hs_max = hs
                 Next
-                ' 57.29577951 converts radians to degrees.
-                hs_meanD(dofy) = hs_max * 57.29577951
+                ' RDTODG converts radians to degrees.
+                hs_meanD(dofy) = hs_max * RDTODG
                 hs_meanM(month) += hs_meanD(dofy)
             Next
             hs_meanM(month) /= dpm

@@ -274,8 +274,8 @@ lArea5:
           ' A station with a null in column 4 gets an ADT of 10000000, so it is never accepted.
           If (Not IsDBNull(stats(jcrit)(4))) Then
 
-            latstatrad = CSng(0.01745329 * CType(stats(jcrit)("lat"), Single)) 'lat vom Satelliten
-            lonstatrad = CSng(0.01745329 * CType(stats(jcrit)("lon"), Single))   'lon vom Satelliten
+            latstatrad = CSng(DGTORD * CType(stats(jcrit)("lat"), Single)) 'lat vom Satelliten
+            lonstatrad = CSng(DGTORD * CType(stats(jcrit)("lon"), Single))   'lon vom Satelliten
 
             sinlonstat = System.Math.Sin(lonstatrad)
             coslonstat = System.Math.Cos(lonstatrad)
@@ -303,7 +303,7 @@ lArea5:
             End If
 
             'Berechnung der kinematischen Distanz
-            D = 1 + 0.3 * System.Math.Abs(latrad - latstatrad) * 57.29577951 * (1 + (sinlatstat + sinlatrad) / 2)
+            D = 1 + 0.3 * System.Math.Abs(latrad - latstatrad) * RDTODG * (1 + (sinlatstat + sinlatrad) / 2)
 
             ' Berechnung der adt-Distanz
             'Radius Erde: 6378 km, geografische Distanz

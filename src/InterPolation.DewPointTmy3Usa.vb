@@ -258,8 +258,8 @@ TryAgain3000:
 
                     ' Distance and td3 are only computed for rows whose fifth column is not null.
                     If Not IsDBNull(row1(rowIndex)(4)) Then
-                        latilat1 = 0.01745329 * CType(row1(rowIndex)("lat"), Single)
-                        longilon1 = 0.01745329 * CType(row1(rowIndex)("lon"), Single)
+                        latilat1 = DGTORD * CType(row1(rowIndex)("lat"), Single)
+                        longilon1 = DGTORD * CType(row1(rowIndex)("lon"), Single)
 
                         SinLon1 = Math.Sin(longilon1)
                         CosLon1 = Math.Cos(longilon1)
@@ -283,7 +283,7 @@ TryAgain3000:
 
                         ' This factor grows with the latitude difference in degrees. With a 2°
                         ' difference and (SinLat1 + SinLat2) / 2 = 0, it is 1 + 0.3 × 2 = 1.6.
-                        windfak = 1 + 0.3 * Math.Abs(latrad - latilat1) * 57.29577951 * (1 + (SinLat1 + SinLat2) / 2)
+                        windfak = 1 + 0.3 * Math.Abs(latrad - latilat1) * RDTODG * (1 + (SinLat1 + SinLat2) / 2)
                         ' The horizontal distance is the angle times 6378, combined with 0.4 × the
                         ' altitude difference. An angle of 0.01 and an altitude gap of 100 give
                         ' √(63.78² + 40²) ≈ 75.3, before windfak is applied.

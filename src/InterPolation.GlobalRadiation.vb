@@ -260,8 +260,8 @@ L8:
 
                     If IsDBNull(datRows(rowIdx)(4)) = False Then
 
-                        lat1 = 0.01745329 * CSng(datRows(rowIdx)("lat"))   ' in rad
-                        lon1 = 0.01745329 * CSng(datRows(rowIdx)("lon"))   ' in rad
+                        lat1 = DGTORD * CSng(datRows(rowIdx)("lat"))   ' in rad
+                        lon1 = DGTORD * CSng(datRows(rowIdx)("lon"))   ' in rad
 
                         sinc = Sin(lon1)
                         cosc = Cos(lon1)
@@ -285,7 +285,7 @@ L8:
                         ' 0.707) ≈ 1.51; at the equator the factor is 1.3. In the next line the
                         ' altitude difference is scaled by 0.15, so a difference of 1000 counts
                         ' like 150 km.
-                        distFactor = 1 + 0.3 * Abs(latrad - lat1) * 57.29577951 * (1 + (r1 + r2) / 2)
+                        distFactor = 1 + 0.3 * Abs(latrad - lat1) * RDTODG * (1 + (r1 + r2) / 2)
 
                         ' Entfernung inklusive Hoehendifferenz
                         dh = distFactor * Sqrt((alpha * 6378) ^ 2 + (0.15 * (datRows(rowIdx)("alt") - altitude)) ^ 2)
@@ -433,8 +433,8 @@ L8:
 
                     If IsDBNull(datRows(rowIdx)(4)) = False Then
 
-                        lat1 = 0.01745329 * CSng(datRows(rowIdx)("lat"))   ' in rad
-                        lon1 = 0.01745329 * CSng(datRows(rowIdx)("lon"))   ' in rad
+                        lat1 = DGTORD * CSng(datRows(rowIdx)("lat"))   ' in rad
+                        lon1 = DGTORD * CSng(datRows(rowIdx)("lon"))   ' in rad
 
                         sinc = Sin(lon1)
                         cosc = Cos(lon1)
@@ -450,7 +450,7 @@ L8:
                         If alpha < 0 Then alpha = -alpha
                         If alpha > 1.5707963267948966 Then alpha = alpha - 1.5707963267948966
 
-                        distFactor = 1 + 0.3 * Abs(latrad - lat1) * 57.29577951 * (1 + (r1 + r2) / 2)
+                        distFactor = 1 + 0.3 * Abs(latrad - lat1) * RDTODG * (1 + (r1 + r2) / 2)
 
                         ' Entfernung inklusive Hoehendifferenz
                         dh = distFactor * Sqrt((alpha * 6378) ^ 2 + (0.15 * (datRows(rowIdx)("alt") - altitude)) ^ 2)

@@ -244,8 +244,8 @@ Partial Public Module InterPolation
                 For My_row = 0 To row.Length - 1
                     Flag = 0
                     If IsDBNull(row(My_row).Item(4)) = False Then
-                        Phi1 = 0.01745329 * CSng(row(My_row).Item("lat"))
-                        Lambda1 = 0.01745329 * CSng(row(My_row).Item("lon"))
+                        Phi1 = DGTORD * CSng(row(My_row).Item("lat"))
+                        Lambda1 = DGTORD * CSng(row(My_row).Item("lon"))
                         SinLambda1 = Sin(Lambda1)
                         CosLambda1 = Cos(Lambda1)
                         SinLambda2 = Sin(lonrad)
@@ -264,7 +264,7 @@ Partial Public Module InterPolation
                         ' latitudes). A site at 45° and a station at 46° give about 1 + 0.3 × 1 ×
                         ' 1.71 ≈ 1.51. In the southern hemisphere the sine term makes the penalty
                         ' smaller.
-                        Deltah = 1 + 0.3 * Abs(latrad - Phi1) * 57.29577951 * (1 + (SinPhi1 + SinPhi2) / 2)
+                        Deltah = 1 + 0.3 * Abs(latrad - Phi1) * RDTODG * (1 + (SinPhi1 + SinPhi2) / 2)
                         ' Effective distance combines ground distance on a 6378 km radius with
                         ' 0.15 per metre of altitude difference, then scales by the latitude
                         ' penalty. Two points 10 km apart with 400 m difference give sqrt(100 +

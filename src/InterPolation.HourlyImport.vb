@@ -738,11 +738,11 @@ Partial Public Module InterPolation
                                 End If
                             End If
                             If anz_imp_dd Then
-                                ' Wind is split into east and north parts (0.01745329 is pi/180)
+                                ' Wind is split into east and north parts (DGTORD is pi/180)
                                 ' so that directions average as vectors. Example: ff 5 at dd 90
                                 ' gives FFE 5 and FFN 0.
-                                FFE(dofy, hi) = ff(dofy, hi) * Sin(dd(dofy, hi) * 0.01745329)
-                                FFN(dofy, hi) = ff(dofy, hi) * Cos(dd(dofy, hi) * 0.01745329)
+                                FFE(dofy, hi) = ff(dofy, hi) * Sin(dd(dofy, hi) * DGTORD)
+                                FFN(dofy, hi) = ff(dofy, hi) * Cos(dd(dofy, hi) * DGTORD)
 
                                 ffei(m) += FFE(dofy, hi)
                                 ffni(m) += FFN(dofy, hi)
@@ -841,12 +841,12 @@ Partial Public Module InterPolation
                         ffni(m) /= anz_werte(m, 7)
                         If ffni(12) <> -999 Then ffni(12) += ffni(m)
                         If ffei(m) > 0 Then
-                            ' Mean direction comes from the mean components, 57.29577951 being
+                            ' Mean direction comes from the mean components, RDTODG being
                             ' 180/pi. FFE and FFN both 1 give 45; FFE -1 with FFN 0 gives 270.
                             ' Both zero leave ddi(m) as set above.
-                            ddi(m) = CShort(90 - 57.29577951 * Atan(ffni(m) / ffei(m)))
+                            ddi(m) = CShort(90 - RDTODG * Atan(ffni(m) / ffei(m)))
                         ElseIf ffei(m) < 0 Then
-                            ddi(m) = CShort(270 - 57.29577951 * Atan(ffni(m) / ffei(m)))
+                            ddi(m) = CShort(270 - RDTODG * Atan(ffni(m) / ffei(m)))
                         Else
                             If ffni(m) > 0 Then
                                 ddi(m) = 360
@@ -915,9 +915,9 @@ Partial Public Module InterPolation
                 If ffei(12) > 0 Then
                     ' After the month loop m is 12, so ffni(m) and ffei(m) here read the yearly
                     ' slot.
-                    ddi(12) = CShort(90 - 57.29577951 * Atan(ffni(m) / ffei(12)))
+                    ddi(12) = CShort(90 - RDTODG * Atan(ffni(m) / ffei(12)))
                 ElseIf ffei(m) < 0 Then
-                    ddi(12) = CShort(270 - 57.29577951 * Atan(ffni(m) / ffei(12)))
+                    ddi(12) = CShort(270 - RDTODG * Atan(ffni(m) / ffei(12)))
                 Else
                     If ffni(12) > 0 Then
                         ddi(12) = 360

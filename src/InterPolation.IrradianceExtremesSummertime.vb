@@ -98,8 +98,8 @@ Partial Public Module InterPolation
                     Do While irow <> rows.Length - 1
                         irow = irow + 1
                         If Not IsDBNull(rows(irow)(4)) Then
-                            lat = 0.01745329 * CSng(rows(irow)("lat"))
-                            lon = 0.01745329 * CSng(rows(irow)("lon"))
+                            lat = DGTORD * CSng(rows(irow)("lat"))
+                            lon = DGTORD * CSng(rows(irow)("lon"))
                             sinelon = Sin(lon)
                             cosinelon = Cos(lon)
                             sinelonq = Sin(lonrad)

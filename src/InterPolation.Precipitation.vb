@@ -247,8 +247,8 @@ InterP_Still:
           ir = ir + 1
           ' Rows with a null in column 4 do not get a new distance.
           If Not IsDBNull(Row(ir).Item(4)) Then
-            lati = 0.01745329 * CSng(Row(ir)("lat"))
-            longi = 0.01745329 * CSng(Row(ir)("lon"))
+            lati = DGTORD * CSng(Row(ir)("lat"))
+            longi = DGTORD * CSng(Row(ir)("lon"))
             ' Umrechnung von geographischen Koordinaten in Kartesische
             y1 = Math.Sin(longi)
             y2 = Math.Cos(longi)
@@ -266,7 +266,7 @@ InterP_Still:
             If alpha > Math.PI / 2 Then alpha = alpha - Math.PI / 2
             ' With a 2° latitude difference and a mean sine of 0.5, the factor is 1 + 0.3*2*1.5 =
             ' 1.9.
-            YY_Alt = 1 + 0.3 * Math.Abs(latrad - lati) * 57.29577951 * (1 + (xb1 + xb3) / 2)
+            YY_Alt = 1 + 0.3 * Math.Abs(latrad - lati) * RDTODG * (1 + (xb1 + xb3) / 2)
             'Durch YY_Alt wird die Distanz mit dem Breitenunterschied vergroessert
             Abstd = YY_Alt * Math.Sqrt((alpha * 6378) ^ 2 + (0.2 * (Row(ir)("alt") - altitude)) ^ 2)
             If Abstd < RR_Period Then

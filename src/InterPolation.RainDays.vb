@@ -243,8 +243,8 @@ labelEval200:
 
                         '*** Check radius of selected station
                         '*** latitude first
-                        stationLatRad = 0.01745329 * CSng(rows(rowIndex)("lat"))
-                        stationLonRad = 0.01745329 * CSng(rows(rowIndex)("lon"))
+                        stationLatRad = DGTORD * CSng(rows(rowIndex)("lat"))
+                        stationLonRad = DGTORD * CSng(rows(rowIndex)("lon"))
                         sinStationLon = Sin(stationLonRad)
                         cosStationLon = Cos(stationLonRad)
                         sinLon = Sin(lonrad)
@@ -266,7 +266,7 @@ labelEval200:
                         ' at 47 degrees give 1 + 0.3 * 2 * (1 + 0.72), about 2.03, so that station
                         ' counts as twice as far. At -45 and -47 the sine term shrinks the factor
                         ' to about 1.17.
-                        latFactor = CSng(1.0 + 0.3 * Abs((latrad - stationLatRad)) * 57.29577951 * (1 + (sinStationLat + sinLat) / 2))
+                        latFactor = CSng(1.0 + 0.3 * Abs((latrad - stationLatRad)) * RDTODG * (1 + (sinStationLat + sinLat) / 2))
 
                         '*** If check is positive, interpolate in height direction
                         dist = latFactor * Sqrt((angle * 6378) ^ 2 + (0.3 * (rows(rowIndex)("alt") - altitude)) ^ 2)

@@ -138,11 +138,11 @@ Partial Public Module InterPolation
                     Daten += ppt(d, i)
                     ' Windrichtung aus den Komponenten berechnen
                     If FFE(d, i) > 0 Then
-                        ' 57.29577951 is degrees per radian; FFE = 1 and FFN = 1 give 90 - 45 = 45
+                        ' RDTODG is degrees per radian; FFE = 1 and FFN = 1 give 90 - 45 = 45
                         ' degrees.
-                        dd(d, i) = (90 - System.Math.Atan(CSng(FFN(d, i) / FFE(d, i))) * 57.29577951#)
+                        dd(d, i) = (90 - System.Math.Atan(CSng(FFN(d, i) / FFE(d, i))) * RDTODG)
                     ElseIf FFE(d, i) < 0 Then
-                        dd(d, i) = (270 - System.Math.Atan(CSng(FFN(d, i) / FFE(d, i))) * 57.29577951#)
+                        dd(d, i) = (270 - System.Math.Atan(CSng(FFN(d, i) / FFE(d, i))) * RDTODG)
                     ElseIf FFN(d, i) > 0 Then
                         dd(d, i) = 360
                     ElseIf FFN(d, i) < 0 Then

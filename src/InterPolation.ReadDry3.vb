@@ -360,9 +360,9 @@ Partial Public Module InterPolation
             ' Direction comes from the mean east and north components. E 1, N 1 gives 90 - 45 =
             ' 45. E -1, N 1 gives 270 + 45 = 315. When both are zero, ddi is left unchanged.
             If ffei(im) > 0 Then
-                ddi(im) = 90 - 57.29577951 * Atan(ffni(im) / ffei(im))
+                ddi(im) = 90 - RDTODG * Atan(ffni(im) / ffei(im))
             ElseIf ffei(im) < 0 Then
-                ddi(im) = 270 - 57.29577951 * Atan(ffni(im) / ffei(im))
+                ddi(im) = 270 - RDTODG * Atan(ffni(im) / ffei(im))
             ElseIf ffni(im) > 0 Then
                 ddi(im) = 360
             ElseIf ffni(im) < 0 Then
@@ -389,9 +389,9 @@ Partial Public Module InterPolation
         If ffi(12) <= 0 Then
             ddi(12) = -(ddi(12) = ddi(12) / 12) ' k-Kennung für Variable Richtung oder Höhenlage
         ElseIf ffei(12) > 0 Then
-            ddi(12) = 90 - 57.29577951 * Atan(ffni(12) / ffei(12))
+            ddi(12) = 90 - RDTODG * Atan(ffni(12) / ffei(12))
         ElseIf ffei(12) < 0 Then
-            ddi(12) = 270 - 57.29577951 * Atan(ffni(12) / ffei(12))
+            ddi(12) = 270 - RDTODG * Atan(ffni(12) / ffei(12))
         ElseIf ffni(12) > 0 Then
             ddi(12) = 360
         ElseIf ffni(12) < 0 Then

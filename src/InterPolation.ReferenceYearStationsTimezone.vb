@@ -71,14 +71,14 @@ Partial Public Module InterPolation
             mnd_70.ffni(12) = mnd_70.ffni(12) + mnd_70.ffni(Dx)
 
             If mnd_70.ffei(Dx) > 0 Then
-                ' 57.29577951 is 180/pi. For ffei = 3 and ffni = 4, atan(4/3) is 53.13 degrees, so
+                ' RDTODG is 180/pi. For ffei = 3 and ffni = 4, atan(4/3) is 53.13 degrees, so
                 ' the direction is 90 - 53.13 = 36.87, and CShort rounds it to 37.
-                mnd_70.ddi(Dx) = CShort(90 - 57.29577951 * System.Math.Atan(mnd_70.ffni(Dx) / mnd_70.ffei(Dx)))
+                mnd_70.ddi(Dx) = CShort(90 - RDTODG * System.Math.Atan(mnd_70.ffni(Dx) / mnd_70.ffei(Dx)))
             Else
                 If mnd_70.ffei(Dx) < 0 Then
                     ' A negative ffei takes the 270 branch, which places the direction in the
                     ' other half of the circle.
-                    mnd_70.ddi(Dx) = CShort(270 - 57.29577951 * System.Math.Atan(mnd_70.ffni(Dx) / mnd_70.ffei(Dx)))
+                    mnd_70.ddi(Dx) = CShort(270 - RDTODG * System.Math.Atan(mnd_70.ffni(Dx) / mnd_70.ffei(Dx)))
                 Else
                     ' When ffei is zero, the sign of ffni alone picks 360 or 180. If both are
                     ' zero, ddi(Dx) keeps its earlier value.
@@ -111,10 +111,10 @@ Partial Public Module InterPolation
             mnd_70.ddi(12) = CShort(mnd_70.ddi(12) / 12)
         Else
             If mnd_70.ffei(12) > 0 Then
-                mnd_70.ddi(12) = CShort(90 - 57.29577951 * System.Math.Atan(mnd_70.ffni(12) / mnd_70.ffei(12)))
+                mnd_70.ddi(12) = CShort(90 - RDTODG * System.Math.Atan(mnd_70.ffni(12) / mnd_70.ffei(12)))
             Else
                 If mnd_70.ffei(12) < 0 Then
-                    mnd_70.ddi(12) = CShort(270 - 57.29577951 * System.Math.Atan(mnd_70.ffni(12) / mnd_70.ffei(12)))
+                    mnd_70.ddi(12) = CShort(270 - RDTODG * System.Math.Atan(mnd_70.ffni(12) / mnd_70.ffei(12)))
                 Else
                     If mnd_70.ffni(12) > 0 Then
                         mnd_70.ddi(12) = 360

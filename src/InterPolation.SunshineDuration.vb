@@ -230,8 +230,8 @@ label9:
             If row.Length > 0 Then
                 For i = 0 To row.Length - 1
                     If Not (IsDBNull(row(i).Item(4))) Then
-                        lat = CSng((0.01745329) * CSng(row(i).Item("lat")))
-                        lon = CSng((0.01745329) * CSng(row(i).Item("lon")))
+                        lat = CSng((DGTORD) * CSng(row(i).Item("lat")))
+                        lon = CSng((DGTORD) * CSng(row(i).Item("lon")))
 
                         sin_lambda2 = Math.Sin(lon)
                         cos_lambda2 = Math.Cos(lon)
@@ -254,7 +254,7 @@ label9:
                         ' Penalty for north-south offset, growing with the mean sine of both
                         ' latitudes. Example: site at 0°, station at 2°N: 1 + 0.3 * 2 * (1 +
                         ' 0.017) ≈ 1.61.
-                        latw = 1 + 0.3 * Math.Abs(latrad - lat) * 57.29577951 * (1 + (sin_phi2 + sin_phi1) / 2)
+                        latw = 1 + 0.3 * Math.Abs(latrad - lat) * RDTODG * (1 + (sin_phi2 + sin_phi1) / 2)
 
                         ' Combined distance: great-circle km plus 0.4 per unit of height
                         ' difference, added in quadrature, then scaled by latw. Example: 111 km

@@ -409,8 +409,8 @@ dbok:
                 Do Until c = sr.Length - 1
                     c += 1
                     If IsDBNull(sr(c)(4)) = False Then
-                        radlati = 0.01745329 * CSng(sr(c)("lat")) 'neighbor station
-                        radloni = 0.01745329 * CSng(sr(c)("lon")) 'neighbor station
+                        radlati = DGTORD * CSng(sr(c)("lat")) 'neighbor station
+                        radloni = DGTORD * CSng(sr(c)("lon")) 'neighbor station
                         dloni = Math.Sin(radloni)
                         dlone = Math.Cos(radloni)
                         dlonj = Math.Sin(lonrad) 'station 999/999
@@ -426,7 +426,7 @@ dbok:
                         If dist5 > Math.PI / 2 Then dist5 = dist5 - Math.PI / 2
 
                         'lat korrektur
-                        latFak = 1 + 0.3 * Math.Abs(latrad - radlati) * 57.29577951 * (1 + (dlati + dlatj) / 2)
+                        latFak = 1 + 0.3 * Math.Abs(latrad - radlati) * RDTODG * (1 + (dlati + dlatj) / 2)
 
                         ' Distance combines the great-circle distance on a 6378 km sphere with 0.4
                         ' km per metre of height difference. It is then stretched by latFak = 1 +

@@ -331,8 +331,8 @@ again:
                 While Not ia1 = dt.Length - 1
                     ia1 = CShort(ia1 + 1S)
                     If Not IsDBNull(dt(ia1).Item(4)) Then
-                        lat = CSng(dt(ia1).Item("lat")) * 0.01745329
-                        lon = CSng(dt(ia1).Item("lon")) * 0.01745329
+                        lat = CSng(dt(ia1).Item("lat")) * DGTORD
+                        lon = CSng(dt(ia1).Item("lon")) * DGTORD
                         sinlonstat = Math.Sin(lon)
                         coslonstat = Math.Cos(lon)
                         sinlon = Math.Sin(lonrad)

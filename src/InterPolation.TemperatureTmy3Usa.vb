@@ -385,8 +385,8 @@ Auswahl:
                     ' Rows with a null in column 4 skip the distance computation.
                     entf = w_range
                     If IsDBNull(usedRows(nrows).Item(4)) = False Then
-                        alfarad = 0.01745329 * CSng(usedRows(nrows).Item("lat"))
-                        lambdarad = 0.01745329 * CSng(usedRows(nrows).Item("lon"))
+                        alfarad = DGTORD * CSng(usedRows(nrows).Item("lat"))
+                        lambdarad = DGTORD * CSng(usedRows(nrows).Item("lon"))
                         c2 = Math.Sin(lambdarad)
                         c8 = Math.Cos(lambdarad)
                         c1 = Math.Sin(lonrad)
@@ -404,7 +404,7 @@ Auswahl:
                         If alpha > Math.PI / 2 Then alpha = alpha - Math.PI / 2
                         ' Distance grows with latitude difference. With both points near 45N and 1
                         ' degree apart: 1 + 0.3*1*(1+0.707) ≈ 1.51.
-                        faktor = 1 + 0.3 * Math.Abs(latrad - alfarad) * 57.29577951 * (1 + (c4 + c3) / 2)
+                        faktor = 1 + 0.3 * Math.Abs(latrad - alfarad) * RDTODG * (1 + (c4 + c3) / 2)
                         ' The height difference, scaled by 0.4, is added like a third axis.
                         ' Stations 100 km apart with a 500 height difference give sqrt(100² +
                         ' 200²) ≈ 224 before the factor is applied.

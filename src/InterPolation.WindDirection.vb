@@ -265,8 +265,8 @@ first:
                     fdd = -999.0F
                     If Not IsDBNull(varRowRes(irow).Item(4)) Then
                         'fin valeur manquante
-                        lon1 = CSng(0.01745329 * CSng(varRowRes(irow)("lat")))
-                        lon2 = CSng(0.01745329 * CSng(varRowRes(irow)("lon")))
+                        lon1 = CSng(DGTORD * CSng(varRowRes(irow)("lat")))
+                        lon2 = CSng(DGTORD * CSng(varRowRes(irow)("lon")))
                         y1 = CSng(Math.Sin(lon2))
                         x1 = CSng(Math.Cos(lon2))
                         y2 = CSng(Math.Sin(lonrad))
@@ -287,7 +287,7 @@ first:
                             lc = CSng(lc - 1.5707963267948966)
                         End If
                         'on combine la distance orthodromique avec la difference de longitude
-                        sancti = CSng(1.0 + 0.3 * Math.Abs((latrad - lon1)) * 57.29577951 * (1 + (z1 + z2) / 2))
+                        sancti = CSng(1.0 + 0.3 * Math.Abs((latrad - lon1)) * RDTODG * (1 + (z1 + z2) / 2))
                         ' Altitude counts at one tenth. An altitude difference of 1000 weighs like
                         ' 100 km of ground distance, and the sum is then scaled by the latitude
                         ' factor.
@@ -448,8 +448,8 @@ cinq:
                 ' Monthly directions are summed as vectors weighted by ffi(m), so calm months
                 ' count less than windy ones.
                 If ddi(m) > -990 Then
-                    ffx += ffi(m) * Math.Cos(ddi(m) * 0.01745329) ' making a vector average
-                    ffy += ffi(m) * Math.Sin(ddi(m) * 0.01745329)
+                    ffx += ffi(m) * Math.Cos(ddi(m) * DGTORD) ' making a vector average
+                    ffy += ffi(m) * Math.Sin(ddi(m) * DGTORD)
                 End If
 
             Next
@@ -463,10 +463,10 @@ cinq:
                     ' For ffy > 0, 90 - atan(ffx/ffy) equals the vector angle. With ffx 0 and ffy
                     ' 1 it gives 90. The ffy < 0 branch adds 180, and ffy = 0 picks 360 or 180
                     ' from the sign of ffx.
-                    ddi(12) = Math.Round((90 - 57.29577951 * Math.Atan(ffx / ffy)))
+                    ddi(12) = Math.Round((90 - RDTODG * Math.Atan(ffx / ffy)))
                 Else
                     If ffy < 0 Then
-                        ddi(12) = Math.Round((270 - 57.29577951 * Math.Atan(ffx / ffy)))
+                        ddi(12) = Math.Round((270 - RDTODG * Math.Atan(ffx / ffy)))
                     Else
                         If ffx > 0 Then
                             ddi(12) = 360
@@ -494,8 +494,8 @@ dd1:        For m = 0 To 11
                 End If
                 ddi(m) = Math.Round(fdd, 1)
                 If ddi(m) > -990 Then
-                    ffx += ffi(m) * Math.Cos(ddi(m) * 0.01745329) ' making a vector average
-                    ffy += ffi(m) * Math.Sin(ddi(m) * 0.01745329)
+                    ffx += ffi(m) * Math.Cos(ddi(m) * DGTORD) ' making a vector average
+                    ffy += ffi(m) * Math.Sin(ddi(m) * DGTORD)
                 End If
 r2:         Next
 
@@ -505,10 +505,10 @@ r2:         Next
                 ddi(12) = MeanOfValidMonthlyDirections()
             Else
                 If ffy > 0 Then
-                    ddi(12) = Math.Round((90 - 57.29577951 * Math.Atan(ffx / ffy)))
+                    ddi(12) = Math.Round((90 - RDTODG * Math.Atan(ffx / ffy)))
                 Else
                     If ffy < 0 Then
-                        ddi(12) = Math.Round((270 - 57.29577951 * Math.Atan(ffx / ffy)))
+                        ddi(12) = Math.Round((270 - RDTODG * Math.Atan(ffx / ffy)))
                     Else
                         If ffx > 0 Then
                             ddi(12) = 360

@@ -184,8 +184,8 @@ VKS:
                     rowIdx = rowIdx + 1
                     distanz = favv
                     If Not IsDBNull(FindRow2(rowIdx)(4)) Then
-                        lat0102 = 0.01745329 * FindRow2(rowIdx)("lat")
-                        lon0102 = 0.01745329 * FindRow2(rowIdx)("lon")
+                        lat0102 = DGTORD * FindRow2(rowIdx)("lat")
+                        lon0102 = DGTORD * FindRow2(rowIdx)("lon")
                         sin_lon0102 = Math.Sin(lon0102)
                         cos_lon0102 = Math.Cos(lon0102)
                         sin_lonrad = Math.Sin(lonrad)
@@ -204,7 +204,7 @@ VKS:
                         ' Penalty for latitude difference: 0.3 per degree, scaled by 1 plus the
                         ' mean sine of both latitudes. Site at 50° and station at 52°: 1 + 0.3 * 2
                         ' * 1.777 ≈ 2.07.
-                        ma = 1 + 0.3 * Math.Abs(latrad - lat0102) * 57.29577951 * (1 + (sin_lat0102 + sin_latrad) / 2)
+                        ma = 1 + 0.3 * Math.Abs(latrad - lat0102) * RDTODG * (1 + (sin_lat0102 + sin_latrad) / 2)
                         ' Altitude difference counts 0.3 per unit against horizontal km. A 100 km
                         ' horizontal distance with no height difference and ma = 1 gives distanz =
                         ' 100.

@@ -300,8 +300,8 @@ RadiusGeo3000:
 				Do While wrow <> Rows.Length - 1
 					wrow = wrow + 1
 					If (IsDBNull(Rows(wrow).Item(4)) <> True) Then
-						stationslatrad = 0.01745329 * CSng(Rows(wrow).Item("lat"))
-						stationslonrad = 0.01745329 * CSng(Rows(wrow).Item("lon"))
+						stationslatrad = DGTORD * CSng(Rows(wrow).Item("lat"))
+						stationslonrad = DGTORD * CSng(Rows(wrow).Item("lon"))
 						cos4 = Math.Sin(stationslonrad) 'Längengrad Station 11
 						cos1 = Math.Cos(stationslonrad) 'Längengrad Station 12
 						cos5 = Math.Sin(globaldefinitions.lonrad) 'Längengrad Station HH 21
@@ -324,7 +324,7 @@ RadiusGeo3000:
 						' Stretch factor that grows with the north-south offset in degrees.
 						' Example: 1 degree apart with both sines near 0.5 gives 1 +
 						' 0.3*1*(1+0.5) = 1.45.
-						calcreturn2 = 1.0 + 0.3 * Math.Abs(globaldefinitions.latrad - stationslatrad) * 57.29577951 * (1 + (cos6 + cos7) / 2)
+						calcreturn2 = 1.0 + 0.3 * Math.Abs(globaldefinitions.latrad - stationslatrad) * RDTODG * (1 + (cos6 + cos7) / 2)
 						' Weighted distance that also counts 0.3 per unit of height
 						' difference. Stations reach the lists below only if this stays under
 						' the current search radius.

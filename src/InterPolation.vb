@@ -17,9 +17,9 @@ Partial Public Module InterPolation
         If globaldefinitions.STyp <> 17 Then globaldefinitions.STyp = globaldefinitions.STypProv
         globaldefinitions.SIndex = globaldefinitions.SIndexProv
 
-        ' Degrees to radians, e.g. 47 * 0.01745329 = 0.8203.
-        globaldefinitions.latrad = globaldefinitions.latitude * 0.01745329
-        globaldefinitions.lonrad = globaldefinitions.longitude * 0.01745329
+        ' Degrees to radians, e.g. 47 * DGTORD = 0.8203.
+        globaldefinitions.latrad = globaldefinitions.latitude * DGTORD
+        globaldefinitions.lonrad = globaldefinitions.longitude * DGTORD
 
         If globaldefinitions.STyp <> 1 Then globaldefinitions.SKuerzel = Left(globaldefinitions.SName, 4)
         ' LaKoX/LaKoY must be set here before the InOutCH checks below; outside the area they are

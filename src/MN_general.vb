@@ -143,13 +143,13 @@ Partial Module mngen
             Next i
 
             ' Both neighbours missing gives 0. One missing, or at a zenith of 85° or more
-            ' (57.29577951 converts rad to degrees), gives a one-sided difference. Otherwise it is
+            ' (RDTODG converts rad to degrees), gives a one-sided difference. Otherwise it is
             ' the RMS of both steps: ratios 0.8, 0.6, 0.9 give √((0.04+0.09)/2) ≈ 0.255.
             If rsi(0) < -998 And rsi(2) < -998 Then
                 variabilind = 0.0
-            ElseIf rsi(0) < -998 Or rz3(0) * 57.29577951 >= 85 Then
+            ElseIf rsi(0) < -998 Or rz3(0) * RDTODG >= 85 Then
                 variabilind = System.Math.Abs(rsi(2) - rsi(1))
-            ElseIf rsi(2) < -990 Or rz3(2) * 57.29577951 >= 85 Then
+            ElseIf rsi(2) < -990 Or rz3(2) * RDTODG >= 85 Then
                 variabilind = System.Math.Abs(rsi(1) - rsi(0))
             Else
                 variabilind = System.Math.Sqrt(((rsi(1) - rsi(0)) ^ 2 + (rsi(2) - rsi(1)) ^ 2) / 2)

@@ -24,13 +24,13 @@ Module OutPut
                 wmoxi = dr("lat")
                 wmoyi = dr("lon")
             End While
-            ' 0.01745329 turns the degrees stored in the station table into radians.
-            wmozi = System.Math.Sin((wmoyi) * 0.01745329)
-            szi = System.Math.Cos((wmoyi) * 0.01745329)
+            ' DGTORD turns the degrees stored in the station table into radians.
+            wmozi = System.Math.Sin((wmoyi) * DGTORD)
+            szi = System.Math.Cos((wmoyi) * DGTORD)
             sinlon0 = System.Math.Sin(lonrad)
             coslon0 = System.Math.Cos(lonrad)
-            sz = System.Math.Sin((wmoxi) * 0.01745329)
-            cosz = System.Math.Cos((wmoxi) * 0.01745329)
+            sz = System.Math.Sin((wmoxi) * DGTORD)
+            cosz = System.Math.Cos((wmoxi) * DGTORD)
             Dim sinlat0 As Single = System.Math.Sin(latrad)
             coslat0 = System.Math.Cos(latrad)
 
@@ -87,12 +87,12 @@ Module OutPut
                     wmoxi = dr("lat")
                     wmoyi = dr("lon")
                 End While
-                wmozi = System.Math.Sin((wmoyi) * 0.01745329)
-                szi = System.Math.Cos((wmoyi) * 0.01745329)
+                wmozi = System.Math.Sin((wmoyi) * DGTORD)
+                szi = System.Math.Cos((wmoyi) * DGTORD)
                 sinlon0 = System.Math.Sin(lonrad)
                 coslon0 = System.Math.Cos(lonrad)
-                sz = System.Math.Sin((wmoxi) * 0.01745329)
-                cosz = System.Math.Cos((wmoxi) * 0.01745329)
+                sz = System.Math.Sin((wmoxi) * DGTORD)
+                cosz = System.Math.Cos((wmoxi) * DGTORD)
                 Dim sinlat0 As Single = System.Math.Sin(latrad)
                 coslat0 = System.Math.Cos(latrad)
                 dist = System.Math.Sqrt((cosz * wmozi - coslat0 * sinlon0) ^ 2 + (cosz * szi - coslat0 * coslon0) ^ 2 + (sz - sinlat0) ^ 2)  'dist./2s
@@ -147,12 +147,12 @@ Module OutPut
                     wmoxi = dr("lat")
                     wmoyi = dr("lon")
                 End While
-                wmozi = System.Math.Sin((wmoyi) * 0.01745329)
-                szi = System.Math.Cos((wmoyi) * 0.01745329)
+                wmozi = System.Math.Sin((wmoyi) * DGTORD)
+                szi = System.Math.Cos((wmoyi) * DGTORD)
                 sinlon0 = System.Math.Sin(lonrad)
                 coslon0 = System.Math.Cos(lonrad)
-                sz = System.Math.Sin((wmoxi) * 0.01745329)
-                cosz = System.Math.Cos((wmoxi) * 0.01745329)
+                sz = System.Math.Sin((wmoxi) * DGTORD)
+                cosz = System.Math.Cos((wmoxi) * DGTORD)
                 Dim sinlat0 As Single = System.Math.Sin(latrad)
                 coslat0 = System.Math.Cos(latrad)
                 dist = System.Math.Sqrt((cosz * wmozi - coslat0 * sinlon0) ^ 2 + (cosz * szi - coslat0 * coslon0) ^ 2 + (sz - sinlat0) ^ 2)  'dist./2s
@@ -309,12 +309,12 @@ Module OutPut
             ' Below 2 the value is raised to 2, giving bn 4 and gk 2 plus the sine of the tilt.
             bn_quality = 4
             gh_quality_Ip = 2
-            gk_quality = gh_quality_Ip + System.Math.Sin(FlNeigDeg * 0.01745329)
+            gk_quality = gh_quality_Ip + System.Math.Sin(FlNeigDeg * DGTORD)
         Else
             ' Above 2, bn grows by 2 per unit, e.g. 5 gives 10; gk adds (value − 1)·0.6·sin(tilt),
             ' e.g. 5 at 30° gives 6.2.
             bn_quality = 4 + (gh_quality_Ip - 2) * 2
-            gk_quality = gh_quality_Ip + (gh_quality_Ip - 1) * 0.6 * System.Math.Sin(FlNeigDeg * 0.01745329)
+            gk_quality = gh_quality_Ip + (gh_quality_Ip - 1) * 0.6 * System.Math.Sin(FlNeigDeg * DGTORD)
         End If
         ' Caps: bn at 25, gk at 20.
         If bn_quality > 25 Then bn_quality = 25
@@ -865,8 +865,8 @@ Module OutPut
                                 & Format(ff(dofy, ST), "0.0") & Trennz _
                                 & Format(dd(dofy, ST), "0") & Trennz _
                                 & Format(prs(dofy, ST), "0") & Trennz _
-                                & Format(hs * 57.29577951, "0.0") & Trennz _
-                                & Format(Azs * 57.29577951, "0.0") & Trennz _
+                                & Format(hs * RDTODG, "0.0") & Trennz _
+                                & Format(Azs * RDTODG, "0.0") & Trennz _
                                 & Format(ird(dofy, ST), "0") & Trennz _
                                 & Format(irv(dofy, ST), "0") & Trennz _
                                 & Format(iru(dofy, ST), "0") & Trennz _

@@ -103,8 +103,8 @@ Public Module Sonne
         ' Minutes to hours: 30 gives 0.5.
         IZRS = IZRM / 60
         ' gib Breite und Laenge in rad
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         SetYear(yearx)
         SetLocation()
         SetMeteo()
@@ -135,8 +135,8 @@ Public Module Sonne
         IZRM = IZRMX
         IZRS = IZRM / 60
         ' gib Breite und Laenge in rad
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         SetYear(yearx)
         SetLocation()
         SetMeteo()
@@ -178,8 +178,8 @@ Public Module Sonne
         IZRM = IZRMX
         IZRS = IZRM / 60
         ' gib Breite und Laenge in rad
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         SetYear(yearx)
         SetLocation()
         SetMeteo()
@@ -219,8 +219,8 @@ Public Module Sonne
         IZRM = IZRMX
         IZRS = IZRM / 60
         ' gib Breite und Laenge in rad
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         SetYear(yearx)
         SetLocation()
         SetMeteo()
@@ -239,12 +239,12 @@ Public Module Sonne
         ' dcda ist Null ausser im Sommer, wo die Sonnendeklination berichtigt wird um die
         ' Tatsache, dass das  Kosinusmodell nicht stimmt im Sommer
         If jour > 173 Then
-            dcda = 0.026 * Math.Sin(0.017202424 * (jour - 173))
+            dcda = 0.026 * Math.Sin(RDPERDAY * (jour - 173))
         Else
             dcda = 0
         End If
         '
-        d = Math.Asin(0.39795 * Math.Sin(0.017202424 * (jour - Equinox))) + dcda
+        d = Math.Asin(0.39795 * Math.Sin(RDPERDAY * (jour - Equinox))) + dcda
         '
         ' Deklination als Fourierreihe im tropischen Jahr
         Dim wtrop As Object
@@ -293,7 +293,7 @@ Public Module Sonne
     Public Function I0(ByVal tagja) As Single
         ' This varies by 3.344 percent either way over the year: 1411.7 near day 2 and 1320.3 near
         ' day 185.
-        I0 = 1366 * (1 + 0.03344 * Math.Cos((0.017202424 * tagja) - 0.048869))
+        I0 = SK * (1 + 0.03344 * Math.Cos((RDPERDAY * tagja) - 0.048869))
     End Function
     '
     Friend Sub Sonnenwinkel(ByVal heur As Single, ByVal hourdata As Boolean)
@@ -383,8 +383,8 @@ Public Module Sonne
         IZRM = IZRMX
         IZRS = IZRM / 60
         ' gib Breite und Laenge in rad
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         SetYear(yearx)
         SetLocation()
         SetMeteo()
@@ -434,8 +434,8 @@ Public Module Sonne
         IZRM = IZRMX
         IZRS = IZRM / 60
         ' gib Breite und Laenge in rad
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         SetYear(yearx)
         SetLocation()
         SetMeteo()
@@ -530,12 +530,12 @@ Public Module Sonne
     End Sub
     Friend Sub SetPlane(ByVal BetaDeg, ByVal GammaDeg)
         ' call after SetMeteo
-        Dim Betaw As Single = 0.01745329 * BetaDeg
+        Dim Betaw As Single = DGTORD * BetaDeg
         ' Above 89.9 degrees the cosine is forced to exactly 0, which makes rdiso and rriso both
         ' 0.5.
         If BetaDeg > 89.9 Then cosflneig = 0 Else cosflneig = Math.Cos(Betaw)
         sinflneig = Math.Sin(Betaw)
-        flazi = 0.01745329 * GammaDeg
+        flazi = DGTORD * GammaDeg
         ' isotropic sky
         rdiso = (1 + cosflneig) * 0.5
         rriso = (1 - cosflneig) * 0.5
@@ -690,11 +690,11 @@ Public Module Sonne
                         If hs > 0.01 Then
                             hst = hs + 0.061359 * (0.1594 + (1.123 * hs) + 0.065656 * (hs ^ 2)) / (1 + (28.9344 * hs) + (277.3971 * (hs ^ 2)))
                             ' Airmasszahl bei Sonnenhoehe hst
-                            mk2 = pressurex / (Math.Sin(hst) + 0.50572 * ((57.29577951 * hst + 6.07995) ^ (-1.6364)))
+                            mk2 = pressurex / (Math.Sin(hst) + 0.50572 * ((RDTODG * hst + 6.07995) ^ (-1.6364)))
                             ' This local dcda is the air mass without the pressure factor; mk2
                             ' above is the same value scaled by pressurex. Both feed the Rayleigh
                             ' and beam terms.
-                            dcda = 1 / (Math.Sin(hst) + 0.50572 * ((57.29577951 * hst + 6.07995) ^ (-1.6364)))
+                            dcda = 1 / (Math.Sin(hst) + 0.50572 * ((RDTODG * hst + 6.07995) ^ (-1.6364)))
                             ' Sites below 5 get no pressure correction.
                             If altitude < 5 Then
                                 pres8 = 1
@@ -1118,7 +1118,7 @@ Public Module Sonne
                             If hs > 0.01 Then
                                 hst = hs + 0.061359 * (0.1594 + (1.123 * hs) + 0.065656 * (hs ^ 2)) / (1 + (28.9344 * hs) + (277.3971 * (hs ^ 2)))
                                 ' Airmasszahl bei Sonnenhoehe hst
-                                dcda = 1 / (Math.Sin(hst) + 0.50572 * ((57.29577951 * hst + 6.07995) ^ (-1.6364)))
+                                dcda = 1 / (Math.Sin(hst) + 0.50572 * ((RDTODG * hst + 6.07995) ^ (-1.6364)))
                                 sinhst = Math.Sin(hst)
                                 ' Each component is I0 times i0fac times exp(-tau / sin(h) ^
                                 ' exponent), using the refraction-corrected elevation.
@@ -1252,7 +1252,7 @@ Public Module Sonne
         ' azs ist der Azimut der Sonne in Rad
         Dim hsw As Single, COSAZSx As Single
         ' hsw ist Sonnenhoehenwinkel in Grad
-        hsw = 57.29577951 * hs
+        hsw = RDTODG * hs
         cosHs = Math.Cos(hs)
         COSAZSx = (sinPhicosDec * Math.Cos(ws) - CosPhiSinDec) / Math.Cos(hs)
         If COSAZSx > 1 Then COSAZSx = 1
@@ -1263,7 +1263,7 @@ Public Module Sonne
             ' Sonnenhoehe mit Brechungskorrektur
             Dim hstx As Single = hs + 0.061359 * (0.1594 + (1.123 * hs) + 0.065656 * (hs ^ 2)) / (1 + (28.9344 * hs) + (277.3971 * (hs ^ 2)))
             ' Airmasszahl bei Sonnenhoehe hstx
-            am = airmass / (Math.Sin(hstx) + 0.50572 * ((57.29577951 * hstx + 6.07995) ^ (-1.6364)))
+            am = airmass / (Math.Sin(hstx) + 0.50572 * ((RDTODG * hstx + 6.07995) ^ (-1.6364)))
         Else ' waehrend Sonnenuntergang
             ' Below the horizon, am is fixed at 37.92 times the pressure ratio.
             am = airmass * 37.92
@@ -1539,8 +1539,8 @@ Public Module Sonne
         GetGhex = 0
         Dim lonradw As Single = lonrad
         Dim latradw As Single = latrad
-        lonrad = longitudeX / 57.29577951
-        latrad = latitudeX / 57.29577951
+        lonrad = longitudeX / RDTODG
+        latrad = latitudeX / RDTODG
         SetLocation()
         SetMeteo()
         For dofm = 0 To dpm - 1
@@ -1988,8 +1988,8 @@ Public Module Sonne
         ra = Math.Atan2(r2, r1)
         re = -Math.Asin(r3)
 
-        ra = ra * 57.29577951
-        re = re * 57.29577951
+        ra = ra * RDTODG
+        re = re * RDTODG
         '
         reflex.fd(0) = ra
         reflex.fd(1) = re
@@ -2025,8 +2025,8 @@ Public Module Sonne
         IZRM = IZRMX
         IZRS = IZRM / 60
         ' gib Breite und Laenge in rad
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
 
         DayNrofMonth_dll()
 
@@ -2064,8 +2064,8 @@ Public Module Sonne
         IZRM = IZRMX
         IZRS = IZRM / 60
         ' gib Breite und Laenge in rad
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         SetYear(yearx)
 
         SetLocation()

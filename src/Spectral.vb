@@ -81,8 +81,8 @@ Module spectral
                         rayoptdcorr = hs + 0.061359 * (0.1594 + 1.123 * hs + 0.065656 * hs ^ 2) / (1 + 28.9344 * hs + 277.3971 * hs ^ 2)
                         ' Relative optical air mass from the refraction-corrected altitude, with
                         ' the power term evaluated in degrees. It is about 1 at the zenith.
-                        zweig = muair / (Sin(rayoptdcorr) + 0.50572 * (57.29577951 * rayoptdcorr + 6.07995) ^ (-1.6364))
-                        rayoptdcorrm = 1 / (Sin(rayoptdcorr) + 0.50572 * (57.29577951 * rayoptdcorr + 6.07995) ^ (-1.6364))
+                        zweig = muair / (Sin(rayoptdcorr) + 0.50572 * (RDTODG * rayoptdcorr + 6.07995) ^ (-1.6364))
+                        rayoptdcorrm = 1 / (Sin(rayoptdcorr) + 0.50572 * (RDTODG * rayoptdcorr + 6.07995) ^ (-1.6364))
                         rayoptdcorrm = zweig
                         ' Dividing by the sun-distance factor normalises the beam to mean
                         ' distance. The factor ranges from about 0.967 to 1.033, and it is
@@ -119,7 +119,7 @@ Module spectral
                         End If
                         ' When the sun is below 5 + 25*beta degrees, all UV-A is treated as
                         ' diffuse. For example, beta = 0.1 gives a threshold of 7.5 degrees.
-                        If hs * 57.29577951 <= 5 + 25 * beta Then percdcuva = 1
+                        If hs * RDTODG <= 5 + 25 * beta Then percdcuva = 1
                         dcuva(dofy, hi) = gcuva(dofy, hi) * percdcuva
                     Else
                         gcuva(dofy, hi) = 0 : dcuva(dofy, hi) = 0
@@ -204,8 +204,8 @@ Module spectral
                         rayoptdcorr = hs + 0.061359 * (0.1594 + 1.123 * hs + 0.065656 * hs ^ 2) / (1 + 28.9344 * hs + 277.3971 * hs ^ 2)
                         ' mr is the unscaled air mass used in the UV-B fits; only rayoptdcorrm
                         ' carries the altitude factor.
-                        mr = (1 / ((Math.Sin(rayoptdcorr) + 0.50572 * (57.29577951 * rayoptdcorr + 6.07995) ^ (-1.6364))))
-                        rayoptdcorrm = muair / ((Math.Sin(rayoptdcorr) + 0.50572 * (57.29577951 * rayoptdcorr + 6.07995) ^ (-1.6364)))
+                        mr = (1 / ((Math.Sin(rayoptdcorr) + 0.50572 * (RDTODG * rayoptdcorr + 6.07995) ^ (-1.6364))))
+                        rayoptdcorrm = muair / ((Math.Sin(rayoptdcorr) + 0.50572 * (RDTODG * rayoptdcorr + 6.07995) ^ (-1.6364)))
                         a1b = Gcs(dofy, hi) * (1 + 0.03344 * Cos(dayang - 0.048869))
                         lmr = Math.Log(mr) / Log(10)
                         If ba >= 1 Then
@@ -226,7 +226,7 @@ Module spectral
                         PSEB = 10 ^ RSEB
                         ' One of two rb0 fits in exp(-mr) is chosen by solar altitude, with 15
                         ' degrees as the boundary.
-                        If hs * 57.29577951 > 15 Then
+                        If hs * RDTODG > 15 Then
                             rb0 = -0.000025 * beta ^ 2 - 0.00001 * beta + 0.000038 + (0.000812 * beta ^ 2 - 0.000487 * beta + 0.000146) * Math.Exp(-mr) + (-0.002538 * beta ^ 2 - 0.000372 * beta + 0.001379) * Math.Exp(-mr) ^ 2
                         Else
                             rb0 = -0.000013 * beta ^ 2 - 0.000037 * beta + 0.000028 + (-0.000475 * beta ^ 2 + 0.006295 * beta + 0.001479) * Math.Exp(-mr) + (0.213275 * beta ^ 2 - 0.252975 * beta - 0.04088) * Math.Exp(-mr) ^ 2
@@ -250,7 +250,7 @@ Module spectral
                         End If
                         ' UV-B switches to fully diffuse below 9 + 25*beta degrees, and erythemal
                         ' below 5 + 25*beta degrees.
-                        If hs * 57.29577951 <= 9 + 25 * beta Then fb4 = 1
+                        If hs * RDTODG <= 9 + 25 * beta Then fb4 = 1
                         dcuvb(dofy, hi) = gcuvb(dofy, hi) * fb4
                         fe4 = -1.855 * beta ^ 2 + 1.7415 * beta + 0.4237 + (-9.075 * beta ^ 2 + 4.613 * beta + 0.401) * lmr + (24.304 * beta ^ 2 - 15.442 * beta + 1.1425) * lmr ^ 2 + (-13.42 * beta ^ 2 + 9.1145 * beta + -0.9172) * lmr ^ 3
                         If fe4 > 1 Then fe4 = 1
@@ -259,7 +259,7 @@ Module spectral
                         Else
                             fe4 = fe4
                         End If
-                        If hs * 57.29577951 <= 5 + 25 * beta Then fe4 = 1
+                        If hs * RDTODG <= 5 + 25 * beta Then fe4 = 1
                         dcuve(dofy, hi) = gcuve(dofy, hi) * fe4
                     Else
                         gcuvb(dofy, hi) = 0 : dcuvb(dofy, hi) = 0

@@ -78,7 +78,7 @@ Public Module horizont
     Public Sub HoriChoose(ByRef horiname As String)
 
         Dim Fih As Int16
-        Dim AZ As Single '0.01745329 * AZ [rad]
+        Dim AZ As Single 'DGTORD * AZ [rad]
         Dim HH As Single
 
         ReDim AzHor(360)
@@ -200,10 +200,10 @@ Public Module horizont
                 HoOli(HorPt) = HHor(Ih)
                 HorPt = HorPt + 1
             Next
-            ' Converted to radians (0.01745329 = Pi/180). All later lookups expect radians.
+            ' Converted to radians (DGTORD = Pi/180). All later lookups expect radians.
             For Ih = 0 To HorPt - 1
-                AzHor(Ih) = 0.01745329 * AzOli(Ih)
-                HHor(Ih) = 0.01745329 * HoOli(Ih)
+                AzHor(Ih) = DGTORD * AzOli(Ih)
+                HHor(Ih) = DGTORD * HoOli(Ih)
             Next
             FileClose(Fih)
 

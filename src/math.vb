@@ -439,7 +439,7 @@ Public Module math
     Public Function DegToRad(ByVal A As Single) As Single
         ' Input is degrees.minutes, not decimal degrees: 47.30 means 47°30' = 47.5°. Fix truncates
         ' toward zero, so -7.30 becomes -7.5°.
-        DegToRad = 0.01745329 * ((A - Fix(A)) / 0.6 + Fix(A))
+        DegToRad = DGTORD * ((A - Fix(A)) / 0.6 + Fix(A))
     End Function
     Public Function clear_specialsigns(ByVal String1 As String) As String
         Dim Pos, Pos2 As Int16
@@ -803,8 +803,8 @@ Public Module math
                - 0.014 * vx ^ 3
         latitude = lat1 * 100 / 36
         longitude = long1 * 100 / 36
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
     End Sub
 
     Public Function LnTrm(ByVal X As String, ByVal Y As Short) As String
@@ -941,8 +941,8 @@ Public Module math
                 For hi = 0 To 23
                     ' dd is in degrees, so sin gives the east and cos the north component of the
                     ' speed.
-                    FFE(dofy, hi) = ff(dofy, hi) * System.Math.Sin(dd(dofy, hi) * 0.01745329)
-                    FFN(dofy, hi) = ff(dofy, hi) * System.Math.Cos(dd(dofy, hi) * 0.01745329)
+                    FFE(dofy, hi) = ff(dofy, hi) * System.Math.Sin(dd(dofy, hi) * DGTORD)
+                    FFN(dofy, hi) = ff(dofy, hi) * System.Math.Cos(dd(dofy, hi) * DGTORD)
                     ' Each hour's four sector shares sum to 100: every sector gets a base fac1,
                     ' and ww = 100 - 4*fac1 is split by cos² and sin². Example: 3 m/s from 90°
                     ' gives fac1 10 and ww 60, so E 70 and N, S, W 10 each. Above 8 m/s the whole
@@ -952,8 +952,8 @@ Public Module math
                         If ff(dofy, hi) > 5 Then fac1 = 5
                         If ff(dofy, hi) > 8 Then fac1 = 0
                         ww = 100 - 4 * fac1
-                        wy = System.Math.Sin(dd(dofy, hi) * 0.01745329)
-                        wx = System.Math.Cos(dd(dofy, hi) * 0.01745329)
+                        wy = System.Math.Sin(dd(dofy, hi) * DGTORD)
+                        wx = System.Math.Cos(dd(dofy, hi) * DGTORD)
 
                         FFaNh(dofy, hi) = fac1
                         FFaSh(dofy, hi) = fac1

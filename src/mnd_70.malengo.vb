@@ -158,10 +158,10 @@ Partial Public Module InterPolation
                             ' speed are present.
                             If DDi2(merk, iii) > -900 And FFi2(merk, iii) > -900 And DDi2(12, iii) <> -999 Then
                                 ' Each month is a vector of length FFi2 at bearing DDi2, and
-                                ' 0.01745329 converts degrees to radians. A calm month adds
+                                ' DGTORD converts degrees to radians. A calm month adds
                                 ' nothing, so windy months dominate the mean direction.
-                                v2 = CSng(FFi2(merk, iii) * Cos(DDi2(merk, iii) * 0.01745329) + v2) 'Nordrichtung
-                                v1 = CSng(FFi2(merk, iii) * Sin(DDi2(merk, iii) * 0.01745329) + v1) 'Ostrichtung
+                                v2 = CSng(FFi2(merk, iii) * Cos(DDi2(merk, iii) * DGTORD) + v2) 'Nordrichtung
+                                v1 = CSng(FFi2(merk, iii) * Sin(DDi2(merk, iii) * DGTORD) + v1) 'Ostrichtung
                             Else
                                 DDi2(12, iii) = -999
                             End If
@@ -173,15 +173,15 @@ Partial Public Module InterPolation
                                 DDi2(12, iii) = -999
                             Else
                                 ' The angle from atan is measured from east, and 90 minus it gives
-                                ' the compass bearing clockwise from north. 57.29577951 converts
+                                ' the compass bearing clockwise from north. RDTODG converts
                                 ' radians to degrees. For example, v1 = 1 and v2 = 1 gives 90 - 45
                                 ' = 45.
                                 If v1 > 0 Then
-                                    DDi2(12, iii) = CSng(90 - 57.29577951 * Atan(v2 / v1))
+                                    DDi2(12, iii) = CSng(90 - RDTODG * Atan(v2 / v1))
                                 ElseIf v1 < 0 Then
                                     ' With a westward component the angle is shifted by 180. For
                                     ' example, v1 = -1 and v2 = 1 gives 270 - (-45) = 315.
-                                    DDi2(12, iii) = CSng(90 + 180 - 57.29577951 * Atan(v2 / v1))
+                                    DDi2(12, iii) = CSng(90 + 180 - RDTODG * Atan(v2 / v1))
                                 ElseIf v2 > 0 Then
                                     DDi2(12, iii) = 360
                                 ElseIf v2 < 0 Then
@@ -367,8 +367,8 @@ Partial Public Module InterPolation
                             DDi2(merk, iii) = CSng(ifx2("dd" + monthKey))
                             If DDi2(12, iii) <> -999 Then DDi2(12, iii) += DDi2(merk, iii)
                             If DDi2(merk, iii) > -900 And FFi2(merk, iii) > -900 And DDi2(12, iii) <> -999 Then
-                                v2 = CSng(FFi2(merk, iii) * Cos(DDi2(merk, iii) * 0.01745329) + v2) 'Nordrichtung
-                                v1 = CSng(FFi2(merk, iii) * Sin(DDi2(merk, iii) * 0.01745329) + v1) 'Ostrichtung
+                                v2 = CSng(FFi2(merk, iii) * Cos(DDi2(merk, iii) * DGTORD) + v2) 'Nordrichtung
+                                v1 = CSng(FFi2(merk, iii) * Sin(DDi2(merk, iii) * DGTORD) + v1) 'Ostrichtung
                             Else
                                 DDi2(12, iii) = -999
                             End If
@@ -378,9 +378,9 @@ Partial Public Module InterPolation
                                 DDi2(12, iii) = -999
                             Else
                                 If v1 > 0 Then
-                                    DDi2(12, iii) = CSng(90 - 57.29577951 * Atan(v2 / v1))
+                                    DDi2(12, iii) = CSng(90 - RDTODG * Atan(v2 / v1))
                                 ElseIf v1 < 0 Then
-                                    DDi2(12, iii) = CSng(90 + 180 - 57.29577951 * Atan(v2 / v1))
+                                    DDi2(12, iii) = CSng(90 + 180 - RDTODG * Atan(v2 / v1))
                                 ElseIf v2 > 0 Then
                                     DDi2(12, iii) = 360
                                 ElseIf v2 < 0 Then

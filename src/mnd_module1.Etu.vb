@@ -198,10 +198,10 @@ Partial Module mnd_module1
                         retvalx.fd(13, iox) = ird(dofy, hi)
                         ' snt is indexed by the running hour, not by day and hour.
                         retvalx.fd(14, iox) = snt(iox)
-                        ' 57.29577951 is 180/π, which turns radians into degrees. For example, π/2
+                        ' RDTODG is 180/π, which turns radians into degrees. For example, π/2
                         ' gives 90.0.
-                        retvalx.fd(15, iox) = hs * 57.29577951
-                        retvalx.fd(16, iox) = Azs * 57.29577951
+                        retvalx.fd(15, iox) = hs * RDTODG
+                        retvalx.fd(16, iox) = Azs * RDTODG
                     Next hi
                 Next dofm
             Next monatx
@@ -423,8 +423,8 @@ Partial Module mnd_module1
                                 retvalx.fd(12, iox) = iru(dofy, hi)
                                 retvalx.fd(13, iox) = ird(dofy, hi)
                                 retvalx.fd(14, iox) = snt(iox3)
-                                retvalx.fd(15, iox) = hs * 57.29577951
-                                retvalx.fd(16, iox) = Azs * 57.29577951
+                                retvalx.fd(15, iox) = hs * RDTODG
+                                retvalx.fd(16, iox) = Azs * RDTODG
                             Next hi
                         Next dofm
                     Next monatx

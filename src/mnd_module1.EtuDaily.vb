@@ -160,10 +160,10 @@ Partial Public Module mnd_module1
                         ' snt is indexed by hour of the year, not by day and hour.
                         hourIndex += 1
                         result.fd(0, col) += bew(dofy, hi)
-                        ' Wind direction is averaged as a speed-weighted vector; 0.01745329
+                        ' Wind direction is averaged as a speed-weighted vector; DGTORD
                         ' converts degrees to radians.
-                        windSin = windSin + ff(dofy, hi) * System.Math.Sin(dd(dofy, hi) * 0.01745329)
-                        windCos = windCos + ff(dofy, hi) * System.Math.Cos(dd(dofy, hi) * 0.01745329)
+                        windSin = windSin + ff(dofy, hi) * System.Math.Sin(dd(dofy, hi) * DGTORD)
+                        windCos = windCos + ff(dofy, hi) * System.Math.Cos(dd(dofy, hi) * DGTORD)
                         result.fd(2, col) += ff(dofy, hi)
                         result.fd(3, col) += ff(dofy, hi) * 0.97
                         result.fd(5, col) += ppt(dofy, hi)
@@ -183,13 +183,13 @@ Partial Public Module mnd_module1
                     Next
                     result.fd(0, col) /= 24
                     result.fd(2, col) /= 24
-                    ' 57.29577951 converts radians to degrees. For example, wind only from 90°
+                    ' RDTODG converts radians to degrees. For example, wind only from 90°
                     ' gives windCos = 0 and a result of 90. North is reported as 360, leaving 0
                     ' for calm.
                     If windSin > 0 Then
-                        result.fd(1, col) = 90 - 57.29577951 * System.Math.Atan(windCos / windSin)
+                        result.fd(1, col) = 90 - RDTODG * System.Math.Atan(windCos / windSin)
                     ElseIf windSin < 0 Then
-                        result.fd(1, col) = 270 - 57.29577951 * System.Math.Atan(windCos / windSin)
+                        result.fd(1, col) = 270 - RDTODG * System.Math.Atan(windCos / windSin)
                     ElseIf windCos > 0 Then
                         result.fd(1, col) = 360
                     ElseIf windCos < 0 Then

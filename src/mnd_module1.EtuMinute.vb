@@ -403,9 +403,9 @@ Partial Module mnd_module1
                             result.fd(12, min_counter) = iru_h
                             result.fd(13, min_counter) = ird_h
                             result.fd(14, min_counter) = tt_s
-                            ' 57.29577951 is 180/pi and converts radians to degrees.
-                            result.fd(15, min_counter) = hs * 57.29577951
-                            result.fd(16, min_counter) = Azs * 57.29577951
+                            ' RDTODG is 180/pi and converts radians to degrees.
+                            result.fd(15, min_counter) = hs * RDTODG
+                            result.fd(16, min_counter) = Azs * RDTODG
                         Next
                     Next hi
 

@@ -189,9 +189,9 @@ Partial Public Module mnd_module1
                         pa376.fd(9, i) = prs(dofy, hi) 'atmospheric Pressure        
                         pa376.fd(10, i) = dh(dofy, hi) 'diff radiation        
                         pa376.fd(11, i) = Bm(dofy, hi) 'Direct beam radiation (normal)        
-                        ' 57.29577951 is 180/π, turning radians into degrees.
-                        pa376.fd(12, i) = hs * 57.29577951 'Sun height            
-                        pa376.fd(13, i) = Azs * 57.29577951 'Sun azimuth          
+                        ' RDTODG is 180/π, turning radians into degrees.
+                        pa376.fd(12, i) = hs * RDTODG 'Sun height            
+                        pa376.fd(13, i) = Azs * RDTODG 'Sun azimuth          
 
                         ' g collects the hourly absolute humidity for the yearly mean written to
                         ' column 8760.

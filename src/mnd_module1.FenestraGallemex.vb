@@ -158,10 +158,10 @@ Partial Public Module mnd_module1
                         sd.fd(0, i) = mjx + 1
                         sd.fd(1, i) = dofm + 1
                         sd.fd(2, i) = hi + 1
-                        ' 57.29577951 is 180/π, converting radians to degrees; for example, 0.5
+                        ' RDTODG is 180/π, converting radians to degrees; for example, 0.5
                         ' rad gives 28.65°.
-                        sd.fd(3, i) = Azs * 57.29577951
-                        sd.fd(4, i) = hs * 57.29577951
+                        sd.fd(3, i) = Azs * RDTODG
+                        sd.fd(4, i) = hs * RDTODG
 
                         ' Only a positive inclination uses the tilted plane; otherwise channel 5
                         ' repeats the horizontal value of channel 6.

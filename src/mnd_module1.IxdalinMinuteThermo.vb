@@ -268,10 +268,10 @@ Partial Public Module mnd_module1
 
                                 get_meteo_ixdalin_min.fd(1, i65) = s
                                 get_meteo_ixdalin_min.fd(2, i65) = tam
-                                ' 57.29577951 is 180/pi, which converts the angle from radians to
+                                ' RDTODG is 180/pi, which converts the angle from radians to
                                 ' degrees.
-                                get_meteo_ixdalin_min.fd(3, i65) = Azs * 57.29577951
-                                get_meteo_ixdalin_min.fd(4, i65) = hs * 57.29577951
+                                get_meteo_ixdalin_min.fd(3, i65) = Azs * RDTODG
+                                get_meteo_ixdalin_min.fd(4, i65) = hs * RDTODG
 
                                 get_meteo_ixdalin_min.fd(5, i65) = ffm
                                 ' These hourly values are repeated unchanged for all six intervals

@@ -490,9 +490,9 @@ Partial Public Module mnd_module1
                         x.fd(0, ii) = Gh(dofy, hi)
                         x.fd(1, ii) = dh(dofy, hi)
                         x.fd(2, ii) = ta(dofy, hi)
-                        ' 57.29577951 is 180 / pi, which converts radians to degrees.
-                        x.fd(3, ii) = Azs * 57.29577951
-                        x.fd(4, ii) = hs * 57.29577951
+                        ' RDTODG is 180 / pi, which converts radians to degrees.
+                        x.fd(3, ii) = Azs * RDTODG
+                        x.fd(4, ii) = hs * RDTODG
                         x.fd(5, ii) = ff(dofy, hi)
                         x.fd(6, ii) = bew(dofy, hi)
                         x.fd(7, ii) = snta(dofy, hi)

@@ -379,10 +379,10 @@ Partial Public Module mnd_module1
                             fdr.fd(3, i0) = Gh(dofy, hi)
                             fdr.fd(4, i0) = dh(dofy, hi)
                         End If
-                        ' 57.29577951 is 180/π and converts radians to degrees; for example, 0.5
+                        ' RDTODG is 180/π and converts radians to degrees; for example, 0.5
                         ' rad becomes 28.65°.
-                        fdr.fd(5, i0) = CSng(Azs * 57.29577951)
-                        fdr.fd(6, i0) = CSng(hs * 57.29577951)
+                        fdr.fd(5, i0) = CSng(Azs * RDTODG)
+                        fdr.fd(6, i0) = CSng(hs * RDTODG)
                         fdr.fd(7, i0) = td(dofy, hi)
                         fdr.fd(8, i0) = ppt(dofy, hi)
                         fdr.fd(9, i0) = ff(dofy, hi)

@@ -2467,9 +2467,9 @@ Public Module mnd_module2
         IZRM = CShort(IZRMX)
         ' IZRM divided by 60; for example -30 gives -0.5.
         IZRS = IZRM / 60
-        ' 0.01745329 is π/180, converting degrees to radians; 47° gives 0.8203.
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        ' DGTORD is π/180, converting degrees to radians; 47° gives 0.8203.
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         DayNrofMonth_dll()
         SetYear(yearx)
         SetLocation()
@@ -2535,8 +2535,8 @@ Public Module mnd_module2
         sy = FillSYTable(ImportDataStartMonth, yearx)
         IZRM = CShort(IZRMX)
         IZRS = IZRM / 60
-        latrad = latitude * 0.01745329
-        lonrad = longitude * 0.01745329
+        latrad = latitude * DGTORD
+        lonrad = longitude * DGTORD
         DayNrofMonth_dll()
         SetYear(yearx)
         SetLocation()

@@ -63,7 +63,7 @@ Partial Module mngen
             If cosZ(ii) < 0.0 Then
                 mAirMasS(ii) = -999.0
             Else
-                csi(ii) = Z3(ii) * 57.29577951 ' convert rad to degree
+                csi(ii) = Z3(ii) * RDTODG ' convert rad to degree
                 ' The cosine floor keeps the clearness ratio finite near the horizon.
                 G(ii) = G3(ii) / (INull * Math.Max(0.065, cosZ(ii)))
                 ' Airmass from the zenith angle in degrees, capped at 15.25. It is about 1.0 at
@@ -276,7 +276,7 @@ Partial Module mngen
                 If cosZ(ii) < 0.0 Then
                     mAirMasS(ii) = -999.0
                 Else
-                    csi(ii) = Z3(ii) * 57.29577951 ' convert rad to degree
+                    csi(ii) = Z3(ii) * RDTODG ' convert rad to degree
                     G(ii) = G3(ii) / (INull * Math.Max(0.0521791, cosZ(ii)))
                     m(ii) = Min(15.25, 1 / (cosZ(ii) + 0.15 * (93.885 - csi(ii)) ^ -1.253))
                     mAirMasS(ii) = G(ii) / (1.031 * Exp(-1.4 / (0.9 + 9.4 / (m(ii) * a))) + 0.1) 'parameterisation of Kasten mAirMasS for Link's turbidity

@@ -79,7 +79,7 @@ Partial Module mngen
                 Continue For
             End If
             'From hour angle to solar altitude
-            GN(i) = Z(i) * 57.29577951
+            GN(i) = Z(i) * RDTODG
 
             'AMG1
             'Mean value of radiation

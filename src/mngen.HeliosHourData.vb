@@ -136,8 +136,8 @@ Partial Module mngen
                         ' Refraction-corrected solar altitude in radians. bf is the relative
                         ' optical air mass, and bg is the same value scaled by c5.
                         bh = CSng(hs + 0.061359 * (0.1594 + 1.123 * hs + 0.065656 * hs ^ 2) / (1 + 28.9344 * hs + 277.3971 * hs ^ 2))
-                        bg = CSng(c5 / (Sin(bh) + 0.50572 * (57.29577951 * bh + 6.07995) ^ (-1.6364)))
-                        bf = CSng(1 / (Sin(bh) + 0.50572 * (57.29577951 * bh + 6.07995) ^ (-1.6364)))
+                        bg = CSng(c5 / (Sin(bh) + 0.50572 * (RDTODG * bh + 6.07995) ^ (-1.6364)))
+                        bf = CSng(1 / (Sin(bh) + 0.50572 * (RDTODG * bh + 6.07995) ^ (-1.6364)))
                         Dim bpINV As Single
                         If altitude < 5 Then
                             bpINV = 1

@@ -582,7 +582,7 @@ Partial Module mngen
 									If ddif > 180 Then ddif = ddif - 180
 									If ddif < -180 Then ddif = ddif + 180
 									If Math.Abs(ddif) < 90 Then
-										z = z * Math.Cos(0.01745329 * ddif)
+										z = z * Math.Cos(DGTORD * ddif)
 									Else
 										z = 0
 									End If

@@ -121,7 +121,7 @@ Partial Module mngen
                     If hs > 0.017 And dh(dofy, hi) > 0 Then
                         ' For example, td 10 gives Exp(0.625), about 1.87.
                         d = Exp(0.07 * td(dofy, hi) - 0.075)
-                        Zs2 = 1.041 * Zs ^ 3
+                        Zs2 = ktp * Zs ^ 3
                         If SHF Then
                             ' For example, a ratio of 2 with Zs2 1.014 gives 4.014 / 2.014, about
                             ' 1.99, which is class 4.

@@ -165,7 +165,7 @@ Partial Module mngen
                     End If
 
                     ' dif/dh: during hours with a solar elevation above 5 degrees
-                    If MnD.hs * 57.29577951 > 5 Then
+                    If MnD.hs * RDTODG > 5 Then
                         Fidx = Fidx + 1
                         If MnD.Gh(dofy, hi) > 0 Then
                             dfdh = (1.0 - MnD.dh(dofy, hi) / MnD.Gh(dofy, hi)) / (1.0 - MnD.gdif(dofy, hi) / MnD.Gcs(dofy, hi))

@@ -400,7 +400,7 @@ Partial Module mngen
             If cosz(di) < 0 Then
                 I2(di) = -999
             Else
-                Zdgas(di) = Z(di) * 57.29577951
+                Zdgas(di) = Z(di) * RDTODG
                 ' This is the clearness index. Flooring cos z near 87 degrees of zenith keeps the
                 ' divisor away from zero at low sun.
                 km0(di) = G(di) / (INull * Max(cosz(di), 0.0521791))
@@ -413,7 +413,7 @@ Partial Module mngen
             End If
         Next
 
-        delhz = 57.29577951 * ((pi / 2) - Z(1))  'Elevation Sonne
+        delhz = RDTODG * ((pi / 2) - Z(1))  'Elevation Sonne
         wc = 0.83 - 0.56 * Exp(-0.06 * delhz)  'm_a   'wc..kmb Grenze
         bcli = 0.95 * wc
         bcl = 0.07 + 0.046 * (90 - delhz) / (delhz + 3)
@@ -424,7 +424,7 @@ Partial Module mngen
         If delhz < 1.4 Then
             bcl = 1
         End If
-        azik = 0.81 ^ ((1 / Sin(delhz / 57.29577951)) ^ 0.6)
+        azik = 0.81 ^ ((1 / Sin(delhz / RDTODG)) ^ 0.6)
         rhl = 0.5 * (1 + Sin(pi * (km0(1) - 0.22) / (bcli - 0.22) - pi / 2))
 
         rm = 1 - (1 - bcl) * (0.11 * Sqrt(rhl) + 0.15 * rhl + 0.74 * rhl ^ 2)
@@ -478,7 +478,7 @@ Partial Module mngen
 
         ' The beam on the horizontal is G(1) * (1 - F); dividing by the sine of the elevation
         ' gives the beam normal to the sun.
-        dirskart = (G(1) - G(1) * F) / Sin(delhz * 0.01745329)
+        dirskart = (G(1) - G(1) * F) / Sin(delhz * DGTORD)
 
         If dirskart < 0 Then dirskart = 0
 
@@ -580,13 +580,13 @@ Partial Module mngen
 
             ' hs is in radians, and omegaS is the elevation in degrees divided by 100: 30 degrees
             ' gives 0.3.
-            omegaS = hs * 0.01 * 57.29577951
+            omegaS = hs * 0.01 * RDTODG
             A1 = -0.897 - 3.364 * omegaS + 3.96 * omegaS ^ 2 - 1.909 * omegaS ^ 3
             B1 = 4.448 - 12.962 * omegaS + 34.601 * omegaS ^ 2 - 48.784 * omegaS ^ 3 + 27.511 * omegaS ^ 4
             C1 = -2.77 + 9.164 * omegaS - 18.876 * omegaS ^ 2 + 23.776 * omegaS ^ 3 - 13.014 * omegaS ^ 4
             D1 = 0.312 - 0.217 * omegaS - 0.805 * omegaS ^ 2 + 0.318 * omegaS ^ 3
 
-            ffw = (1 - 0.2249 * sinflneig ^ 2 + 0.1231 * Sin(2 * FlNeigDeg * 0.01745329) - 0.0342 * Sin(4 * FlNeigDeg * 0.01745329)) / 0.7751
+            ffw = (1 - 0.2249 * sinflneig ^ 2 + 0.1231 * Sin(2 * FlNeigDeg * DGTORD) - 0.0342 * Sin(4 * FlNeigDeg * DGTORD)) / 0.7751
             a = 0.408 - 0.323 * omegaS + 0.384 * omegaS ^ 2 - 0.17 * omegaS ^ 3
 
             E1 = Exp(A1 + B1 * CosTheta + C1 * CosTheta ^ 2 + D1 * CosTheta ^ 3) + ffw * a
@@ -602,7 +602,7 @@ Partial Module mngen
             Fk = Max(Min(Ff, 1), 0)
             rk = 0.5 + Fk
             Dk = 2 * rk / (pi * (3 + 2 * rk))
-            FW = Cos(FlNeigDeg * 0.01745329 / 2) ^ 2 + Dk * (sinflneig - FlNeigDeg * 0.01745329 * cosflneig - pi * Sin(FlNeigDeg * 0.01745329 / 2) ^ 2)
+            FW = Cos(FlNeigDeg * DGTORD / 2) ^ 2 + Dk * (sinflneig - FlNeigDeg * DGTORD * cosflneig - pi * Sin(FlNeigDeg * DGTORD / 2) ^ 2)
             DiffK = DH * ((1 - Fk) * E1 + Fk * FW) + RrK
             gk = dirk + DiffK
 
@@ -645,8 +645,8 @@ Partial Module mngen
 
 
             Dim VG As Single = (Gh - DH) / I0(dofy)
-            Dim diff4 As Single = (1 - VG) * Cos(FlNeigDeg * 0.01745329 / 2) ^ 2
-            Dim GamaS As Single = Acos(CosTheta) * 57.29577951
+            Dim diff4 As Single = (1 - VG) * Cos(FlNeigDeg * DGTORD / 2) ^ 2
+            Dim GamaS As Single = Acos(CosTheta) * RDTODG
             ' With CosTheta clamped at 0, a sun behind the plane gives exactly 90 degrees, so the
             ' circumsolar term is skipped.
             If GamaS < 90 And sinhs > 0 Then
@@ -713,9 +713,9 @@ Partial Module mngen
         ' The three diffuse weights VG1, Vb and 1 - VG1 - Vb always add up to 1. Example: VG1 =
         ' 0.1 gives Vb = 0.1 and 0.8 for the isotropic part, and from VG1 = 0.15 upward Vb is 0.
         Dim Vb As Single = Max(0.3 - 2 * VG1, 0)
-        Dim diff4 As Single = Cos(FlNeigDeg * 0.01745329 / 2) ^ 2
+        Dim diff4 As Single = Cos(FlNeigDeg * DGTORD / 2) ^ 2
 
-        DiffK = DH * (VG1 * Va + Vb * Cos(FlNeigDeg * 0.01745329) + (1 - VG1 - Vb) * diff4) + RrK
+        DiffK = DH * (VG1 * Va + Vb * Cos(FlNeigDeg * DGTORD) + (1 - VG1 - Vb) * diff4) + RrK
         gkmin = dirk + DiffK
         dkmin = DiffK
         bnmin = beam

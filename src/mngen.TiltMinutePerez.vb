@@ -101,7 +101,7 @@ Partial Module mngen
         F2x = f1(0, ind) + f1(1, ind) * amx + f1(2, ind) * Zs
 
         CosTheta = sinhs * cosflneig + cosHs * sinflneig * Math.Cos(Azs - flazi)
-        Dim T As Single = 57.29577951 * Math.Acos(CosTheta)
+        Dim T As Single = RDTODG * Math.Acos(CosTheta)
 
         ' Clamping to [0, 1] gives surfaces facing away from the sun no beam on the tilt.
         If CosTheta > 1 Then CosTheta = 1
@@ -368,7 +368,7 @@ Partial Module mngen
         F2x = f1(0, ind) + f1(1, ind) * amx + f1(2, ind) * Zs
 
         CosTheta = sinhs * cosflneig + cosHs * sinflneig * Math.Cos(Azs - flazi)
-        Dim T As Single = 57.29577951 * Math.Acos(CosTheta)
+        Dim T As Single = RDTODG * Math.Acos(CosTheta)
 
         If CosTheta > 1 Then CosTheta = 1
         If CosTheta < 0 Then CosTheta = 0
@@ -521,11 +521,11 @@ Partial Module mngen
 
         ' cos²(tilt / 2) is the isotropic sky view factor. Worked example: 1 for a flat plane, 0.5
         ' for a vertical one.
-        Dim myCosTheta As Single = Math.Pow(Math.Cos(FlNeigDeg * 0.01745329 / 2), 2)
+        Dim myCosTheta As Single = Math.Pow(Math.Cos(FlNeigDeg * DGTORD / 2), 2)
 
         Dim S0 As Single
         ' The three sky weights a, cnothb and 1 - a - cnothb always sum to 1.
-        S0 = DH * ((a * cnotha) + (cnothb * Math.Cos(FlNeigDeg * 0.01745329)) + ((1.0 - a - cnothb) * myCosTheta)) + Kref
+        S0 = DH * ((a * cnotha) + (cnothb * Math.Cos(FlNeigDeg * DGTORD)) + ((1.0 - a - cnothb) * myCosTheta)) + Kref
         gk = dirk + S0
         Gkh(dofy, hi) = gk
         Dkh(dofy, hi) = S0

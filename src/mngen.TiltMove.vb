@@ -229,7 +229,7 @@ Partial Module mngen
                                 ' atan(tan(zenith) · cos(plane azimuth - Azs)). Example: hs 60°
                                 ' and Azs 30° give tan 30° · cos 60° = 0.289, about 16.1°. hs 30°
                                 ' and Azs 60° give 1.5, about 56.3°, which is clipped to 45.
-                                skyTilt = CSng(57.29577951 * ATan(Tan(PI / 2 - hs) * Cos(skyAzimuth * 0.01745329 - Azs)))
+                                skyTilt = CSng(RDTODG * ATan(Tan(PI / 2 - hs) * Cos(skyAzimuth * DGTORD - Azs)))
                                 If skyTilt < 0 Then skyTilt = skyTilt + 90
                                 'Hilfsweise
                                 If skyTilt < 0 Then skyTilt = 0
@@ -245,7 +245,7 @@ Partial Module mngen
                                     ' gives atan(0.707 / 2.626) = 15.1°, and with |Azs| = 90° that
                                     ' is about 0.263 rad. A lower sun puts the plane back to
                                     ' horizontal.
-                                    Smin = CSng(Abs(Atan(Sin(skyTilt * 0.01745329) / (azismin - Cos(skyTilt * 0.01745329))) * 57.29577951) * Cos(1.5707961 - Abs(Azs)) * 0.01745329)
+                                    Smin = CSng(Abs(Atan(Sin(skyTilt * DGTORD) / (azismin - Cos(skyTilt * DGTORD))) * RDTODG) * Cos(1.5707961 - Abs(Azs)) * DGTORD)
 
                                     If hs < Smin Then
                                         skyTilt = 0
@@ -292,7 +292,7 @@ Partial Module mngen
                                 BMh(dofy, hi) = bmhSv
 
                                 ' Ausrichtung auf Südhorizont für aktuelles Datum berechnen
-                                SetPlane(90 - 57.29577951 * hs, 57.29577951 * Azs)
+                                SetPlane(90 - RDTODG * hs, RDTODG * Azs)
                                 If SHF Then
                                     rdiso = horizont.RdZZ_numint()
                                     rriso = 1 - rdiso
@@ -421,7 +421,7 @@ Partial Module mngen
                                     skyAzimuth = 90
                                 End If
                                 Dim skyTilt As Single
-                                skyTilt = CSng(57.29577951 * ATan(Tan(PI / 2 - hs) * Cos(skyAzimuth * 0.01745329 - Azs)))
+                                skyTilt = CSng(RDTODG * ATan(Tan(PI / 2 - hs) * Cos(skyAzimuth * DGTORD - Azs)))
                                 If skyTilt < 0 Then skyTilt = skyTilt + 90
                                 'Hilfsweise
                                 If skyTilt < 0 Then skyTilt = 0
@@ -430,7 +430,7 @@ Partial Module mngen
                                 ' Abstand von FlNeig zur horizontalen Ebene bestimmen
                                 If skyTilt > 0 Then
                                     Dim Smin As Single
-                                    Smin = CSng(Abs(Atan(Sin(skyTilt * 0.01745329) / (azismin - Cos(skyTilt * 0.01745329))) * 57.29577951) * Cos(1.5707961 - Abs(Azs)) * 0.01745329)
+                                    Smin = CSng(Abs(Atan(Sin(skyTilt * DGTORD) / (azismin - Cos(skyTilt * DGTORD))) * RDTODG) * Cos(1.5707961 - Abs(Azs)) * DGTORD)
 
                                     If hs < Smin Then
                                         skyTilt = 0
@@ -469,7 +469,7 @@ Partial Module mngen
                                 BMh(dofy, hi) = bmhSv
 
                                 ' Ausrichtung auf Südhorizont für aktuelles Datum berechnen
-                                SetPlane(90 - 57.29577951 * hs, 57.29577951 * Azs)
+                                SetPlane(90 - RDTODG * hs, RDTODG * Azs)
                                 If SHF Then
                                     rdiso = horizont.RdZZ_numint()
                                     rriso = 1 - rdiso
@@ -553,7 +553,7 @@ Partial Module mngen
                                         skyAzimuth = 90
                                     End If
                                     Dim skyTilt As Single
-                                    skyTilt = CSng(57.29577951 * ATan(Tan(PI / 2 - hs) * Cos(skyAzimuth * 0.01745329 - Azs)))
+                                    skyTilt = CSng(RDTODG * ATan(Tan(PI / 2 - hs) * Cos(skyAzimuth * DGTORD - Azs)))
                                     If skyTilt < 0 Then skyTilt = skyTilt + 90
                                     'Hilfsweise
                                     If skyTilt < 0 Then skyTilt = 0
@@ -561,7 +561,7 @@ Partial Module mngen
                                     ' Abstand von FlNeig zur horizontalen Ebene bestimmen
                                     If skyTilt > 0 Then
                                         Dim Smin As Single
-                                        Smin = CSng(Abs(Atan(Sin(skyTilt * 0.01745329) / (azismin - Cos(skyTilt * 0.01745329))) * 57.29577951) * Cos(1.5707961 - Abs(Azs)) * 0.01745329)
+                                        Smin = CSng(Abs(Atan(Sin(skyTilt * DGTORD) / (azismin - Cos(skyTilt * DGTORD))) * RDTODG) * Cos(1.5707961 - Abs(Azs)) * DGTORD)
                                         If hs < Smin Then
                                             skyTilt = 0
                                         End If
@@ -590,7 +590,7 @@ Partial Module mngen
                                     Dkh(dofy, hi) = sdkSv
                                     BMh(dofy, hi) = bmhSv
                                     ' Ausrichtung auf Südhorizont für aktuelles Datum berechnen
-                                    SetPlane(90 - 57.29577951 * hs, 57.29577951 * Azs)
+                                    SetPlane(90 - RDTODG * hs, RDTODG * Azs)
                                     If SHF Then
                                         rdiso = horizont.RdZZ_numint()
                                         rriso = 1 - rdiso

@@ -177,7 +177,7 @@ Partial Module mngen
 			If GAM(J) < 0 Then
 				SGAM(J) = -999.0
 			Else
-				EL(J) = tz(J) * 57.29577951
+				EL(J) = tz(J) * RDTODG
 				' The divisor is floored at 0.0521791 so a near-zero cosine cannot blow up D.
 				D(J) = K2(J) / (INull * Math.Max(0.0521791, GAM(J)))
 				SEL(J) = Min(15.25, 1.0 / (GAM(J) + 0.15 * (93.885 - EL(J)) ^ (-1.253)))

@@ -81,7 +81,7 @@ Partial Module mngen
             Do Until l = rd.Length - 1
                 l += 1
                 If Not IsDBNull(rd(l)(4)) Then
-                    bg = 0.01745329 * CSng(rd(l)("lat")) : b = 0.01745329 * CSng(rd(l)("lon")) '5.3.2002
+                    bg = DGTORD * CSng(rd(l)("lat")) : b = DGTORD * CSng(rd(l)("lon")) '5.3.2002
                     cg = Sin(b) : ch = Cos(b) : cf = Sin(lonrad) : ci = Cos(lonrad)
                     cj = Sin(bg) : ck = Cos(bg) : ce = Sin(latrad) : cl = Cos(latrad)
                     ' This is the chord between the two points on a unit sphere. The next line
@@ -238,7 +238,7 @@ Partial Module mngen
             Do Until l = rd.Length - 1
                 l += 1
                 If Not IsDBNull(rd(l)(4)) Then
-                    bg = 0.01745329 * CSng(rd(l)("lat")) : b = 0.01745329 * CSng(rd(l)("lon")) '5.3.2002
+                    bg = DGTORD * CSng(rd(l)("lat")) : b = DGTORD * CSng(rd(l)("lon")) '5.3.2002
                     cg = Sin(b) : ch = Cos(b) : cf = Sin(lonrad) : ci = Cos(lonrad)
                     cj = Sin(bg) : ck = Cos(bg) : ce = Sin(latrad) : cl = Cos(latrad)
                     cm = Sqrt((ck * cg - cl * cf) ^ 2 + (ck * ch - cl * ci) ^ 2 + (cj - ce) ^ 2)

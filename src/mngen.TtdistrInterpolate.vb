@@ -180,8 +180,8 @@ Partial Module mngen
                     'distance to given station in degrees
                     If Not IsDBNull(warray(ista)(4)) Then
                         'first calculate distance between stations in km
-                        rla = 0.01745329 * CSng(warray(ista)("lat"))
-                        rb = 0.01745329 * CSng(warray(ista)("lon"))
+                        rla = DGTORD * CSng(warray(ista)("lat"))
+                        rb = DGTORD * CSng(warray(ista)("lon"))
                         rres1 = System.Math.Sin(rb)
                         rri1 = System.Math.Cos(rb)
                         rres2 = System.Math.Sin(lonrad)

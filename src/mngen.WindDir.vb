@@ -25,12 +25,12 @@ Partial Module mngen
             Do While Not EOF(nb) And dist > 5
                 datac += 1
                 FileGet(nb, filinp, datac)
-                lond1 = 0.01745329 * filinp(2)           'longitude in radiants
-                latd1 = 0.01745329 * filinp(1)      'latitude in radiants
+                lond1 = DGTORD * filinp(2)           'longitude in radiants
+                latd1 = DGTORD * filinp(1)      'latitude in radiants
                 alt1 = filinp(3)
                 ' Only stations within 30 degrees of latitude and longitude count, and all-zero
                 ' records are skipped.
-                If Math.Abs(lond1 - lonrad) * 57.29577951 < 30 And Math.Abs(latd1 - latrad) * 57.29577951 < 30 And Not (lond1 = 0 And latd1 = 0 And alt1 = 0) Then
+                If Math.Abs(lond1 - lonrad) * RDTODG < 30 And Math.Abs(latd1 - latrad) * RDTODG < 30 And Not (lond1 = 0 And latd1 = 0 And alt1 = 0) Then
                     sinr1 = Math.Sin(lond1) : cosr1 = Math.Cos(lond1)
                     sinod = Math.Sin(lonrad) : cosod = Math.Cos(lonrad)
                     sino = Math.Sin(latd1) : coso = Math.Cos(latd1)
@@ -39,7 +39,7 @@ Partial Module mngen
                     sectangle = 2 * Math.Asin(chordl / 2)
                     If sectangle < 0 Then sectangle = -sectangle
                     If sectangle > Math.PI / 2 Then sectangle = sectangle - Math.PI / 2
-                    rab = 1 + 0.3 * Math.Abs(latrad - latd1) * 57.29577951 * (1 + (sino + sinoc) / 2)
+                    rab = 1 + 0.3 * Math.Abs(latrad - latd1) * RDTODG * (1 + (sino + sinoc) / 2)
                     dist = rab * Math.Sqrt((sectangle * 6378.0!) ^ 2 + (0.2 * (alt1 - altitude)) ^ 2)
                     If dist < maxdist Then maxdist = dist : maxdisttp = datac
                 End If
