@@ -1,4 +1,4 @@
-' Job 5: climate periods and future scenarios. get_meteo_h leaves the year in the module arrays;
+' Climate periods and future scenarios. get_meteo_h leaves the year in the module arrays;
 ' the expected changes are the IPCC/ stand-in deltas of data/ (30-60 N and 60-30 S bands) and the
 ' Zürich tables of the city database.
 Public Class ClimateScenarioTests

@@ -1,4 +1,4 @@
-' Job 5: temperature and irradiance extremes (Ta_extr, gh_extr with Ta_year, Gh_year and the
+' Temperature and irradiance extremes (Ta_extr, gh_extr with Ta_year, Gh_year and the
 ' winter/summer selectors). get_meteo_h leaves the year in the module arrays. The expected shifts
 ' come from the stand-in statistics of data/: tt_smm_v730 (station rows, yearly 10 %/90 % values
 ' at mean -/+ 1.282 ttysd, monthly spreads sd), Extreme.rdm (regional spreads) and, with no
@@ -104,7 +104,7 @@ Public Class ClimateShiftTests
     <Fact>
     Public Sub Site_far_from_every_statistics_row_takes_the_regional_spread_of_Extreme_rdm()
         ' 0 N 67.5 E: the nearest row is about 3000 km away, climate zone 504 (the last record of
-        ' Extreme.rdm, spread 0.5). Reading past that record used to fail and left the year at -999.
+        ' Extreme.rdm, spread 0.5). Reading that record must succeed, or the year stays at -999.
         Assert.Equal(0S, RunYear(0, 67.5, 0, 4, {1S, 1S, 1S, 1S, 0S, 0S, 0S, 0S}))
         Dim b = Tti()
         Dim bh = TestSetup.HourlyMean(globaldefinitions.ta)

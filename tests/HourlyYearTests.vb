@@ -38,10 +38,9 @@ Public Class HourlyYearTests
         Assert.InRange(hi, globaldefinitions.thmaxi(12) - 1, globaldefinitions.thmaxi(12) + 1)
     End Sub
 
-    ' The daily means of each month come back to tti. Months of 30 days used to lose about 1.3 %
-    ' of their mean (ranks 16-23 weighted over 10 and 9 steps), and south of 30 S the July
-    ' coldest-spell shift (seed 2 takes it) lowered the neighbouring days as well as the cold
-    ' spell, cooling July by about 0.4 K.
+    ' The daily means of each month come back to tti, also in months of 30 days (ranks 16-23
+    ' weighted over 10 and 9 steps would lose about 1.3 % of the mean) and south of 30 S, where
+    ' seed 2 takes the July coldest-spell shift, which must lower the cold spell alone.
     <Fact>
     Public Sub Daily_means_of_every_month_match_tti()
         Dim r = ShortYear(-33.87, 151.21, 40, 10, "YOUR-ACCESS-CODE", 2)

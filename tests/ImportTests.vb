@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports System.IO
 
-' Job 6: user data import. Monthly imports (check_importmon_variables*), the hourly import file
+' User data import. Monthly imports (check_importmon_variables*), the hourly import file
 ' (Import_hourly_values) and the in-memory hourly import (Import_hourly_values_dll).
 Public Class ImportTests
     Implements IDisposable
@@ -99,9 +99,8 @@ Public Class ImportTests
         Next
     End Sub
 
-    ' Imported daily temperature ranges (rows 7 and 8) reach the generator. Before the mend,
-    ' mngen read private copies refilled from the distribution tables: about 7.5 K whatever
-    ' was imported.
+    ' Imported daily temperature ranges (rows 7 and 8) reach the generator. Private copies
+    ' refilled from the distribution tables would give about 7.5 K whatever is imported.
     <Fact>
     Public Sub Imported_daily_range_shapes_the_generated_days()
         Dim imp As New mnd_class1.impdata : imp.Initialize()
@@ -118,7 +117,7 @@ Public Class ImportTests
     End Sub
 
     ' The hourly import file (format 1) keeps Gh and Ta as they went in under station type 6;
-    ' a semicolon in the column row answers 105 in the status cell (was lost as -999 by a cast).
+    ' a semicolon in the column row answers 105 in the status cell (not -999).
     <Fact>
     Public Sub Hourly_import_file_round_trips_and_reports_105()
         Dim plain = PlainYear()

@@ -117,7 +117,7 @@ Public Class MinuteSeriesTests
         Assert.Equal(-999, r.fd(0, 720))
     End Sub
 
-    ' Variant 10 reads its monthly anomalies from datadir (it used a fixed drive path); the shipped
+    ' Variant 10 reads its monthly anomalies from datadir, not a fixed drive path; the shipped
     ' file has none, so the rain stays at the normals instead of dropping to the 0.1 floor.
     <Fact>
     Public Sub Variant_10_reads_its_anomalies_from_the_data_folder()

@@ -1,4 +1,4 @@
-' Job 2: monthly, daily and yearly values. The licensed entry points are tried behind the licence
+' Monthly, daily and yearly values. The licensed entry points are tried behind the licence
 ' check: the stand-in refuses the key (199), so their tests set what the entry point sets and run
 ' the chain it runs.
 Public Class MonthlyValuesTests
@@ -112,7 +112,7 @@ Public Class MonthlyValuesTests
     End Sub
 
     ' The yearly enthalpy and precipitable water are the means of their months, also on a second
-    ' call in the process, where they used to add to what the first call left.
+    ' call in the process, where they must not add to what the first call left.
     <Fact>
     Public Sub Yearly_humidity_values_are_the_means_of_their_months()
         ShortMonth(0)

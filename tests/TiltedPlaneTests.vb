@@ -10,7 +10,7 @@ Public Class TiltedPlaneTests
     End Function
 
     ' The job as a client sees it: a year of tracking planes at Zürich. Format 5 runs TiltMove
-    ' only when its flag is set; the entry point now sets it (before, both rows came back 0 with
+    ' only when its flag is set, which the entry point sets (else both rows come back 0 with
     ' status 0).
     <Fact>
     Public Sub Tiltmove_returns_a_year_of_one_and_two_axis_tracking()
@@ -28,7 +28,7 @@ Public Class TiltedPlaneTests
     End Sub
 
     ' A wrong access code answers 13 in each entry point's status cell and leaves the prefill.
-    ' lorverel_month now prefills all 35 rows (before, rows 5-34 came back 0).
+    ' lorverel_month prefills all 35 rows.
     <Fact>
     Public Sub Wrong_access_code_answers_13_and_leaves_the_prefill()
         Dim t = Tiltmove("wrong")
@@ -57,8 +57,8 @@ Public Class TiltedPlaneTests
     <Fact>
     Public Sub South_plane_gets_more_and_north_plane_less_than_the_horizontal()
         ' A leap-year day table left by an earlier call (yearx 0 of tiltmove) must not carry over:
-        ' ralrorix fills 2005 (before, its loop ran past column 8760 and the status row held a
-        ' temperature).
+        ' ralrorix fills 2005, and its loop stops at column 8760, so the status row holds no
+        ' temperature.
         sy = ProjectMath.math.FillSYTable(0, 2024)
         Dim flat = mnd_module1.get_meteo_ralrorix(47.38, 8.54, 556, 1, 1, TestSetup.DataPath, "", 0, 0, 1, TiltCode)
         Assert.Equal(0.0F, flat.fd(0, 8760))
@@ -113,8 +113,8 @@ Public Class TiltedPlaneTests
         End Try
     End Sub
 
-    ' tiltskart with the sun on the horizon: the circumsolar term divided by sinhs = 0 and the
-    ' tilted global was infinite.
+    ' tiltskart with the sun on the horizon: the circumsolar term must not divide by sinhs = 0,
+    ' which makes the tilted global infinite.
     <Fact>
     Public Sub Skartveit_tilt_is_finite_with_the_sun_on_the_horizon()
         Dim neig As Single = FlNeigDeg, azi As Single = FlAziDeg
