@@ -4,10 +4,10 @@ Partial Module mngen
 
     Public Sub WindDir()
         'calculates & generates hour-of-the day wind direction time series
-        Dim nb, datac, i, j, k, maxdisttp As Short
+        Dim nb, datac, i, j, k, mindistrec As Short
         Dim t As Long
-        Dim dist!, maxdist!
-        Dim filinp!(22), latm!(7), lonm!(7), dirm!(12, 7), replace!
+        Dim dist!, mindist!
+        Dim filinp!(22), dirjan!(7), dirjul!(7), dirm!(12, 7), replace!
         Dim dirmr!(7)
         Dim g1!, g2!, lond1!, latd1!, alt1!, sinr1!, cosr1!, sino!, coso!, sinod!, cosod!, sinoc!, cosoc!, chordl!, sectangle!, rab!
         Dim shr1, shr2, newpos, mmm As Short
@@ -18,8 +18,8 @@ Partial Module mngen
             ' Each record holds 23 Singles, matching filinp.
             FileOpen(nb, datadir & "windroses.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared, 23 * 4) 'noch oeffnen
             datac = 0
-            maxdist = 20000.0
-            maxdisttp = 0
+            mindist = 20000.0
+            mindistrec = 0
             dist = 10000.0
             ' Stops scanning early once a station lies within 5 km.
             Do While Not EOF(nb) And dist > 5
@@ -41,12 +41,12 @@ Partial Module mngen
                     If sectangle > Math.PI / 2 Then sectangle = sectangle - Math.PI / 2
                     rab = 1 + 0.3 * Math.Abs(latrad - latd1) * RDTODG * (1 + (sino + sinoc) / 2)
                     dist = rab * Math.Sqrt((sectangle * 6378.0!) ^ 2 + (0.2 * (alt1 - altitude)) ^ 2)
-                    If dist < maxdist Then maxdist = dist : maxdisttp = datac
+                    If dist < mindist Then mindist = dist : mindistrec = datac
                 End If
             Loop
             ' Falls back to record 1 when no station qualified.
-            If maxdisttp = 0 Then maxdisttp = 1
-            FileGet(nb, filinp, maxdisttp)
+            If mindistrec = 0 Then mindistrec = 1
+            FileGet(nb, filinp, mindistrec)
             FileClose(nb)
         Catch e As Exception
             Dim msg$ = e.Message
@@ -54,7 +54,7 @@ Partial Module mngen
             Throw New Exception(msg)
         End Try
         t = CLng(filinp(0))
-        For i = 0 To 7 : latm(i) = filinp(5 + i) : lonm(i) = filinp(5 + i + 9) : Next i
+        For i = 0 To 7 : dirjan(i) = filinp(5 + i) : dirjul(i) = filinp(5 + i + 9) : Next i
         For j = 0 To 11
             ' Mixes the two stored distributions by month. January (j = 0) gives g1 = 0 and g2 =
             ' 1, July gives g1 = 1 and g2 = 0, and April gives 0.5 each.
@@ -62,7 +62,7 @@ Partial Module mngen
             sumper = 0 : maxper = 0
             mmm = 1
             For i = 0 To 7
-                dirm(j, i) = latm(i) * g2 + lonm(i) * g1
+                dirm(j, i) = dirjan(i) * g2 + dirjul(i) * g1
                 sumper += dirm(j, i)
                 If dirm(j, i) > maxper Then maxper = dirm(j, i) : mmm = i
             Next i
@@ -82,7 +82,7 @@ Partial Module mngen
                 Next i
                 For i = 0 To 7 : dirm(j, i) = dirm(j, i) * (100.0 / sumper) : Next i
             End If
-            If (STyp = 1 Or STyp = 2 Or STyp = 3 Or STyp = MAXREP) And maxdist > 10 And Not shfgt15 Then
+            If (STyp = 1 Or STyp = 2 Or STyp = 3 Or STyp = MAXREP) And mindist > 10 And Not shfgt15 Then
                 'Shift directions based on location
                 sumper = mmm * 45 - 12.5 - ddi(j)
                 If sumper > 180 Then sumper = sumper - 360
@@ -105,19 +105,19 @@ Partial Module mngen
         ' A negative argument reseeds Rnd, so every call repeats the same random sequence.
         replace = Rnd(-4.153)
         For j = 0 To 11
-            Dim tt As Short, r!(), hum!(), wztp%(), wz(), maxwz!
+            Dim tt As Short, r!(), rsort!(), wztp%(), wz(), maxwz!
             tt = DaysPerMonth(j)
-            ReDim r(tt * 24), hum(tt * 24), wztp%(tt * 24), wz(tt * 24)
+            ReDim r(tt * 24), rsort(tt * 24), wztp%(tt * 24), wz(tt * 24)
             r(0) = 0.0!
             For i = 1 To tt * 24 - 1 : r(i) = 0.914 * r(i - 1) + Gauss() : Next i
             maxwz = -10
-            hum(0) = 10
+            rsort(0) = 10
             ' Ranks the noise series: wztp%(i) ends up holding the hour index of the i-th largest
             ' r value, each pass taking the largest value below the previous one.
             For i = 0 To tt * 24 - 1
                 For k = 0 To tt * 24 - 1
                     If i > 0 Then
-                        If r(k) > maxwz And r(k) < hum(i - 1) Then
+                        If r(k) > maxwz And r(k) < rsort(i - 1) Then
                             maxwz = r(k) : newpos = k
                         End If
                     Else
@@ -126,7 +126,7 @@ Partial Module mngen
                         End If
                     End If
                 Next k
-                hum(i) = maxwz : wztp%(i) = newpos : maxwz = -10
+                rsort(i) = maxwz : wztp%(i) = newpos : maxwz = -10
             Next i
             ' Hour i gets the first sector whose cumulative percentage reaches i's share of the
             ' month, so the highest-ranked hours get the lowest sectors. For example, with 720
