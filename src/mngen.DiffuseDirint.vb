@@ -12,8 +12,8 @@ Partial Module mngen
       Dim GHmin() As Single = New Single(2) {}
       Dim Zsin() As Single = New Single(2) {}
       Dim bkr As Single
-      Dim calc_iteration(,) As Single
-      ReDim calc_iteration(365, 1439)
+      Dim beammin(,) As Single
+      ReDim beammin(365, 1439)
       Dim AzE, DAz As Single
 
 
@@ -105,12 +105,12 @@ Partial Module mngen
 
                            ' Keeps the final beam per minute for the second pass, which hands it
                            ' to Tilt_minute_Perez.
-                           calc_iteration(dofy, hi * 60 + mi) = dmp
+                           beammin(dofy, hi * 60 + mi) = dmp
                         Else
                            dhmi(dofy, hi * 60 + mi) = 0
                            gkmi(dofy, hi * 60 + mi) = 0
                            dkmi(dofy, hi * 60 + mi) = 0
-                           calc_iteration(dofy, hi * 60 + mi) = 0
+                           beammin(dofy, hi * 60 + mi) = 0
                         End If
 
                         bkr = bkr + dhmi(dofy, hi * 60 + mi)
@@ -165,7 +165,7 @@ Partial Module mngen
 
                               Azs = Sign(ws) * Acos(cosazs)
 
-                              Tilt_minute_Perez(ghmi(dofy, hi * 60 + mi), dhmi(dofy, hi * 60 + mi), calc_iteration(dofy, hi * 60 + mi), SHF, rhody(dofy), hi + mi / 60.0)
+                              Tilt_minute_Perez(ghmi(dofy, hi * 60 + mi), dhmi(dofy, hi * 60 + mi), beammin(dofy, hi * 60 + mi), SHF, rhody(dofy), hi + mi / 60.0)
 
                               ' The tilt results arrive in module fields, so they must be read
                               ' straight after the call.
