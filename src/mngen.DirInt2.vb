@@ -50,7 +50,7 @@ Partial Module mngen
         Dim Z_ As Single
         Dim LD As Double
         Dim ILD As Single
-        Dim FNY, FNZ, FZ, CMG, CMError4 As Single
+        Dim FNY, FNZ, FZ, CMG, FNulG4 As Single
         ' No direct beam under 1 W of global irradiance or with the zenith angle past 90 degrees.
         If G(1) < 1.0 Or Z(1) > Math.PI / 2 Then Return 0.0
 
@@ -226,12 +226,12 @@ Partial Module mngen
                  CShort(Math.Min(4, itd + 1))) + _
                  FNul1*CM(4, CShort(Math.Min(5, iminord + 1)), _
                  indort, CShort(Math.Min(4, itd + 1)))
-        CMError4 = FNul*CM(5, iminord, indort, CShort(Math.Min(4, itd + 1))) + _
+        FNulG4 = FNul*CM(5, iminord, indort, CShort(Math.Min(4, itd + 1))) + _
                    FNul1*CM(4, iminord, indort, _
                    CShort(Math.Min(4, itd + 1)))
 
         FNY = FNul2*FNulG2+FNul3*FNulG1
-        FNZ = FNul2*CMError4+FNul3*FNulG3
+        FNZ = FNul2*FNulG4+FNul3*FNulG3
         ' Bilinear mix: FNul2 and FNul3 weight altitude, FNul4 and FNul6 weight dew point.
         FZ = FNul4*FNY+FNul6*FNZ
 	CMG = FZ
