@@ -26,7 +26,7 @@ Partial Module mngen
         Dim TiltRD As Single, TiltIK As Single
         Dim i As Single
 
-        Dim SumGlo As Single
+        Dim SumDif As Single
         ' Copies of the caller's plane, taken before any SetPlane call; they are written back and
         ' applied again at the end of the method.
         Dim diFlAziDeg As Single = FlAziDeg
@@ -164,7 +164,7 @@ Partial Module mngen
                 ' Gh BMh  Dkh und Gkh Monatsmittel
                 Gn1Month(m) = 0
                 Gn2Month(m) = 0
-                SumGlo = 0
+                SumDif = 0
 
                 ' ================================================================================================
                 ' Tagesschleife
@@ -498,15 +498,15 @@ Partial Module mngen
 
                         End If
 
-                        ' Only hours with Gh above -5 are counted. SumGlo sums dh, not Gh, and
-                        ' feeds the diffuse rescaling below.
+                        ' Only hours with Gh above -5 are counted. SumDif sums dh and feeds the
+                        ' diffuse rescaling below.
                         If Gh(dofy, hi) > -5 Then
 
                             SMcount(m) = SMcount(m) + 1
                             Gn1Month(m) = Gn1Month(m) + gn1(dofy, hi)
                             Gn2Month(m) = Gn2Month(m) + gn2(dofy, hi)
                             SMcount(12) = SMcount(12) + 1
-                            SumGlo = SumGlo + dh(dofy, hi)
+                            SumDif = SumDif + dh(dofy, hi)
                         End If
 
                         ' The window shifts after every hour, whichever branch ran.
@@ -522,8 +522,8 @@ Partial Module mngen
                     ' between the target dhi(m) and the month's mean diffuse is not zero. The
                     ' factor is dhi(m) / mean: a target of 60 and a mean of 50 give 1.2, so every
                     ' dh is multiplied by 1.2.
-                    If Abs(Round(dhi(m) - SumGlo / SMcount(m), 0)) > 0.5 Then
-                        Dim fh As Object = dhi(m) / (SumGlo / SMcount(m))
+                    If Abs(Round(dhi(m) - SumDif / SMcount(m), 0)) > 0.5 Then
+                        Dim fh As Object = dhi(m) / (SumDif / SMcount(m))
                         Gn1Month(m) = 0
                         Gn2Month(m) = 0
                         For dofy = tnr(m + 1, sy(m + 1)) + 1 - 1 To tnr(m + 2, sy(m + 2)) - 1
