@@ -26,15 +26,15 @@ Partial Public Module InterPolation
     Dim jcrit As Integer
     Dim nnsect(120) As Short
     Dim nnstation(120) As String
-    Dim nndist(120) As Single
-    Dim radhe2(120) As Short
+    Dim nnlat(120) As Single
+    Dim nnalt(120) As Short
     Dim adt1(120) As Single
     Dim nnlon(120) As Single
-    Dim tdsect(120) As String
+    Dim wmosect(120) As String
     Dim radsect(6) As Single
-    Dim tdsect2(6) As Single
+    Dim latsect(6) As Single
     Dim hesect(120) As Short
-    Dim adsect5(6) As Single
+    Dim lonsect(6) As Single
     Dim lokalsect(6) As Single
     Dim minDist As Single
     Dim tdsect5(5) As Single
@@ -322,20 +322,20 @@ lArea5:
           ' An ADT of at most 1 means the station is taken as the site itself. Its monthly values
           ' are copied directly in sec_1 and the search stops there.
           If ADT <= 1 And tdi1 > -990 Then
-            tdsect(0) = CStr(stats(jcrit)("wmonr"))
+            wmosect(0) = CStr(stats(jcrit)("wmonr"))
             radsect(0) = ADT
-            tdsect2(0) = CSng(stats(jcrit)("lat"))
+            latsect(0) = CSng(stats(jcrit)("lat"))
             hesect(0) = CType(stats(jcrit)("alt"), Short)
-            adsect5(0) = CSng(stats(jcrit)("lon"))
+            lonsect(0) = CSng(stats(jcrit)("lon"))
             j = 1
             GoTo sec_1
           ElseIf ADT < Radius And tdi1 > -990 Then
-            If j > UBound(nnstation) Then ReDim Preserve nnstation(j), adt1(j), nndist(j), radhe2(j), nnlon(j), hesect(j)
+            If j > UBound(nnstation) Then ReDim Preserve nnstation(j), adt1(j), nnlat(j), nnalt(j), nnlon(j), hesect(j)
             j = j + 1
             nnstation(j - 1) = CStr(stats(jcrit)("wmonr"))
             adt1(j - 1) = ADT
-            nndist(j - 1) = CSng(stats(jcrit)("lat"))
-            radhe2(j - 1) = CType(stats(jcrit)("alt"), Short)
+            nnlat(j - 1) = CSng(stats(jcrit)("lat"))
+            nnalt(j - 1) = CType(stats(jcrit)("alt"), Short)
             nnlon(j - 1) = CSng(stats(jcrit)("lon"))
           End If
         Next
@@ -383,7 +383,7 @@ lArea5:
 
         For k = 0 To j - 1
           m = Array.IndexOf(nnstation, sortWmonr(k))
-          hesect(k) = radhe2(m)
+          hesect(k) = nnalt(m)
         Next
 
         ' tdsect5 holds six entries, so at most the six nearest stations may be kept.
@@ -392,18 +392,18 @@ lArea5:
         End If
 
         Array.Copy(sortDist, radsect, j)
-        Array.Copy(sortWmonr, tdsect, j)
+        Array.Copy(sortWmonr, wmosect, j)
 
       ElseIf j > 0 Then
         Array.Copy(adt1, radsect, j)
-        Array.Copy(nnstation, tdsect, j)
-        Array.Copy(radhe2, hesect, j)
+        Array.Copy(nnstation, wmosect, j)
+        Array.Copy(nnalt, hesect, j)
       End If
 
       ' Auswahl der Stationen und Speicherung der dazugehörigen Daten
       '*************************************************************************
       For k = 0 To j - 1
-        sqw = "wmonr =" + tdsect(k)
+        sqw = "wmonr =" + wmosect(k)
         sqh = "wmonr DESC"
         statsd = table45.Select(sqw, sqh, Data.DataViewRowState.CurrentRows)
         If statsd.Length > 0 Then
@@ -417,7 +417,7 @@ lArea5:
         For k = 0 To j - 1
           tdsect5(k) = -999
           ' lesen der Td Daten aus tdparam
-          sqw = "wmonr = " + tdsect(k)
+          sqw = "wmonr = " + wmosect(k)
           sqh = "wmonr DESC"
           statsd = table.Select(sqw, sqh, Data.DataViewRowState.CurrentRows)
 
@@ -523,7 +523,7 @@ sec_1:
       '*************************************************************************
 
       For l = 0 To 11
-        sqw = "wmonr = " + tdsect(0)
+        sqw = "wmonr = " + wmosect(0)
         sqh = "wmonr DESC"
         statsd = table.Select(sqw, sqh, Data.DataViewRowState.CurrentRows)
         If statsd.Length > 0 Then
