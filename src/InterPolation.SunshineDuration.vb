@@ -44,8 +44,8 @@ Partial Public Module InterPolation
         Dim stringr As String
         Dim adist As Single
         Dim latmin, latmax As Short
-        Dim distmin, distmax As Short
-        Dim delnorth As Short
+        Dim lonmin, lonmax As Short
+        Dim dellon As Short
         Try
             'build a datatable 
             commandText = "SELECT * FROM mn80xt_sd"
@@ -62,23 +62,23 @@ Partial Public Module InterPolation
                 ' Longitude half-width is widened by 1/cos(lat) to cover about the same ground as
                 ' the latitude band. Example: at 60° it is 2 / 0.5 = 4°. Near the poles the whole
                 ' circle is searched.
-                delnorth = CShort(2 / Math.Cos(latrad))
-                If delnorth > 179 Then delnorth = 179
+                dellon = CShort(2 / Math.Cos(latrad))
+                If dellon > 179 Then dellon = 179
             Else
-                delnorth = 179
+                dellon = 179
             End If
-            distmin = CShort(longitude - delnorth)
-            distmax = CShort(longitude + delnorth)
+            lonmin = CShort(longitude - dellon)
+            lonmax = CShort(longitude + dellon)
             ' Past ±180° a bound wraps to the other side, and the test below then joins
             ' the two longitude ranges with OR.
-            If distmax > 180 Then distmax = CShort(distmax - 360)
-            If distmin < -180 Then distmin = CShort(distmin + 360)
-            If distmin > distmax Then
+            If lonmax > 180 Then lonmax = CShort(lonmax - 360)
+            If lonmin < -180 Then lonmin = CShort(lonmin + 360)
+            If lonmin > lonmax Then
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " & distmax & ")"
+                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ")"
             Else
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & distmin & " and lon < " & distmax
+                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & lonmin & " and lon < " & lonmax
             End If
             stringr = stringval
             sort = "wmonr DESC"
@@ -94,21 +94,21 @@ label0:
             latmin = CShort(latitude - 3)
             latmax = CShort(latitude + 3)
             If Math.Cos(latrad) > 0.01 Then
-                delnorth = CShort(3 / Math.Cos(latrad))
-                If delnorth > 179 Then delnorth = 179
+                dellon = CShort(3 / Math.Cos(latrad))
+                If dellon > 179 Then dellon = 179
             Else
-                delnorth = 179
+                dellon = 179
             End If
-            distmin = CShort(longitude - delnorth)
-            distmax = CShort(longitude + delnorth)
-            If distmax > 180 Then distmax = CShort(distmax - 360)
-            If distmin < -180 Then distmin = CShort(distmin + 360)
-            If distmin > distmax Then
+            lonmin = CShort(longitude - dellon)
+            lonmax = CShort(longitude + dellon)
+            If lonmax > 180 Then lonmax = CShort(lonmax - 360)
+            If lonmin < -180 Then lonmin = CShort(lonmin + 360)
+            If lonmin > lonmax Then
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " & distmax & ")"
+                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ")"
             Else
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & distmin & " and lon < " & distmax
+                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & lonmin & " and lon < " & lonmax
             End If
             stringr = stringval
             sort = "wmonr DESC"
@@ -120,23 +120,23 @@ label1:
             latmin = CShort(latitude - 5)
             latmax = CShort(latitude + 5)
             If Math.Cos(latrad) > 0.01 Then
-                delnorth = CShort(5 / Math.Cos(latrad))
-                If delnorth > 179 Then delnorth = 179
+                dellon = CShort(5 / Math.Cos(latrad))
+                If dellon > 179 Then dellon = 179
             Else
-                delnorth = 179
+                dellon = 179
             End If
-            distmin = CShort(longitude - delnorth)
-            distmax = CShort(longitude + delnorth)
-            If distmax > 180 Then distmax = CShort(distmax - 360)
-            If distmin < -180 Then distmin = CShort(distmin + 360)
-            If distmin > distmax Then
+            lonmin = CShort(longitude - dellon)
+            lonmax = CShort(longitude + dellon)
+            If lonmax > 180 Then lonmax = CShort(lonmax - 360)
+            If lonmin < -180 Then lonmin = CShort(lonmin + 360)
+            If lonmin > lonmax Then
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " & distmax &
+                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax &
                     ")"
             Else
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & distmin & " and lon < " &
-                    distmax
+                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & lonmin & " and lon < " &
+                    lonmax
             End If
             stringr = stringval
             sort = "wmonr DESC"
@@ -148,23 +148,23 @@ label2:
             latmin = CShort(latitude - 10)
             latmax = CShort(latitude + 10)
             If Math.Cos(latrad) > 0.01 Then
-                delnorth = CShort(10 / Math.Cos(latrad))
-                If delnorth > 179 Then delnorth = 179
+                dellon = CShort(10 / Math.Cos(latrad))
+                If dellon > 179 Then dellon = 179
             Else
-                delnorth = 179
+                dellon = 179
             End If
-            distmin = CShort(longitude - delnorth)
-            distmax = CShort(longitude + delnorth)
-            If distmax > 180 Then distmax = CShort(distmax - 360)
-            If distmin < -180 Then distmin = CShort(distmin + 360)
-            If distmin > distmax Then
+            lonmin = CShort(longitude - dellon)
+            lonmax = CShort(longitude + dellon)
+            If lonmax > 180 Then lonmax = CShort(lonmax - 360)
+            If lonmin < -180 Then lonmin = CShort(lonmin + 360)
+            If lonmin > lonmax Then
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " &
-                    distmax & ")"
+                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " &
+                    lonmax & ")"
             Else
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & distmin & " and lon < " &
-                    distmax
+                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & lonmin & " and lon < " &
+                    lonmax
             End If
             stringr = stringval
             sort = "wmonr DESC"
@@ -176,23 +176,23 @@ label3:
             latmin = CShort(latitude - 20)
             latmax = CShort(latitude + 20)
             If Math.Cos(latrad) > 0.01 Then
-                delnorth = CShort(20 / Math.Cos(latrad))
-                If delnorth > 179 Then delnorth = 179
+                dellon = CShort(20 / Math.Cos(latrad))
+                If dellon > 179 Then dellon = 179
             Else
-                delnorth = 179
+                dellon = 179
             End If
-            distmin = CShort(longitude - delnorth)
-            distmax = CShort(longitude + delnorth)
-            If distmax > 180 Then distmax = CShort(distmax - 360)
-            If distmin < -180 Then distmin = CShort(distmin + 360)
-            If distmin > distmax Then
+            lonmin = CShort(longitude - dellon)
+            lonmax = CShort(longitude + dellon)
+            If lonmax > 180 Then lonmax = CShort(lonmax - 360)
+            If lonmin < -180 Then lonmin = CShort(lonmin + 360)
+            If lonmin > lonmax Then
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " &
-                    distmax & ")"
+                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " &
+                    lonmax & ")"
             Else
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & distmin & " and lon < " &
-                    distmax
+                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & lonmin & " and lon < " &
+                    lonmax
             End If
             stringr = stringval
             sort = "wmonr DESC"
@@ -204,21 +204,21 @@ label4:
             latmin = CShort(latitude - 30)
             latmax = CShort(latitude + 30)
             If Math.Cos(latrad) > 0.01 Then
-                delnorth = CShort(30 / Math.Cos(latrad))
-                If delnorth > 179 Then delnorth = 179
+                dellon = CShort(30 / Math.Cos(latrad))
+                If dellon > 179 Then dellon = 179
             Else
-                delnorth = 179
+                dellon = 179
             End If
-            distmin = CShort(longitude - delnorth)
-            distmax = CShort(longitude + delnorth)
-            If distmax > 180 Then distmax = CShort(distmax - 360)
-            If distmin < -180 Then distmin = CShort(distmin + 360)
-            If distmin > distmax Then
+            lonmin = CShort(longitude - dellon)
+            lonmax = CShort(longitude + dellon)
+            If lonmax > 180 Then lonmax = CShort(lonmax - 360)
+            If lonmin < -180 Then lonmin = CShort(lonmin + 360)
+            If lonmin > lonmax Then
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & distmin & " or lon < " & distmax & ")"
+                    "lat > " & latmin & " and lat < " & latmax & " and (lon > " & lonmin & " or lon < " & lonmax & ")"
             Else
                 stringval =
-                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & distmin & " and lon < " & distmax
+                    "lat > " & latmin & " and lat < " & latmax & " and lon > " & lonmin & " and lon < " & lonmax
             End If
             stringr = stringval
             sort = "wmonr DESC"
