@@ -438,7 +438,7 @@ label5:
                 ' halves to even.
                 sdi(ii) = CShort(Math.Round(sd11, 1))
                 acount = statcount
-                If sdi(ii) < -990 Or sdi(12) < -990 Then sdi(12) = -999 Else sdi(12) = CShort(sdi(12) + sdi(ii))
+                If sdi(ii) < -990 Or sdi(12) < -990 Then sdi(12) = -999 Else sdi(12) = sdi(12) + sdi(ii)
                 ii = CShort(ii + 1)
             Loop Until ii > 11
             ' Number of stations used, at most 6.
@@ -487,7 +487,7 @@ label6:
                     sd11 = -999
                 End If
                 sdi(ii) = CShort(Math.Round(sd11, 1))
-                If sdi(ii) < -990 Or sdi(12) < -990 Then sdi(12) = -999 Else sdi(12) = CShort(sdi(12) + sdi(ii))
+                If sdi(ii) < -990 Or sdi(12) < -990 Then sdi(12) = -999 Else sdi(12) = sdi(12) + sdi(ii)
                 ii = CShort(ii + 1)
             Loop Until ii > 11
             ' 99 marks a single coinciding station.
