@@ -28,7 +28,7 @@ Partial Public Module InterPolation
         Dim distsort(6) As Single
         Dim wmosort(120) As String
         Dim filenr As Short
-        Dim form As Double
+        Dim korrwmo As Double
         Dim value(12) As Single
         Dim found As Boolean
 
@@ -361,7 +361,7 @@ label9:
 
                     i = CShort(i + 1)
 
-                    Input(filenr, form)
+                    Input(filenr, korrwmo)
                     ii = 0
                     Do
                         Input(filenr, value(ii))
@@ -369,7 +369,7 @@ label9:
                     Loop Until ii > 11
                     ' j is still 0 here, so only the first listed station is looked up. When
                     ' found, its 12 corrections are added below to every station used.
-                    If form = wmosort(j) Then
+                    If korrwmo = wmosort(j) Then
                         found = True
                         GoTo label5
                     End If
@@ -456,13 +456,13 @@ label15:
 
                     i = CShort(i + 1)
 
-                    Input(filenr, form)
+                    Input(filenr, korrwmo)
                     ii = 0
                     Do
                         Input(filenr, value(ii))
                         ii = CShort(ii + 1)
                     Loop Until ii > 11
-                    If form = wmosort(j) Then
+                    If korrwmo = wmosort(j) Then
                         found = True
                         GoTo label6
                     End If
