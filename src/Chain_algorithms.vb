@@ -2057,7 +2057,7 @@ Module Chain_algorithms
         Dim i, j As Short
         Dim msql, msql2, stort, stort2 As String
         Dim Rs3() As DataRow
-        Dim actdis, mapdis, acsd, acsdmin, mapw As Single
+        Dim actdis, mapdis, acsd, maxdist, mapw As Single
         Dim ly1, lx1, sx1, cx1, sx2, cx2, sy1, cy1, sy2, cy2, sa1, sla1 As Single
         Dim sb2 As Single
         Dim val_i(999), val_m(6) As Single
@@ -2073,7 +2073,7 @@ Module Chain_algorithms
             Dim atab = dbHelper.GetDataTable("SELECT * FROM ttsdac_9615", "stations")
 
             msql = "SELECT * FROM ttsdac_9615"
-            acsdmin = 1000
+            maxdist = 1000
             ' Search box of ±10° latitude and ±10/cos(latitude)° longitude, which keeps the
             ' east-west width roughly constant in km. Near the poles the half-width is capped at
             ' 179°.
@@ -2145,7 +2145,7 @@ s21:
                     sb2 = sla1 * Math.Sqrt((sa1 * 6378) ^ 2 + (0.1 * (Rs3(j)("alt") - altitude)) ^ 2)
 
                 Else
-                    sb2 = acsdmin
+                    sb2 = maxdist
                 End If
 
 In1:
@@ -2175,7 +2175,7 @@ In1:
                     i = 1
                     Exit Sub
 
-                ElseIf sb2 < acsdmin And i < 1000 Then
+                ElseIf sb2 < maxdist And i < 1000 Then
 s1:
                     ' Candidates are capped at 1000 to fit val_i and val_s.
                     i += 1
@@ -2205,8 +2205,8 @@ s3:
             Else
                 ' If nothing is in range, retries once with ±30° and a 4000 limit. A second
                 ' failure throws "102", which the Catch turns into the default values.
-                If acsdmin < 4000 Then
-                    acsdmin = 4000
+                If maxdist < 4000 Then
+                    maxdist = 4000
                     jmns = CShort(latitude - 30)
                     jmxe = CShort(latitude + 30)
                     If Math.Cos(latrad) > 0.01 Then
@@ -2262,7 +2262,7 @@ s3:
                 ' Example for D = 1000: d = 100 gives 81 and d = 500 gives 1, so near stations
                 ' dominate. Here d is always above 5 and below D, so every weight is finite and
                 ' positive.
-                acsd = val_m(im) / acsdmin
+                acsd = val_m(im) / maxdist
                 sumw += (1 - acsd) ^ 2 / acsd ^ 2
             Next im
 
@@ -2270,7 +2270,7 @@ s3:
             For m = 0 To 3
                 sum1 = 0 : sum2 = 0 : sum3 = 0 : sum4 = 0
                 For im = 0 To i - 1
-                    acsd = val_m(im) / acsdmin
+                    acsd = val_m(im) / maxdist
                     gew = (1 - acsd) ^ 2 / acsd ^ 2 / sumw
 
                     sum1 += sdtmn(im, m) * gew
@@ -2285,7 +2285,7 @@ s3:
             Next m
 
             For im = 0 To i - 1
-                acsd = val_m(im) / acsdmin
+                acsd = val_m(im) / maxdist
                 gew = (1 - acsd) ^ 2 / acsd ^ 2 / sumw
                 sum5 += actm_s(im) * gew
             Next
@@ -2321,7 +2321,7 @@ s3:
         Dim i, j As Short
         Dim msql, msql2, stort, stort2, dg As String
         Dim Rs3() As DataRow
-        Dim actdis, mapdis, acsd, acsdmin, mapw As Single
+        Dim actdis, mapdis, acsd, maxdist, mapw As Single
         Dim ly1, lx1, sx1, cx1, sx2, cx2, sy1, cy1, sy2, cy2, sa1, sla1 As Single
         Dim sb2 As Single
         Dim val_i(999), val_m(6) As Single
@@ -2338,7 +2338,7 @@ s3:
             Dim atab = dbHelper.GetDataTable("SELECT * FROM ghsdac_9605", "stations")
 
             msql = "SELECT * FROM ghsdac_9605"
-            acsdmin = 2000
+            maxdist = 2000
             jmns = CShort(latitude - 20)
             jmxe = CShort(latitude + 20)
             If Math.Cos(latrad) > 0.01 Then
@@ -2397,7 +2397,7 @@ s21:
                     sb2 = sla1 * Math.Sqrt((sa1 * 6378) ^ 2 + (0.1 * (Rs3(j)("alt") - altitude)) ^ 2)
 
                 Else
-                    sb2 = acsdmin
+                    sb2 = maxdist
                 End If
 
 In1:
@@ -2420,7 +2420,7 @@ In1:
                     i = 1
                     Exit Sub
 
-                ElseIf sb2 < acsdmin And i < 1000 Then
+                ElseIf sb2 < maxdist And i < 1000 Then
 s1:
                     i += 1
                     val_s(i - 1) = CStr(Rs3(j)("wmonr"))
@@ -2445,8 +2445,8 @@ s3:
                 Array.Copy(val_s, val_s2, i)
 
             Else
-                If acsdmin < 4000 Then
-                    acsdmin = 4000
+                If maxdist < 4000 Then
+                    maxdist = 4000
                     jmns = CShort(latitude - 50)
                     jmxe = CShort(latitude + 50)
                     If Math.Cos(latrad) > 0.01 Then
@@ -2492,7 +2492,7 @@ s3:
             ' calculate weights to multiply with monthly AC function values
 
             For im = 0 To i - 1
-                acsd = val_m(im) / acsdmin
+                acsd = val_m(im) / maxdist
                 sumw += (1 - acsd) ^ 2 / acsd ^ 2
             Next im
 
@@ -2501,7 +2501,7 @@ s3:
                 sum1 = 0 : sum2 = 0 : sum3 = 0 : sum4 = 0
 
                 For im = 0 To i - 1
-                    acsd = val_m(im) / acsdmin
+                    acsd = val_m(im) / maxdist
                     gew = (1 - acsd) ^ 2 / acsd ^ 2 / sumw
                     sum1 += sdgmn(im, m) * gew
                     sum2 += offgmn(im, m) * gew
