@@ -2540,12 +2540,12 @@ s3:
     ''' time order and written to Gh, Bm and dh within physical limits.
     ''' </summary>
     Sub adapt_stol_h()
-        Dim gh_10_30_sum, gh_20_40_sum As Single
+        Dim bmratio, ghratio As Single
         Dim monm(12), dm(12), m1(12), bmm(12), bdm(12), bm1m(12), m2(12), bm2m(12) As Single
         Dim work As Single
         Dim weh, mon As Short
         Dim agh_sort(8783), abm_sort(8783) As Short
-        Dim agh_sort_o(8783), weh_sort_o(8783) As Single
+        Dim agh_sort_o(8783), abm_sort_o(8783) As Single
         weh = 0
         mon = 12
         monm(mon) = 0 : dm(mon) = 0 : m1(mon) = 0
@@ -2595,7 +2595,7 @@ s3:
         Next weh
         ' Array.Sort reorders gh1 and bm1 in place. The clones keep the time-ordered originals.
         agh_sort_o = gh1.Clone
-        weh_sort_o = bm1.Clone
+        abm_sort_o = bm1.Clone
         Array.Sort(gh1, agh_sort)
         Array.Sort(bm1, abm_sort)
         Array.Sort(gh2) 'ascending
@@ -2606,12 +2606,12 @@ s3:
         ' Example: gh2 400, gh3 440 and gh1 420 give gh4 462.
         For weh = 4000 To 8783
             If gh2(weh) > 0 Then '% station values
-                gh_20_40_sum = gh3(weh) / gh2(weh)
-                gh4(weh) = gh1(weh) * gh_20_40_sum
+                ghratio = gh3(weh) / gh2(weh)
+                gh4(weh) = gh1(weh) * ghratio
             End If
             If bm2(weh) > 0 Then
-                gh_10_30_sum = bm3(weh) / bm2(weh)
-                bm4(weh) = bm1(weh) * gh_10_30_sum
+                bmratio = bm3(weh) / bm2(weh)
+                bm4(weh) = bm1(weh) * bmratio
             End If 'Beam (direct radiation)
         Next weh
         ' Sorting by the original hour index puts gh4 and bm4 back in calendar order.
