@@ -2668,7 +2668,7 @@ s3:
         Dim monm(12), dm(12), m1(12), m2(12), m3(12), bmm(12), bdm(12), bm1m(12), bm2m(12), bm3m(12) As Single
         Dim work As Single
         Dim weh, hcount, mon As Short
-        Dim gh_sum_365(365), gh_sum_365_f(365), weh_sort_0o(365), abm_sort_0(365), bm_sum_365(365), bm_sum_365_f(365), weh_sort_0(365), abm_sort_m(365) As Single
+        Dim gh_sum_365(365), gh_sum_365_f(365), gh_sum_365_3(365), abm_sort_0(365), bm_sum_365(365), bm_sum_365_f(365), bm_sum_365_3(365), abm_sort_m(365) As Single
         Dim agh_sort(365), abm_sort(365) As Short
         Dim agh_sort_0o(365), abm_sort_0o(365), agh_sort_0(365), agh_sort_m(365) As Single
         weh = 0
@@ -2684,32 +2684,32 @@ s3:
                 dofy = dofm + tnr(month + 1, sy(month + 1))
                 gh_sum_365(dofy) = 0
                 gh_sum_365_f(dofy) = 0
-                weh_sort_0o(dofy) = 0
+                gh_sum_365_3(dofy) = 0
                 bm_sum_365(dofy) = 0
                 bm_sum_365_f(dofy) = 0
-                weh_sort_0(dofy) = 0
+                bm_sum_365_3(dofy) = 0
                 For hi = 0 To 23
                     gh_sum_365(dofy) += gh1(weh)
                     gh_sum_365_f(dofy) += gh2(weh)
-                    weh_sort_0o(dofy) += gh3(weh)
+                    gh_sum_365_3(dofy) += gh3(weh)
                     bm_sum_365(dofy) += bm1(weh)
                     bm_sum_365_f(dofy) += bm2(weh)
-                    weh_sort_0(dofy) += bm3(weh)
+                    bm_sum_365_3(dofy) += bm3(weh)
                     weh = weh + 1
                 Next hi
                 ' Sums of 24 hourly values become daily means.
                 gh_sum_365(dofy) /= 24
                 gh_sum_365_f(dofy) /= 24
-                weh_sort_0o(dofy) /= 24
+                gh_sum_365_3(dofy) /= 24
                 bm_sum_365(dofy) /= 24
                 bm_sum_365_f(dofy) /= 24
-                weh_sort_0(dofy) /= 24
+                bm_sum_365_3(dofy) /= 24
                 monm(month) += gh_sum_365(dofy)
                 dm(month) += gh_sum_365_f(dofy)
-                m1(month) += weh_sort_0o(dofy)
+                m1(month) += gh_sum_365_3(dofy)
                 bmm(month) += bm_sum_365(dofy)
                 bdm(month) += bm_sum_365_f(dofy)
-                bm1m(month) += weh_sort_0(dofy)
+                bm1m(month) += bm_sum_365_3(dofy)
             Next dofm
             monm(month) = monm(month) / dpm
             dm(month) = dm(month) / dpm
@@ -2741,15 +2741,15 @@ s3:
         Array.Sort(bm_sum_365, abm_sort)
         Array.Sort(gh_sum_365_f) 'ascending
         Array.Sort(bm_sum_365_f) 'ascending
-        Array.Sort(weh_sort_0o)
-        Array.Sort(weh_sort_0) 'ascending
+        Array.Sort(gh_sum_365_3)
+        Array.Sort(bm_sum_365_3) 'ascending
         For weh = 0 To 365
             If gh_sum_365_f(weh) > 0 Then '% station values
-                agh_sort_0(weh) = weh_sort_0o(weh) / gh_sum_365_f(weh)
+                agh_sort_0(weh) = gh_sum_365_3(weh) / gh_sum_365_f(weh)
                 abm_sort_0(weh) = gh_sum_365(weh) * agh_sort_0(weh)
             End If
             If bm_sum_365_f(weh) > 0 Then
-                agh_sort_m(weh) = weh_sort_0(weh) / bm_sum_365_f(weh)
+                agh_sort_m(weh) = bm_sum_365_3(weh) / bm_sum_365_f(weh)
                 abm_sort_m(weh) = bm_sum_365(weh) * agh_sort_m(weh)
             End If ' beam
         Next weh
@@ -2813,7 +2813,7 @@ s3:
         Dim monm(12), dm(12), m1(12), bmm(12), bdm(12), bm1m(12), m2(12), bm2m(12) As Single
         Dim work As Single
         Dim weh, mon, file As Short
-        Dim gh_sum_365(365), gh_sum_365_f(365), weh_sort_0o(365), bm_sum_365(365), bm_sum_365_f(365), weh_sort_0(365) As Single
+        Dim gh_sum_365(365), gh_sum_365_f(365), gh_sum_365_3(365), bm_sum_365(365), bm_sum_365_f(365), bm_sum_365_3(365) As Single
         Dim agh_sort_0o_ofa(365), abm_sort_0o_ofa(365), agh_sort_0o_ofab(365) As Single
         Dim agh_sort_0(365), agh_sort_0o(365), abm_sort_0(365) As Single
         Dim agh_sort(365), abm_sort(365) As Short
@@ -2831,31 +2831,31 @@ s3:
                 dofy = dofm + tnr(month + 1, sy(month + 1))
                 gh_sum_365(dofy) = 0
                 gh_sum_365_f(dofy) = 0
-                weh_sort_0o(dofy) = 0
+                gh_sum_365_3(dofy) = 0
                 bm_sum_365(dofy) = 0
                 bm_sum_365_f(dofy) = 0
-                weh_sort_0(dofy) = 0
+                bm_sum_365_3(dofy) = 0
                 For hi = 0 To 23
                     gh_sum_365(dofy) += gh1(weh)
                     gh_sum_365_f(dofy) += gh2(weh)
-                    weh_sort_0o(dofy) += gh3(weh)
+                    gh_sum_365_3(dofy) += gh3(weh)
                     bm_sum_365(dofy) += bm1(weh)
                     bm_sum_365_f(dofy) += bm2(weh)
-                    weh_sort_0(dofy) += bm3(weh)
+                    bm_sum_365_3(dofy) += bm3(weh)
                     weh = weh + 1
                 Next hi
                 gh_sum_365(dofy) /= 24
                 gh_sum_365_f(dofy) /= 24
-                weh_sort_0o(dofy) /= 24
+                gh_sum_365_3(dofy) /= 24
                 bm_sum_365(dofy) /= 24
                 bm_sum_365_f(dofy) /= 24
-                weh_sort_0(dofy) /= 24
+                bm_sum_365_3(dofy) /= 24
                 monm(month) += gh_sum_365(dofy)
                 dm(month) += gh_sum_365_f(dofy)
-                m1(month) += weh_sort_0o(dofy)
+                m1(month) += gh_sum_365_3(dofy)
                 bmm(month) += bm_sum_365(dofy)
                 bdm(month) += bm_sum_365_f(dofy)
-                bm1m(month) += weh_sort_0(dofy)
+                bm1m(month) += bm_sum_365_3(dofy)
             Next dofm
             monm(month) = monm(month) / dpm
             dm(month) = dm(month) / dpm
@@ -2886,7 +2886,7 @@ s3:
                 If GHmaxDy(dofy) <> 0 Then
                     agh_sort_0o_ofa(dofy) = gh_sum_365(dofy) / GHmaxDy(dofy)
                     abm_sort_0o_ofa(dofy) = gh_sum_365_f(dofy) / GHmaxDy(dofy)
-                    agh_sort_0o_ofab(dofy) = weh_sort_0o(dofy) / GHmaxDy(dofy)
+                    agh_sort_0o_ofab(dofy) = gh_sum_365_3(dofy) / GHmaxDy(dofy)
                 Else
                     agh_sort_0o_ofa(dofy) = 0
                     abm_sort_0o_ofa(dofy) = 0
@@ -2979,7 +2979,7 @@ s3:
         Dim monm(12), dm(12), m1(12), bmm(12), bdm(12), bm1m(12), m2(12), bm2m(12) As Single
         Dim work As Single
         Dim weh, hcount, mon As Short
-        Dim gh_sum_365(365), gh_sum_365_f(365), weh_sort_0o(365), bm_sum_365(365), bm_sum_365_f(365), weh_sort_0(365) As Single
+        Dim gh_sum_365(365), gh_sum_365_f(365), gh_sum_365_3(365), bm_sum_365(365), bm_sum_365_f(365), bm_sum_365_3(365) As Single
         Dim agh_sort_0(12), agh_sort_0oo(12), agh_sort_0oc(12), agh_sort_0o(12) As Single
         Dim abm_sort_0(12), abm_sort_0oo(12), abm_sort_0oc(12), abm_sort_0o(12) As Single
         Dim agh_sort(12), abm_sort(12) As Short
@@ -2996,32 +2996,32 @@ s3:
                 dofy = dofm + tnr(month + 1, sy(month + 1))
                 gh_sum_365(dofy) = 0
                 gh_sum_365_f(dofy) = 0
-                weh_sort_0o(dofy) = 0
+                gh_sum_365_3(dofy) = 0
                 bm_sum_365(dofy) = 0
                 bm_sum_365_f(dofy) = 0
-                weh_sort_0(dofy) = 0
+                bm_sum_365_3(dofy) = 0
                 For hi = 0 To 23
 
                     gh_sum_365(dofy) += gh1(weh)
                     gh_sum_365_f(dofy) += gh2(weh)
-                    weh_sort_0o(dofy) += gh3(weh)
+                    gh_sum_365_3(dofy) += gh3(weh)
                     bm_sum_365(dofy) += bm1(weh)
                     bm_sum_365_f(dofy) += bm2(weh)
-                    weh_sort_0(dofy) += bm3(weh)
+                    bm_sum_365_3(dofy) += bm3(weh)
                     weh = weh + 1
                 Next hi
                 gh_sum_365(dofy) /= 24
                 gh_sum_365_f(dofy) /= 24
-                weh_sort_0o(dofy) /= 24
+                gh_sum_365_3(dofy) /= 24
                 bm_sum_365(dofy) /= 24
                 bm_sum_365_f(dofy) /= 24
-                weh_sort_0(dofy) /= 24
+                bm_sum_365_3(dofy) /= 24
                 monm(month) += gh_sum_365(dofy)
                 dm(month) += gh_sum_365_f(dofy)
-                m1(month) += weh_sort_0o(dofy)
+                m1(month) += gh_sum_365_3(dofy)
                 bmm(month) += bm_sum_365(dofy)
                 bdm(month) += bm_sum_365_f(dofy)
-                bm1m(month) += weh_sort_0(dofy)
+                bm1m(month) += bm_sum_365_3(dofy)
             Next dofm
             monm(month) = monm(month) / dpm
             dm(month) = dm(month) / dpm
