@@ -300,7 +300,7 @@ Sort_No_Oki:
 
 
         'magnitude of delta for trapezoidal rule
-        Spacing = 2 * Pi
+        Spacing = TWOPI
 
         'Sum in trapezoidal rule
         Sum = ZZ(Pi)
@@ -319,7 +319,7 @@ Sort_No_Oki:
             ' extrapolated values is accepted. Rep 99 ends the loop regardless.
             If (System.Math.Abs(Neu(Rep - 1) - Neu(Rep)) <= 0.0000063 And Rep > 5) Or (Rep >= 99) Then Exit Do
         Loop
-        RdZZ_numint = Neu(Rep) / (2 * Pi)
+        RdZZ_numint = Neu(Rep) / TWOPI
         Neu = Nothing : Old = Nothing
     End Function
 
