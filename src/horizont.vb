@@ -89,9 +89,9 @@ Public Module horizont
         Dim AzOld, Azinter As Single
         'number of points for 10 degrees of horizon
         Dim nbre_points_horis As Int16
-        Dim Space_noned(360, 35), Hori_imed(360, 35) As Object
-        'number of points BelowHorizon
-        Dim nbre_points_horis_negative(360) As Integer
+        Dim Azi_imed(360, 35), Hori_imed(360, 35) As Object
+        'number of points inserted before each point
+        Dim nbre_points_added(360) As Integer
         Dim AzOli(360), HoOli(360) As Single
 
         Dim Secteur, Fef As Int16
@@ -165,7 +165,7 @@ Public Module horizont
                     Azinter = AzHor(Ih) - AzHor(Ih - 1)
                     'how many 10 degree steps in this step
                     Espaceaze = Int(AzHor(Ih) / 10) - Int(AzHor(Ih - 1) / 10)
-                    ' Capped to fit the second dimension of Space_noned and Hori_imed.
+                    ' Capped to fit the second dimension of Azi_imed and Hori_imed.
                     If Espaceaze > 35 Then
                         Espaceaze = 35
                     End If
@@ -173,25 +173,25 @@ Public Module horizont
                         For Fef = 0 To Espaceaze - 1
                             AzOld = 10 * (Int(AzHor(Ih - 1) / 10) + Fef + 1)
                             If Abs(AzOld - AzHor(Ih)) >= 1 And Abs(AzOld - AzHor(Ih - 1)) >= 1 And Abs(AzOld) < 150 Then
-                                Space_noned(Ih, nbre_points_horis) = AzOld
+                                Azi_imed(Ih, nbre_points_horis) = AzOld
                                 ' Linear interpolation between the neighbours. Azinter is nonzero
                                 ' here, because Espaceaze > 0 only when the azimuth rises.
-                                Hori_imed(Ih, nbre_points_horis) = HHor(Ih) + (AzHor(Ih) - Space_noned(Ih, nbre_points_horis)) * ((HHor(Ih - 1) - HHor(Ih)) / Azinter)
+                                Hori_imed(Ih, nbre_points_horis) = HHor(Ih) + (AzHor(Ih) - Azi_imed(Ih, nbre_points_horis)) * ((HHor(Ih - 1) - HHor(Ih)) / Azinter)
                                 nbre_points_horis = nbre_points_horis + 1
                             End If
                         Next
                     End If
                 End If
-                nbre_points_horis_negative(Ih) = nbre_points_horis
+                nbre_points_added(Ih) = nbre_points_horis
             Next
             HorLast = HorPt
             HorPt = 0
             ' Inserted points go before point Ih, which keeps ascending order. Point 0 never gets
             ' any.
             For Ih = 0 To HorLast - 1
-                If nbre_points_horis_negative(Ih) > 0 Then
-                    For Fef = 0 To nbre_points_horis_negative(Ih) - 1
-                        AzOli(HorPt) = Space_noned(Ih, Fef)
+                If nbre_points_added(Ih) > 0 Then
+                    For Fef = 0 To nbre_points_added(Ih) - 1
+                        AzOli(HorPt) = Azi_imed(Ih, Fef)
                         HoOli(HorPt) = Hori_imed(Ih, Fef)
                         HorPt = HorPt + 1
                     Next
