@@ -36,30 +36,30 @@ Partial Module mngen
         ' Rnd with a negative argument reseeds the generator, so each RandomSeed gives the same
         ' minute series on every run. Seeds 0 and 1 share one seed, and above 10 the seed is
         ' -0.053 - RandomSeed*0.001, e.g. 12 gives -0.065.
-        rndv = CSng(Rnd(-0.153))    'negativ und kleiner 1, um jedesmalige gleiche Zufallszahlen zu erhalten!
+        rndv = Rnd(-0.153)    'negativ und kleiner 1, um jedesmalige gleiche Zufallszahlen zu erhalten!
         Select Case RandomSeed
             Case 0, 1
-                rndv = CSng(Rnd(-0.153))
+                rndv = Rnd(-0.153)
             Case 2
-                rndv = CSng(Rnd(-0.253))
+                rndv = Rnd(-0.253)
             Case 3
-                rndv = CSng(Rnd(-0.353))
+                rndv = Rnd(-0.353)
             Case 4
-                rndv = CSng(Rnd(-0.453))
+                rndv = Rnd(-0.453)
             Case 5
-                rndv = CSng(Rnd(-0.553))
+                rndv = Rnd(-0.553)
             Case 6
-                rndv = CSng(Rnd(-0.653))
+                rndv = Rnd(-0.653)
             Case 7
-                rndv = CSng(Rnd(-0.753))
+                rndv = Rnd(-0.753)
             Case 8
-                rndv = CSng(Rnd(-0.853))
+                rndv = Rnd(-0.853)
             Case 9
-                rndv = CSng(Rnd(-0.953))
+                rndv = Rnd(-0.953)
             Case 10
-                rndv = CSng(Rnd(-0.053))
+                rndv = Rnd(-0.053)
             Case Is > 10
-                rndv = CSng(Rnd(CSng(-0.053 - RandomSeed * 0.001)))
+                rndv = Rnd(CSng(-0.053 - RandomSeed * 0.001))
         End Select
 
         aa = FreeFile()
@@ -102,7 +102,7 @@ Partial Module mngen
 
             mo = month - 1
             dofm = day - 1
-            dofy = CShort(dofm + tnr(mo + 1, sy(mo + 1)))
+            dofy = dofm + tnr(mo + 1, sy(mo + 1))
             hi = hour - 1
             SetDay(dofy)
             Dim hx0 As Single = I0(dofy)
@@ -181,7 +181,7 @@ Partial Module mngen
                         bk = -1.3025 + 0.039231 * Linke + 0.0085079 * Linke ^ 2
                         bl = bi + bj * sinhs + bk * sinhs ^ 2
                         bu = CSng(hxmo * bm * bl * sunpart)
-                        AusstrahlungH_aW(j) = CSng(bn * sinhs + bu)
+                        AusstrahlungH_aW(j) = bn * sinhs + bu
                         ' A minute never drops below its diffuse part.
                         If AusstrahlungH_aW(j) < bu Then
                             AusstrahlungH_aW(j) = bu
@@ -201,7 +201,7 @@ Partial Module mngen
                         ' ghi is ByRef, so the caller's value is lowered too: an hourly value
                         ' above 1.2 times the modelled clear-sky mean is cut to that limit, e.g. a
                         ' model mean of 500 and a ghi of 700 give 600.
-                        ghi = CSng(summe_modell_min * UnterschiedRelativ)
+                        ghi = summe_modell_min * UnterschiedRelativ
                     End If
                 Else
                     UnterschiedRelativ = 0
@@ -246,7 +246,7 @@ Partial Module mngen
                 ' Up to 30 random repetitions are tried. The required match 1 - |mean - ghi|/ghi
                 ' relaxes by 0.004 per try from 0.9, and the last draw is kept even if it misses.
                 While (Max_Wiederholung < 0.9 - i * 0.004 Or Not test) And i < 30
-                    rndv = CSng(Int(Rnd() * 20))
+                    rndv = Int(Rnd() * 20)
 
                     summe_hindex = 0
                     yPos = 0
@@ -261,11 +261,11 @@ Partial Module mngen
                             summe_kihindex = DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + rndv, j)
                             ' Pattern indices are limited to 0.05..1.4 before scaling with the
                             ' clear-sky minute value from Gcsmi.
-                            If summe_kihindex < minalbedohmin Then summe_kihindex = CSng(minalbedohmin)
-                            If summe_kihindex > maxalbedohmin Then summe_kihindex = CSng(maxalbedohmin)
+                            If summe_kihindex < minalbedohmin Then summe_kihindex = minalbedohmin
+                            If summe_kihindex > maxalbedohmin Then summe_kihindex = maxalbedohmin
                             If summe_kihindex > yPos Then yPos = summe_kihindex
                             If summe_kihindex < Max_Zufall Then Max_Zufall = summe_kihindex
-                            mtktt.fd(j + 1) = CSng(summe_kihindex * Gcsmi(dofy, hi * 60 + j))
+                            mtktt.fd(j + 1) = summe_kihindex * Gcsmi(dofy, hi * 60 + j)
                             summe_hindex += mtktt.fd(j + 1)
                         End If
                         j += 1
@@ -291,9 +291,9 @@ Partial Module mngen
                         Do
                             Sonnenwinkel(hi + j / 60, False)
                             If sinhs > 0 Then
-                                mtktt.fd(j + 1) = CSng(mtktt.fd(j + 1) * (ghi / summe_hindex))
-                                If mtktt.fd(j + 1) < hx0 * sinhs * sunpart * minalbedohmin Then mtktt.fd(j + 1) = CSng(hx0 * sinhs * sunpart * minalbedohmin)
-                                If mtktt.fd(j + 1) > hx0 * sinhs * sunpart * maxalbedohmin Then mtktt.fd(j + 1) = CSng(hx0 * sinhs * sunpart * maxalbedohmin)
+                                mtktt.fd(j + 1) = mtktt.fd(j + 1) * (ghi / summe_hindex)
+                                If mtktt.fd(j + 1) < hx0 * sinhs * sunpart * minalbedohmin Then mtktt.fd(j + 1) = hx0 * sinhs * sunpart * minalbedohmin
+                                If mtktt.fd(j + 1) > hx0 * sinhs * sunpart * maxalbedohmin Then mtktt.fd(j + 1) = hx0 * sinhs * sunpart * maxalbedohmin
                                 korfact += mtktt.fd(j + 1)
                             Else
                                 ' Sun-down minutes become 0 here, replacing -999.
