@@ -542,7 +542,7 @@ Public Module mnd_module2
                 dpm = CShort(DaysPerMonth(monx))
 
                 For dofm = 0 To dpm - 1
-                    dofy = CShort(dofm + tnr(monx + 1, sy(monx + 1)))
+                    dofy = dofm + tnr(monx + 1, sy(monx + 1))
                     SetDay(dofy)
                     For hi = 0 To 23
                         SetHour(hi, True)
@@ -973,7 +973,7 @@ Public Module mnd_module2
                 i31(monx) = 0
                 dpm = CShort(DaysPerMonth(monx)) : i31(monx) = 0
                 For dofm = 0 To dpm - 1
-                    dofy = CShort(dofm + tnr(monx + 1, sy(monx + 1)))
+                    dofy = dofm + tnr(monx + 1, sy(monx + 1))
                     SetDay(dofy)
 
                     For hi = 0 To 23
@@ -1245,7 +1245,7 @@ Public Module mnd_module2
             For monx = 0 To 11
                 dpm = CShort(DaysPerMonth(monx))
                 For dofm = 0 To dpm - 1
-                    dofy = CShort(dofm + tnr(monx + 1, sy(monx + 1)))
+                    dofy = dofm + tnr(monx + 1, sy(monx + 1))
                     For hi = 0 To 23
                         id0h = id0h + 1
                         fget1.fd(0, id0h) = Gh(dofy, hi)
@@ -1500,7 +1500,7 @@ Public Module mnd_module2
             For monx = 0 To 11
                 dpm = CShort(DaysPerMonth(monx))
                 For dofm = 0 To dpm - 1
-                    dofy = CShort(dofm + tnr(monx + 1, sy(monx + 1)))
+                    dofy = dofm + tnr(monx + 1, sy(monx + 1))
                     For hi = 0 To 23
                         fget1.fd(0, id8760) = gn1(dofy, hi)
                         If id8760 > 0 Then fget1.fd(1, id8760) = gn2(dofy, hi)
@@ -1853,7 +1853,7 @@ Public Module mnd_module2
             For monx = 0 To 11
                 dpm = CShort(DaysPerMonth(monx))
                 For dofm = 0 To dpm - 1
-                    dofy = CShort(dofm + tnr(monx + 1, sy(monx + 1)))
+                    dofy = dofm + tnr(monx + 1, sy(monx + 1))
                     SetDay(dofy)
                     For hi = 0 To 23
                         id8760 = id8760 + 1
@@ -2285,7 +2285,7 @@ Public Module mnd_module2
             For monx As Short = 0 To 11
                 dpm = CShort(DaysPerMonth(monx))
                 For dofm = 0 To dpm - 1
-                    dofy = CShort(dofm + tnr(monx + 1, sy(monx + 1)))
+                    dofy = dofm + tnr(monx + 1, sy(monx + 1))
                     For hi = 0 To 23
                         If SHF Then fget1.fd(0, id0h) = Gkh(dofy, hi) Else fget1.fd(0, id0h) = Gh(dofy, hi)
                         fget1.fd(1, id0h) = ta(dofy, hi)

@@ -373,7 +373,7 @@ Partial Module mngen
                     ' The k-th coldest generated day gets the k-th profile value. The month's
                     ' values come from the profile, and only their order comes from the random
                     ' series.
-                    TADAY(CShort(itgs(dofm) + tnr(imon + 1, sy(imon + 1)))) = tdayH(dofm)
+                    TADAY(itgs(dofm) + tnr(imon + 1, sy(imon + 1))) = tdayH(dofm)
 
                 Next dofm
             End If
