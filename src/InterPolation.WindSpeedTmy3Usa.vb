@@ -116,14 +116,14 @@ RadiusGeo200:
 					sqlstringstations = "SELECT * FROM mn80xt_stations"
 					GoTo ReloadSW
 				End If
-				GoTo RadiusGeo600
+				GoTo RadiusGeo500
 			ElseIf (Rows.Length > 10) Then
-				GoTo RadiusGeo3000
+				GoTo StationDistances
 			End If
 			'
 			' radius 300
 			'
-RadiusGeo400:
+RadiusGeo300:
 			radiushl = 300.0
 			latmin = latitude - 3
 			latmax = latitude + 3
@@ -158,12 +158,12 @@ RadiusGeo400:
 					GoTo ReloadSW
 				End If
 			Else
-				GoTo RadiusGeo3000
+				GoTo StationDistances
 			End If
 			'
 			' radius 500
 			'
-RadiusGeo600:
+RadiusGeo500:
 			radiushl = 500.0
 			latmin = latitude - 5
 			latmax = latitude + 5
@@ -192,12 +192,12 @@ RadiusGeo600:
 			sort = "wmonr DESC"
 			Rows = dt.Select(con1, sort, DataViewRowState.CurrentRows)
 			If (Rows.Length > 10) Then
-				GoTo RadiusGeo3000
+				GoTo StationDistances
 			End If
 			'
 			' radius 1000
 			'
-RadiusGeo800:
+RadiusGeo1000:
 			radiushl = 1000.0
 			latmin = latitude - 10
 			latmax = latitude + 10
@@ -226,12 +226,12 @@ RadiusGeo800:
 			sort = "wmonr DESC"
 			Rows = dt.Select(con1, sort, DataViewRowState.CurrentRows)
 			If (Rows.Length > 10) Then
-				GoTo RadiusGeo3000
+				GoTo StationDistances
 			End If
 			'
 			' radius 2000
 			'
-RadiusGeo1600:
+RadiusGeo2000:
 			radiushl = 2000.0
 			latmin = latitude - 20
 			latmax = latitude + 20
@@ -260,12 +260,12 @@ RadiusGeo1600:
 			sort = "wmonr DESC"
 			Rows = dt.Select(con1, sort, DataViewRowState.CurrentRows)
 			If (Rows.Length > 10) Then
-				GoTo RadiusGeo3000
+				GoTo StationDistances
 			End If
 			'
 			' radius 3000
 			'
-RadiusGeo2400:
+RadiusGeo3000:
 			radiushl = 3000.0
 			latmin = latitude - 30
 			latmax = latitude + 30
@@ -293,7 +293,7 @@ RadiusGeo2400:
 			con1 = sqlstringstations
 			sort = "wmonr DESC"
 			Rows = dt.Select(con1, sort, DataViewRowState.CurrentRows)
-RadiusGeo3000:
+StationDistances:
 			stationsanz = 0
 			If (Rows.Length > 0) Then
 				wrow = -1
@@ -371,9 +371,9 @@ RadiusGeo3000:
 				' widening or a reload.
 				Select Case radiushl
 					Case 200 To 300
-						GoTo RadiusGeo600
+						GoTo RadiusGeo500
 					Case 500
-						GoTo RadiusGeo800
+						GoTo RadiusGeo1000
 					Case 1000
 						If (stationsanz = 0) Then
 							' Reloads with Period_Adaption switched to 1. switch records this,
@@ -383,7 +383,7 @@ RadiusGeo3000:
 								switch = True
 								GoTo ReloadSW
 							Else
-								GoTo RadiusGeo1600
+								GoTo RadiusGeo2000
 							End If
 						End If
 					Case 2000
@@ -393,7 +393,7 @@ RadiusGeo3000:
 								switch = True
 								GoTo ReloadSW
 							Else
-								GoTo RadiusGeo2400
+								GoTo RadiusGeo3000
 							End If
 						End If
 					Case 3000
