@@ -12,8 +12,8 @@ Partial Public Module InterPolation
 		Dim lonmax As Short
 
 		Dim stationslatrad, stationslonrad As Single
-		Dim cos1, cos2, cos3, cos4, cos5 As Single
-		Dim cos6, cos7, cos8 As Single
+		Dim coslon1, coslon2, coslat1, sinlon1, sinlon2 As Single
+		Dim sinlat1, sinlat2, coslat2 As Single
 		Dim alphakm, gama, calcreturn, calcreturn2 As Single
 		Dim calcff As Single
 		Dim k, j As Short
@@ -21,7 +21,7 @@ Partial Public Module InterPolation
 		Dim stationsanz As Short
 		Dim lokalstations(6) As Short
 		Dim stationsid(120) As Short
-		Dim ffstations(6) As Single
+		Dim diststations(6) As Single
 		Dim stationswmonr(120) As String
 		Dim abstand(120) As Single
 		Dim stationslatitude(120) As Single
@@ -32,7 +32,7 @@ Partial Public Module InterPolation
 		Dim altitudestations(120) As Short
 		Dim Longitudestations(6) As Single
 		Dim lokaltemp(6) As Single
-		Dim weight, alphaff, corff, smalsumpp As Single
+		Dim mindist, alphaff, corff, smalsumpp As Single
 		Dim stationsff(5) As Single
 		Dim con1 As String
 		Dim sort As String
@@ -43,11 +43,11 @@ Partial Public Module InterPolation
 		Dim f As Short
 		' Wind-speed offset per terrain class from GetLageF. The class must be 0 to 3,
 		' otherwise the index throws and the Catch falls back to zonal means.
-		Dim radius(3) As Single
-		radius(0) = -1
-		radius(1) = 0
-		radius(2) = 1
-		radius(3) = 3
+		Dim ffoffset(3) As Single
+		ffoffset(0) = -1
+		ffoffset(1) = 0
+		ffoffset(2) = 1
+		ffoffset(3) = 3
 		Dim switch As Boolean
 		Dim dt As DataTable, dtstations As DataTable
 		Try
@@ -302,18 +302,18 @@ StationDistances:
 					If (IsDBNull(Rows(wrow).Item(4)) <> True) Then
 						stationslatrad = DGTORD * CSng(Rows(wrow).Item("lat"))
 						stationslonrad = DGTORD * CSng(Rows(wrow).Item("lon"))
-						cos4 = Math.Sin(stationslonrad) 'Längengrad Station 11
-						cos1 = Math.Cos(stationslonrad) 'Längengrad Station 12
-						cos5 = Math.Sin(globaldefinitions.lonrad) 'Längengrad Station HH 21
-						cos2 = Math.Cos(globaldefinitions.lonrad) 'Längengrad Station HH 22
-						cos6 = Math.Sin(stationslatrad) 'Breitegrad Station 31
-						cos3 = Math.Cos(stationslatrad) 'Breitegrad Station 32
-						cos7 = Math.Sin(globaldefinitions.latrad) 'Breitegrad Station HH 41
-						cos8 = Math.Cos(globaldefinitions.latrad) 'Breitegrad Station HH 42
+						sinlon1 = Math.Sin(stationslonrad) 'Längengrad Station 11
+						coslon1 = Math.Cos(stationslonrad) 'Längengrad Station 12
+						sinlon2 = Math.Sin(globaldefinitions.lonrad) 'Längengrad Station HH 21
+						coslon2 = Math.Cos(globaldefinitions.lonrad) 'Längengrad Station HH 22
+						sinlat1 = Math.Sin(stationslatrad) 'Breitegrad Station 31
+						coslat1 = Math.Cos(stationslatrad) 'Breitegrad Station 32
+						sinlat2 = Math.Sin(globaldefinitions.latrad) 'Breitegrad Station HH 41
+						coslat2 = Math.Cos(globaldefinitions.latrad) 'Breitegrad Station HH 42
 						' Straight-line (chord) distance between the two points on a unit
 						' sphere; 2*Asin(chord/2) turns it into the central angle in radians,
 						' and 6378 scales that to km.
-						alphakm = Math.Sqrt((cos3 * cos4 - cos8 * cos5) ^ 2 + (cos3 * cos1 - cos8 * cos2) ^ 2 + (cos6 - cos7) ^ 2)
+						alphakm = Math.Sqrt((coslat1 * sinlon1 - coslat2 * sinlon2) ^ 2 + (coslat1 * coslon1 - coslat2 * coslon2) ^ 2 + (sinlat1 - sinlat2) ^ 2)
 						calcreturn = 2.0 * Math.Asin(alphakm / 2)
 						If calcreturn < 0 Then
 							calcreturn = -calcreturn
@@ -324,7 +324,7 @@ StationDistances:
 						' Stretch factor that grows with the north-south offset in degrees.
 						' Example: 1 degree apart with both sines near 0.5 gives 1 +
 						' 0.3*1*(1+0.5) = 1.45.
-						calcreturn2 = 1.0 + 0.3 * Math.Abs(globaldefinitions.latrad - stationslatrad) * RDTODG * (1 + (cos6 + cos7) / 2)
+						calcreturn2 = 1.0 + 0.3 * Math.Abs(globaldefinitions.latrad - stationslatrad) * RDTODG * (1 + (sinlat1 + sinlat2) / 2)
 						' Weighted distance that also counts 0.3 per unit of height
 						' difference. Stations reach the lists below only if this stays under
 						' the current search radius.
@@ -339,7 +339,7 @@ StationDistances:
 					' Its monthly values are used unchanged, and the flag is set to 99.
 					If ((gama <= 1) And (calcff > -990)) Then
 						stationswmonr(0) = Rows(wrow).Item("wmonr")
-						ffstations(0) = gama
+						diststations(0) = gama
 						Latitudestations(0) = Rows(wrow).Item("lat")
 						altitudestations(0) = Rows(wrow).Item("alt")
 						Longitudestations(0) = Rows(wrow).Item("lon")
@@ -431,10 +431,10 @@ next10_0:
 				Next
 				' Capped at 6 because stationsff has indices 0 to 5.
 				If stationsanz > 6 Then stationsanz = 6
-				Array.Copy(myarray, ffstations, stationsanz)
+				Array.Copy(myarray, diststations, stationsanz)
 				Array.Copy(mystringarray, stationswmonr, stationsanz)
 			ElseIf stationsanz > 0 Then
-				Array.Copy(abstand, ffstations, stationsanz)
+				Array.Copy(abstand, diststations, stationsanz)
 				Array.Copy(stationstmnr, stationswmonr, stationsanz)
 				Array.Copy(stationsaltitude, altitudestations, stationsanz)
 			End If
@@ -472,7 +472,7 @@ next10_0:
 					End If
 					' Weight is (1-a)^2/a^2 with a = distance/radius. Example at radius 200:
 					' 50 km gives 9, 100 km gives 1, and a station on the radius edge gives 0.
-					alphaff = ffstations(j) / radiushl
+					alphaff = diststations(j) / radiushl
 					' Values of -100 or less are missing-data markers and are left out of both
 					' the weight sum and the weighted sum.
 					If stationsff(j) > -100 And alphaff > 0.0 Then
@@ -482,20 +482,20 @@ next10_0:
 				'
 				' stationen ermitteln die am nahesten sind
 				'-----------------------------------------------------------------------------------------------
-				weight = 10000.0
+				mindist = 10000.0
 				For k = 0 To stationsanz - 1
-					If (ffstations(k) > 0) And (ffstations(k) < weight) Then weight = ffstations(k)
+					If (diststations(k) > 0) And (diststations(k) < mindist) Then mindist = diststations(k)
 				Next
 				smalsumpp = 0.0
 				penalty2 = 0
 				For k = 0 To stationsanz - 1
-					alphaff = ffstations(k) / radiushl
+					alphaff = diststations(k) / radiushl
 					If stationsff(k) > -100 And alphaff > 0.0 Then
 						' Removes the station's terrain offset before weighting, but only if
 						' the value stays above 0.5. Example: 4.0 with class 3 gives 1.0. The
 						' site's own offset is added back at the end.
-						If stationsff(k) - radius(lokalstations(k)) > 0.5 Then
-							smalsumpp = smalsumpp + (stationsff(k) - radius(lokalstations(k))) * (((1 - alphaff) ^ 2) / (alphaff ^ 2))
+						If stationsff(k) - ffoffset(lokalstations(k)) > 0.5 Then
+							smalsumpp = smalsumpp + (stationsff(k) - ffoffset(lokalstations(k))) * (((1 - alphaff) ^ 2) / (alphaff ^ 2))
 						Else
 							smalsumpp = smalsumpp + stationsff(k) * (((1 - alphaff) ^ 2) / (alphaff ^ 2))
 						End If
@@ -503,13 +503,13 @@ next10_0:
 				Next k
 				' When the first station lies within distance 1, its value plus the site's
 				' terrain offset is used instead of the weighted mean.
-				If (ffstations(0) < 1) And (stationsff(0) > -80) Then
-					calcff = stationsff(0) + radius(gpi)
+				If (diststations(0) < 1) And (stationsff(0) > -80) Then
+					calcff = stationsff(0) + ffoffset(gpi)
 				Else
 					' corff is 0 when no station has a valid value inside the radius. The
 					' month is then set to -999.
 					If corff > 0 Then
-						calcff = smalsumpp / corff + radius(gpi)
+						calcff = smalsumpp / corff + ffoffset(gpi)
 					Else
 						calcff = -999
 					End If
