@@ -9,7 +9,7 @@ Partial Public Module InterPolation
     ''' </summary>
     Friend Sub TdInterPolGeo_tmy3usa()
         Dim dist2 As Single
-        Dim distest3 As Single
+        Dim tdstat As Single
         Dim i, j, k, l, m, N As Short
         Dim latis1, latis2, longs1, longs2 As Short
         Dim latilat1, longilon1 As Single
@@ -22,13 +22,13 @@ Partial Public Module InterPolation
         Dim index3(120) As Short
         Dim statlist(120) As String
         Dim latilist1(120) As Single
-        Dim index2(120) As Short
+        Dim altilist1(120) As Short
         Dim distlist1(120) As Single
         Dim longlist1(120) As Single
         Dim lok1(120) As String
         Dim dist1(6) As Single
         Dim lati1(6) As Single
-        Dim index1(120) As Short
+        Dim alti1(120) As Short
         Dim long1(6) As Single
         Dim long2(6) As Single
         Dim distest2 As Single
@@ -297,33 +297,33 @@ TryAgain3000:
                         ' td3 serves as the validity probe. Values of -990 or less mark a station
                         ' without data, and such stations are never accepted below.
                         If dist2 < distest4 Then
-                            distest3 = CType(row1(rowIndex)("td3"), Single)
+                            tdstat = CType(row1(rowIndex)("td3"), Single)
                         End If
 
                     Else
-                        distest3 = -999
+                        tdstat = -999
                     End If
 
                     ' A valid station within 1 of the site is used alone, with no weighting.
-                    If dist2 <= 1 And distest3 > -990 Then
+                    If dist2 <= 1 And tdstat > -990 Then
                         lok1(0) = CType(row1(rowIndex)("wmonr"), String)
                         dist1(0) = dist2
                         lati1(0) = CType(row1(rowIndex)("lat"), Single)
-                        index1(0) = CType(row1(rowIndex)("alt"), Short)
+                        alti1(0) = CType(row1(rowIndex)("alt"), Short)
                         long1(0) = CType(row1(rowIndex)("lon"), Single)
                         i = 1
                         GoTo TryAgainPolFlag200
                     End If
 
-                    If dist2 < distest4 And distest3 > -990 Then
+                    If dist2 < distest4 And tdstat > -990 Then
 
                         ' The candidate arrays hold 121 entries (0..120) and grow beyond that.
-                        If i > UBound(statlist) Then ReDim Preserve statlist(i), distlist1(i), latilist1(i), index2(i), longlist1(i), index1(i)
+                        If i > UBound(statlist) Then ReDim Preserve statlist(i), distlist1(i), latilist1(i), altilist1(i), longlist1(i), alti1(i)
                         i = i + 1
                         statlist(i - 1) = CType(row1(rowIndex)("wmonr"), String)
                         distlist1(i - 1) = dist2
                         latilist1(i - 1) = CType(row1(rowIndex)("lat"), Single)
-                        index2(i - 1) = CType(row1(rowIndex)("alt"), Short)
+                        altilist1(i - 1) = CType(row1(rowIndex)("alt"), Short)
                         longlist1(i - 1) = CType(row1(rowIndex)("lon"), Single)
                     End If
 
@@ -368,7 +368,7 @@ TryAgain3000:
                 Array.Sort(dist3, lok2c)
                 For k = 0 To i - 1
                     Dim index = CType(Array.IndexOf(statlist, lok2c(k)), Short)
-                    index1(k) = index2(index)
+                    alti1(k) = altilist1(index)
                 Next
 
                 ' At most six stations are used, matching TdTmp(0..5).
@@ -384,7 +384,7 @@ TryAgain3000:
                 If i > 0 Then
                     Array.Copy(distlist1, dist1, i)
                     Array.Copy(statlist, lok1, i)
-                    Array.Copy(index2, index1, i)
+                    Array.Copy(altilist1, alti1, i)
                 End If
 
             End If
@@ -448,8 +448,8 @@ TryAgain3000:
 
                 For k = 0 To i - 1
                     If dist1(k) < (distest2 * 1.5) Then
-                        If (altitude - index1(k)) < distest1 Then
-                            distest1 = altitude - index1(k)
+                        If (altitude - alti1(k)) < distest1 Then
+                            distest1 = altitude - alti1(k)
                         End If
                     End If
                 Next k
@@ -466,10 +466,10 @@ TryAgain3000:
                         ' example, a station 300 below the site with factor 0.005 has its value
                         ' lowered by 1.5.
                         If distest1 > 200 Then
-                            SumPower = SumPower + (TdTmp(k) + (index1(k) - altitude) * 0.005) *
+                            SumPower = SumPower + (TdTmp(k) + (alti1(k) - altitude) * 0.005) *
                                        ((1 - dFulltDiff) ^ 2 / dFulltDiff ^ 2)
                         Else
-                            SumPower = SumPower + (TdTmp(k) + (index1(k) - altitude) * 0.002) *
+                            SumPower = SumPower + (TdTmp(k) + (alti1(k) - altitude) * 0.002) *
                                        ((1 - dFulltDiff) ^ 2 / dFulltDiff ^ 2)
                         End If
 
@@ -520,14 +520,14 @@ TryAgainPolFlag200:
 
                 If row2.Length > 0 Then
 
-                    distest3 = CType(row2(0)("td" & CType(l1 + 1, String)), Single)
+                    tdstat = CType(row2(0)("td" & CType(l1 + 1, String)), Single)
 
                 Else
-                    distest3 = -999
+                    tdstat = -999
 
                 End If
 
-                tdi(l1) = Math.Round(distest3, 1)
+                tdi(l1) = Math.Round(tdstat, 1)
                 If tdi(l1) < -990 Then tdMissing = True
                 tdi(12) += tdi(l1)
                 rhi(l1) = rhcalc(tdi(l1), tti(l1))
