@@ -13,7 +13,7 @@ Partial Public Module InterPolation
         Dim j As Short, k As Short, m As Short, n As Short
         Dim disttot As Single
         Dim GhEst(3), DistEst(3) As Single
-        Dim latdown1, latup1, latright1, latleft1, lonright1, lonleft1, distmis As Single
+        Dim latcell, latsouth, loncell, latnorth, loneast, lonwest, distmis As Single
         ' Weights use w = (1 - (d/stdis)^2) / (d/stdis)^2, which stays positive only while d <
         ' stdis. At d = 0.0625, w is about 55.9.
         Dim stdis As Single = 0.4716
@@ -62,57 +62,57 @@ Partial Public Module InterPolation
                 If (dmx - dmn) < 1 Then
                     ghi = ghij(1, 1)
                 Else
-                    ' These rebuild the cell corner from k and j: the example gives latdown1 =
-                    ' 50.0 and latright1 = 10.0. latup1 lies one step south of latdown1 and
-                    ' latleft1 one step north.
-                    latdown1 = 65.96875 - k / 16 + 0.5 / 16
-                    latright1 = j / 16 - 179.96875 + 0.5 / 16
-                    latup1 = 65.96875 - (k + 1) / 16 + 0.5 / 16
-                    latleft1 = 65.96875 - (k - 1) / 16 + 0.5 / 16
-                    lonleft1 = (j - 1) / 16 - 179.96875 + 0.5 / 16
-                    lonright1 = (j + 1) / 16 - 179.96875 + 0.5 / 16
-                    DistEst(0) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
-                    DistEst(1) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - lonright1) ^ 2))
-                    DistEst(2) = Sqrt(((globaldefinitions.latitude - latleft1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
-                    DistEst(3) = Sqrt(((globaldefinitions.latitude - latup1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
-                    distmis = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - lonleft1) ^ 2))
+                    ' These rebuild the cell corner from k and j: the example gives latcell =
+                    ' 50.0 and loncell = 10.0. The other four lie one grid step away, in the
+                    ' direction each name says.
+                    latcell = 65.96875 - k / 16 + 0.5 / 16
+                    loncell = j / 16 - 179.96875 + 0.5 / 16
+                    latsouth = 65.96875 - (k + 1) / 16 + 0.5 / 16
+                    latnorth = 65.96875 - (k - 1) / 16 + 0.5 / 16
+                    lonwest = (j - 1) / 16 - 179.96875 + 0.5 / 16
+                    loneast = (j + 1) / 16 - 179.96875 + 0.5 / 16
+                    DistEst(0) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
+                    DistEst(1) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - loneast) ^ 2))
+                    DistEst(2) = Sqrt(((globaldefinitions.latitude - latnorth) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
+                    DistEst(3) = Sqrt(((globaldefinitions.latitude - latsouth) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
+                    distmis = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - lonwest) ^ 2))
                     ' The site's side of the cell corner picks which three neighbours join the
                     ' centre value, and their matching distances.
-                    If globaldefinitions.longitude >= latright1 And globaldefinitions.longitude < lonright1 Then
-                        If globaldefinitions.latitude >= latdown1 And globaldefinitions.latitude < latleft1 Then
-                            DistEst(0) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
-                            DistEst(1) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - lonright1) ^ 2))
-                            DistEst(2) = Sqrt(((globaldefinitions.latitude - latleft1) ^ 2 + (globaldefinitions.longitude - lonright1) ^ 2))
-                            DistEst(3) = Sqrt(((globaldefinitions.latitude - latleft1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
+                    If globaldefinitions.longitude >= loncell And globaldefinitions.longitude < loneast Then
+                        If globaldefinitions.latitude >= latcell And globaldefinitions.latitude < latnorth Then
+                            DistEst(0) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
+                            DistEst(1) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - loneast) ^ 2))
+                            DistEst(2) = Sqrt(((globaldefinitions.latitude - latnorth) ^ 2 + (globaldefinitions.longitude - loneast) ^ 2))
+                            DistEst(3) = Sqrt(((globaldefinitions.latitude - latnorth) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
                             GhEst(0) = ghij(1, 1)
                             GhEst(1) = ghij(2, 1)
                             GhEst(2) = ghij(2, 0)
                             GhEst(3) = ghij(1, 0)
                         Else
-                            DistEst(0) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
-                            DistEst(1) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - lonright1) ^ 2))
-                            DistEst(2) = Sqrt(((globaldefinitions.latitude - latup1) ^ 2 + (globaldefinitions.longitude - lonright1) ^ 2))
-                            DistEst(3) = Sqrt(((globaldefinitions.latitude - latup1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
+                            DistEst(0) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
+                            DistEst(1) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - loneast) ^ 2))
+                            DistEst(2) = Sqrt(((globaldefinitions.latitude - latsouth) ^ 2 + (globaldefinitions.longitude - loneast) ^ 2))
+                            DistEst(3) = Sqrt(((globaldefinitions.latitude - latsouth) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
                             GhEst(0) = ghij(1, 1)
                             GhEst(1) = ghij(2, 1)
                             GhEst(2) = ghij(2, 2)
                             GhEst(3) = ghij(1, 2)
                         End If
                     Else
-                        If globaldefinitions.latitude >= latdown1 And globaldefinitions.latitude < latleft1 Then
-                            DistEst(0) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
-                            DistEst(1) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - lonleft1) ^ 2))
-                            DistEst(2) = Sqrt(((globaldefinitions.latitude - latleft1) ^ 2 + (globaldefinitions.longitude - lonleft1) ^ 2))
-                            DistEst(3) = Sqrt(((globaldefinitions.latitude - latleft1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
+                        If globaldefinitions.latitude >= latcell And globaldefinitions.latitude < latnorth Then
+                            DistEst(0) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
+                            DistEst(1) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - lonwest) ^ 2))
+                            DistEst(2) = Sqrt(((globaldefinitions.latitude - latnorth) ^ 2 + (globaldefinitions.longitude - lonwest) ^ 2))
+                            DistEst(3) = Sqrt(((globaldefinitions.latitude - latnorth) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
                             GhEst(0) = ghij(1, 1)
                             GhEst(1) = ghij(0, 1)
                             GhEst(2) = ghij(0, 0)
                             GhEst(3) = ghij(1, 0)
                         Else
-                            DistEst(0) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
-                            DistEst(1) = Sqrt(((globaldefinitions.latitude - latdown1) ^ 2 + (globaldefinitions.longitude - lonleft1) ^ 2))
-                            DistEst(2) = Sqrt(((globaldefinitions.latitude - latup1) ^ 2 + (globaldefinitions.longitude - lonleft1) ^ 2))
-                            DistEst(3) = Sqrt(((globaldefinitions.latitude - latup1) ^ 2 + (globaldefinitions.longitude - latright1) ^ 2))
+                            DistEst(0) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
+                            DistEst(1) = Sqrt(((globaldefinitions.latitude - latcell) ^ 2 + (globaldefinitions.longitude - lonwest) ^ 2))
+                            DistEst(2) = Sqrt(((globaldefinitions.latitude - latsouth) ^ 2 + (globaldefinitions.longitude - lonwest) ^ 2))
+                            DistEst(3) = Sqrt(((globaldefinitions.latitude - latsouth) ^ 2 + (globaldefinitions.longitude - loncell) ^ 2))
                             GhEst(0) = ghij(1, 1)
                             GhEst(1) = ghij(0, 1)
                             GhEst(2) = ghij(0, 2)
