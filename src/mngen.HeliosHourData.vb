@@ -14,8 +14,8 @@ Partial Module mngen
         Dim bn, bo, bu, c5 As Single
         Dim UnterschiedRelativ As Single
         Dim summe_hindex, summe_kihindex As Single
-        Dim rndv, Max_Zufall, Max_Wiederholung As Single
-        Dim yPos As Single
+        Dim rndv, kimin, Max_Wiederholung As Single
+        Dim kimax As Single
         Dim dummy As Single
 
         Dim mtktt As mnd_class1.f61s
@@ -249,8 +249,8 @@ Partial Module mngen
                     rndv = Int(Rnd() * 20)
 
                     summe_hindex = 0
-                    yPos = 0
-                    Max_Zufall = 2
+                    kimax = 0
+                    kimin = 2
 
                     j = 0
                     Do
@@ -263,8 +263,8 @@ Partial Module mngen
                             ' clear-sky minute value from Gcsmi.
                             If summe_kihindex < minalbedohmin Then summe_kihindex = minalbedohmin
                             If summe_kihindex > maxalbedohmin Then summe_kihindex = maxalbedohmin
-                            If summe_kihindex > yPos Then yPos = summe_kihindex
-                            If summe_kihindex < Max_Zufall Then Max_Zufall = summe_kihindex
+                            If summe_kihindex > kimax Then kimax = summe_kihindex
+                            If summe_kihindex < kimin Then kimin = summe_kihindex
                             mtktt.fd(j + 1) = summe_kihindex * Gcsmi(dofy, hi * 60 + j)
                             summe_hindex += mtktt.fd(j + 1)
                         End If
@@ -595,16 +595,16 @@ Partial Module mngen
     ''' </summary>
     Public Sub HeliosHourData154()
         Static phiA(152) As Single
-        Static flaziA(152) As Single
+        Static flneigA(152) As Single
         Dim i, g, c8 As Short
 
         g = 0
         For i = 0 To 8
             For c8 = 5 To 85 Step 5
                 phiA(g) = CSng(-90 + i * 22.5)
-                ' flaziA holds the tilt in degrees, and g = azimuth index*17 + tilt step, e.g. g =
+                ' flneigA holds the tilt in degrees, and g = azimuth index*17 + tilt step, e.g. g =
                 ' 20 is azimuth -67.5 with tilt 20.
-                flaziA(g) = c8
+                flneigA(g) = c8
                 g += 1
             Next
         Next
@@ -616,7 +616,7 @@ Partial Module mngen
             i = 0
             Do
 
-                FlNeigDeg = flaziA(i)
+                FlNeigDeg = flneigA(i)
                 FlAziDeg = phiA(i)
                 SetPlane(FlNeigDeg, FlAziDeg)
 
