@@ -33,7 +33,7 @@ Partial Module mngen
 
         'urbanisierte Stationen
         uz = FreeFile()
-        Dim name, UrbanTable, ConnectionString As String
+        Dim name, UrbanTable, boxFilter As String
         Dim mLat As Short
         Dim dataAdapter1 As SQLiteDataAdapter
         Dim dataTable1 As Object
@@ -103,15 +103,15 @@ Partial Module mngen
         ' When the eastern bound wraps past 180, min exceeds max and the band must be joined with
         ' "or". Example: longitude 175, diff 10 gives lon > 165 or lon < -175.
         If (T1001t12loMin > T1001t12loMax) Then
-            ConnectionString = "lat > " & CStr(T1001t12laMin) & " and lat < " & CStr(T1001t12laMax) & " and (lon > " & CStr(T1001t12loMin) & " or lon < " & CStr(T1001t12loMax) & ")"
+            boxFilter = "lat > " & CStr(T1001t12laMin) & " and lat < " & CStr(T1001t12laMax) & " and (lon > " & CStr(T1001t12loMin) & " or lon < " & CStr(T1001t12loMax) & ")"
         Else
-            ConnectionString = "lat > " & CStr(T1001t12laMin) & " and lat < " & CStr(T1001t12laMax) & " and lon > " & CStr(T1001t12loMin) & " and lon < " & CStr(T1001t12loMax)
+            boxFilter = "lat > " & CStr(T1001t12laMin) & " and lat < " & CStr(T1001t12laMax) & " and lon > " & CStr(T1001t12loMin) & " and lon < " & CStr(T1001t12loMax)
         End If
 
         ' Only rows inside the mLat rectangle are loaded. The 10/30/45 degree rectangles below
         ' filter within these rows, so stations outside it are never found.
-        query1 = "SELECT * FROM " & name & "a" & UrbanTable & " where " & ConnectionString
-        query1b = "SELECT * FROM " & name & "b" & UrbanTable & " where " & ConnectionString
+        query1 = "SELECT * FROM " & name & "a" & UrbanTable & " where " & boxFilter
+        query1b = "SELECT * FROM " & name & "b" & UrbanTable & " where " & boxFilter
         dataAdapter1 = dbHelper.GetDataAdapter(query1)
         dataTable1 = New DataTable("stations")
         dataAdapterb1 = dbHelper.GetDataAdapter(query1b)
@@ -372,26 +372,26 @@ label1:
         Else
             rdtF(0) = 0.0
         End If
-        Dim tti_interpF(12) As Single
-        Dim tdi_interp(12) As Single
+        Dim tdi_interpF(12) As Single
+        Dim tti_interp(12) As Single
         For mon = 0 To 11
-            tdi_interp(mon) = 0.0
+            tti_interp(mon) = 0.0
         Next mon
-        tdi_interp(12) = 0.0
+        tti_interp(12) = 0.0
         ''Past and actual 
         If lokal = 4 And rdt(332) >= 0.2 Then
             tti(12) = 0.0
-            tdi_interp(12) = 0.0
+            tti_interp(12) = 0.0
             For mon = 0 To 11
-                tdi_interp(mon) = rdt(320 + mon) - 1.0
-                tti(mon) += tdi_interp(mon)
+                tti_interp(mon) = rdt(320 + mon) - 1.0
+                tti(mon) += tti_interp(mon)
                 tti(12) += tti(mon)
-                tdi_interp(12) += tdi_interp(mon)
+                tti_interp(12) += tti_interp(mon)
                 rhi(mon) = rhcalc(tdi(mon), tti(mon))
             Next mon
             ' Slot 12 holds the annual mean of the twelve monthly slots.
             tti(12) /= 12
-            tdi_interp(12) /= 12
+            tti_interp(12) /= 12
 
             ''The correction here has already been applied in the past tti
             rhi(12) = rhcalc(tdi(12), tti(12))
@@ -399,17 +399,17 @@ label1:
 
         If rdtF(0) > 0.0 Then
             For mon = 0 To 11
-                tdi_interp(mon) = 0.0
+                tti_interp(mon) = 0.0
             Next mon
-            tdi_interp(12) = 0.0
+            tti_interp(12) = 0.0
 
             If lokal = 4 And rdtF(332) >= 0.2 Then
                 'Interpolated temperature during future period
                 For mon = 0 To 11
-                    tdi_interp(mon) = rdtF(320 + mon) - 1.0
-                    tdi_interp(12) += tdi_interp(mon)
+                    tti_interp(mon) = rdtF(320 + mon) - 1.0
+                    tti_interp(12) += tti_interp(mon)
                 Next mon
-                tdi_interp(12) /= 12
+                tti_interp(12) /= 12
             End If
 
             ''get the TTi interpolated for the further steps of 2050
@@ -418,7 +418,7 @@ label1:
             Period_Adaption = 0
 
             tti(12) = 0.0
-            tti_interpF(12) = 0.0
+            tdi_interpF(12) = 0.0
             For mon = 0 To 11
 
                 'Final TTi value
@@ -426,22 +426,22 @@ label1:
                 '2. We add the correction delta_Ta from the surrounding grids point
                 '3. We add the regional correction emission_under
                 '4. We add the delta value from avaraged TTi in the past and actual TTi interpolated
-                tti(mon) = tti(mon) + tdi_interp(mon) + (rdtF(12 + mon * 26 - 1) - rdt(12 + mon * 26 - 1)) + city
+                tti(mon) = tti(mon) + tti_interp(mon) + (rdtF(12 + mon * 26 - 1) - rdt(12 + mon * 26 - 1)) + city
                 tti(12) += tti(mon)
                 'Interpolated Tdi value from TTi
-                tti_interpF(mon) = TdfRH(tti(mon), rhi(mon))
-                tti_interpF(12) += tti_interpF(mon)
+                tdi_interpF(mon) = TdfRH(tti(mon), rhi(mon))
+                tdi_interpF(12) += tdi_interpF(mon)
             Next mon
             'Average monthly temperature
             tti(12) /= 12
-            tti_interpF(12) /= 12
+            tdi_interpF(12) /= 12
 
             'monthly average air device temperature
             tdi(12) = 0.0
             For mon = 0 To 11
                 ' tdi becomes the mean of its previous value and the TdfRH value of the adjusted
                 ' tti. rhi is then recomputed from both.
-                tdi(mon) = (tdi(mon) + tti_interpF(mon)) / 2
+                tdi(mon) = (tdi(mon) + tdi_interpF(mon)) / 2
                 rhi(mon) = rhcalc(tdi(mon), tti(mon))
                 tdi(12) += tdi(mon)
             Next mon
