@@ -26,7 +26,7 @@ Partial Module mngen
         Dim hihs, Gcs1, tmini4, TmaxNacht, Tbi, tmaxtent As Single
         Dim Gh1new, Gh2new As Single
         Dim TaminHour(23) As Single
-        Dim iBin, smXhi, ismax, ipsumi, maxhi0 As Short
+        Dim iBin, smXhi, ismax, ipsumi, tatt As Short
         Dim TempBin(23) As Single
         Dim sum As Single
         Dim Hrisew, Hrisec As Single
@@ -333,7 +333,7 @@ Partial Module mngen
 
                 tamind = 60
                 tamaxd = -80
-                maxhi0 = 5
+                tatt = 5
 
                 For hi = 0 To 23
                     If MnD.ta(dofy, hi) > tmaxti Then tmaxti = MnD.ta(dofy, hi)
@@ -341,7 +341,7 @@ Partial Module mngen
                         tmini = MnD.ta(dofy, hi)
                         ' The monthly minimum is tracked across days, so tat keeps the default 5
                         ' unless this day set a new monthly low before noon.
-                        If (hi < 12) Then maxhi0 = hi
+                        If (hi < 12) Then tatt = hi
                     End If
                     If MnD.ta(dofy, hi) > tamaxd Then tamaxd = MnD.ta(dofy, hi)
                     If MnD.ta(dofy, hi) < tamind Then tamind = MnD.ta(dofy, hi)
@@ -349,7 +349,7 @@ Partial Module mngen
                     yearTi = yearTi + MnD.ta(dofy, hi)
                 Next
                 MnD.taminday(dofy) = tamind
-                MnD.tat(dofy) = maxhi0
+                MnD.tat(dofy) = tatt
                 MnD.tamaxday(dofy) = tamaxd
                 sum1 = sum1 + tamind
                 sum2 = sum2 + tamaxd
