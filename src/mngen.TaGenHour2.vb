@@ -180,8 +180,8 @@ Partial Module mngen
                 Next hi
 
 
-                ' Keeps FirstHourTask at least 3, so the division at 201 is never by zero, and
-                ' leaves hour 23 for the night branch.
+                ' Keeps FirstHourTask at least 3, so the division by it below is never by zero,
+                ' and leaves hour 23 for the night branch.
                 If LastHourTask > 22 Then LastHourTask = 22
                 If FirstHourTask < 3 Then FirstHourTask = 3
 
