@@ -10,7 +10,7 @@ Partial Module mngen
     Sub KTdGenCs() '7.11.11
         Dim i, l, m, n, Fr, ijnb, ktdind As Short
         Dim Ran, kds, tkz, ML, ktdst, ktdmin, ktdsum, z, ghmsum, ghkwh As Single
-        Dim dz(MAXREP - 1), ktd(31) As Single
+        Dim dz(9), ktd(31) As Single
         Dim ktdmax_i As Single
         Dim km2, ktdmd As Single '9.7.10
         Dim ktdstart_i, ktdend_i, ktdmax_ide As Short
@@ -90,10 +90,10 @@ Partial Module mngen
                     End If
 
                     ' Row index from the monthly clear-sky ratio. For example, kdm 0.45 gives
-                    ' Int(4.5)+1 = 5. Lines below keep it within 1..MAXREP.
+                    ' Int(4.5)+1 = 5. Lines below keep it within 1..10.
                     ijnb = Int(10 * kdm(i)) + 1 '25.10.10
                     If kdm(i) <= 0 Then ijnb = 1 '25.10.10
-                    If kdm(i) >= 1 Then ijnb = MAXREP '25.10.10
+                    If kdm(i) >= 1 Then ijnb = 10 '25.10.10
                     ktdst = 0.1
                     ktdmin = 0
                     ' January starts its chain from December's ratio. Later months start from the
@@ -133,13 +133,13 @@ Partial Module mngen
                                 If ktdmax_i < ktdmin Then ktdmax_i = ktdmin
                                 m = Int(1 + (ktdmax_i - ktdmin) / ktdst)
                             End If '18.1.12
-                            If m > MAXREP Then m = MAXREP
+                            If m > 10 Then m = 10
                             ' Record index is row ijnb, column m. For example, ijnb 5 and m 4 give
                             ' record 44.
-                            FileGet(Fr, dz, (ijnb - 1) * MAXREP + m) '26.5.09
-                            If ijnb < 3 Or ijnb = MAXREP Then
+                            FileGet(Fr, dz, (ijnb - 1) * 10 + m) '26.5.09
+                            If ijnb < 3 Or ijnb = 10 Then
                                 ktdsum = 0
-                                For n = 0 To MAXREP - 1
+                                For n = 0 To 9
                                     ktdsum = dz(n) + ktdsum
                                 Next n
                                 ' In the extreme rows, a distribution that sums below 0.98 gets
@@ -195,7 +195,7 @@ Partial Module mngen
                         ktdmd = ktd(dofm - 1)
                         ' After 1250 tries, the remaining months are left ungenerated.
                         If ktdind > 1250 Then GoTo L4 '8.8.11 Ersatzlösung, kein Eintrag
-                        If ktdind = MAXREP * 25 Then
+                        If ktdind = 250 Then
                             ML = 3
                             tkz = 0.03 '8.8.11
                         End If
@@ -209,12 +209,12 @@ Partial Module mngen
                                 If ijnb < 1 Then ijnb = 1
                             Else
                                 ijnb = ijnb + 1 '5.8.11
-                                If ijnb > MAXREP Then ijnb = MAXREP
+                                If ijnb > 10 Then ijnb = 10
                             End If
                             ML = 6
                             tkz = 0.06
                         End If '.
-                        If ktdind = MAXREP * 75 Then
+                        If ktdind = 750 Then
                             ML = 12
                             tkz = 0.1 '
                         End If
@@ -337,7 +337,7 @@ L4:
                                     ' Moderately clear days in half of each ten-day cycle get
                                     ' clear-sky mornings. The other half gets dim days with
                                     ' clearer afternoons.
-                                    If (dofy Mod MAXREP) < 5 And ghdm(dofy) > 200 And ghdm(dofy) / GHmaxDy(dofy) > 0.6 And ghdm(dofy) / GHmaxDy(dofy) < 0.75 Then
+                                    If (dofy Mod 10) < 5 And ghdm(dofy) > 200 And ghdm(dofy) / GHmaxDy(dofy) > 0.6 And ghdm(dofy) / GHmaxDy(dofy) < 0.75 Then
                                         If hi < 11 Then
                                             ghmp(dofy, hi) = Gcs(dofy, hi)
                                         Else
@@ -345,7 +345,7 @@ L4:
                                         End If
                                         If hi = 14 Then ez = ez + 1
                                     End If
-                                    If (dofy Mod MAXREP) > 4 And ghdm(dofy) < 80 And ghdm(dofy) / GHmaxDy(dofy) > 0.3 And ghdm(dofy) / GHmaxDy(dofy) < 0.45 Then
+                                    If (dofy Mod 10) > 4 And ghdm(dofy) < 80 And ghdm(dofy) / GHmaxDy(dofy) > 0.3 And ghdm(dofy) / GHmaxDy(dofy) < 0.45 Then
                                         If hi > 12 Then
                                             ghmp(dofy, hi) = Gcs(dofy, hi) * 0.9
                                         Else

@@ -490,20 +490,20 @@ Partial Module mngen
                             If SkyType1 < 0 Then SkyType1 = 0
                             If SkyType1 > 4 Then SkyType1 = 4
 
-                            ' A zero in profile 4 at minute MAXREP counts as a class with no
+                            ' A zero in profile 4 at minute 10 counts as a class with no
                             ' stored profiles. The class is then shifted step by step in elevation
                             ' and kt toward a filled one.
-                            If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, MAXREP) = 0 Then
+                            If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
                                 ' vicinity profiles not yet available
                                 ' search for the nearest
                                 If SkyType1 < 2 Then SkyType1 += 1
-                                If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, MAXREP) = 0 Then
+                                If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
                                     If kT1 < 5 Then kT1 += 1
-                                    If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, MAXREP) = 0 Then
+                                    If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
                                         If kT1 < 6 Then kT1 += 1
-                                        If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, MAXREP) = 0 Then
+                                        If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
                                             If SkyType1 < 3 Then SkyType1 += 1
-                                            If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, MAXREP) = 0 Then
+                                            If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
                                                 If kT1 < 9 Then kT1 += 1
                                             End If
                                         End If

@@ -598,7 +598,7 @@ Partial Module mngen
                         ' keep the value wet already held.
                         If k > 10 Then
                             hx = 0
-                            For ix = 0 To MAXREP
+                            For ix = 0 To 10
 
                                 ' Counts the unbroken run of dry hours ending at hour k, the
                                 ' current one included, so hx is at least 1. When all 11 looked-at
