@@ -526,7 +526,7 @@ Auswahl:
             End If
             For i = 0 To nAnzWerte - 1
                 If gefaktor1(i) = 0 Then
-                    selectstr = "wmonr = " & CStr(owmostr(i))
+                    selectstr = "wmonr = " & owmostr(i)
                     sortstr = "wmonr DESC"
                     selStat = dbStat.Select(selectstr, sortstr, DataViewRowState.CurrentRows)
 
@@ -545,7 +545,7 @@ Auswahl:
                 For j = 0 To nAnzWerte - 1
                     ta_pred(j) = IstWert
                     tividx(j) = GetLage(lidx(j), untiefe(j))
-                    selectstr = "wmonr = " & CStr(owmostr(j))
+                    selectstr = "wmonr = " & owmostr(j)
                     sortstr = "wmonr DESC"
                     selStat = dbTemp.Select(selectstr, sortstr, DataViewRowState.CurrentRows)
 
