@@ -77,7 +77,7 @@ Partial Public Module InterPolation
         For m = 0 To 11
             tage = DaysPerMonth(m)
             For dofm = 0 To tage - 1
-                dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                dofy = dofm + tnr(m + 1, sy(m + 1))
                 For hi = 0 To 23
                     Gh(dofy, hi) = -999
                     dh(dofy, hi) = -999
@@ -234,7 +234,7 @@ Partial Public Module InterPolation
                                 dofy = CShort(Val(spb(n))) - 1
                             Case "dm"
                                 dofm = CShort(Val(spb(n))) - 1
-                                dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                                dofy = dofm + tnr(m + 1, sy(m + 1))
                             Case "h"
                                 ' The hour in the first data row sets the offset for the whole
                                 ' file. 0 keeps hours as they are; 1 maps 1..24 to 0..23. A blank
@@ -262,9 +262,9 @@ Partial Public Module InterPolation
                                 ' Shifts across the year boundary wrap by tnr(13, sy(13)). At the
                                 ' end of the year, only values strictly above it wrap.
                                 If dofy < 0 Then
-                                    dofy = CShort(dofy + tnr(13, sy(13)))
+                                    dofy = dofy + tnr(13, sy(13))
                                 ElseIf dofy > tnr(13, sy(13)) Then
-                                    dofy = CShort(dofy - tnr(13, sy(13)))
+                                    dofy = dofy - tnr(13, sy(13))
                                 End If
                         End Select
                     Next
@@ -323,7 +323,7 @@ Partial Public Module InterPolation
                                 dofy = CShort(Val(spb(n))) - 1
                             Case "dm"
                                 dofm = CShort(Val(spb(n))) - 1
-                                dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                                dofy = dofm + tnr(m + 1, sy(m + 1))
                             Case "h"
                                 If cl = z Then
                                     anzwerte = Val(spb(n))
@@ -362,7 +362,7 @@ Partial Public Module InterPolation
                     m = CShort(Val(spb(1))) - 1
                     dofm = CShort(Val(spb(2))) - 1
                     hi = CShort(Val(spb(3))) - 1
-                    dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                    dofy = dofm + tnr(m + 1, sy(m + 1))
                     ta(dofy, hi) = Val(spb(6))
                     rh(dofy, hi) = Val(spb(8))
                     Gh(dofy, hi) = Val(spb(13))
@@ -503,7 +503,7 @@ Partial Public Module InterPolation
                 anz_werte(m, 0) = 0
                 ghi(m) = 0
                 For dofm = 0 To tage - 1
-                    dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                    dofy = dofm + tnr(m + 1, sy(m + 1))
                     anzwe = 0
                     gh_summe = 0
                     Declination(dofy)
@@ -594,7 +594,7 @@ Partial Public Module InterPolation
                     anz_werte(m, 1) = 0
                     dhi(m) = 0
                     For dofm = 0 To tage - 1
-                        dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                        dofy = dofm + tnr(m + 1, sy(m + 1))
                         Declination(dofy)
                         For hi = 0 To 23
                             Sonnenwinkel(hi, True)
@@ -635,7 +635,7 @@ Partial Public Module InterPolation
                     anz_werte(m, 2) = 0
                     bni(m) = 0
                     For dofm = 0 To tage - 1
-                        dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                        dofy = dofm + tnr(m + 1, sy(m + 1))
                         Declination(dofy)
                         For hi = 0 To 23
                             Sonnenwinkel(hi, True)
@@ -689,7 +689,7 @@ Partial Public Module InterPolation
                     anz_werte(m, 10) = 0
                     aotdbi(m) = 0
                     For dofm = 0 To tage - 1
-                        dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                        dofy = dofm + tnr(m + 1, sy(m + 1))
                         ppt_sum = 0
                         For hi = 0 To 23
                             ' A relative humidity column yields td through TdfRH. It also marks
@@ -944,13 +944,13 @@ Partial Public Module InterPolation
                     ' hours a day. Below 5 a day, the month's temperatures are cleared. In
                     ' between, hourly values stay but get no daily figures.
                     If anz_werte(m, 4) > tage * 16 Then
-                        dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                        dofy = dofm + tnr(m + 1, sy(m + 1))
                         tmonmax = -50
                         tmonmin = 40
                         tmin_sum = 0
                         tmax_sum = 0
                         For dofm = 0 To tage - 1
-                            dofy = CShort(tnr(m + 1, sy(m + 1)) + dofm)
+                            dofy = tnr(m + 1, sy(m + 1)) + dofm
                             tmin = 60
                             tmax = -80
                             ' tat is 5 unless a new monthly low falls before noon that day, in
@@ -993,7 +993,7 @@ Partial Public Module InterPolation
 
                     ElseIf anz_werte(m, 4) < tage * 5 Then
                         For dofm = 0 To tage - 1
-                            dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                            dofy = dofm + tnr(m + 1, sy(m + 1))
                             taday(dofy) = -999
                             taminday(dofy) = -999
                             tamaxday(dofy) = -999
@@ -1009,9 +1009,9 @@ Partial Public Module InterPolation
                 If anz_imp_td Then
                     For m = 0 To 11
                         tage = DaysPerMonth(m)
-                        dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                        dofy = dofm + tnr(m + 1, sy(m + 1))
                         For dofm = 0 To tage - 1
-                            dofy = CShort(tnr(m + 1, sy(m + 1)) + dofm)
+                            dofy = tnr(m + 1, sy(m + 1)) + dofm
                             For x1 = 0 To 23
                                 ' rh is rebuilt from the vapour-pressure ratio, and a td at or
                                 ' above ta is set to ta with rh 100. Example: ep(td) 12 and ep(ta)
@@ -1031,9 +1031,9 @@ Partial Public Module InterPolation
 
                     For m = 0 To 11
                         tage = DaysPerMonth(m)
-                        dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                        dofy = dofm + tnr(m + 1, sy(m + 1))
                         For dofm = 0 To tage - 1
-                            dofy = CShort(tnr(m + 1, sy(m + 1)) + dofm)
+                            dofy = tnr(m + 1, sy(m + 1)) + dofm
                             For x1 = 0 To 23
                                 rh(dofy, x1) = -999
                             Next
@@ -1055,9 +1055,9 @@ Partial Public Module InterPolation
                     tamindm(m) = -999
                     tamaxdm(m) = -999
                     tage = DaysPerMonth(m)
-                    dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                    dofy = dofm + tnr(m + 1, sy(m + 1))
                     For dofm = 0 To tage - 1
-                        dofy = CShort(tnr(m + 1, sy(m + 1)) + dofm)
+                        dofy = tnr(m + 1, sy(m + 1)) + dofm
                         taday(dofy) = -999
                         taminday(dofy) = -999
                         tamaxday(dofy) = -999
@@ -1069,9 +1069,9 @@ Partial Public Module InterPolation
                 generate_temperature_for_hourlyimportdata = True
                 For m = 0 To 11
                     tage = DaysPerMonth(m)
-                    dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                    dofy = dofm + tnr(m + 1, sy(m + 1))
                     For dofm = 0 To tage - 1
-                        dofy = CShort(tnr(m + 1, sy(m + 1)) + dofm)
+                        dofy = tnr(m + 1, sy(m + 1)) + dofm
                         For x1 = 0 To 23
                             rh(dofy, x1) = -999
                         Next

@@ -167,7 +167,7 @@ Partial Module mngen
             dpm = CShort(Sonne.DaysPerMonth(m))
             sda(m) = 0
             For dofm = 0 To dpm - 1
-                dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                dofy = dofm + tnr(m + 1, sy(m + 1))
                 ktdmax(dofy) = 1.02
                 ' dofy is overwritten with the 15th of the month, so every pass of the day loop
                 ' evaluates the mid-month day. sda(m) thus ends up as dpm times that day's value,
@@ -198,7 +198,7 @@ Partial Module mngen
             pvm(m) = 0
             dpm = CShort(Sonne.DaysPerMonth(m))
             For dofm = 0 To dpm - 1
-                dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                dofy = dofm + tnr(m + 1, sy(m + 1))
                 pvd(dofy) = 0
                 For hi = 0 To 23
                     ' With SHF or a tilt, the plane values Gkh are used (Gknh in horizon mode
@@ -277,7 +277,7 @@ Partial Module mngen
             pvm(m) = 0
             dpm = CShort(Sonne.DaysPerMonth(m))
             For dofm = 0 To dpm - 1
-                dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                dofy = dofm + tnr(m + 1, sy(m + 1))
                 pvd(dofy) = 0
 
                 For hi = 0 To 23
@@ -428,7 +428,7 @@ Partial Module mngen
             dpm = CShort(Sonne.DaysPerMonth(m))
             precwmon(m) = 0
             For dofm = 0 To dpm - 1
-                dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+                dofy = dofm + tnr(m + 1, sy(m + 1))
                 precwday(dofy) = 0
                 For hi = 0 To 23
                     ' td 0 gives 10·e^−0.075 ≈ 9.28; td 10 gives 10·e^0.625 ≈ 18.7.

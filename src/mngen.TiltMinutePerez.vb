@@ -552,7 +552,7 @@ Partial Module mngen
         For monat = 0 To 11
             dpm = CShort(DaysPerMonth(monat))
             For dofm = 0 To dpm - 1
-                dofy = CShort(dofm + tnr(monat + 1, sy(monat + 1)))
+                dofy = dofm + tnr(monat + 1, sy(monat + 1))
 
                 For hi = 0 To 23
                     k = dofy * 24 + hi
@@ -564,7 +564,7 @@ Partial Module mngen
         For monat = 0 To 11
             dpm = CShort(DaysPerMonth(monat))
             For dofm = 0 To dpm - 1
-                dofy = CShort(dofm + tnr(monat + 1, sy(monat + 1)))
+                dofy = dofm + tnr(monat + 1, sy(monat + 1))
                 For hi = 0 To 23
 
                     k = dofy * 24 + hi
