@@ -49,7 +49,7 @@ Partial Module mngen
         Dim dataa As Object = cityDbHelper.GetDataTable(strSQL, "stations")
         Dim datab As Object = cityDbHelper.GetDataTable(strSQLb, "stations")
         Dim centr As Boolean
-        Dim maxdist, F1i As Single
+        Dim weightSum, F1i As Single
 
         ' staname and stadist are filled only at 0..5, so nnF must not exceed 6.
         For sa = 0 To nnF - 1
@@ -84,7 +84,7 @@ Partial Module mngen
             End If
         Next sa
         centr = False
-        maxdist = 0.0
+        weightSum = 0.0
         For sa = 0 To nnF - 1
             stadistr = stadist(sa) / RadiusF
             If stadistr = 0 Then
@@ -92,7 +92,7 @@ Partial Module mngen
                 i = sa
                 Exit For
             End If
-            maxdist += (1 - stadistr) ^ 2 / stadistr ^ 2
+            weightSum += (1 - stadistr) ^ 2 / stadistr ^ 2
         Next sa
 
         ' Each station's weight is (1 − d/R)² / (d/R)², divided by the sum over all stations so
@@ -103,7 +103,7 @@ Partial Module mngen
             For sa = 0 To nnF - 1
                 If centr Then Exit For
                 stadistr = stadist(sa) / RadiusF
-                zform = (1 - stadistr) ^ 2 / stadistr ^ 2 / maxdist
+                zform = (1 - stadistr) ^ 2 / stadistr ^ 2 / weightSum
                 F1i += val(sa, j) * zform
             Next sa
             If centr Then F1i = val(i, j)
