@@ -19,7 +19,7 @@ Partial Module mngen
 
 
         Dim esp, AR1, gen, rk, KTK, KTK1, KTO, KTO1 As Single
-        Dim GO0, Go45, Stinp, xertest, arg, KTDI As Single
+        Dim GO0, RK1Last, Stinp, xertest, arg, KTDI As Single
         Dim ghf As Single
         Dim ghc As Single
         Dim fu, c As Single
@@ -89,7 +89,7 @@ Partial Module mngen
                     SetDay(dofy)
 
                     GO0 = I0(dofy)
-                    Go45 = 0
+                    RK1Last = 0
 
                     For hi = 0 To 23
                         Sonnenwinkel(hi, True)
@@ -203,9 +203,9 @@ Partial Module mngen
                                             RK1(i) = pp * RK1(i - 1) + arg
                                         Else
                                             ' The first minute continues the series from the last
-                                            ' value of the previous hour. Go45 is reset to 0 each
+                                            ' value of the previous hour. RK1Last is reset to 0 each
                                             ' day.
-                                            RK1(i) = pp * Go45 + arg
+                                            RK1(i) = pp * RK1Last + arg
                                         End If
 
                                         '------------------------------------------------
@@ -242,7 +242,7 @@ Partial Module mngen
 
 
 
-                            Go45 = RK1(i - 1)
+                            RK1Last = RK1(i - 1)
 
 
                             'hier wurde das Sonnenteil ermittelt
