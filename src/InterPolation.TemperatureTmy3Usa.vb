@@ -25,7 +25,7 @@ Partial Public Module InterPolation
         Dim owmostr(120) As String, entfw(6) As Single, alfaw(120) As Single, untiefe(120) As Short, lambdaw(6) As Single
         Dim lidx(6) As Single, gefaktor1(120) As Short, ta_pred(5) As Single
         Dim selStat As DataRow()
-        Dim em_act, mk, entf_fakt, minentf, minHdiff, minHoehe, faktor As Single
+        Dim em_act, mk, entf_fakt, minentf, minHdiff, lonSpan, faktor As Single
         Dim taw_pred(,) As Single = New Single(11, 10) {}
 
         ' Rows are months 0 to 11 and columns are the zone index returned by GetLage. Column 0 is
@@ -205,13 +205,13 @@ repeatZone:
             minlat = CType(Math.Round(latitude - 2, 0), Short)
             maxlat = CType(Math.Round(latitude + 2, 0), Short)
             If Math.Cos(latrad) > 0.01 Then
-                minHoehe = CType(Math.Round(2.0 / Math.Cos(latrad), 0), Single)
-                If minHoehe > 179 Then minHoehe = 179
+                lonSpan = CType(Math.Round(2.0 / Math.Cos(latrad), 0), Single)
+                If lonSpan > 179 Then lonSpan = 179
             Else
-                minHoehe = 179
+                lonSpan = 179
             End If
-            minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
-            maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
+            minlon = CType(Math.Round(longitude - lonSpan, 0), Short)
+            maxlon = CType(Math.Round(longitude + lonSpan, 0), Short)
             ' An east edge past 180 is wrapped to a negative value. minlon > maxlon then means the
             ' box crosses the antimeridian and needs the OR filter.
             If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
@@ -246,13 +246,13 @@ Schritt1: 'try with another w_range
             minlat = CType(Math.Round(latitude - 3, 0), Short)
             maxlat = CType(Math.Round(latitude + 3, 0), Short)
             If Math.Cos(latrad) > 0.01 Then
-                minHoehe = CType(Math.Round(3.0 / Math.Cos(latrad), 0), Single)
-                If minHoehe > 179 Then minHoehe = 179
+                lonSpan = CType(Math.Round(3.0 / Math.Cos(latrad), 0), Single)
+                If lonSpan > 179 Then lonSpan = 179
             Else
-                minHoehe = 179
+                lonSpan = 179
             End If
-            minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
-            maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
+            minlon = CType(Math.Round(longitude - lonSpan, 0), Short)
+            maxlon = CType(Math.Round(longitude + lonSpan, 0), Short)
             If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
             If minlon < -180 Then minlon = CType(minlon + 360, Short)
             If minlon > maxlon Then
@@ -281,13 +281,13 @@ Schritt2: 'try with another w_range
             minlat = CType(Math.Round(latitude - 5, 0), Short)
             maxlat = CType(Math.Round(latitude + 5, 0), Short)
             If Math.Cos(latrad) > 0.01 Then
-                minHoehe = CType(Math.Round(5.0 / Math.Cos(latrad), 0), Single)
-                If minHoehe > 179 Then minHoehe = 179
+                lonSpan = CType(Math.Round(5.0 / Math.Cos(latrad), 0), Single)
+                If lonSpan > 179 Then lonSpan = 179
             Else
-                minHoehe = 179
+                lonSpan = 179
             End If
-            minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
-            maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
+            minlon = CType(Math.Round(longitude - lonSpan, 0), Short)
+            maxlon = CType(Math.Round(longitude + lonSpan, 0), Short)
             If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
             If minlon < -180 Then minlon = CType(minlon + 360, Short)
             If minlon > maxlon Then
@@ -307,13 +307,13 @@ Schritt3: 'try with another w_range
                 minlat = CType(Math.Round(latitude - 10, 0), Short)
                 maxlat = CType(Math.Round(latitude + 10, 0), Short)
                 If Math.Cos(latrad) > 0.01 Then
-                    minHoehe = CType(Math.Round(10.0 / Math.Cos(latrad), 0), Single)
-                    If minHoehe > 179 Then minHoehe = 179
+                    lonSpan = CType(Math.Round(10.0 / Math.Cos(latrad), 0), Single)
+                    If lonSpan > 179 Then lonSpan = 179
                 Else
-                    minHoehe = 179
+                    lonSpan = 179
                 End If
-                minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
-                maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
+                minlon = CType(Math.Round(longitude - lonSpan, 0), Short)
+                maxlon = CType(Math.Round(longitude + lonSpan, 0), Short)
                 If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
                 If minlon < -180 Then minlon = CType(minlon + 360, Short)
                 If minlon > maxlon Then
@@ -331,13 +331,13 @@ Schritt4: 'try with another w_range
                     minlat = CType(Math.Round(latitude - 20, 0), Short)
                     maxlat = CType(Math.Round(latitude + 20, 0), Short)
                     If Math.Cos(latrad) > 0.01 Then
-                        minHoehe = CType(Math.Round(20.0 / Math.Cos(latrad), 0), Single)
-                        If minHoehe > 179 Then minHoehe = 179
+                        lonSpan = CType(Math.Round(20.0 / Math.Cos(latrad), 0), Single)
+                        If lonSpan > 179 Then lonSpan = 179
                     Else
-                        minHoehe = 179
+                        lonSpan = 179
                     End If
-                    minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
-                    maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
+                    minlon = CType(Math.Round(longitude - lonSpan, 0), Short)
+                    maxlon = CType(Math.Round(longitude + lonSpan, 0), Short)
                     If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
                     If minlon < -180 Then minlon = CType(minlon + 360, Short)
                     If minlon > maxlon Then
@@ -356,13 +356,13 @@ Schritt5: 'try with another w_range
                         minlat = CType(Math.Round(latitude - 30, 0), Short)
                         maxlat = CType(Math.Round(latitude + 30, 0), Short)
                         If Math.Cos(latrad) > 0.01 Then
-                            minHoehe = CType(Math.Round(30.0 / Math.Cos(latrad), 0), Single)
-                            If minHoehe > 179 Then minHoehe = 179
+                            lonSpan = CType(Math.Round(30.0 / Math.Cos(latrad), 0), Single)
+                            If lonSpan > 179 Then lonSpan = 179
                         Else
-                            minHoehe = 179
+                            lonSpan = 179
                         End If
-                        minlon = CType(Math.Round(longitude - minHoehe, 0), Short)
-                        maxlon = CType(Math.Round(longitude + minHoehe, 0), Short)
+                        minlon = CType(Math.Round(longitude - lonSpan, 0), Short)
+                        maxlon = CType(Math.Round(longitude + lonSpan, 0), Short)
                         If maxlon > 180 Then maxlon = CType(maxlon - 360, Short)
                         If minlon < -180 Then minlon = CType(minlon + 360, Short)
                         If minlon > maxlon Then
