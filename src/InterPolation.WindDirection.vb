@@ -22,7 +22,7 @@ Partial Public Module InterPolation
         Dim irow As Integer
 
         Dim dl, x1, y1, z1, case1, x2, y2, z2, case2, lc As Single
-        Dim lon1, lon2, latrad0 As Single
+        Dim lon1, lon2, lonSpan As Single
         Dim t(120), toi(120) As Short
         Dim xd(120), yd(120) As Single
         Dim alti(120) As Short, dee(6), def(6), dlon(6) As Single
@@ -58,15 +58,15 @@ Partial Public Module InterPolation
                 ' The longitude half-width is stretched by 1/cos(latitude) to cover about the same
                 ' ground as the latitude band. At 60°, cos is 0.5, so ±2° of latitude pairs with
                 ' ±4° of longitude. Near the poles it is capped at 179, the whole range.
-                latrad0 = Math.Round(2.0 / Math.Cos(latrad), 0)
-                If latrad0 > 179.0 Then
-                    latrad0 = 179.0
+                lonSpan = Math.Round(2.0 / Math.Cos(latrad), 0)
+                If lonSpan > 179.0 Then
+                    lonSpan = 179.0
                 End If
             Else
-                latrad0 = 179.0
+                lonSpan = 179.0
             End If
-            longmin = longitude - latrad0
-            longmax = longitude + latrad0
+            longmin = longitude - lonSpan
+            longmax = longitude + lonSpan
             If longmin < -180 Then
                 longmin += 360
             End If
@@ -102,15 +102,15 @@ a0:         dlimax = 300
             latmin = latitude - 3
             latmax = latitude + 3
             If Math.Cos(latrad) > 0.01 Then
-                latrad0 = Math.Round(3.0 / Math.Cos(latrad), 0)
-                If latrad0 > 179 Then
-                    latrad0 = 179
+                lonSpan = Math.Round(3.0 / Math.Cos(latrad), 0)
+                If lonSpan > 179 Then
+                    lonSpan = 179
                 End If
             Else
-                latrad0 = 179.0
+                lonSpan = 179.0
             End If
-            longmin = longitude - latrad0
-            longmax = longitude + latrad0
+            longmin = longitude - lonSpan
+            longmax = longitude + lonSpan
             If longmin < -180 Then
                 longmin += 360
             End If
@@ -136,16 +136,16 @@ again:      dlimax = 500
             latmax = latitude + 5
 
             If Math.Cos(latrad) > 0.01 Then
-                latrad0 = Math.Round(5.0 / Math.Cos(latrad), 0)
-                If latrad0 > 179 Then
-                    latrad0 = 179
+                lonSpan = Math.Round(5.0 / Math.Cos(latrad), 0)
+                If lonSpan > 179 Then
+                    lonSpan = 179
                 End If
             Else
-                latrad0 = 179.0
+                lonSpan = 179.0
             End If
 
-            longmin = longitude - latrad0
-            longmax = longitude + latrad0
+            longmin = longitude - lonSpan
+            longmax = longitude + lonSpan
             If longmin < -180 Then
                 longmin += 360
             End If
@@ -167,15 +167,15 @@ fourth:     dlimax = 1000
             latmin = latitude - 10
             latmax = latitude + 10
             If Math.Cos(latrad) > 0.01 Then
-                latrad0 = Math.Round(10.0 / Math.Cos(latrad), 0)
-                If latrad0 > 179.0 Then
-                    latrad0 = 179.0
+                lonSpan = Math.Round(10.0 / Math.Cos(latrad), 0)
+                If lonSpan > 179.0 Then
+                    lonSpan = 179.0
                 End If
             Else
-                latrad0 = 179.0
+                lonSpan = 179.0
             End If
-            longmin = longitude - latrad0
-            longmax = longitude + latrad0
+            longmin = longitude - lonSpan
+            longmax = longitude + lonSpan
             If longmin < -180 Then
                 longmin += 360
             End If
@@ -197,15 +197,15 @@ sixth:      dlimax = 2000
             latmin = latitude - 20
             latmax = latitude + 20
             If Math.Cos(latrad) > 0.01 Then
-                latrad0 = Math.Round(20.0 / Math.Cos(latrad), 0)
-                If latrad0 > 179.0 Then
-                    latrad0 = 179.0
+                lonSpan = Math.Round(20.0 / Math.Cos(latrad), 0)
+                If lonSpan > 179.0 Then
+                    lonSpan = 179.0
                 End If
             Else
-                latrad0 = 179.0
+                lonSpan = 179.0
             End If
-            longmin = longitude - latrad0
-            longmax = longitude + latrad0
+            longmin = longitude - lonSpan
+            longmax = longitude + lonSpan
             If longmin < -180 Then
                 longmin += 360
             End If
@@ -227,15 +227,15 @@ eighth:     dlimax = 3000
             latmin = latitude - 30
             latmax = latitude + 30
             If Math.Cos(latrad) > 0.01 Then
-                latrad0 = Math.Round(30.0 / Math.Cos(latrad), 0)
-                If latrad0 > 179.0 Then
-                    latrad0 = 179.0
+                lonSpan = Math.Round(30.0 / Math.Cos(latrad), 0)
+                If lonSpan > 179.0 Then
+                    lonSpan = 179.0
                 End If
             Else
-                latrad0 = 179.0
+                lonSpan = 179.0
             End If
-            longmin = longitude - latrad0
-            longmax = longitude + latrad0
+            longmin = longitude - lonSpan
+            longmax = longitude + lonSpan
             If longmin < -180 Then
                 longmin += 360
             End If
