@@ -22,7 +22,7 @@ Partial Public Module InterPolation
         Dim irow As Integer
 
         Dim dl, x1, y1, z1, case1, x2, y2, z2, case2, lc As Single
-        Dim lon1, lon2, lonSpan As Single
+        Dim statLatRad, statLonRad, lonSpan As Single
         Dim t(120), toi(120) As Short
         Dim xd(120), yd(120) As Single
         Dim alti(120) As Short, dee(6), def(6), dlon(6) As Single
@@ -265,14 +265,14 @@ first:
                     fdd = -999.0F
                     If Not IsDBNull(varRowRes(irow).Item(4)) Then
                         'fin valeur manquante
-                        lon1 = CSng(DGTORD * CSng(varRowRes(irow)("lat")))
-                        lon2 = CSng(DGTORD * CSng(varRowRes(irow)("lon")))
-                        y1 = CSng(Math.Sin(lon2))
-                        x1 = CSng(Math.Cos(lon2))
+                        statLatRad = CSng(DGTORD * CSng(varRowRes(irow)("lat")))
+                        statLonRad = CSng(DGTORD * CSng(varRowRes(irow)("lon")))
+                        y1 = CSng(Math.Sin(statLonRad))
+                        x1 = CSng(Math.Cos(statLonRad))
                         y2 = CSng(Math.Sin(lonrad))
                         x2 = CSng(Math.Cos(lonrad))
-                        z1 = CSng(Math.Sin(lon1))
-                        case1 = CSng(Math.Cos(lon1))
+                        z1 = CSng(Math.Sin(statLatRad))
+                        case1 = CSng(Math.Cos(statLatRad))
                         z2 = CSng(Math.Sin(latrad))
                         case2 = CSng(Math.Cos(latrad))
                         ' dl is the chord between the station and the site as unit vectors.
@@ -287,7 +287,7 @@ first:
                             lc = CSng(lc - 1.5707963267948966)
                         End If
                         'on combine la distance orthodromique avec la difference de longitude
-                        sancti = CSng(1.0 + 0.3 * Math.Abs((latrad - lon1)) * RDTODG * (1 + (z1 + z2) / 2))
+                        sancti = CSng(1.0 + 0.3 * Math.Abs((latrad - statLatRad)) * RDTODG * (1 + (z1 + z2) / 2))
                         ' Altitude counts at one tenth. An altitude difference of 1000 weighs like
                         ' 100 km of ground distance, and the sum is then scaled by the latitude
                         ' factor.
