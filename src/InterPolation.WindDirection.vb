@@ -29,7 +29,7 @@ Partial Public Module InterPolation
         Dim x(120) As Single
         Dim nom(120) As String, delta(120) As String
         Dim dMoy As Single
-        Dim dmin As Single, dist(5), fdd As Single
+        Dim dmin As Single, ddStat(5), fdd As Single
         Dim r0overa2 As Single
         Dim ffx, ffy As Single
         Dim varRowRes As DataRow()
@@ -383,7 +383,7 @@ cinq:
                 Dim dc0overa2_sum As Single = 0
 
                 For j = 0 To i - 1
-                    dist(j) = -999.0F
+                    ddStat(j) = -999.0F
                     ' Each kept station is looked up again by wmonr every month, and column "dd" &
                     ' (m+1) gives that month's value. A missing row counts as -999 and is excluded
                     ' by the -100 test.
@@ -391,16 +391,16 @@ cinq:
                     sOrdre = "wmonr DESC"
                     varResDD = myData.Select(sFiltre, sOrdre, DataViewRowState.CurrentRows)
                     If varResDD.Length > 0 Then
-                        dist(j) = varResDD(0).Item("dd" & (m + 1))
+                        ddStat(j) = varResDD(0).Item("dd" & (m + 1))
                     Else
-                        dist(j) = -999.0F
+                        ddStat(j) = -999.0F
                     End If
 
                     'method of optimal interpolation
                     ' r0 = signal covariance matrix for data values (IN)
                     ' rin = diagonal matrix: (r0=observation error covariance matrix)
                     r0overa2 = dee(j) / dlimax    ' == r0/(alfa^2)
-                    If dist(j) > -100 And r0overa2 > 0 Then
+                    If ddStat(j) > -100 And r0overa2 > 0 Then
 
                         ' The weight is (1 - r)²/r² with r = distance/dlimax. At dlimax 500, a
                         ' station at 100 km has r 0.2 and weight 0.64/0.04 = 16. One at 250 km has
@@ -423,15 +423,15 @@ cinq:
 
                 For l = 0 To i - 1
                     r0overa2 = dee(l) / dlimax
-                    If dist(l) > -100 And r0overa2 > 0 Then
-                        dMoy += dist(l) * (((1 - r0overa2) ^ 2) / (r0overa2 ^ 2))
+                    If ddStat(l) > -100 And r0overa2 > 0 Then
+                        dMoy += ddStat(l) * (((1 - r0overa2) ^ 2) / (r0overa2 ^ 2))
                     End If
                 Next
 
                 ' A first station within 1 km-equivalent with a valid value is used as is, not
                 ' blended.
-                If dee(0) < 1 And dist(0) > -80 Then
-                    fdd = dist(0)
+                If dee(0) < 1 And ddStat(0) > -80 Then
+                    fdd = ddStat(0)
                 Else
                     If dc0overa2_sum > 0.0 Then
                         fdd = dMoy / dc0overa2_sum
