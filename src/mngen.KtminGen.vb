@@ -423,9 +423,9 @@ Partial Module mngen
             Dim ktP As Single
             Dim flagGood As Boolean
 
-            Dim veryshort As Single
+            Dim profileNr As Single
             Dim SkyType As Short
-            Dim SkyType1 As Short
+            Dim hsClass As Short
             Dim kT1 As Short
             Dim mA As Single
             Dim phiM As Single
@@ -486,24 +486,24 @@ Partial Module mngen
 
                             ' Elevation class in steps of 0.31416, e.g. hs 0.7 gives 2, clamped to
                             ' 0..4.
-                            SkyType1 = CShort(Int(hs / 0.31416))
-                            If SkyType1 < 0 Then SkyType1 = 0
-                            If SkyType1 > 4 Then SkyType1 = 4
+                            hsClass = CShort(Int(hs / 0.31416))
+                            If hsClass < 0 Then hsClass = 0
+                            If hsClass > 4 Then hsClass = 4
 
                             ' A zero in profile 4 at minute 10 counts as a class with no
                             ' stored profiles. The class is then shifted step by step in elevation
                             ' and kt toward a filled one.
-                            If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
+                            If arr(kT1 * 300 + hsClass * 60 + SkyType * 20 + 4, 10) = 0 Then
                                 ' vicinity profiles not yet available
                                 ' search for the nearest
-                                If SkyType1 < 2 Then SkyType1 += 1
-                                If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
+                                If hsClass < 2 Then hsClass += 1
+                                If arr(kT1 * 300 + hsClass * 60 + SkyType * 20 + 4, 10) = 0 Then
                                     If kT1 < 5 Then kT1 += 1
-                                    If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
+                                    If arr(kT1 * 300 + hsClass * 60 + SkyType * 20 + 4, 10) = 0 Then
                                         If kT1 < 6 Then kT1 += 1
-                                        If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
-                                            If SkyType1 < 3 Then SkyType1 += 1
-                                            If arr(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + 4, 10) = 0 Then
+                                        If arr(kT1 * 300 + hsClass * 60 + SkyType * 20 + 4, 10) = 0 Then
+                                            If hsClass < 3 Then hsClass += 1
+                                            If arr(kT1 * 300 + hsClass * 60 + SkyType * 20 + 4, 10) = 0 Then
                                                 If kT1 < 9 Then kT1 += 1
                                             End If
                                         End If
@@ -521,7 +521,7 @@ Partial Module mngen
                             While (meankt < 0.9 - ckts * 0.004 Or Not (flagGood)) And ckts < 30
 
                                 ' Random profile number 0..19 within the chosen class.
-                                veryshort = Int(Rnd() * 20)
+                                profileNr = Int(Rnd() * 20)
 
                                 deltaghmi = 0
                                 mA = 0 : ktLow = 2
@@ -529,7 +529,7 @@ Partial Module mngen
                                 For i = 0 To 59
                                     Call Sonnenwinkel(CSng(hi + i / 60), False)
                                     If sinhs > 0 Then
-                                        ktMinute = arr(CInt(kT1 * 300 + SkyType1 * 60 + SkyType * 20 + veryshort), i)
+                                        ktMinute = arr(CInt(kT1 * 300 + hsClass * 60 + SkyType * 20 + profileNr), i)
                                         If ktMinute < kta Then ktMinute = kta
                                         If ktMinute > ktmax Then ktMinute = ktmax
                                         If ktMinute > mA Then mA = ktMinute
