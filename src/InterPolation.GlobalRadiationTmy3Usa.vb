@@ -15,10 +15,10 @@ Partial Public Module InterPolation
     Friend Sub GhInterPolGeo_tmy3usa()
 
 #Region "Declarations of geographical interpolation in tmy3"
-        Dim h_station As Single
+        Dim Dist_Eff As Single
         Dim FFile, Flag As Short
         Dim NStatProf1, i, j, NBasStatGhFlag, NStatGhJaFlag, Lon_Min, Lat_Min, Lat_Max, Lon_Max As Short
-        Dim Phi1, Lambda1, CosPhi1, CosPhi2, CosLambda1, CosLambda2, x, SinLambda2, SinLambda1, SinPhi2, SinPhi1, Dist, Dh_Buf, DistMax As Single
+        Dim Phi1, Lambda1, CosPhi1, CosPhi2, CosLambda1, CosLambda2, x, SinLambda2, SinLambda1, SinPhi2, SinPhi1, Dist, Dist_Ratio, DistMax As Single
         Dim My_row As Integer
         Dim WMONrT(120) As String
         Dim lat_StatT(120) As Single
@@ -32,7 +32,7 @@ Partial Public Module InterPolation
         Dim Ghex_Stat(6) As Single
         Dim NearestDist As Single
         Dim GhStat(5) As Single
-        Dim Ghex_Stat_final, Sum_Ghex_I_H_hor, Sum_Profile_I_H_I_H As Single
+        Dim Gh_Stat_final, Sum_WeightedRatio, Sum_Weight As Single
         Dim SqlSelect, SqlSort As String
         Dim RowsAltM(), row() As DataRow
         Dim Sql, SqlStatSort As String
@@ -269,8 +269,8 @@ Partial Public Module InterPolation
                         ' 0.15 per metre of altitude difference, then scales by the latitude
                         ' penalty. Two points 10 km apart with 400 m difference give sqrt(100 +
                         ' 3600) ≈ 60.8 before the penalty.
-                        h_station = Deltah * Sqrt((Dist * 6378) ^ 2 + (0.15 * (row(My_row).Item("alt") - altitude)) ^ 2)
-                        If h_station < DistMax Then
+                        Dist_Eff = Deltah * Sqrt((Dist * 6378) ^ 2 + (0.15 * (row(My_row).Item("alt") - altitude)) ^ 2)
+                        If Dist_Eff < DistMax Then
                             Flag = 0
 
                             ' Counts months with a non-negative value. This is done only for
@@ -292,11 +292,11 @@ Partial Public Module InterPolation
                     ' A station within an effective distance of 1 is used alone if its record is
                     ' complete. Complete means all 12 months, or more than 6 beyond 65° latitude.
                     ' And binds tighter than Or here.
-                    If h_station <= 1 And
+                    If Dist_Eff <= 1 And
                 (Flag > 6 And Abs(latitude) > 65 Or Flag = 12 _
                  And Abs(latitude) <= 65) Then
                         NearestGhStat(0) = CStr(row(My_row).Item("wmonr"))
-                        Dist_Stat(0) = h_station
+                        Dist_Stat(0) = Dist_Eff
                         Lat_Stat(0) = CSng(row(My_row).Item("lat"))
                         Alt_Stat(0) = CShort(row(My_row).Item("alt"))
                         Long_Stat(0) = CSng(row(My_row).Item("lon"))
@@ -306,10 +306,10 @@ Partial Public Module InterPolation
                         GoTo 13
                     End If
                     ' Up to 121 candidates fit the temporary arrays, indices 0 to 120.
-                    If h_station < DistMax And Flag > 6 And NStatProf1 < 121 Then
+                    If Dist_Eff < DistMax And Flag > 6 And NStatProf1 < 121 Then
                         NStatProf1 = NStatProf1 + 1
                         WMONrT(NStatProf1 - 1) = CStr(row(My_row).Item("wmonr"))
-                        Dist_StatT(NStatProf1 - 1) = h_station
+                        Dist_StatT(NStatProf1 - 1) = Dist_Eff
                         lat_StatT(NStatProf1 - 1) = CSng(row(My_row).Item("lat"))
                         Alt_StatT(NStatProf1 - 1) = CShort(row(My_row).Item("alt"))
                         long_StatT(NStatProf1 - 1) = CSng(row(My_row).Item("lon"))
@@ -322,7 +322,7 @@ Partial Public Module InterPolation
                                     ' pushed 60 further away. At LaKoX 600 the line is at 135.2.
                                     If LaKoY < -97 + 0.387 * LaKoX And LaKoY > -97 + 0.387 * LaKoX - 60 Then
                                         If row(My_row).Item("wmonr") = "67350" Then
-                                            Dist_StatT(NStatProf1 - 1) = h_station + 60
+                                            Dist_StatT(NStatProf1 - 1) = Dist_Eff + 60
                                         End If
                                     End If
                                 End If
@@ -335,7 +335,7 @@ Partial Public Module InterPolation
                                     ' pushed 60 further away.
                                     If LaKoY > -97 + 0.387 * LaKoX And LaKoY < -97 + 0.387 * LaKoX + 60 Then
                                         If row(My_row).Item("wmonr") = "67240" Then
-                                            Dist_StatT(NStatProf1 - 1) = h_station + 60
+                                            Dist_StatT(NStatProf1 - 1) = Dist_Eff + 60
                                         End If
                                     End If
                                 End If
@@ -370,10 +370,10 @@ Partial Public Module InterPolation
             ' nearest six kept. GhStat holds six entries, so the count must not exceed 6 from here
             ' on.
             If NStatProf1 > 5 Then
-                Dim h_StatThislatWidth(NStatProf1 - 1) As Single, STABaT(NStatProf1 - 1) As String
-                Array.Copy(Dist_StatT, h_StatThislatWidth, NStatProf1)
+                Dim Dist_StatSorted(NStatProf1 - 1) As Single, STABaT(NStatProf1 - 1) As String
+                Array.Copy(Dist_StatT, Dist_StatSorted, NStatProf1)
                 Array.Copy(WMONrT, STABaT, NStatProf1)
-                Array.Sort(h_StatThislatWidth, STABaT)
+                Array.Sort(Dist_StatSorted, STABaT)
                 For i = 0 To NStatProf1 - 1
                     ' Other attributes are found by station number. A number appearing twice among
                     ' candidates therefore gets the first entry's altitude and coordinates.
@@ -386,7 +386,7 @@ Partial Public Module InterPolation
                 If NStatProf1 > 6 Then
                     NStatProf1 = 6
                 End If
-                Array.Copy(h_StatThislatWidth, Dist_Stat, NStatProf1)
+                Array.Copy(Dist_StatSorted, Dist_Stat, NStatProf1)
                 Array.Copy(STABaT, NearestGhStat, NStatProf1)
             Else
                 If NStatProf1 > 0 Then
@@ -453,7 +453,7 @@ Partial Public Module InterPolation
 
             For MonthNr = 0 To 11
                 NBasStatGhFlag = 0
-                Sum_Profile_I_H_I_H = 0
+                Sum_Weight = 0
 
                 For j = 0 To NStatProf1 - 1
                     GhStat(j) = -999
@@ -486,12 +486,12 @@ Partial Public Module InterPolation
                     Else
                         GhStat(j) = -999
                     End If
-                    Dh_Buf = Dist_Stat(j) / DistMax
-                    If GhStat(j) > -100 And Dh_Buf > 0 Then
+                    Dist_Ratio = Dist_Stat(j) / DistMax
+                    If GhStat(j) > -100 And Dist_Ratio > 0 Then
                         ' Weight is (1 − d)² / d² with d = distance / DistMax. At DistMax 200, a
                         ' station at 50 gets 9, one at 100 gets 1, and one at DistMax gets 0.
                         ' Stations with d = 0 or a -999 ratio add nothing here.
-                        Sum_Profile_I_H_I_H = Sum_Profile_I_H_I_H + (1 - Dh_Buf) ^ 2 / Dh_Buf ^ 2
+                        Sum_Weight = Sum_Weight + (1 - Dist_Ratio) ^ 2 / Dist_Ratio ^ 2
                     End If
                 Next j
 
@@ -518,31 +518,31 @@ Partial Public Module InterPolation
                 End If
                 nearestGh = NearestDist
                 If NStatProf1 > 0 Then
-                    Sum_Ghex_I_H_hor = 0
+                    Sum_WeightedRatio = 0
                     NStatGhJaFlag = 0
                     For i = 0 To NStatProf1 - 1
-                        Dh_Buf = Dist_Stat(i) / DistMax
-                        If GhStat(i) > -100 And Dh_Buf > 0 Then
+                        Dist_Ratio = Dist_Stat(i) / DistMax
+                        If GhStat(i) > -100 And Dist_Ratio > 0 Then
                             ' Same weight and exclusions as the denominator, so the quotient is a
                             ' weighted mean of the station ratios.
-                            Sum_Ghex_I_H_hor = Sum_Ghex_I_H_hor + GhStat(i) * ((1 - Dh_Buf) ^ 2 / Dh_Buf ^ 2)
+                            Sum_WeightedRatio = Sum_WeightedRatio + GhStat(i) * ((1 - Dist_Ratio) ^ 2 / Dist_Ratio ^ 2)
                         End If
                     Next
                     ' A station within 1 with a valid ratio is used directly. Ratio × its own
                     ' GetGhex restores its value.
                     If Dist_Stat(0) < 1 And GhStat(0) > -100 Then
-                        Ghex_Stat_final = GhStat(0) * Ghex_Stat(0)
+                        Gh_Stat_final = GhStat(0) * Ghex_Stat(0)
                     Else
-                        If Sum_Profile_I_H_I_H > 0 Then
+                        If Sum_Weight > 0 Then
                             ' The weighted ratio is scaled back by GetGhex at the site. With no
                             ' usable weight the month becomes -999.
-                            Ghex_Stat_final = Sum_Ghex_I_H_hor / Sum_Profile_I_H_I_H * GetGhex(MonthNr, latitude, longitude)
+                            Gh_Stat_final = Sum_WeightedRatio / Sum_Weight * GetGhex(MonthNr, latitude, longitude)
                         Else
-                            Ghex_Stat_final = -999
+                            Gh_Stat_final = -999
                         End If
                     End If
                 Else
-                    Ghex_Stat_final = -999 : ghi(MonthNr) = -999
+                    Gh_Stat_final = -999 : ghi(MonthNr) = -999
                 End If
 
                 ' Distance limits for the satellite blend depend on region: 10/50 in the Europe
@@ -561,17 +561,17 @@ Partial Public Module InterPolation
                 End If
 
                 'Use satellite data if no stations are close and if abs(latitude)<62
-                If (NearestDist > MinDist Or Ghex_Stat_final < -99) And Abs(latitude) < 62 Then
+                If (NearestDist > MinDist Or Gh_Stat_final < -99) And Abs(latitude) < 62 Then
                     GhInt_Sat_iProfile = GhInt_Sat(MonthNr)
                     If NearestDist > MaxDist Then
                         If GhInt_Sat_iProfile >= 0 Then
                             ghi(MonthNr) = GhInt_Sat_iProfile
                         Else
-                            ghi(MonthNr) = Round(Ghex_Stat_final, 1)
+                            ghi(MonthNr) = Round(Gh_Stat_final, 1)
                         End If
                     Else
                         If GhInt_Sat_iProfile >= 0 Then
-                            GHInt_Stat = Round(Ghex_Stat_final, 1)
+                            GHInt_Stat = Round(Gh_Stat_final, 1)
                             If GHInt_Stat >= 0 And GhInt_Sat_iProfile >= 0 Then
                                 ' Linear blend over MinDist..MaxDist. With 20/100 and the nearest
                                 ' station at 60, station and satellite values get half each.
@@ -608,12 +608,12 @@ Partial Public Module InterPolation
                                 End If
                             End If
                         Else
-                            ghi(MonthNr) = Round(Ghex_Stat_final, 1)
+                            ghi(MonthNr) = Round(Gh_Stat_final, 1)
                             NotPossFlag = 0
                         End If
                     End If
                 Else
-                    ghi(MonthNr) = Round(Ghex_Stat_final, 1)
+                    ghi(MonthNr) = Round(Gh_Stat_final, 1)
                 End If
                 ' Missing months are left out of the sum and of the yearly divisor.
                 If ghi(MonthNr) > -99 Then ghi(12) = ghi(12) + ghi(MonthNr) : nGhMonths = nGhMonths + 1
@@ -685,18 +685,18 @@ Partial Public Module InterPolation
                 SqlSort = "wmonr DESC"
                 RowsAltM = dt.Select(SqlSelect, SqlSort, DataViewRowState.CurrentRows)
                 If RowsAltM.Length > 0 Then
-                    Ghex_Stat_final = CSng(RowsAltM(0).Item("gh" & CStr(MonthNr + 1)))
+                    Gh_Stat_final = CSng(RowsAltM(0).Item("gh" & CStr(MonthNr + 1)))
                     ' A negative month becomes 0 only where GetGhex at the station is 0. Otherwise
                     ' it stays negative and is left out of the yearly sum.
-                    If Ghex_Stat_final < 0 Then
+                    If Gh_Stat_final < 0 Then
                         Ghex_Stat(0) = CSng(GetGhex(MonthNr, Lat_Stat(0), Long_Stat(0)))
-                        If Ghex_Stat(0) = 0 Then Ghex_Stat_final = 0
+                        If Ghex_Stat(0) = 0 Then Gh_Stat_final = 0
                     End If
-                    If HelpStatGEO(MonthNr, 0) > 0 And Ghex_Stat_final > 0 Then Ghex_Stat_final = HelpStatGEO(MonthNr, 0) * Ghex_Stat_final
+                    If HelpStatGEO(MonthNr, 0) > 0 And Gh_Stat_final > 0 Then Gh_Stat_final = HelpStatGEO(MonthNr, 0) * Gh_Stat_final
                 Else
-                    Ghex_Stat_final = -999
+                    Gh_Stat_final = -999
                 End If
-                ghi(MonthNr) = Round(Ghex_Stat_final, 1)
+                ghi(MonthNr) = Round(Gh_Stat_final, 1)
                 If ghi(MonthNr) >= 0 Then ghi(12) = ghi(12) + ghi(MonthNr) : nGhMonths = nGhMonths + 1
             Next MonthNr
             If nGhMonths > 0 Then ghi(12) = ghi(12) / nGhMonths Else ghi(12) = -999
