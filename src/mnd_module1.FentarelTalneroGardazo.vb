@@ -187,13 +187,9 @@ Partial Public Module mnd_module1
                             ' Below the horizon sinhs is 0 or negative, so beam is forced to 0
                             ' instead of dividing.
                             If sinhs > 0 Then
-                                Dim aa2 = ghmi(dofy, hi * 60 + IT7)
-                                Dim ccc = dhmi(dofy, hi * 60 + IT7)
-
-                                Dim yy = aa2 - ccc
                                 ' This is beam normal = (global - diffuse) / sin(solar elevation).
                                 ' For example, (500 - 100) / 0.5 = 800.
-                                qk = yy / sinhs
+                                qk = (ghmi(dofy, hi * 60 + IT7) - dhmi(dofy, hi * 60 + IT7)) / sinhs
 
                             Else
                                 qk = 0
