@@ -60,7 +60,7 @@ Partial Module mngen
             globaldefinitions.ghmonth(12) = 0
             globaldefinitions.DhMonth(12) = 0
             globaldefinitions.BmMonth(12) = 0
-            Dim ktold As Single = 0
+            Dim fitScore As Single = 0
             altk = 0.5
             For month = 0 To 11
                 'calculation with year-numbers
@@ -121,12 +121,12 @@ Partial Module mngen
 
                         If df > 0 Then
                             sum = 0
-                            ktold = 0
+                            fitScore = 0
                             ress = 0
-                            ' ktold is 1 minus the relative error of the minute mean against the
+                            ' fitScore is 1 minus the relative error of the minute mean against the
                             ' hourly mean. The acceptance bar drops by 0.004 per retry, e.g. 0.8
                             ' after 25 tries, and the loop stops after 100 tries.
-                            Do While ktold < 0.9 - ress * 0.004 And ress < 100
+                            Do While fitScore < 0.9 - ress * 0.004 And ress < 100
                                 sum = 0
                                 For j1 = 0 To 11
                                     '2.     Hour loop
@@ -228,9 +228,9 @@ Partial Module mngen
                                 ' This is comparable to dsum, the mean of the 12 hourly values.
                                 sum = sum / 720
                                 If dsum > 0 Then
-                                    ktold = 1 - Math.Abs((sum - dsum)) / dsum
+                                    fitScore = 1 - Math.Abs((sum - dsum)) / dsum
                                 Else
-                                    ktold = 1
+                                    fitScore = 1
                                 End If
                                 ress = ress + 1
                             Loop
@@ -251,7 +251,7 @@ Partial Module mngen
                             ' factor dsum/sum restores the half-day mean, and each minute is then
                             ' kept between kta and ktmax times the extraterrestrial horizontal
                             ' value.
-                            If ktold < 0.9 Then
+                            If fitScore < 0.9 Then
                                 sum2 = 0
                                 For j1 = 0 To 11
                                     hi = j * 12 + j1
@@ -276,7 +276,7 @@ Partial Module mngen
                                         ghmonth(month) = ghmonth(month) + ghmi(dofy, hi * 60 + i)
                                     Next i
                                 Next j1
-                            End If ' ktold > .9
+                            End If ' fitScore > .9
                         End If  ' sum > 0
                     Next j
                 Next dofm
@@ -414,11 +414,11 @@ Partial Module mngen
 
             Dim ktr As Single
 
-            Dim meankt As Single
+            Dim fitScore As Single
 
             Dim hFib As Single
 
-            Dim deltaghmi As Single
+            Dim ghmiMean As Single
 
             Dim ktP As Single
             Dim flagGood As Boolean
@@ -435,7 +435,7 @@ Partial Module mngen
             Dim Beam0, kta, ktmax As Single
 
             Call SetAlbedoN()
-            deltaghmi = 0
+            ghmiMean = 0
             gkmonth(12) = 0
             ghmonth(12) = 0
             DhMonth(12) = 0
@@ -512,18 +512,18 @@ Partial Module mngen
                             End If
 
                             ckts = 0
-                            meankt = 0
+                            fitScore = 0
                             flagGood = True
 
                             ' Retries a random profile until its hourly mean is close enough and
                             ' it passes the jump check. The bar drops by 0.004 per try, and the
                             ' loop stops after 30 tries.
-                            While (meankt < 0.9 - ckts * 0.004 Or Not (flagGood)) And ckts < 30
+                            While (fitScore < 0.9 - ckts * 0.004 Or Not (flagGood)) And ckts < 30
 
                                 ' Random profile number 0..19 within the chosen class.
                                 profileNr = Int(Rnd() * 20)
 
-                                deltaghmi = 0
+                                ghmiMean = 0
                                 mA = 0 : ktLow = 2
 
                                 For i = 0 To 59
@@ -537,19 +537,19 @@ Partial Module mngen
 
                                         ghmi(dofy, hi * 60 + i) = ktMinute * gcsmi(dofy, hi * 60 + i)
 
-                                        deltaghmi += ghmi(dofy, hi * 60 + i)
+                                        ghmiMean += ghmi(dofy, hi * 60 + i)
                                     End If
                                 Next i
 
                                 ckts += 1 ' loop counter
                                 ' Minutes with the sun down add nothing but still count, so this
                                 ' is the mean over the whole hour.
-                                deltaghmi /= 60
+                                ghmiMean /= 60
 
                                 If Gh(dofy, hi) > 0 Then
-                                    meankt = 1 - Math.Abs(deltaghmi - Gh(dofy, hi)) / Gh(dofy, hi)
+                                    fitScore = 1 - Math.Abs(ghmiMean - Gh(dofy, hi)) / Gh(dofy, hi)
                                 Else
-                                    meankt = 1
+                                    fitScore = 1
                                 End If
                                 flagGood = True
                                 ' minimal kt > 0.3 if clouds
@@ -568,14 +568,14 @@ Partial Module mngen
                             End While
 
                             Gb = 0
-                            If Gh(dofy, hi) > 0 And deltaghmi > 0 Then
+                            If Gh(dofy, hi) > 0 And ghmiMean > 0 Then
                                 'normalize GhMi to the hourly value Gh
-                                If Math.Abs((deltaghmi - Gh(dofy, hi)) / Gh(dofy, hi)) > 0.02 Then
+                                If Math.Abs((ghmiMean - Gh(dofy, hi)) / Gh(dofy, hi)) > 0.02 Then
                                     Gb = 0
                                     For i = 0 To 59
                                         Call Sonnenwinkel(CSng(hi + i / 60), False)
                                         If sinhs > 0 Then
-                                            ghmi(dofy, hi * 60 + i) = ghmi(dofy, hi * 60 + i) * (Gh(dofy, hi) / deltaghmi)
+                                            ghmi(dofy, hi * 60 + i) = ghmi(dofy, hi * 60 + i) * (Gh(dofy, hi) / ghmiMean)
                                             If ghmi(dofy, hi * 60 + i) < Beam0 * sinhs * sunpart * kta Then ghmi(dofy, hi * 60 + i) = Beam0 * sinhs * sunpart * kta
                                             If ghmi(dofy, hi * 60 + i) > Beam0 * sinhs * sunpart * ktmax Then ghmi(dofy, hi * 60 + i) = Beam0 * sinhs * sunpart * ktmax
 
