@@ -97,21 +97,21 @@ Partial Public Module InterPolation
             ' The markers are compared case-sensitively. A first line holding both mn and daily
             ' goes to the daily import, and nothing below runs.
             hk = InStr(line, "mn", CompareMethod.Binary)
-            Dim spalten As Short = InStr(line, "daily", CompareMethod.Binary)
+            Dim dailypara As Short = InStr(line, "daily", CompareMethod.Binary)
             Dim lonpara As Short = InStr(line, "lon=", CompareMethod.Binary)
             Dim zonenpara As Short = InStr(line, "timezone=", CompareMethod.Binary)
-            If hk > 0 And spalten > 0 Then
+            If hk > 0 And dailypara > 0 Then
                 Import_daily_values(importhourname)
                 Return
             End If
-            Dim lonim As Single
+            Dim filezone As Single
             ' With lon= in the first line, hours are later shifted by IZZone - 1, unless timezone=
             ' gives exactly IZZone. The value is read after the nine characters of timezone=, so
             ' "lon=8 timezone=1" gives 1.
             If lonpara > 0 Then
                 If zonenpara > 0 Then
-                    lonim = Val(Right(line, line.Length - (zonenpara + 8)))
-                    If lonim <> IZZone Then
+                    filezone = Val(Right(line, line.Length - (zonenpara + 8)))
+                    If filezone <> IZZone Then
                         importtimezone = (IZZone - 1)
                     End If
                 Else
