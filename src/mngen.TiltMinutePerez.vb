@@ -542,7 +542,7 @@ Partial Module mngen
         Dim SumDry As Single
         Dim w(8784) As Single
 
-        Dim WetDays As Long = 0
+        Dim WetHours As Long = 0
         Dim SumWet As Single
         Dim Rationsp As Single
         Dim hx As Short
@@ -654,7 +654,7 @@ Partial Module mngen
 
                     End If
 
-                    If wet(dofy, hi) > 0 Then WetDays = WetDays + 1
+                    If wet(dofy, hi) > 0 Then WetHours = WetHours + 1
 
 
                     ' w holds classes only for hours already visited. The look-back therefore sees
