@@ -14,7 +14,7 @@ Partial Public Module InterPolation
         End If
         ' VB's And does not short-circuit, so every condition is evaluated even when m is out of
         ' range.
-        If m > 0 And m < 12 And dofy < 31 Then dofy = CShort(tnr(m + 1, sy(m + 1)) + dofy)
+        If m > 0 And m < 12 And dofy < 31 Then dofy = tnr(m + 1, sy(m + 1)) + dofy
     End Sub
 
     Private Sub check_timedifference()
@@ -329,7 +329,7 @@ again:
             If dt.Length > 0 Then
                 ia1 = -1S
                 While Not ia1 = dt.Length - 1
-                    ia1 = CShort(ia1 + 1S)
+                    ia1 = ia1 + 1S
                     If Not IsDBNull(dt(ia1).Item(4)) Then
                         lat = CSng(dt(ia1).Item("lat")) * DGTORD
                         lon = CSng(dt(ia1).Item("lon")) * DGTORD
@@ -373,9 +373,9 @@ again:
                         i = 1S
                         GoTo LL2
                     ElseIf dsigm < maxdist And i < 1000S Then
-                        i = CShort(i + 1S)
+                        i = i + 1S
                         wmonr_tt(i - 1S) = CStr(dt(ia1).Item("wmonr"))
-                        dist_tt(i - 1S) = CSng(dsigm)
+                        dist_tt(i - 1S) = dsigm
                     End If
                 End While
             End If
@@ -457,7 +457,7 @@ again:
             For i2 = 0S To i - 1S
                 ' Weight is ((1-r)/r)^2 with r = distance/maxdist. At maxdist 400, stations at 100
                 ' and 200 get weights 9 and 1.
-                r = CSng(dist_tt1(i2) / maxdist)
+                r = dist_tt1(i2) / maxdist
                 summe += (1 - r) ^ 2 / (r ^ 2)
             Next
             For j2 = 4S To 55
@@ -466,14 +466,14 @@ again:
                 summe = 0
                 For i2 = 0S To i - 1S
                     If ttnetv(i2, j2) > -990 Then
-                        r = CSng(dist_tt1(i2) / maxdist)
+                        r = dist_tt1(i2) / maxdist
                         summe += ((1 - r) ^ 2 / r ^ 2)
                     End If
                 Next
                 sum_pdw = 0
                 For i2 = 0S To i - 1S
                     If ttnetv(i2, j2) > -990 Then
-                        r = CSng(dist_tt1(i2) / maxdist)
+                        r = dist_tt1(i2) / maxdist
                         pdw = CSng(((1 - r) ^ 2 / r ^ 2) / summe)
                         sum_pdw += ttnetv(i2, j2) * pdw
                     End If
