@@ -175,7 +175,7 @@ Partial Module mngen
                     Dim Bias As Single
                     ' Bias is the observed monthly mean over the computed one. For example, an
                     ' observed 100 and a computed mean of 80 give 1.25.
-                    Bias = CSng(dhiori(iGMD) / (DHMonth(iGMD) / kh(iGMD)))
+                    Bias = dhiori(iGMD) / (DHMonth(iGMD) / kh(iGMD))
                     ' Diffuse is only rescaled when the computed mean is off by more than 3 %.
                     If Abs(1 - Bias) > 0.03 Then
                         ghmonth(iGMD) = 0
@@ -194,14 +194,14 @@ Partial Module mngen
                             For hi = 0 To 23
                                 SetHour(hi, True)
                                 If dh(dofy, hi) > 0 Then
-                                    dh(dofy, hi) = CSng(dh(dofy, hi) * Bias)
+                                    dh(dofy, hi) = dh(dofy, hi) * Bias
                                     ' Capping diffuse at Gh keeps the recomputed beam from going
                                     ' negative.
                                     If dh(dofy, hi) > Gh(dofy, hi) Then
                                         dh(dofy, hi) = Gh(dofy, hi)
                                     End If
                                     If sinhs > 0 Then
-                                        Bm(dofy, hi) = CSng((Gh(dofy, hi) - dh(dofy, hi)) / sinhs)
+                                        Bm(dofy, hi) = (Gh(dofy, hi) - dh(dofy, hi)) / sinhs
                                     End If
                                 End If
                                 If Gh(dofy, hi) > -5 Then
