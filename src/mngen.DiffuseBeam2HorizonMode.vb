@@ -21,11 +21,11 @@ Partial Module mngen
             ' Slot 0 holds the previous hour, slot 1 the current hour and slot 2 the next hour,
             ' for Gh and Zs. The diffuse models take all three. -999 means no neighbour, as for
             ' the first hour of the year.
-            Dim TaupDummy(2) As Double
+            Dim Ghdummy(2) As Double
             Dim Zsdummy(2) As Double
-            TaupDummy(0) = -999
-            TaupDummy(1) = -999
-            TaupDummy(2) = -999
+            Ghdummy(0) = -999
+            Ghdummy(1) = -999
+            Ghdummy(2) = -999
             Zsdummy(0) = -999
             Zsdummy(1) = -999
             Zsdummy(2) = -999
@@ -97,15 +97,15 @@ Partial Module mngen
                                 Select Case hi
                                     Case 0 To 22
                                         SetHour(hi + 1, True)
-                                        TaupDummy(2) = Gh(dofy, hi + 1)
+                                        Ghdummy(2) = Gh(dofy, hi + 1)
                                         Zsdummy(2) = Zs
                                     Case 23
                                         SetDay(dofy + 1)
                                         SetHour(0, True)
                                         If dofy < tnr(13, sy(13)) - 1 Then
-                                            TaupDummy(2) = Gh(dofy + 1, 0)
+                                            Ghdummy(2) = Gh(dofy + 1, 0)
                                         Else
-                                            TaupDummy(2) = Gh(dofy, 0)
+                                            Ghdummy(2) = Gh(dofy, 0)
                                         End If
                                         Zsdummy(2) = Zs
                                         ' SetDay and SetHour change the sun position state. It has
@@ -114,7 +114,7 @@ Partial Module mngen
                                         SetDay(dofy)
                                 End Select
                                 SetHour(hi, True)
-                                TaupDummy(1) = Gh(dofy, hi)
+                                Ghdummy(1) = Gh(dofy, hi)
                                 Zsdummy(1) = Zs
                                 ' A td below -200 is passed on as missing.
                                 If td(dofy, hi) < -200 Then
@@ -125,16 +125,16 @@ Partial Module mngen
                                 Select Case diffuse_model
 
                                     Case 0 'Dirint2
-                                        BmValue = DirInt2(CSng(TaupDummy(0)), CSng(TaupDummy(1)), CSng(TaupDummy(2)), CSng(Zsdummy(0)), CSng(Zsdummy(1)), CSng(Zsdummy(2)), Taup, I0(dofy))
+                                        BmValue = DirInt2(CSng(Ghdummy(0)), CSng(Ghdummy(1)), CSng(Ghdummy(2)), CSng(Zsdummy(0)), CSng(Zsdummy(1)), CSng(Zsdummy(2)), Taup, I0(dofy))
 
                                     Case 1  'Aus - Diffint
-                                        BmValue = Dir_aus(CSng(TaupDummy(0)), CSng(TaupDummy(1)), CSng(TaupDummy(2)), CSng(Zsdummy(0)), CSng(Zsdummy(1)), CSng(Zsdummy(2)), Taup, I0(dofy))
+                                        BmValue = Dir_aus(CSng(Ghdummy(0)), CSng(Ghdummy(1)), CSng(Ghdummy(2)), CSng(Zsdummy(0)), CSng(Zsdummy(1)), CSng(Zsdummy(2)), Taup, I0(dofy))
 
                                     Case 2  'Skartveit
-                                        BmValue = dirskart(CSng(TaupDummy(0)), CSng(TaupDummy(1)), CSng(TaupDummy(2)), CSng(Zsdummy(0)), CSng(Zsdummy(1)), CSng(Zsdummy(2)), I0(dofy))
+                                        BmValue = dirskart(CSng(Ghdummy(0)), CSng(Ghdummy(1)), CSng(Ghdummy(2)), CSng(Zsdummy(0)), CSng(Zsdummy(1)), CSng(Zsdummy(2)), I0(dofy))
 
                                     Case 3 'engerer
-                                        BmValue = Dir_eng(CSng(TaupDummy(1)), CSng(Zsdummy(1)), I0(dofy), Gcs(dofy, hi))
+                                        BmValue = Dir_eng(CSng(Ghdummy(1)), CSng(Zsdummy(1)), I0(dofy), Gcs(dofy, hi))
                                 End Select
                                 Maxi = Beam_max(sinhs)
                                 If BmValue > Maxi Then
@@ -142,7 +142,7 @@ Partial Module mngen
                                 End If
                                 ' Diffuse is derived from the capped beam, so the three components
                                 ' stay consistent.
-                                dh(dofy, hi) = CSng(TaupDummy(1) - BmValue * sinhs)
+                                dh(dofy, hi) = CSng(Ghdummy(1) - BmValue * sinhs)
                                 Bm(dofy, hi) = BmValue
                                 If SHF Then
                                     Call HorizonhourHorizonMode(Gh(dofy, hi), dh(dofy, hi), BmValue, rhody(dofy))
@@ -161,7 +161,7 @@ Partial Module mngen
                         End If
                         ' Shifts the current hour into the previous slot before the next hour is
                         ' read.
-                        TaupDummy(0) = Gh(dofy, hi)
+                        Ghdummy(0) = Gh(dofy, hi)
                         If Gh(dofy, hi) = -999 Then
                             Zsdummy(0) = -999
                         Else
