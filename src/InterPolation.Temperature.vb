@@ -9,7 +9,7 @@ Friend Sub TaInterPolGeo()
 
 
         Dim Dist, tts, tts2, tt11, tt22, tt33, tt44 As Single
-        Dim b, i, s As Int16
+        Dim b, i, minlong As Int16
         Dim radlati, radloni, dloni, dlone, dlonj, dlonje, dlati, dlatj, Distemp, dist1, dist2, dist5 As Single
         Dim TtFak, MaxDist As Single
         Dim LageArr2(6) As Int16
@@ -193,9 +193,9 @@ Friend Sub TaInterPolGeo()
 
         NotPossFlag = 0
 
-        Dim minalt As Int16
-        Dim maxalt As Int16
-        Dim signlon As Int16
+        Dim minlat As Int16
+        Dim maxlat As Int16
+        Dim maxlong As Int16
 
         Try ' error mode
 
@@ -218,10 +218,10 @@ DbWasZu:
             'prepare max distance which we search and zones
             tti(12) = 0
             MaxDist = 200
-            ' minalt and maxalt hold latitude bounds here. They are Int16, so the box edges are
-            ' rounded to whole degrees, as are s and signlon.
-            minalt = latitude - 2
-            maxalt = latitude + 2
+            ' minlat, maxlat, minlong and maxlong are Int16, so the box edges are rounded to whole
+            ' degrees.
+            minlat = latitude - 2
+            maxlat = latitude + 2
             ' The longitude span is widened by 1/cos(latitude) to cover a similar east-west ground
             ' distance; at 60N, 2 / 0.5 gives 4 degrees. Near the poles it is capped at 179.
             If Math.Cos(latrad) > 0.01 Then
@@ -230,20 +230,20 @@ DbWasZu:
             Else
                 lonSpan = 179
             End If
-            s = longitude - lonSpan
-            If s < -180 Then s = s + 360
-            signlon = longitude + lonSpan
-            If signlon > 180 Then
-                signlon = signlon - 360
+            minlong = longitude - lonSpan
+            If minlong < -180 Then minlong = minlong + 360
+            maxlong = longitude + lonSpan
+            If maxlong > 180 Then
+                maxlong = maxlong - 360
             End If
 
 
-            ' After wrapping, s > signlon means the window crosses the antimeridian and needs OR.
-            ' Example: longitude 178 with span 4 gives lon > 174 or lon < -178.
-            If s > signlon Then
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and (lon > " & s & " or lon < " & signlon & ")"
+            ' After wrapping, minlong > maxlong means the window crosses the antimeridian and needs
+            ' OR. Example: longitude 178 with span 4 gives lon > 174 or lon < -178.
+            If minlong > maxlong Then
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
             Else
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and lon > " & s & " and lon < " & signlon
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and lon > " & minlong & " and lon < " & maxlong
             End If
 
             orderstring = "wmonr" & " " & "DESC"
@@ -258,25 +258,25 @@ DbWasZu:
             'if not enough stations search with increased zones and distance
 ExpandZ1:
             MaxDist = 300
-            minalt = latitude - 3
-            maxalt = latitude + 3
+            minlat = latitude - 3
+            maxlat = latitude + 3
             If Math.Cos(latrad) > 0.01 Then
                 lonSpan = Math.Round(3 / Math.Cos(latrad), 0)
                 If lonSpan > 179 Then lonSpan = 179
             Else
                 lonSpan = 179
             End If
-            s = longitude - lonSpan
-            If s < -180 Then s = s + 360
-            signlon = longitude + lonSpan
-            If signlon > 180 Then
-                signlon = signlon - 360
+            minlong = longitude - lonSpan
+            If minlong < -180 Then minlong = minlong + 360
+            maxlong = longitude + lonSpan
+            If maxlong > 180 Then
+                maxlong = maxlong - 360
             End If
 
-            If s > signlon Then
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and (lon > " & s & " or lon < " & signlon & ")"
+            If minlong > maxlong Then
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
             Else
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and lon > " & s & " and lon < " & signlon
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and lon > " & minlong & " and lon < " & maxlong
             End If
 
             orderstring = "wmonr" & " " & "DESC"
@@ -287,25 +287,25 @@ ExpandZ1n:
 
 ExpandZ2:
             MaxDist = 500
-            minalt = latitude - 5
-            maxalt = latitude + 5
+            minlat = latitude - 5
+            maxlat = latitude + 5
             If Math.Cos(latrad) > 0.01 Then
                 lonSpan = Math.Round(5 / Math.Cos(latrad), 0)
                 If lonSpan > 179 Then lonSpan = 179
             Else
                 lonSpan = 179
             End If
-            s = longitude - lonSpan
-            If s < -180 Then s = s + 360
-            signlon = longitude + lonSpan
-            If signlon > 180 Then
-                signlon = signlon - 360
+            minlong = longitude - lonSpan
+            If minlong < -180 Then minlong = minlong + 360
+            maxlong = longitude + lonSpan
+            If maxlong > 180 Then
+                maxlong = maxlong - 360
             End If
 
-            If s > signlon Then
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and (lon > " & s & " or lon < " & signlon & ")"
+            If minlong > maxlong Then
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
             Else
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and lon > " & s & " and lon < " & signlon
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and lon > " & minlong & " and lon < " & maxlong
             End If
 
             orderstring = "wmonr" & " " & "DESC"
@@ -316,25 +316,25 @@ ExpandZ2n:
 
 ExpandZ3:
             MaxDist = 1000
-            minalt = latitude - 10
-            maxalt = latitude + 10
+            minlat = latitude - 10
+            maxlat = latitude + 10
             If Math.Cos(latrad) > 0.01 Then
                 lonSpan = Math.Round(10 / Math.Cos(latrad), 0)
                 If lonSpan > 179 Then lonSpan = 179
             Else
                 lonSpan = 179
             End If
-            s = longitude - lonSpan
-            If s < -180 Then s = s + 360
-            signlon = longitude + lonSpan
-            If signlon > 180 Then
-                signlon = signlon - 360
+            minlong = longitude - lonSpan
+            If minlong < -180 Then minlong = minlong + 360
+            maxlong = longitude + lonSpan
+            If maxlong > 180 Then
+                maxlong = maxlong - 360
             End If
 
-            If s > signlon Then
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and (lon > " & s & " or lon < " & signlon & ")"
+            If minlong > maxlong Then
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
             Else
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and lon > " & s & " and lon < " & signlon
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and lon > " & minlong & " and lon < " & maxlong
             End If
 
             orderstring = "wmonr" & " " & "DESC"
@@ -345,25 +345,25 @@ ExpandZ3n:
 
 ExpandZ4:
             MaxDist = 2000
-            minalt = latitude - 20
-            maxalt = latitude + 20
+            minlat = latitude - 20
+            maxlat = latitude + 20
             If Math.Cos(latrad) > 0.01 Then
                 lonSpan = Math.Round(20 / Math.Cos(latrad), 0)
                 If lonSpan > 179 Then lonSpan = 179
             Else
                 lonSpan = 179
             End If
-            s = longitude - lonSpan
-            If s < -180 Then s = s + 360
-            signlon = longitude + lonSpan
-            If signlon > 180 Then
-                signlon = signlon - 360
+            minlong = longitude - lonSpan
+            If minlong < -180 Then minlong = minlong + 360
+            maxlong = longitude + lonSpan
+            If maxlong > 180 Then
+                maxlong = maxlong - 360
             End If
 
-            If s > signlon Then
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and (lon > " & s & " or lon < " & signlon & ")"
+            If minlong > maxlong Then
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
             Else
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and lon > " & s & " and lon < " & signlon
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and lon > " & minlong & " and lon < " & maxlong
             End If
 
             orderstring = "wmonr" & " " & "DESC"
@@ -374,25 +374,25 @@ ExpandZ4n:
 
 ExpandZ5:
             MaxDist = 3000
-            minalt = latitude - 30
-            maxalt = latitude + 30
+            minlat = latitude - 30
+            maxlat = latitude + 30
             If Math.Cos(latrad) > 0.01 Then
                 lonSpan = Math.Round(30 / Math.Cos(latrad), 0)
                 If lonSpan > 179 Then lonSpan = 179
             Else
                 lonSpan = 179
             End If
-            s = longitude - lonSpan
-            If s < -180 Then s = s + 360
-            signlon = longitude + lonSpan
-            If signlon > 180 Then
-                signlon = signlon - 360
+            minlong = longitude - lonSpan
+            If minlong < -180 Then minlong = minlong + 360
+            maxlong = longitude + lonSpan
+            If maxlong > 180 Then
+                maxlong = maxlong - 360
             End If
 
-            If s > signlon Then
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and (lon > " & s & " or lon < " & signlon & ")"
+            If minlong > maxlong Then
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and (lon > " & minlong & " or lon < " & maxlong & ")"
             Else
-                selstring = "lat > " & minalt & " and lat < " & maxalt & " and lon > " & s & " and lon < " & signlon
+                selstring = "lat > " & minlat & " and lat < " & maxlat & " and lon > " & minlong & " and lon < " & maxlong
             End If
 
             orderstring = "wmonr" & " " & "DESC"
