@@ -49,7 +49,7 @@ Partial Public Module InterPolation
         Try
 
 
-            Dim ghi As Single
+            Dim weight As Single
             Dim ds2 As Single
 
             Dim rtotg As Single
@@ -258,9 +258,9 @@ Partial Public Module InterPolation
                     ds2 = distx(i) / distk
                     ' Normalised by ft(j) so that the present stations' weights sum to 1. If all
                     ' stations are missing for j, nothing is added and the slot becomes 0.
-                    ghi = ((1 - ds2) ^ 2 / ds2 ^ 2) / ft(j)
+                    weight = ((1 - ds2) ^ 2 / ds2 ^ 2) / ft(j)
                     If ghx(i, j) > -999 Then
-                        rtotg = rtotg + ghx(i, j) * ghi
+                        rtotg = rtotg + ghx(i, j) * weight
                     End If
                 Next
                 rdyG(j) = rtotg
