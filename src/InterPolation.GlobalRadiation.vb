@@ -52,8 +52,8 @@ Partial Public Module InterPolation
 
         NotPossFlag = 0 ' Flag falls keine Daten vorhanden
 
-        Dim NegFlag() As Single
-        Dim NegFlags As Short
+        Dim savedGhi() As Single
+        Dim nPositiveMonths As Short
 
         Try
 
@@ -1065,11 +1065,11 @@ L15:        ' Station unmittelbar am Standort
 
 L18:
         ' Zonale Mittelwerte, positive Monatswerte bleiben erhalten
-        ReDim NegFlag(11)
-        NegFlags = 0
+        ReDim savedGhi(11)
+        nPositiveMonths = 0
         For j1 = 0 To 11
-            NegFlag(j1) = ghi(j1)
-            If ghi(j1) > 0 Then NegFlags = NegFlags + 1
+            savedGhi(j1) = ghi(j1)
+            If ghi(j1) > 0 Then nPositiveMonths = nPositiveMonths + 1
             ghi(j1) = -999
         Next j1
 
@@ -1077,12 +1077,12 @@ L18:
 
         ghi(12) = 0
         For j1 = 0 To 11
-            If NegFlag(j1) > 2 Then ghi(j1) = NegFlag(j1)
+            If savedGhi(j1) > 2 Then ghi(j1) = savedGhi(j1)
             ghi(12) += ghi(j1)
         Next j1
         ghi(12) /= 12
 
-        If NegFlags < 7 Then
+        If nPositiveMonths < 7 Then
             nearestGh = 20000
             NearestStationGh(0) = CStr(0)
             NStatGhFlag = 0
