@@ -131,8 +131,8 @@ Partial Public Module mnd_module1
                 Next
             End If
             InterPolation.set_location_params_dll()
-            ' The status is reset to 0 before the chain runs, so a thrown message replaces it. Fix
-            ' reads that message as a numeric status.
+            ' The status is reset to 0 before the chain runs, so a thrown message replaces it.
+            ' StatusFromException reads that message as a numeric status, or -999 if it is not one.
             sd.fd(0, 8760) = 0
             Try
                 Chain_algorithms.calculate_x()
