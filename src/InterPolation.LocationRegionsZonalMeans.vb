@@ -267,8 +267,8 @@ Partial Public Module InterPolation
 
                         If j = breitenkreis Then ghi(i) = tmp
                     Next j
-                    ' The test uses ghi(i), the month's value for the selected band.
-                    ' Once the sum is -999 it stays -999 for the remaining months.
+                    ' A band value of -100 or below makes the sum -999, and once the sum is -999
+                    ' it stays -999 for the remaining months.
                     If ghi(i) > -100 And ghi(12) > -100 Then
                         ghi(12) = ghi(12) + ghi(i)
                     Else
