@@ -126,7 +126,7 @@ Partial Public Module mnd_module1
 
 
             Dim tav As Single = 0, tmax As Single = 0
-            Dim idx_min As Long = -1
+            Dim idx_hour As Long = -1
             For m As Short = 0 To 11
                 'Stunden
                 dpm = DaysPerMonth(m)
@@ -135,21 +135,21 @@ Partial Public Module mnd_module1
                     dofy = dofm + tnr(m + 1, sy(m + 1))
                     For hi = 0 To 23
 
-                        ' idx_min starts at -1 and is raised before each write, so the first hour
+                        ' idx_hour starts at -1 and is raised before each write, so the first hour
                         ' lands at 0. If the months add up to 365 days, the last hour lands at
                         ' 365*24-1 = 8759, which keeps slot 8760 free for the status.
-                        idx_min += 1
-                        outfd.fd(0, idx_min) = Gh(dofy, hi)
-                        outfd.fd(1, idx_min) = Bm(dofy, hi)
-                        outfd.fd(2, idx_min) = Dh(dofy, hi)
+                        idx_hour += 1
+                        outfd.fd(0, idx_hour) = Gh(dofy, hi)
+                        outfd.fd(1, idx_hour) = Bm(dofy, hi)
+                        outfd.fd(2, idx_hour) = Dh(dofy, hi)
 
-                        outfd.fd(3, idx_min) = ta(dofy, hi)
-                        outfd.fd(4, idx_min) = rh(dofy, hi)
-                        outfd.fd(5, idx_min) = prs(dofy, hi)
-                        outfd.fd(6, idx_min) = td(dofy, hi)
-                        outfd.fd(7, idx_min) = ppt(dofy, hi)
-                        outfd.fd(8, idx_min) = snta(dofy, hi)
-                        outfd.fd(9, idx_min) = ff(dofy, hi)
+                        outfd.fd(3, idx_hour) = ta(dofy, hi)
+                        outfd.fd(4, idx_hour) = rh(dofy, hi)
+                        outfd.fd(5, idx_hour) = prs(dofy, hi)
+                        outfd.fd(6, idx_hour) = td(dofy, hi)
+                        outfd.fd(7, idx_hour) = ppt(dofy, hi)
+                        outfd.fd(8, idx_hour) = snta(dofy, hi)
+                        outfd.fd(9, idx_hour) = ff(dofy, hi)
 
 
                     Next
@@ -528,7 +528,7 @@ Partial Public Module mnd_module1
                 outfd.fd(0, 8760) = StatusFromException(ex)
             End Try
             Dim accu_Gh As Single = 0, toll_ppt As Single = 0
-            Dim idx_min As Long = -1
+            Dim idx_hour As Long = -1
             For m As Short = 0 To 11
                 'Stunden
                 dpm = DaysPerMonth(m)
@@ -537,20 +537,20 @@ Partial Public Module mnd_module1
                     dofy = dofm + tnr(m + 1, sy(m + 1))
                     For hi = 0 To 23
                         ' ganz normal Stundenwerte ausgeben
-                        idx_min += 1
+                        idx_hour += 1
                         ' Row 0 carries air temperature here, not irradiance as in the other two
                         ' functions.
-                        outfd.fd(0, CInt(idx_min)) = ta(dofy, hi)
+                        outfd.fd(0, CInt(idx_hour)) = ta(dofy, hi)
                         ' When SHF is set or the panel is tilted, row 1 carries Gkh, with values
                         ' of 0 or below written as 0. Otherwise it carries Gh.
                         If SHF = True Or inclin > 0 Then
                             If Gkh(dofy, hi) > 0 Then
-                                outfd.fd(1, CInt(idx_min)) = Gkh(dofy, hi)
+                                outfd.fd(1, CInt(idx_hour)) = Gkh(dofy, hi)
                             Else
-                                outfd.fd(1, CInt(idx_min)) = 0
+                                outfd.fd(1, CInt(idx_hour)) = 0
                             End If
                         Else
-                            outfd.fd(1, CInt(idx_min)) = Gh(dofy, hi)
+                            outfd.fd(1, CInt(idx_hour)) = Gh(dofy, hi)
                         End If
                     Next
                 Next
