@@ -25,7 +25,7 @@ Partial Module mngen
         Dim Sm0 As Single
         Dim VMon(13) As Single 'VMon(Pi-1) ... WinkelSonnentag am Monatsersten
         Dim HGH(23), mGHqm(23) As Single
-        Dim tamax, DT, TaDayMin, TaDayMax As Single
+        Dim dtPerGh, DT, TaDayMin, TaDayMax As Single
         Dim VI0, sr, sbp, S2, Erf, S3_maxstd As Single
         Dim S3p, mS3_max, J1 As Short
         Dim Vsrtg, maxdts, T2t4, taaysteig, tadaysbsamax1, T3rsmMax, S3u0, Tdyo1, tbsadaytoy, taabfs, tadaysta As Single
@@ -54,9 +54,9 @@ Partial Module mngen
                 ' This is the spread per unit of daily global irradiance. Example: a monthly mean
                 ' maximum of 25, a minimum of 15 and ghi of 5 give 2, so a day with ghdm 4 spans
                 ' taday ± 4. Without irradiance the spread falls back to 1 degree.
-                tamax = (tddmax(Month) - tddmin(Month)) / ghi(Month)
+                dtPerGh = (tddmax(Month) - tddmin(Month)) / ghi(Month)
             Else
-                tamax = 0
+                dtPerGh = 0
             End If
 
 
@@ -65,8 +65,8 @@ Partial Module mngen
             For dofm = 0 To DaysN - 1
                 dofy = dofm + tnr(Month + 1, sy(Month + 1))
 
-                If ghdm(dofy) > 0 And tamax > 0 Then
-                    DT = ghdm(dofy) * tamax
+                If ghdm(dofy) > 0 And dtPerGh > 0 Then
+                    DT = ghdm(dofy) * dtPerGh
                 Else
                     DT = 1
                 End If
