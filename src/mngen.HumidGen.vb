@@ -13,7 +13,7 @@ Partial Module mngen
         Dim depr, deprr As Single            'correction of the linear depression
         Dim erri, err1, errp As Single, noviters As Short
         Dim argauss, arerr As Single       'autoregressive process
-        Dim lastgauss, glows, TDSML As Single
+        Dim lastgauss, rhWet, TDSML As Single
         Dim TMAY As Boolean
         Dim ARPROC As Boolean
         Dim Cnt_nTj As Boolean
@@ -456,27 +456,27 @@ Partial Module mngen
                                     ' keep it within 75..95, 80..97 and 85..98. The dew point is
                                     ' then recomputed from that rh.
                                     If wet(dofy, hi) = 1 Then
-                                        glows = rhcalc(astr, ta(dofy, hi))
-                                        glows = glows + 5
-                                        If glows < 75 Then glows = 75
-                                        If glows > 95 Then glows = 95
-                                        astr = TdfRH(ta(dofy, hi), glows)
+                                        rhWet = rhcalc(astr, ta(dofy, hi))
+                                        rhWet = rhWet + 5
+                                        If rhWet < 75 Then rhWet = 75
+                                        If rhWet > 95 Then rhWet = 95
+                                        astr = TdfRH(ta(dofy, hi), rhWet)
                                     End If
 
                                     If wet(dofy, hi) = 2 Then
-                                        glows = rhcalc(astr, ta(dofy, hi))
-                                        glows = glows + 10
-                                        If glows < 80 Then glows = 80
-                                        If glows > 97 Then glows = 97
-                                        astr = TdfRH(ta(dofy, hi), glows)
+                                        rhWet = rhcalc(astr, ta(dofy, hi))
+                                        rhWet = rhWet + 10
+                                        If rhWet < 80 Then rhWet = 80
+                                        If rhWet > 97 Then rhWet = 97
+                                        astr = TdfRH(ta(dofy, hi), rhWet)
                                     End If
 
                                     If wet(dofy, hi) = 3 Then
-                                        glows = rhcalc(astr, ta(dofy, hi))
-                                        glows = glows + 15
-                                        If glows < 85 Then glows = 85
-                                        If glows > 98 Then glows = 98
-                                        astr = TdfRH(ta(dofy, hi), glows)
+                                        rhWet = rhcalc(astr, ta(dofy, hi))
+                                        rhWet = rhWet + 15
+                                        If rhWet < 85 Then rhWet = 85
+                                        If rhWet > 98 Then rhWet = 98
+                                        astr = TdfRH(ta(dofy, hi), rhWet)
                                     End If
 
                                     ' Generated hours may overshoot the monthly extremes slightly:
