@@ -144,7 +144,7 @@ Public Module mnd_module_spec
             For j = 0 To 11
                 dpm = DaysPerMonth(j)
                 For dofm = 0 To dpm - 1
-                    dofy = CShort(dofm + tnr(j + 1, sy(j + 1)))
+                    dofy = dofm + tnr(j + 1, sy(j + 1))
                     For hi = 0 To 23
                         ci = ci + 1
                         get_meteo_test_h.fd(0, ci) = Gh(dofy, hi)

@@ -38,7 +38,7 @@ Partial Module mngen
 					Do Until (Math.Abs(1 - rd) < tol Or Math.Abs(dd / tm - ghi(ma)) < atol) And rep > 0
 						dd = 0
 						For dofm = 0 To tm - 1
-							dofy = CShort(dofm + tnr(ma + 1, sy(ma + 1)))
+							dofy = dofm + tnr(ma + 1, sy(ma + 1))
 							If ktdy(dofy) > 0 Then
 								IO = I0(dofy)
 								Sonne.Declination(dofy)
@@ -183,7 +183,7 @@ Partial Module mngen
 					ed = ed + rd
 					dsum = 0
 					For dofm = 0 To tm - 1
-						dofy = CShort(dofm + tnr(ma + 1, sy(ma + 1)))
+						dofy = dofm + tnr(ma + 1, sy(ma + 1))
 						If ktdy(dofy) > 0 Then
 							Sonne.Declination(dofy)
 							sumg = 0
@@ -230,7 +230,7 @@ Partial Module mngen
 				Else
 					dsum = 0
 					For dofm = 0 To tm - 1
-						dofy = CShort(dofm + tnr(ma + 1, sy(ma + 1)))
+						dofy = dofm + tnr(ma + 1, sy(ma + 1))
 						z = 0
 						Do
 							Gh(dofy, z) = 0
@@ -279,7 +279,7 @@ UpdateG:
 			tm = Sonne.DaysPerMonth(ma)
 			bgo(ma) = 0
 			For dofm = 0 To tm - 1
-				dofy = CShort(dofm + tnr(ma + 1, sy(ma + 1)))
+				dofy = dofm + tnr(ma + 1, sy(ma + 1))
 				z = 0
 				If ktdy(dofy) > 0 Then
 					Sonne.Declination(dofy)
@@ -331,7 +331,7 @@ UpdateG:
 			nb(tm, z1(tm - 1 + 1)) = nb(tm - 1, z1(tm - 1 + 1))
 
 			For dofm = 0 To tm - 1
-				dofy = CShort(dofm + tnr(ma + 1, sy(ma + 1)))
+				dofy = dofm + tnr(ma + 1, sy(ma + 1))
 				If ktdy(dofy) > 0 Then
 					tgz = nb(dofm, z1(dofm + 1))
 					tvz = nb(dofm, z2(dofm + 1))

@@ -84,44 +84,44 @@ Partial Module mngen
 					If latitude > 0 Then
 						If m < 6 Then
 							For dofm = 0 To k - 1
-								dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+								dofy = dofm + tnr(m + 1, sy(m + 1))
 								If ghi(m + 1) > 0 Then
-									ktdy1(dofy) = ktdy(dofy + CShort(k))
+									ktdy1(dofy) = ktdy(dofy + k)
 								End If
 								If ghi(m + 2) > 0 Then
-									ktdy1(dofy) = ktdy(dofy + CShort(k) + 28)
+									ktdy1(dofy) = ktdy(dofy + k + 28)
 								End If
 							Next
 						Else
 							For dofm = 0 To k - 1
-								dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+								dofy = dofm + tnr(m + 1, sy(m + 1))
 								If ghi(m - 1) > 0 Then
-									ktdy1(dofy) = ktdy(dofy - CShort(k))
+									ktdy1(dofy) = ktdy(dofy - k)
 								End If
 								If ghi(m - 2) > 0 Then
-									ktdy1(dofy) = ktdy(dofy - (CShort(k) + 28))
+									ktdy1(dofy) = ktdy(dofy - (k + 28))
 								End If
 							Next
 						End If
 					Else
 						If m < 6 Then
 							For dofm = 0 To k - 1
-								dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+								dofy = dofm + tnr(m + 1, sy(m + 1))
 								If ghi(m - 1) > 0 Then
-									ktdy1(dofy) = ktdy(dofy - CShort(k))
+									ktdy1(dofy) = ktdy(dofy - k)
 								End If
 								If ghi(m - 2) > 0 Then
-									ktdy1(dofy) = ktdy(dofy - (CShort(k) + 28))
+									ktdy1(dofy) = ktdy(dofy - (k + 28))
 								End If
 							Next
 						Else
 							For dofm = 0 To k - 1
-								dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+								dofy = dofm + tnr(m + 1, sy(m + 1))
 								If ghi(m + 1) > 0 Then
-									ktdy1(dofy) = ktdy(dofy + CShort(k))
+									ktdy1(dofy) = ktdy(dofy + k)
 								End If
 								If ghi(m + 2) > 0 Then
-									ktdy1(dofy) = ktdy(dofy + (CShort(k) + 28))
+									ktdy1(dofy) = ktdy(dofy + (k + 28))
 								End If
 							Next
 						End If
@@ -153,7 +153,7 @@ Partial Module mngen
 					Next
 					For ID = 0 To r1 - 1
 						For dofm = 0 To k - 1
-							dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+							dofy = dofm + tnr(m + 1, sy(m + 1))
 							If ID > 0 Then
 								If ktdy1(dofy) < zmax And ktdy1(dofy) > deltaz_(ID - 1) Then
 									zmax = ktdy1(dofy)
@@ -207,7 +207,7 @@ Partial Module mngen
 					imin = 0
 
 					For dofm = 0 To k - 1
-						dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+						dofy = dofm + tnr(m + 1, sy(m + 1))
 						If rdayz(dofm) = 0 Then
 							nold = nold + 1
 						Else
@@ -363,13 +363,13 @@ Partial Module mngen
 
 					If imp_rrd Then
 						For dofm = 0 To k - 1
-							dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+							dofy = dofm + tnr(m + 1, sy(m + 1))
 							rdayz(dofm) = rrday(dofy)
 						Next
 					End If
 
 					For dofm = 0 To k - 1
-						dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+						dofy = dofm + tnr(m + 1, sy(m + 1))
 
 						For hi = 0 To 23
 							drr(dofy, hi) = 0
@@ -617,7 +617,7 @@ Partial Module mngen
 				Else
 
 					For dofm = 0 To k - 1
-						dofy = CShort(dofm + tnr(m + 1, sy(m + 1)))
+						dofy = dofm + tnr(m + 1, sy(m + 1))
 						For hi = 0 To 23
 							ppt(dofy, hi) = 0
 							drr(dofy, hi) = 0
