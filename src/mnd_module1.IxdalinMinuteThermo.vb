@@ -51,9 +51,9 @@ Partial Public Module mnd_module1
 
             ' Every cell starts at -999 so that after an early exit the caller sees only missing
             ' values plus the status code in fd(14, 0).
-            For i85x As Long = 0 To 14
-                For i86x As Long = 0 To 52559
-                    get_meteo_ixdalin_min.fd(i85x, i86x) = -999
+            For row As Long = 0 To 14
+                For col As Long = 0 To 52559
+                    get_meteo_ixdalin_min.fd(row, col) = -999
                 Next
             Next
 
@@ -112,8 +112,8 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Monatsname_dll()
             DayNrofMonth_dll()
-            Dim yo65 As Single
-            yo65 = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            Dim TLxx As Single
+            TLxx = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0
             beginnPT = 2000
             endPT = 2009
@@ -130,12 +130,12 @@ Partial Public Module mnd_module1
             ' yearx is fixed at 2005, so sy is all 0 and the month offsets in tnr give a 365-day
             ' year.
             If yearx Mod 4 = 0 And yearx <> 2100 Then
-                For i83x As Long = 0 To 13
-                    sy(i83x) = 1
+                For k As Long = 0 To 13
+                    sy(k) = 1
                 Next
             Else
-                For i84x As Long = 0 To 13
-                    sy(i84x) = 0
+                For k As Long = 0 To 13
+                    sy(k) = 0
                 Next
             End If
             set_location_params_dll()
@@ -156,7 +156,7 @@ Partial Public Module mnd_module1
                 get_meteo_ixdalin_min.fd(14, 0) = Fix(ex.Message)
             End Try
             Dim ghm, d, s, dto, gv, dkm, tam, ffm, h, hto As Single
-            Dim mo As Int16, i65 As Long
+            Dim mo As Int16, irec As Long
             ' Per-minute values are summed and divided by 10 at every tenth minute, which gives
             ' 10-minute means. This yields 365 * 24 * 6 = 52560 records, filling columns 0 to
             ' 52559.
@@ -164,7 +164,7 @@ Partial Public Module mnd_module1
             s = 0.0
             gv = 0.0
             dkm = 0.0
-            i65 = -1
+            irec = -1
             For mo = 0 To 11
                 dpm = DaysPerMonth(mo)
                 For dofm = 0 To dpm - 1
@@ -262,30 +262,30 @@ Partial Public Module mnd_module1
                                     ffm = (Minut - 30) / 60 * (ff(dofy, hi) - d) + ff(dofy, hi)
                                 End If
 
-                                i65 += 1
-                                get_meteo_ixdalin_min.fd(0, i65) = ghm
+                                irec += 1
+                                get_meteo_ixdalin_min.fd(0, irec) = ghm
 
 
-                                get_meteo_ixdalin_min.fd(1, i65) = s
-                                get_meteo_ixdalin_min.fd(2, i65) = tam
+                                get_meteo_ixdalin_min.fd(1, irec) = s
+                                get_meteo_ixdalin_min.fd(2, irec) = tam
                                 ' RDTODG is 180/pi, which converts the angle from radians to
                                 ' degrees.
-                                get_meteo_ixdalin_min.fd(3, i65) = Azs * RDTODG
-                                get_meteo_ixdalin_min.fd(4, i65) = hs * RDTODG
+                                get_meteo_ixdalin_min.fd(3, irec) = Azs * RDTODG
+                                get_meteo_ixdalin_min.fd(4, irec) = hs * RDTODG
 
-                                get_meteo_ixdalin_min.fd(5, i65) = ffm
+                                get_meteo_ixdalin_min.fd(5, irec) = ffm
                                 ' These hourly values are repeated unchanged for all six intervals
                                 ' of the hour.
-                                get_meteo_ixdalin_min.fd(6, i65) = bew(dofy, hi)
-                                get_meteo_ixdalin_min.fd(7, i65) = snta(dofy, hi)
-                                get_meteo_ixdalin_min.fd(8, i65) = tsurf(dofy, hi)
-                                get_meteo_ixdalin_min.fd(9, i65) = albedo(dofy, hi)
+                                get_meteo_ixdalin_min.fd(6, irec) = bew(dofy, hi)
+                                get_meteo_ixdalin_min.fd(7, irec) = snta(dofy, hi)
+                                get_meteo_ixdalin_min.fd(8, irec) = tsurf(dofy, hi)
+                                get_meteo_ixdalin_min.fd(9, irec) = albedo(dofy, hi)
                                 ' Stored time fields are 1-based. For example, the first interval
                                 ' of the year reads month 1, day 1, hour 1, minute 10.
-                                get_meteo_ixdalin_min.fd(10, i65) = mn + 1
-                                get_meteo_ixdalin_min.fd(11, i65) = dm + 1
-                                get_meteo_ixdalin_min.fd(12, i65) = so + 1
-                                get_meteo_ixdalin_min.fd(13, i65) = an + 1
+                                get_meteo_ixdalin_min.fd(10, irec) = mn + 1
+                                get_meteo_ixdalin_min.fd(11, irec) = dm + 1
+                                get_meteo_ixdalin_min.fd(12, irec) = so + 1
+                                get_meteo_ixdalin_min.fd(13, irec) = an + 1
                                 ghm = 0.0 'MeanHourly
                                 s = 0.0
                                 gv = 0.0
@@ -350,10 +350,10 @@ Partial Public Module mnd_module1
         FlNeigDeg = inclination
         Call SetPlane(FlNeigDeg, FlAziDeg)
         get_meteo_ixdalin_thermo.Initialize()
-        Dim yo65 As Single
-        For i85x As Int16 = 0 To 4
-            For i860 As Int16 = 0 To 8760
-                get_meteo_ixdalin_thermo.fd(i85x, i860) = -999
+        Dim TLxx As Single
+        For row As Int16 = 0 To 4
+            For col As Int16 = 0 To 8760
+                get_meteo_ixdalin_thermo.fd(row, col) = -999
             Next
         Next
 
@@ -410,7 +410,7 @@ Partial Public Module mnd_module1
         Monatsname_dll()
         DayNrofMonth_dll()
         sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
-        yo65 = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+        TLxx = TLxx_scs(datadir, 12, latitude, longitude, altitude)
         scenX = 0
         set_location_params_dll()
         ' If calculate_x fails, the status takes the exception message, but the hourly arrays are
@@ -423,25 +423,25 @@ Partial Public Module mnd_module1
         End Try
 
         Dim mo As Int16
-        Dim i3x As Int16
-        i3x = -1
+        Dim ihour As Int16
+        ihour = -1
         For mo = 0 To 11
             dpm = DaysPerMonth(mo)
             For dofm = 0 To dpm - 1
                 dofy = (dofm + tnr(mo + 1, sy(mo + 1)))
                 For hi = 0 To 23
-                    i3x += 1
+                    ihour += 1
                     ' On a horizontal plane row 0 is global horizontal radiation; otherwise it is
                     ' Gkh. Row 1 is always Gh.
                     If FlNeigDeg = 0 Then
-                        get_meteo_ixdalin_thermo.fd(0, i3x) = Gh(dofy, hi)
+                        get_meteo_ixdalin_thermo.fd(0, ihour) = Gh(dofy, hi)
                     Else
-                        get_meteo_ixdalin_thermo.fd(0, i3x) = Gkh(dofy, hi)
+                        get_meteo_ixdalin_thermo.fd(0, ihour) = Gkh(dofy, hi)
                     End If
-                    get_meteo_ixdalin_thermo.fd(1, i3x) = Gh(dofy, hi)
-                    get_meteo_ixdalin_thermo.fd(2, i3x) = ta(dofy, hi)
-                    get_meteo_ixdalin_thermo.fd(3, i3x) = ff(dofy, hi)
-                    get_meteo_ixdalin_thermo.fd(4, i3x) = ppt(dofy, hi)
+                    get_meteo_ixdalin_thermo.fd(1, ihour) = Gh(dofy, hi)
+                    get_meteo_ixdalin_thermo.fd(2, ihour) = ta(dofy, hi)
+                    get_meteo_ixdalin_thermo.fd(3, ihour) = ff(dofy, hi)
+                    get_meteo_ixdalin_thermo.fd(4, ihour) = ppt(dofy, hi)
                 Next
             Next
         Next
