@@ -183,9 +183,9 @@ Partial Public Module mnd_module1
                 x.fd(11, 0) = Fix(ex.Message)
             End Try
 
-            Dim Gh, Dhm, Ghm, Dh As Single
+            Dim Ghm, Dkm, Gkm, Dhm As Single
             Dim ta_prev, ff_prev, ta_next, ff_next, tam, ffm As Single
-            Gh = 0 : Dhm = 0 : Ghm = 0 : Dh = 0
+            Ghm = 0 : Dkm = 0 : Gkm = 0 : Dhm = 0
             Dim ii As Int64 = -1
             Dim mind, monp, stdp, dom, doy As Int16
             For m = 0 To 11
@@ -225,16 +225,16 @@ Partial Public Module mnd_module1
                         ' each output row is a ten-minute mean. 24 hours times 6 blocks times 365
                         ' days gives 52560 rows.
                         For mi = 0 To 59
-                            Gh += ghmi(dofy, hi * 60 + mi)
-                            Dh += dhmi(dofy, hi * 60 + mi)
-                            Ghm += gkmi(dofy, hi * 60 + mi)
-                            Dhm += dkmi(dofy, hi * 60 + mi)
+                            Ghm += ghmi(dofy, hi * 60 + mi)
+                            Dhm += dhmi(dofy, hi * 60 + mi)
+                            Gkm += gkmi(dofy, hi * 60 + mi)
+                            Dkm += dkmi(dofy, hi * 60 + mi)
 
                             If (mi + 1) Mod 10 = 0 Then
-                                Gh /= 10
-                                Dh /= 10
                                 Ghm /= 10
                                 Dhm /= 10
+                                Gkm /= 10
+                                Dkm /= 10
                                 ' The last ten-minute block of each hour is labelled as minute 0
                                 ' of the next hour, rolling over into the next day and month. Only
                                 ' the final block of December keeps hour 23 and minute 59, so it
@@ -279,16 +279,16 @@ Partial Public Module mnd_module1
                                 End If
 
                                 ii += 1
-                                x.fd(0, ii) = Gh
-                                x.fd(1, ii) = Dh
+                                x.fd(0, ii) = Ghm
+                                x.fd(1, ii) = Dhm
                                 ' For a horizontal plane the plane columns repeat the horizontal
                                 ' values.
                                 If (FlNeigDeg > 0) Then
+                                    x.fd(2, ii) = Gkm
+                                    x.fd(3, ii) = Dkm
+                                Else
                                     x.fd(2, ii) = Ghm
                                     x.fd(3, ii) = Dhm
-                                Else
-                                    x.fd(2, ii) = Gh
-                                    x.fd(3, ii) = Dh
                                 End If
                                 x.fd(4, ii) = ffm
                                 x.fd(5, ii) = tam
@@ -298,10 +298,10 @@ Partial Public Module mnd_module1
                                 x.fd(9, ii) = stdp + 1
                                 x.fd(10, ii) = mind + 1
 
-                                Gh = 0
-                                Dh = 0
                                 Ghm = 0
                                 Dhm = 0
+                                Gkm = 0
+                                Dkm = 0
                             End If
                         Next
                     Next
