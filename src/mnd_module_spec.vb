@@ -22,7 +22,6 @@ Public Module mnd_module_spec
         get_meteo_test_h = Nothing
         get_meteo_test_h = New mnd_class1.f8761_2s
         Dim i As Long, l As Long
-        Dim lenvar As String = datapath
 
         option_tmy3 = False
         Dim model_ptz As Short = 0
@@ -57,7 +56,7 @@ Public Module mnd_module_spec
                     get_meteo_test_h.fd(i, l) = -999
                 Next
             Next
-            datadir = lenvar
+            datadir = datapath
             ' userdir is only filled when empty, so a value from an earlier call is kept.
             If userdir = "" Then userdir = datadir
             outputdir = datadir
@@ -180,8 +179,6 @@ Public Module mnd_module_spec
         get_meteo_test_mon = New mnd_class1.f14_2s
         Dim i As Long, l As Long
 
-        Dim lenvar As String = datapath
-
         option_tmy3 = False
         Dim model_ptz As Short = 0
 
@@ -213,7 +210,7 @@ Public Module mnd_module_spec
                 Next
             Next
             ' monatswerte
-            datadir = lenvar
+            datadir = datapath
             If userdir = "" Then userdir = datadir
             outputdir = datadir
 
