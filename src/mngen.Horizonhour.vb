@@ -231,24 +231,24 @@ Partial Module mngen
         Dim bkpsy As Single
         Dim rtpsy As Single
         Dim odpsy As Single
-        Dim o100m As Single
-        Dim wks1 As Single
+        Dim epsych As Single
+        Dim edew As Single
 
         If tdx < tax Then
             tpsypriori = 0.125 * (tax - tdx)
             vpsypriori = tax - 9.8 * tpsypriori
             kpsy = 0.622 * ep(tax) / (prsx - ep(tax))
             bkpsy = 9.8 * (1 + 8711 * kpsy / (tax + 273.15)) / (1 + 1.35 * 10 ^ 7 * kpsy / (tax + 273.15) ^ 2)
-            wks1 = ep(tdx)
+            edew = ep(tdx)
             ' Steps down from tax in 0.1 steps until the psychrometer equation falls below the
             ' vapour pressure at the dew point.
             For opsy = tax To tdx Step -0.1
                 odpsy = ep(opsy)
-                o100m = odpsy - prsx * (tax - opsy) * 0.00066 * (1 + 0.00115 * opsy)
-                If o100m < wks1 Then Exit For
+                epsych = odpsy - prsx * (tax - opsy) * 0.00066 * (1 + 0.00115 * opsy)
+                If epsych < edew Then Exit For
             Next
             ' Keeps whichever of the last two steps lands closer to ep(tdx).
-            If Abs(o100m - wks1) < Abs(ep(opsy + 0.1) - prsx * (tax - opsy + 0.1) * 0.00066 * (1 + 0.00115 * (opsy + 0.1)) - wks1) Then
+            If Abs(epsych - edew) < Abs(ep(opsy + 0.1) - prsx * (tax - opsy + 0.1) * 0.00066 * (1 + 0.00115 * (opsy + 0.1)) - edew) Then
                 rtpsy = opsy
             Else
                 rtpsy = opsy + 0.1
