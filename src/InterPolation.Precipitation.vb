@@ -61,7 +61,7 @@ Partial Public Module InterPolation
     Dim DataTable As DataTable
     Dim SQL_Stmt As String
     Dim RR_Period As Single, RR_Nachbar As Single
-    Dim dlat As Single
+    Dim dlon As Single
     Dim im0 As Short
     Dim Temp_Flag As Boolean
 
@@ -85,13 +85,13 @@ InterP_200:
       ' The longitude half-width is widened by 1/cos(latitude) so the box spans a similar ground
       ' distance. At 60° this gives 2/0.5 = 4°. Near the poles the full width of 179 is used.
       If (Math.Cos(latrad) > 0.01) Then
-        dlat = Math.Round(2 / Math.Cos(latrad), 0)
-        If dlat > 179 Then dlat = 179
+        dlon = Math.Round(2 / Math.Cos(latrad), 0)
+        If dlon > 179 Then dlon = 179
       Else
-        dlat = 179
+        dlon = 179
       End If
-      minlong = longitude - dlat
-      maxlong = longitude + dlat
+      minlong = longitude - dlon
+      maxlong = longitude + dlon
       ' Past the date line the upper bound wraps to a negative value, so minlong > maxlong and the
       ' filter switches to OR.
       If maxlong > 180 Then
@@ -115,13 +115,13 @@ InterP_300:
       minlat = latitude - 3
       maxlat = latitude + 3
       If (Math.Cos(latrad) > 0.01) Then
-        dlat = Math.Round(3 / Math.Cos(latrad), 0)
-        If dlat > 179 Then dlat = 179
+        dlon = Math.Round(3 / Math.Cos(latrad), 0)
+        If dlon > 179 Then dlon = 179
       Else
-        dlat = 179
+        dlon = 179
       End If
-      minlong = longitude - dlat
-      maxlong = longitude + dlat
+      minlong = longitude - dlon
+      maxlong = longitude + dlon
       If maxlong > 180 Then
         maxlong = maxlong - 360
       End If
@@ -141,13 +141,13 @@ InterP_500:
       minlat = latitude - 5
       maxlat = latitude + 5
       If (Math.Cos(latrad) > 0.01) Then
-        dlat = Math.Round(5 / Math.Cos(latrad), 0)
-        If dlat > 179 Then dlat = 179
+        dlon = Math.Round(5 / Math.Cos(latrad), 0)
+        If dlon > 179 Then dlon = 179
       Else
-        dlat = 179
+        dlon = 179
       End If
-      minlong = longitude - dlat
-      maxlong = longitude + dlat
+      minlong = longitude - dlon
+      maxlong = longitude + dlon
       If maxlong > 180 Then
         maxlong = maxlong - 360
       End If
@@ -167,13 +167,13 @@ InterP_1000:
       minlat = latitude - 10
       maxlat = latitude + 10
       If (Math.Cos(latrad) > 0.01) Then
-        dlat = Math.Round(10 / Math.Cos(latrad), 0)
-        If dlat > 179 Then dlat = 179
+        dlon = Math.Round(10 / Math.Cos(latrad), 0)
+        If dlon > 179 Then dlon = 179
       Else
-        dlat = 179
+        dlon = 179
       End If
-      minlong = longitude - dlat
-      maxlong = longitude + dlat
+      minlong = longitude - dlon
+      maxlong = longitude + dlon
       If maxlong > 180 Then
         maxlong = maxlong - 360
       End If
@@ -193,13 +193,13 @@ InterP_2000:
       minlat = latitude - 20
       maxlat = latitude + 20
       If (Math.Cos(latrad) > 0.01) Then
-        dlat = Math.Round(20 / Math.Cos(latrad), 0)
-        If dlat > 179 Then dlat = 179
+        dlon = Math.Round(20 / Math.Cos(latrad), 0)
+        If dlon > 179 Then dlon = 179
       Else
-        dlat = 179
+        dlon = 179
       End If
-      minlong = longitude - dlat
-      maxlong = longitude + dlat
+      minlong = longitude - dlon
+      maxlong = longitude + dlon
       If maxlong > 180 Then
         maxlong = maxlong - 360
       End If
@@ -219,13 +219,13 @@ InterP_3000:
       minlat = latitude - 30
       maxlat = latitude + 30
       If (Math.Cos(latrad) > 0.01) Then
-        dlat = Math.Round(30 / Math.Cos(latrad), 0)
-        If dlat > 179 Then dlat = 179
+        dlon = Math.Round(30 / Math.Cos(latrad), 0)
+        If dlon > 179 Then dlon = 179
       Else
-        dlat = 179
+        dlon = 179
       End If
-      minlong = longitude - dlat
-      maxlong = longitude + dlat
+      minlong = longitude - dlon
+      maxlong = longitude + dlon
       If maxlong > 180 Then
         maxlong = maxlong - 360
       End If
