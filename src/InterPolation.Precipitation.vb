@@ -47,13 +47,13 @@ Partial Public Module InterPolation
     Dim kwmo(120) As Short
     Dim StationsNamen(120) As String
     Dim breite(120) As Single
-    Dim kwmo1(120) As Short
+    Dim hoehe(120) As Short
     Dim abstd0(120) As Single
     Dim laenge(120) As Single
     Dim StationsNamen1(120) As String
     Dim abstd_sort(6) As Single
     Dim lage1(6) As Single
-    Dim kwmo1_sort(120) As Short
+    Dim hoehe_sort(120) As Short
     Dim alif(6) As Single
     Dim alim(5) As Single
     Dim Row() As DataRow, Row0() As DataRow
@@ -281,17 +281,17 @@ InterP_Still:
             StationsNamen1(0) = Row(ir)("wmonr")
             abstd_sort(0) = Abstd
             lage1(0) = Row(ir)("lat")
-            kwmo1_sort(0) = Row(ir)("alt")
+            hoehe_sort(0) = Row(ir)("alt")
             alif(0) = Row(ir)("lon")
             nstats = 1
             GoTo all_geo
           ElseIf Abstd < RR_Period And RR_Nachbar > -990 Then
-            If nstats > UBound(StationsNamen) Then ReDim Preserve StationsNamen(nstats), abstd0(nstats), breite(nstats), kwmo1(nstats), laenge(nstats), kwmo1_sort(nstats)
+            If nstats > UBound(StationsNamen) Then ReDim Preserve StationsNamen(nstats), abstd0(nstats), breite(nstats), hoehe(nstats), laenge(nstats), hoehe_sort(nstats)
             nstats = nstats + 1
             StationsNamen(nstats - 1) = Row(ir)("wmonr")
             abstd0(nstats - 1) = Abstd
             breite(nstats - 1) = Row(ir)("lat")
-            kwmo1(nstats - 1) = Row(ir)("alt")
+            hoehe(nstats - 1) = Row(ir)("alt")
             laenge(nstats - 1) = Row(ir)("lon")
           End If
         Loop
@@ -364,7 +364,7 @@ all1:
           ' The altitude is matched back by station number, so duplicate numbers take the altitude
           ' of the first match.
           ipro1 = Array.IndexOf(StationsNamen, StationsNamen_sort(i))
-          kwmo1_sort(i) = kwmo1(ipro1)
+          hoehe_sort(i) = hoehe(ipro1)
         Next
         If nstats > 6 Then nstats = 6
         'Bei Interpolationen mit 7 Stationen
@@ -373,7 +373,7 @@ all1:
       ElseIf nstats > 0 Then
         Array.Copy(abstd0, abstd_sort, nstats)
         Array.Copy(StationsNamen, StationsNamen1, nstats)
-        Array.Copy(kwmo1, kwmo1_sort, nstats)
+        Array.Copy(hoehe, hoehe_sort, nstats)
       End If
 all_endall:
       im0 = 0
