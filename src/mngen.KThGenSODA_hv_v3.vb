@@ -5,16 +5,16 @@ Imports PVModelling
 Imports PVModelling.MinuteSplitter
 Partial Module mngen
 	Public Sub KThGenSODA_hv_v3()
-		Dim g_rx, tz, tvz, m, mx As Single
+		Dim g_rx, minGhtest, maxGhtest, minGht, maxGht As Single
 		Dim dtz, IO, dg, ktz, dd, max, rd, sumg, dsum, dgr, ifac, ed, phi, g As Single
 		Dim j, i, rep, tm, z, ar, d As Short
 		Dim tv(24) As Single
-		Dim cgh(30, 23), gtz(30, 23), td1(30, 23) As Single
+		Dim cgh(30, 23), gtz(30, 23), spread(30, 23) As Single
 		Dim ggr(23), gr(13), gd(13) As Single
 		Dim cga(31, 23) As Single
 		Dim b As Short
 		Dim tol, atol
-		Dim dds, hg, dggh, com, kty As Single
+		Dim minGh, maxGh, dggh, com, kty As Single
 		dg = Rnd(-0.153)
 		NotPossFlag = 0
 		ed = 0
@@ -53,11 +53,11 @@ Partial Module mngen
 									If hs > 0.01 Then
 										gtz(dofm, hi) = ghmp(dofy, hi) / (IO * sinhs)
 										cga(dofm, hi) = Gcs(dofy, hi) / (IO * sinhs * sunpart)
-										td1(dofm, hi) = ktz * Math.Exp(kty * (1 - sinhs))
+										spread(dofm, hi) = ktz * Math.Exp(kty * (1 - sinhs))
 									Else
 										gtz(dofm, hi) = 0
 										cga(dofm, hi) = 0
-										td1(dofm, hi) = 0
+										spread(dofm, hi) = 0
 									End If
 									hi = hi + 1
 								Loop While hi <= 23
@@ -68,8 +68,8 @@ Partial Module mngen
 									j = 0
 									dgr = 0
 									b = 0
-									dds = 2
-									hg = -1
+									minGh = 2
+									maxGh = -1
 									z = 0
 									Do
 										Sonne.Sonnenwinkel(z, True)
@@ -86,18 +86,18 @@ Partial Module mngen
 											' so the series never carries on from a night-time
 											' zero.
 											If b > 1 Then tv(z) = phi * tv(z - 1) + dtz Else tv(z) = dtz
-											ggr(z) = td1(dofm, z) * tv(z) + gtz(dofm, z)
+											ggr(z) = spread(dofm, z) * tv(z) + gtz(dofm, z)
 											j = j + 1
 											max = max + ggr(z)
-											If ggr(z) < dds Then
-												dds = ggr(z)
-												tz = tv(z)
-												m = z
+											If ggr(z) < minGh Then
+												minGh = ggr(z)
+												minGhtest = tv(z)
+												minGht = z
 											End If
-											If ggr(z) > hg Then
-												hg = ggr(z)
-												tvz = tv(z)
-												mx = z
+											If ggr(z) > maxGh Then
+												maxGh = ggr(z)
+												maxGhtest = tv(z)
+												maxGht = z
 											End If
 											dgr = dgr + ggr(z) * IO * sinhs * sunpart
 										Else
@@ -113,17 +113,17 @@ Partial Module mngen
 									' is rescaled so that the extreme hour lands on 8 % or 110 %
 									' of the clear-sky limit. Every hour is then clamped into that
 									' band.
-									If dds < 0.05 Or hg > 0.8 Then
+									If minGh < 0.05 Or maxGh > 0.8 Then
 										dgr = 0
 										com = 1
-										If dds < 0.05 And tz < 0 Then
-											If 0.08 * cga(dofm, m) - gtz(dofm, m) < 0 Then
-												com = Math.Abs((0.08 * cga(dofm, m) - gtz(dofm, m)) / tz)
+										If minGh < 0.05 And minGhtest < 0 Then
+											If 0.08 * cga(dofm, minGht) - gtz(dofm, minGht) < 0 Then
+												com = Math.Abs((0.08 * cga(dofm, minGht) - gtz(dofm, minGht)) / minGhtest)
 											End If
 										End If
-										If hg > 0.8 And tvz > 0 Then
-											If 1.1 * cga(dofm, mx) - gtz(dofm, mx) > 0 Then
-												com = Math.Abs((1.1 * cga(dofm, mx) - gtz(dofm, mx)) / tvz)
+										If maxGh > 0.8 And maxGhtest > 0 Then
+											If 1.1 * cga(dofm, maxGht) - gtz(dofm, maxGht) > 0 Then
+												com = Math.Abs((1.1 * cga(dofm, maxGht) - gtz(dofm, maxGht)) / maxGhtest)
 											End If
 										End If
 										' The floor of 0.1 keeps some hourly variability even when
