@@ -155,14 +155,14 @@ Partial Public Module mnd_module1
             Catch ex As Exception
                 get_meteo_ixdalin_min.fd(14, 0) = Fix(ex.Message)
             End Try
-            Dim ghm, d, s, dto, gv, dkm, tam, ffm, h, hto As Single
+            Dim ghm, ff_prev, dhm, ff_next, gkm, dkm, tam, ffm, ta_prev, ta_next As Single
             Dim mo As Int16, irec As Long
             ' Per-minute values are summed and divided by 10 at every tenth minute, which gives
             ' 10-minute means. This yields 365 * 24 * 6 = 52560 records, filling columns 0 to
             ' 52559.
             ghm = 0.0 'mean hourly values first
-            s = 0.0
-            gv = 0.0
+            dhm = 0.0
+            gkm = 0.0
             dkm = 0.0
             irec = -1
             For mo = 0 To 11
@@ -175,29 +175,29 @@ Partial Public Module mnd_module1
                         ' The following hour's value is taken from the next day at 23 h, and the
                         ' hour's own value is used when no next day is read.
                         If hi < 23 Then
-                            hto = ta(dofy, hi + 1)
-                            dto = ff(dofy, hi + 1)
+                            ta_next = ta(dofy, hi + 1)
+                            ff_next = ff(dofy, hi + 1)
                         Else
                             If dofy < 364 Then
-                                hto = ta(dofy + 1, 0)
-                                dto = ff(dofy + 1, 0)
+                                ta_next = ta(dofy + 1, 0)
+                                ff_next = ff(dofy + 1, 0)
                             Else
-                                hto = ta(dofy, hi)
-                                dto = ff(dofy, hi)
+                                ta_next = ta(dofy, hi)
+                                ff_next = ff(dofy, hi)
                             End If
                         End If
                         If hi > 0 Then
-                            h = ta(dofy, hi - 1)
-                            d = ff(dofy, hi - 1)
+                            ta_prev = ta(dofy, hi - 1)
+                            ff_prev = ff(dofy, hi - 1)
                         Else
                             ' For the first hour of the year there is no previous day, so the own
                             ' value is used and the interpolated curve stays flat.
                             If dofy > 0 Then
-                                h = ta(dofy - 1, 23)
-                                d = ff(dofy - 1, 23)
+                                ta_prev = ta(dofy - 1, 23)
+                                ff_prev = ff(dofy - 1, 23)
                             Else
-                                h = ta(dofy, hi)
-                                d = ff(dofy, hi)
+                                ta_prev = ta(dofy, hi)
+                                ff_prev = ff(dofy, hi)
                             End If
                         End If
 
@@ -206,14 +206,14 @@ Partial Public Module mnd_module1
                             ' the one for the last minute of each 10-minute interval.
                             SetHour(hi + Minut / 60, False)
                             ghm += ghmi(dofy, hi * 60 + Minut)
-                            s += dhmi(dofy, hi * 60 + Minut)
-                            gv += gkmi(dofy, hi * 60 + Minut)
+                            dhm += dhmi(dofy, hi * 60 + Minut)
+                            gkm += gkmi(dofy, hi * 60 + Minut)
                             dkm += dkmi(dofy, hi * 60 + Minut)
 
                             If (Minut + 1) Mod 10 = 0 Then
                                 ghm /= 10
-                                s /= 10
-                                gv /= 10
+                                dhm /= 10
+                                gkm /= 10
                                 dkm /= 10
 
                                 ' Dim without an initializer keeps its value between loop passes,
@@ -255,18 +255,18 @@ Partial Public Module mnd_module1
                                 ' 2 = 10.97. With a previous hour of 8, minute 9 gives 10 - 21/60
                                 ' * 2 = 9.3.
                                 If Minut >= 30 Then 'Test dieser Kurve
-                                    tam = (Minut - 30) / 60 * (hto - ta(dofy, hi)) + ta(dofy, hi)
-                                    ffm = (Minut - 30) / 60 * (dto - ff(dofy, hi)) + ff(dofy, hi)
+                                    tam = (Minut - 30) / 60 * (ta_next - ta(dofy, hi)) + ta(dofy, hi)
+                                    ffm = (Minut - 30) / 60 * (ff_next - ff(dofy, hi)) + ff(dofy, hi)
                                 Else 'Test dieser Kurve
-                                    tam = (Minut - 30) / 60 * (ta(dofy, hi) - h) + ta(dofy, hi)
-                                    ffm = (Minut - 30) / 60 * (ff(dofy, hi) - d) + ff(dofy, hi)
+                                    tam = (Minut - 30) / 60 * (ta(dofy, hi) - ta_prev) + ta(dofy, hi)
+                                    ffm = (Minut - 30) / 60 * (ff(dofy, hi) - ff_prev) + ff(dofy, hi)
                                 End If
 
                                 irec += 1
                                 get_meteo_ixdalin_min.fd(0, irec) = ghm
 
 
-                                get_meteo_ixdalin_min.fd(1, irec) = s
+                                get_meteo_ixdalin_min.fd(1, irec) = dhm
                                 get_meteo_ixdalin_min.fd(2, irec) = tam
                                 ' RDTODG is 180/pi, which converts the angle from radians to
                                 ' degrees.
@@ -287,8 +287,8 @@ Partial Public Module mnd_module1
                                 get_meteo_ixdalin_min.fd(12, irec) = so + 1
                                 get_meteo_ixdalin_min.fd(13, irec) = an + 1
                                 ghm = 0.0 'MeanHourly
-                                s = 0.0
-                                gv = 0.0
+                                dhm = 0.0
+                                gkm = 0.0
                                 dkm = 0.0
 
                             End If
