@@ -106,7 +106,7 @@ Partial Module mnd_module1
             scenX = 0
             Call set_location_params_dll()
 
-            Dim tl, ta7, TaMitt As Single
+            Dim ta_prev, ta_next, TaMitt As Single
             Dim nrvalue As Int64
             Dim nrmonth, minu As Int16
 
@@ -149,30 +149,30 @@ Partial Module mnd_module1
                     Do
                         ' At hour 23 the next value is the first hour of the following day.
                         If hi < 23 Then
-                            ta7 = ta(dofy, hi + 1)
+                            ta_next = ta(dofy, hi + 1)
                         ElseIf dofy < 364 Then
-                            ta7 = ta(dofy + 1, 0)
+                            ta_next = ta(dofy + 1, 0)
                         Else
-                            ta7 = ta(dofy, hi)
+                            ta_next = ta(dofy, hi)
                         End If
                         ' At hour 0 the previous value is the last hour of the day before; the
                         ' first hour of the year has no predecessor and reuses its own value.
                         If hi > 0 Then
-                            tl = ta(dofy, hi - 1)
+                            ta_prev = ta(dofy, hi - 1)
                         ElseIf dofy > 0 Then
-                            tl = ta(dofy - 1, 23)
+                            ta_prev = ta(dofy - 1, 23)
                         Else
-                            tl = ta(dofy, hi)
+                            ta_prev = ta(dofy, hi)
                         End If
                         For minu = 0 To 59
                             nrvalue = nrvalue + 1
                             ' Each hourly value is treated as the reading at half past the hour.
-                            ' With tl=8, ta=10 and ta7=14, minute 0 gives 9 (the midpoint) and
-                            ' minute 45 gives 11.
+                            ' With ta_prev=8, ta=10 and ta_next=14, minute 0 gives 9 (the midpoint)
+                            ' and minute 45 gives 11.
                             If minu >= 30 Then
-                                TaMitt = (minu - 30) / 60 * (ta7 - ta(dofy, hi)) + ta(dofy, hi)
+                                TaMitt = (minu - 30) / 60 * (ta_next - ta(dofy, hi)) + ta(dofy, hi)
                             Else
-                                TaMitt = (minu - 30) / 60 * (ta(dofy, hi) - tl) + ta(dofy, hi)
+                                TaMitt = (minu - 30) / 60 * (ta(dofy, hi) - ta_prev) + ta(dofy, hi)
                             End If
                             syscooren.fd(0, nrvalue) = TaMitt
                             ' A tilted plane takes the tilted minute irradiance; otherwise the
