@@ -132,7 +132,7 @@ Partial Module mngen
         Dim minGht As Single      ' time minimum
         Dim maxGht As Single      ' time maximum
 
-        Dim uuu(30, 23) As Single 'b values       day of month, hour
+        Dim kth(30, 23) As Single 'b values       day of month, hour
         Dim v(30, 23) As Single   'a values       day of month, hour
         Dim phistar(30) As Single 'day value of phi
         Dim auxGhp(23) As Single
@@ -257,7 +257,7 @@ Partial Module mngen
                                             Gcs(dofy, h) = 0
                                             gdif(dofy, h) = 0
                                         End If
-                                        uuu(dofm, h) = auxGhp(h)
+                                        kth(dofm, h) = auxGhp(h)
                                     Next h
 
                                     ' An out-of-range hour shrinks all deviations by one factor,
@@ -280,7 +280,7 @@ Partial Module mngen
                                                 auxGhp(h) = deltath(h) * Gcorr + v(dofm, h)
                                                 If auxGhp(h) < 0.08 * auxGht(dofm, h) Then auxGhp(h) = 0.08 * auxGht(dofm, h)
                                                 If auxGhp(h) > auxGht(dofm, h) * 1.1 Then auxGhp(h) = auxGht(dofm, h) * 1.1
-                                                uuu(dofm, h) = auxGhp(h)
+                                                kth(dofm, h) = auxGhp(h)
                                                 auxghpdm = auxghpdm + auxGhp(h) * _EG * sinhs * sunpart
                                             End If
                                         Next h
@@ -297,8 +297,8 @@ Partial Module mngen
                                     GhmeanTag = 0
                                     For hi = 0 To 23
                                         Call Sonnenwinkel(hi, True)
-                                        uuu(dofm, hi) = uuu(dofm, hi) * (ghdm(dofy) / auxghpdm)
-                                        If hs > 0 Then GhmeanTag = GhmeanTag + uuu(dofm, hi) * _EG * sinhs * sunpart
+                                        kth(dofm, hi) = kth(dofm, hi) * (ghdm(dofy) / auxghpdm)
+                                        If hs > 0 Then GhmeanTag = GhmeanTag + kth(dofm, hi) * _EG * sinhs * sunpart
                                     Next hi
                                     GhmeanTag = GhmeanTag / 24
                                     auxghpdm = GhmeanTag
@@ -308,7 +308,7 @@ Partial Module mngen
                             Else
                                 For hi = 0 To 23
                                     Gh(dofy, hi) = 0
-                                    uuu(dofm, hi) = 0
+                                    kth(dofm, hi) = 0
                                 Next hi
                             End If
                         Next dofm
@@ -350,7 +350,7 @@ Partial Module mngen
                                 Call Sonnenwinkel(h, True)
                                 If sinhs > 0 Then
 
-                                    Gh(dofy, h) = I0corr * sinhs * uuu(dofm, h) * sunpart
+                                    Gh(dofy, h) = I0corr * sinhs * kth(dofm, h) * sunpart
 
 
                                     ' Clearer days (daily mean near the clear-sky mean) may exceed
