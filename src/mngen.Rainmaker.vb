@@ -44,13 +44,13 @@ Partial Module mngen
 		Dim m, k As Short
 		Dim r1 As Short
 		Dim rn As Single
-		Dim i, imin, maxperi, da, nold, imax, ycount As Short
+		Dim i, maxdry, maxperi, da, nold, imax, ycount As Short
 		Dim hdelta, HSUMT, Hsum1, hsum3 As Single
 		Dim n, ID As Short
 		Dim ido As Short
 		Dim SumProb As Single
 		Dim minprob, dm As Single
-		Dim min As Short
+		Dim dryEnd As Short
 		Dim MaxID As Short
 		Dim z, ddif As Single
 		Dim zmax, DeltaZ, deltahih As Single
@@ -204,7 +204,7 @@ Partial Module mngen
 
 					'-----------Niederschlagsdauer festlegen-----------
 					nold = 0
-					imin = 0
+					maxdry = 0
 
 					For dofm = 0 To k - 1
 						dofy = dofm + tnr(m + 1, sy(m + 1))
@@ -213,29 +213,29 @@ Partial Module mngen
 						Else
 							nold = 0
 						End If
-						If nold > imin Then
-							imin = nold
-							min = dofm
+						If nold > maxdry Then
+							maxdry = nold
+							dryEnd = dofm
 						End If
 					Next
 
 					'----------------Niederschlagsdauer adjustieren-------------
-					If maxperi - imin >= 2 And imin < 22 And rdi(m) > 2 Then
-						If min > MAXREP And min - 22 Then
+					If maxperi - maxdry >= 2 And maxdry < 22 And rdi(m) > 2 Then
+						If dryEnd > MAXREP And dryEnd - 22 Then
 
 							z = 0
-							For ID = min + 1 To k - 1
+							For ID = dryEnd + 1 To k - 1
 								If ktdy1(ID) = 0 Then
 									If (rdayz(ID) = 0 And z = 0) Then
-										rdayz(ID) = rdayz(min + 1)
-										rdayz(min + 1) = 0
+										rdayz(ID) = rdayz(dryEnd + 1)
+										rdayz(dryEnd + 1) = 0
 										z = -1
 										ID = k - 1
 									End If
 								Else
 									If (rdayz(ID) = 0 And GHmaxDy(ID) / ghexdy(ID) < 0.5 And z = 0) Then
-										rdayz(ID) = rdayz(min + 1)
-										rdayz(min + 1) = 0
+										rdayz(ID) = rdayz(dryEnd + 1)
+										rdayz(dryEnd + 1) = 0
 										z = -1
 										ID = k - 1
 									End If
@@ -247,40 +247,40 @@ Partial Module mngen
 
 
 							z = 0
-							For ID = min - imin - 1 To 1 Step -1
+							For ID = dryEnd - maxdry - 1 To 1 Step -1
 								If ktdy1(ID) = 0 Then
 									If (rdayz(ID) = 0 And z = 0) Then
-										rdayz(ID) = rdayz(min - imin)
-										rdayz(min - imin) = 0
+										rdayz(ID) = rdayz(dryEnd - maxdry)
+										rdayz(dryEnd - maxdry) = 0
 										z = -1
 										ID = 1
 									End If
 								Else
 
 									If (rdayz(ID) = 0 And GHmaxDy(ID) / ghexdy(ID) < 0.5 And z = 0) Then
-										rdayz(ID) = rdayz(min - imin)
-										rdayz(min - imin) = 0
+										rdayz(ID) = rdayz(dryEnd - maxdry)
+										rdayz(dryEnd - maxdry) = 0
 										z = -1
 										ID = 1
 									End If
 								End If
 							Next
 
-						ElseIf Not (min > MAXREP) Then
+						ElseIf Not (dryEnd > MAXREP) Then
 							' Regenende nach hinten verschieben
 							z = 0
-							For ID = min + 1 To k - 1
+							For ID = dryEnd + 1 To k - 1
 								If ktdy1(ID) = 0 Then
 									If (rdayz(ID) = 0 And z = 0) Then
-										rdayz(ID) = rdayz(min + 1)
-										rdayz(min + 1) = 0
+										rdayz(ID) = rdayz(dryEnd + 1)
+										rdayz(dryEnd + 1) = 0
 										z = -1
 										ID = k - 1
 									End If
 								Else
 									If (rdayz(ID) = 0 And GHmaxDy(ID) / ghexdy(ID) < 0.5 And z = 0) Then
-										rdayz(ID) = rdayz(min + 1)
-										rdayz(min + 1) = 0
+										rdayz(ID) = rdayz(dryEnd + 1)
+										rdayz(dryEnd + 1) = 0
 										z = -1
 										ID = k - 1
 									End If
@@ -289,20 +289,20 @@ Partial Module mngen
 
 							'        regenende aufteilen auf 2 tage hinter Regenende
 
-							If rdayz(min + 2) > 0 Then
+							If rdayz(dryEnd + 2) > 0 Then
 								z = 0
-								For ID = min + 2 To k - 1
+								For ID = dryEnd + 2 To k - 1
 									If ktdy1(ID) = 0 Then
 										If (rdayz(ID) = 0 And z = 0) Then
-											rdayz(ID) = rdayz(min + 2)
-											rdayz(min + 2) = 0
+											rdayz(ID) = rdayz(dryEnd + 2)
+											rdayz(dryEnd + 2) = 0
 											z = -1
 											ID = k - 1
 										End If
 									Else
 										If (rdayz(ID) = 0 And GHmaxDy(ID) / ghexdy(ID) < 0.5 And z = 0) Then
-											rdayz(ID) = rdayz(min + 2)
-											rdayz(min + 2) = 0
+											rdayz(ID) = rdayz(dryEnd + 2)
+											rdayz(dryEnd + 2) = 0
 											z = -1
 											ID = k - 1
 										End If
@@ -314,18 +314,18 @@ Partial Module mngen
 							' Regenende nach vorn verschieben
 
 							z = 0
-							For ID = min - imin - 1 To 1 Step -1
+							For ID = dryEnd - maxdry - 1 To 1 Step -1
 								If ktdy1(ID) = 0 Then
 									If (rdayz(ID) = 0 And z = 0) Then
-										rdayz(ID) = rdayz(min - imin)
-										rdayz(min - imin) = 0
+										rdayz(ID) = rdayz(dryEnd - maxdry)
+										rdayz(dryEnd - maxdry) = 0
 										z = -1
 										ID = 1
 									End If
 								Else
 									If (rdayz(ID) = 0 And GHmaxDy(ID) / ghexdy(ID) < 0.5 And z = 0) Then
-										rdayz(ID) = rdayz(min - imin)
-										rdayz(min - imin) = 0
+										rdayz(ID) = rdayz(dryEnd - maxdry)
+										rdayz(dryEnd - maxdry) = 0
 										z = -1
 										ID = 1
 									End If
@@ -335,20 +335,20 @@ Partial Module mngen
 							'      Regenende so weit vorschieben bis 2 aufeinanderfolgende Tage
 							'      vorhanden sind
 
-							If rdayz(min - imin - 1) > 0 Then
+							If rdayz(dryEnd - maxdry - 1) > 0 Then
 								z = 0
-								For ID = min - imin - 2 To 1 Step -1
+								For ID = dryEnd - maxdry - 2 To 1 Step -1
 									If ktdy1(ID) = 0 Then
 										If (rdayz(ID) = 0 And z = 0) Then
-											rdayz(ID) = rdayz(min - imin - 1)
-											rdayz(min - imin - 1) = 0
+											rdayz(ID) = rdayz(dryEnd - maxdry - 1)
+											rdayz(dryEnd - maxdry - 1) = 0
 											z = -1
 											ID = 1
 										End If
 									Else
 										If (rdayz(ID) = 0 And GHmaxDy(ID) / ghexdy(ID) < 0.5 And z = 0) Then
-											rdayz(ID) = rdayz(min - imin - 1)
-											rdayz(min - imin - 1) = 0
+											rdayz(ID) = rdayz(dryEnd - maxdry - 1)
+											rdayz(dryEnd - maxdry - 1) = 0
 											z = -1
 											ID = 1
 										End If
