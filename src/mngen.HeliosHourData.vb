@@ -222,17 +222,17 @@ Partial Module mngen
 
                 ' The row index follows the read order: interval*300 + sun class*60 + wind
                 ' class*20 + repetition (0..19), e.g. 3, 2, 1 and 4 give row 1044. A zero in
-                ' minute column MAXREP of repetition 4 marks a class as empty, and the class is
+                ' minute column 10 of repetition 4 marks a class as empty, and the class is
                 ' then shifted step by step.
-                If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, MAXREP) = 0 Then
+                If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, 10) = 0 Then
                     If typhs < 2 Then typhs += 1
-                    If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, MAXREP) = 0 Then
+                    If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, 10) = 0 Then
                         If typIntervall < 5 Then typIntervall += 1
-                        If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, MAXREP) = 0 Then
+                        If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, 10) = 0 Then
                             If typIntervall < 6 Then typIntervall += 1
-                            If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, MAXREP) = 0 Then
+                            If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, 10) = 0 Then
                                 If typhs < 3 Then typhs += 1
-                                If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, MAXREP) = 0 Then
+                                If DatenKTMIN_ESRA(typIntervall * 300 + typhs * 60 + temptypwind * 20 + 4, 10) = 0 Then
                                     If typhs < 3 Then typIntervall += 1
                                 End If
                             End If

@@ -163,7 +163,7 @@ Partial Module mngen
                     ktm(m) = ghi(m) / ghex(m)
                     kti = Int((20 * ktm(m)) - 4.001)
                     If ktm(m) <= 0.3 Then kti = 1
-                    If ktm(m) > 0.7 Then kti = MAXREP
+                    If ktm(m) > 0.7 Then kti = 10
 
                     myAn = 0 : u = 0
                     limit = 0.05

@@ -26,7 +26,7 @@ Partial Module mngen
 					ktm(ma) = ghi(ma) / ghex(ma)
 					ar = CShort(Int(20 * ktm(ma) - 4.001))
 					If ktm(ma) <= 0.3 Then ar = 1
-					If ktm(ma) > 0.7 Then ar = MAXREP
+					If ktm(ma) > 0.7 Then ar = 10
 					rd = 0
 					rep = 0
 					tol = 0.05

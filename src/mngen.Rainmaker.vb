@@ -221,7 +221,7 @@ Partial Module mngen
 
 					'----------------Niederschlagsdauer adjustieren-------------
 					If maxperi - maxdry >= 2 And maxdry < 22 And rdi(m) > 2 Then
-						If dryEnd > MAXREP And dryEnd - 22 Then
+						If dryEnd > 10 And dryEnd - 22 Then
 
 							z = 0
 							For ID = dryEnd + 1 To k - 1
@@ -266,7 +266,7 @@ Partial Module mngen
 								End If
 							Next
 
-						ElseIf Not (dryEnd > MAXREP) Then
+						ElseIf Not (dryEnd > 10) Then
 							' Regenende nach hinten verschieben
 							z = 0
 							For ID = dryEnd + 1 To k - 1

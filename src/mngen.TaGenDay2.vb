@@ -35,7 +35,7 @@ Partial Module mngen
         Select Case RandomSeed
             Case 0, 1
                 ' A negative argument reseeds Rnd, so each RandomSeed gives a repeatable sequence.
-                ' Seeds 0 and 1 share one sequence. Above MAXREP, seed 11 uses -0.064.
+                ' Seeds 0 and 1 share one sequence. Above 10, seed 11 uses -0.064.
                 i_random = Rnd(-0.153)
             Case 2
                 i_random = Rnd(-0.253)
@@ -53,9 +53,9 @@ Partial Module mngen
                 i_random = Rnd(-0.853)
             Case 9
                 i_random = Rnd(-0.953)
-            Case MAXREP
+            Case 10
                 i_random = Rnd(-0.053)
-            Case Is > MAXREP
+            Case Is > 10
                 i_random = Rnd(-0.053 - RandomSeed * 0.001)
         End Select
 

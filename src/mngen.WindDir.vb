@@ -82,7 +82,7 @@ Partial Module mngen
                 Next i
                 For i = 0 To 7 : dirm(j, i) = dirm(j, i) * (100.0 / sumper) : Next i
             End If
-            If (STyp = 1 Or STyp = 2 Or STyp = 3 Or STyp = MAXREP) And mindist > 10 And Not shfgt15 Then
+            If (STyp = 1 Or STyp = 2 Or STyp = 3 Or STyp = 10) And mindist > 10 And Not shfgt15 Then
                 'Shift directions based on location
                 sumper = mmm * 45 - 12.5 - ddi(j)
                 If sumper > 180 Then sumper = sumper - 360
