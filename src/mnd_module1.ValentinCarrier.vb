@@ -135,9 +135,9 @@ Partial Public Module mnd_module1
             Dim ind34 As Int64
             ind34 = -1
             For iMon As Int16 = 0 To 11
-                dpm = CInt(DaysPerMonth(iMon))
+                dpm = DaysPerMonth(iMon)
                 For dofm = 0 To dpm - 1
-                    dofy = CInt(dofm + tnr(CInt(iMon + 1), sy(CInt(iMon + 1))))
+                    dofy = CInt(dofm + tnr(iMon + 1, sy(iMon + 1)))
                     For hi = 0 To 23
                         If hi < 23 Then
                             tm = ta(dofy, hi + 1)
@@ -513,9 +513,9 @@ Partial Public Module mnd_module1
             Dim ind34 As Int64
             ind34 = -1
             For iMon As Int16 = 0 To 11
-                dpm = CInt(DaysPerMonth(iMon))
+                dpm = DaysPerMonth(iMon)
                 For dofm = 0 To dpm - 1
-                    dofy = CInt(dofm + tnr(CInt(iMon + 1), sy(CInt(iMon + 1))))
+                    dofy = CInt(dofm + tnr(iMon + 1, sy(iMon + 1)))
                     For hi = 0 To 23
                         ' 365 × 24 = 8760 fills indices 0..8759 and no more.
                         ind34 += 1
