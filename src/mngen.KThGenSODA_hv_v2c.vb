@@ -61,7 +61,7 @@ Partial Module mngen
                     Do Until (Abs(1 - gz) < limRel Or Abs(SummeGh / Ds3 - ghi(ktz)) < limAbs) And bc > 0
                         SummeGh = 0
                         For dofm = 0 To Ds3 - 1
-                            dofy = CShort(dofm + tnr(ktz + 1, sy(ktz + 1)))
+                            dofy = dofm + tnr(ktz + 1, sy(ktz + 1))
                             If ktdy(dofy) > 0 Then
                                 Etm = I0(dofy)
 
@@ -231,7 +231,7 @@ Partial Module mngen
                     GesMonKt = GesMonKt + gz
                     SummGh = 0
                     For dofm = 0 To Ds3 - 1
-                        dofy = CShort(dofm + tnr(ktz + 1, sy(ktz + 1)))
+                        dofy = dofm + tnr(ktz + 1, sy(ktz + 1))
                         If ktdy(dofy) > 0 Then
                             Declination(dofy)
                             Landsa = 0
@@ -278,7 +278,7 @@ Partial Module mngen
                 Else
                     SummGh = 0
                     For dofm = 0 To Ds3 - 1
-                        dofy = CShort(dofm + tnr(ktz + 1, sy(ktz + 1)))
+                        dofy = dofm + tnr(ktz + 1, sy(ktz + 1))
                         For di = 0 To 23
                             Gh(dofy, di) = 0
                             If imp_td = False And td(dofy, di) > -100 Then td(dofy, di) = -999
