@@ -101,9 +101,9 @@ Partial Module mngen
                                     If td(dofy, hi) < -200.0! Then Taup = -999.0! Else Taup = td(dofy, hi)
                                     Select Case diffuse_model
                                         Case 0
-                                            bc = DirInt2(DN(0), DN(1), DN(2), Zs2(0), Zs2(1), Zs2(2), CSng(Taup), Sonne.I0(dofy))
+                                            bc = DirInt2(DN(0), DN(1), DN(2), Zs2(0), Zs2(1), Zs2(2), Taup, Sonne.I0(dofy))
                                         Case 1
-                                            bc = Dir_aus(DN(0), DN(1), DN(2), Zs2(0), Zs2(1), Zs2(2), CSng(Taup), Sonne.I0(dofy))
+                                            bc = Dir_aus(DN(0), DN(1), DN(2), Zs2(0), Zs2(1), Zs2(2), Taup, Sonne.I0(dofy))
                                         Case 2
                                             bc = dirskart(DN(0), DN(1), DN(2), Zs2(0), Zs2(1), Zs2(2), Sonne.I0(dofy))
                                         Case 3
