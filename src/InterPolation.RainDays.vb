@@ -428,7 +428,7 @@ labelMonth:
                 rdValue = rdValues(0)
             Else
                 If (weightSum > 0.0) Then
-                    rdValue = CSng(weightedSum / weightSum)
+                    rdValue = weightedSum / weightSum
                 Else
                     rdValue = -999
                 End If

@@ -140,9 +140,9 @@ Partial Public Module InterPolation
                     If FFE(d, i) > 0 Then
                         ' RDTODG is degrees per radian; FFE = 1 and FFN = 1 give 90 - 45 = 45
                         ' degrees.
-                        dd(d, i) = (90 - System.Math.Atan(CSng(FFN(d, i) / FFE(d, i))) * RDTODG)
+                        dd(d, i) = (90 - System.Math.Atan(FFN(d, i) / FFE(d, i)) * RDTODG)
                     ElseIf FFE(d, i) < 0 Then
-                        dd(d, i) = (270 - System.Math.Atan(CSng(FFN(d, i) / FFE(d, i))) * RDTODG)
+                        dd(d, i) = (270 - System.Math.Atan(FFN(d, i) / FFE(d, i)) * RDTODG)
                     ElseIf FFN(d, i) > 0 Then
                         dd(d, i) = 360
                     ElseIf FFN(d, i) < 0 Then
