@@ -29,27 +29,27 @@ Module spectral
     ''' </summary>
     Sub UVA_c()
         Dim UVa As Single
-        Dim i, ii, iii, j, jj, jjj, k, kk, kkk, kkkk As Single
+        Dim i, tlMonth, iii, j, wvMonth, wvNext, k, tlPrev, wvPrev, tlNext As Single
         Dim muair, rayoptdcorr, rayoptdcorrm, zweig, hshp As Single
         Dim ba As Single
         Dim wv_alpha As Single
-        Dim jjjj, bn, lmuair, F, G, fg, eg, dayang As Single
+        Dim tlDay, bn, lmuair, F, G, fg, eg, dayang As Single
         ' Altitude scaling of the air mass: 1 at sea level, about 0.888 at 1000 m.
         muair = Exp(-Altitude / 8435.5)
         gcuvam(12) = 0 : dcuvam(12) = 0
         wv_alpha = wv_scs(datadir, 12, latitude, longitude, Altitude)
         For m = 0 To 11
             gcuvam(m) = 0 : dcuvam(m) = 0
-            ii = tli(m) : jj = wvdbi(m)
+            tlMonth = tli(m) : wvMonth = wvdbi(m)
             If m > 0 Then
-                kk = tli(m - 1) : kkk = wvdbi(m - 1)
+                tlPrev = tli(m - 1) : wvPrev = wvdbi(m - 1)
             Else
-                kk = tli(11) : kkk = wvdbi(11)
+                tlPrev = tli(11) : wvPrev = wvdbi(11)
             End If
             If m < 11 Then
-                kkkk = tli(m + 1) : jjj = wvdbi(m + 1)
+                tlNext = tli(m + 1) : wvNext = wvdbi(m + 1)
             Else
-                kkkk = tli(0) : jjj = wvdbi(0)
+                tlNext = tli(0) : wvNext = wvdbi(0)
             End If
             dpm = DaysPerMonth(m)
             For dofm = 0 To dpm - 1
@@ -58,19 +58,19 @@ Module spectral
                 If dofm >= 15 Then
                     ' Linear interpolation between mid-month values: day 15 takes the month value
                     ' exactly, earlier days lean towards the previous month and later days towards
-                    ' the next. For example, dofm = 0 after a 30-day month gives ii - 15/30*(ii -
-                    ' kk), the midpoint of the two months. tnr must hold an entry for index m + 2,
-                    ' up to 13.
-                    jjjj = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (kkkk - ii) + ii
-                    ba = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (jjj - jj) + jj
+                    ' the next. For example, dofm = 0 after a 30-day month gives
+                    ' tlMonth - 15/30*(tlMonth - tlPrev), the midpoint of the two months. tnr must
+                    ' hold an entry for index m + 2, up to 13.
+                    tlDay = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (tlNext - tlMonth) + tlMonth
+                    ba = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (wvNext - wvMonth) + wvMonth
                 Else
-                    jjjj = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (ii - kk) + ii
-                    ba = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (jj - kkk) + jj
+                    tlDay = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (tlMonth - tlPrev) + tlMonth
+                    ba = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (wvMonth - wvPrev) + wvMonth
                 End If
                 ' The water vapour value is scaled by 10 before use, so the ba >= 1 test applies
                 ' to the scaled value.
                 ba = ba * 10
-                beta = BeX(jjjj, ba)
+                beta = BeX(tlDay, ba)
                 Declination(dofy)
                 dayang = (dofy + 1) * 2 * Math.PI / 365.25
 
@@ -146,7 +146,7 @@ Module spectral
     ''' </summary>
     Sub UVB_c()
         Dim UVb As Single
-        Dim i, ii, iii, j, jj, jjj, k, kk, kkk, kkkk As Single
+        Dim i, tlMonth, o3Month, j, wvMonth, tlPrev, k, kk, wvPrev, o3Prev As Single
         Dim muair, rayoptdcorr, rayoptdcorrm, zweig, hshp As Single
         Dim ba As Single
         Dim GGCB, GDCB, GBnCB, GDnCB, GBhCB, GDhCB, F, Feb, d, G1, G2, G3, Ebnvis, Ebhvis, Ebgvis, Ednvis, Edhvis, Edgvis As Single
@@ -159,7 +159,7 @@ Module spectral
         Dim rb0, rb1, rb2 As Single
         Dim BXX, alpha_angstr As Single
         Dim O3M, O3MM As Single
-        Dim jjjj, jjjjj, jjjjjj, kkkkk As Single
+        Dim tlNext, wvNext, o3Next, tlDay As Single
         Dim lmr, fb1, fb2, fb4, fe4, RSEB, PSEB, lbm, dayang As Single
         muair = Exp(-Altitude / 8435.5)
         gcuvbm(12) = 0 : dcuvbm(12) = 0
@@ -169,16 +169,16 @@ Module spectral
         For m = 0 To 11
             gcuvbm(m) = 0 : dcuvbm(m) = 0
             gcuvem(m) = 0 : dcuvem(m) = 0
-            ii = tli(m) : jj = wvdbi(m) : iii = O3dbi(m)
+            tlMonth = tli(m) : wvMonth = wvdbi(m) : o3Month = O3dbi(m)
             If m > 0 Then
-                jjj = tli(m - 1) : kkk = wvdbi(m - 1) : kkkk = O3dbi(m - 1)
+                tlPrev = tli(m - 1) : wvPrev = wvdbi(m - 1) : o3Prev = O3dbi(m - 1)
             Else
-                jjj = tli(11) : kkk = wvdbi(11) : kkkk = O3dbi(11)
+                tlPrev = tli(11) : wvPrev = wvdbi(11) : o3Prev = O3dbi(11)
             End If
             If m < 11 Then
-                jjjj = tli(m + 1) : jjjjj = wvdbi(m + 1) : jjjjjj = O3dbi(m + 1)
+                tlNext = tli(m + 1) : wvNext = wvdbi(m + 1) : o3Next = O3dbi(m + 1)
             Else
-                jjjj = tli(0) : jjjjj = wvdbi(0) : jjjjjj = O3dbi(0)
+                tlNext = tli(0) : wvNext = wvdbi(0) : o3Next = O3dbi(0)
             End If
             dpm = DaysPerMonth(m)
             For dofm = 0 To dpm - 1
@@ -186,16 +186,16 @@ Module spectral
                 gcuvbd(dofy) = 0 : dcuvbd(dofy) = 0
                 gcuved(dofy) = 0 : dcuved(dofy) = 0
                 If dofm >= 15 Then
-                    kkkkk = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (jjjj - ii) + ii
-                    ba = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (jjjjj - jj) + jj
-                    O3M = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (jjjjjj - iii) + iii
+                    tlDay = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (tlNext - tlMonth) + tlMonth
+                    ba = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (wvNext - wvMonth) + wvMonth
+                    O3M = (dofm - 15) / (tnr(m + 2, sy(m + 2)) - tnr(m + 1, sy(m + 1))) * (o3Next - o3Month) + o3Month
                 Else
-                    kkkkk = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (ii - jjj) + ii
-                    ba = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (jj - kkk) + jj
-                    O3M = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (iii - kkkk) + iii
+                    tlDay = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (tlMonth - tlPrev) + tlMonth
+                    ba = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (wvMonth - wvPrev) + wvMonth
+                    O3M = (dofm - 15) / (tnr(m + 1, sy(m + 1)) - tnr(m, sy(m))) * (o3Month - o3Prev) + o3Month
                 End If
                 ba = ba * 10
-                beta = BeX(kkkkk, ba)
+                beta = BeX(tlDay, ba)
                 Declination(dofy)
                 dayang = (dofy + 1) * 2 * Math.PI / 365.25
                 For hi = 0 To 23
