@@ -544,7 +544,7 @@ Public Module Sonne
     Friend Sub GHmaxHideEsra()
         ' Bestimmung der monatlichen Clear-Sky-Einstrahlung
         ' Die Tagesmittel der Truebung werden mit einem Autokorrelationsterm fortgeschrieben
-        Dim mxh As Single, magha As Single, aotd As Single, aot0 As Single, aot1 As Single
+        Dim tlDay As Single, aotMonth As Single, aotd As Single, aot0 As Single, aot1 As Single
         ' Builds daily TL and AOT from the monthly tli and aoti. From those it computes
         ' minute-resolved clear-sky global, diffuse, beam and extraterrestrial values, averaged
         ' into Gcs, gdif, GHmaxDy, ghexdy, beamdy, gcsi, ghex and beammo. tnr, sy and the site
@@ -560,7 +560,7 @@ Public Module Sonne
         ' init Betrag Esra, damit Austausch mit MN-5 ueberprueft wird
         SIF = 0
         pressurex = Math.Exp(-altitude / 8435.5)
-        magha = Turbidity.aot_scs(datadir, 12, latitude, longitude, altitude)
+        aotMonth = Turbidity.aot_scs(datadir, 12, latitude, longitude, altitude)
         ' Berechnung der taeglichen Truebung
         Dim tl01(365), st0 As Single, re As Single, re0 As Single, ras As Single
         st0 = 0.7 ' mean daily TL/ TL
@@ -578,11 +578,11 @@ Public Module Sonne
             aotdbi(i) = 0
             If i > 0 Then Ln1 = tli(i - 1) : aot0 = aoti(i - 1) Else Ln1 = tli(11) : aot0 = aoti(11)
             If i < 11 Then Ln2 = tli(i + 1) : aot1 = aoti(i + 1) Else Ln2 = tli(0) : aot1 = aoti(0)
-            Ln3 = tli(i) : magha = aoti(i)
+            Ln3 = tli(i) : aotMonth = aoti(i)
             ndays = DaysPerMonth(i)
             ' For KatI 5, the monthly TL is raised by 0.5 and the AOT is scaled by the same ratio.
             ' Example: TL 4 becomes 4.5 and the AOT is multiplied by 1.125.
-            If KatI = 5 Then Ln3 = Ln3 + 0.5 : magha = magha * (Ln3 / (Ln3 - 0.5))
+            If KatI = 5 Then Ln3 = Ln3 + 0.5 : aotMonth = aotMonth * (Ln3 / (Ln3 - 0.5))
             ' re is the standard deviation of the daily TL deviation. It is 25 percent of the
             ' monthly TL below 10 and 15 percent from 10 up, so TL 5 gives 1.25.
             If tli(i) < 10 Then
@@ -596,18 +596,18 @@ Public Module Sonne
                 ghexdy(dofy) = 0
                 ' Interpolation zwischen den Monatswerten
                 If dofm >= 15 Then
-                    mxh = ((dofm - 15) / (tnr(i + 1, sy(i + 1)) - tnr(i, sy(i)))) * (Ln2 - Ln3) + Ln3
-                    aotd = ((dofm - 15) / (tnr(i + 1, sy(i + 1)) - tnr(i, sy(i)))) * (aot1 - magha) + magha
+                    tlDay = ((dofm - 15) / (tnr(i + 1, sy(i + 1)) - tnr(i, sy(i)))) * (Ln2 - Ln3) + Ln3
+                    aotd = ((dofm - 15) / (tnr(i + 1, sy(i + 1)) - tnr(i, sy(i)))) * (aot1 - aotMonth) + aotMonth
                 Else
                     If i > 0 Then
-                        mxh = ((dofm - 15) / (tnr(i, sy(i)) - tnr(i - 1, sy(i - 1)))) * (Ln3 - Ln1) + Ln3
-                        aotd = ((dofm - 15) / (tnr(i, sy(i)) - tnr(i - 1, sy(i - 1)))) * (magha - aot0) + magha
+                        tlDay = ((dofm - 15) / (tnr(i, sy(i)) - tnr(i - 1, sy(i - 1)))) * (Ln3 - Ln1) + Ln3
+                        aotd = ((dofm - 15) / (tnr(i, sy(i)) - tnr(i - 1, sy(i - 1)))) * (aotMonth - aot0) + aotMonth
 
                     Else
                         ' January has no tnr entry two months back, so a fixed 31-day span is used
                         ' here.
-                        mxh = ((dofm - 15) / 31) * (Ln3 - Ln1) + Ln3
-                        aotd = ((dofm - 15) / 31) * (magha - aot0) + magha
+                        tlDay = ((dofm - 15) / 31) * (Ln3 - Ln1) + Ln3
+                        aotd = ((dofm - 15) / 31) * (aotMonth - aot0) + aotMonth
 
                     End If
                 End If
@@ -624,27 +624,27 @@ Public Module Sonne
                     tl01(dofy) = 0
                 End If
                 If TL_varied Then
-                    tl_daily(dofy) = mxh + tl01(dofy)
-                    ' AOT follows the same relative change as TL on each day, so mxh must be
+                    tl_daily(dofy) = tlDay + tl01(dofy)
+                    ' AOT follows the same relative change as TL on each day, so tlDay must be
                     ' nonzero here.
-                    aot_daily(dofy) = aotd * (tl_daily(dofy) / mxh)
+                    aot_daily(dofy) = aotd * (tl_daily(dofy) / tlDay)
                 Else
-                    tl_daily(dofy) = mxh
+                    tl_daily(dofy) = tlDay
                     aot_daily(dofy) = aotd
                 End If
                 ' TL innerhalb der Grenzen um den Monatswert halten
-                If mxh < 12 Then   ' 0.7 and 1.4 range
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.7)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.4)
-                ElseIf mxh < 14 Then
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.75)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.3)
-                ElseIf mxh < 16 Then
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.8)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.15)
+                If tlDay < 12 Then   ' 0.7 and 1.4 range
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.7)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.4)
+                ElseIf tlDay < 14 Then
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.75)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.3)
+                ElseIf tlDay < 16 Then
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.8)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.15)
                 Else
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.8)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.1)
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.8)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.1)
                 End If
                 tl_daily(dofy) = Math.Min(tl_daily(dofy), 19.9)
                 tldbi(i) += tl_daily(dofy)
@@ -791,7 +791,7 @@ Public Module Sonne
     ' Clear-Sky-Einstrahlung nach dem Solis-Modell
     Friend Sub GHmaxHideSolis()
         ' Die Tagesmittel der Truebung werden mit einem Autokorrelationsterm fortgeschrieben
-        Dim mxh As Single, magha As Single, aotd As Single, aot0 As Single, aot1 As Single
+        Dim tlDay As Single, aotMonth As Single, aotd As Single, aot0 As Single, aot1 As Single
         ' Uses the same daily TL and AOT steps as GHmaxHideEsra, but irradiance comes from a Solis
         ' coefficient table and the monthly water vapour. A missing or short table raises an
         ' exception before any module state is changed.
@@ -934,7 +934,7 @@ Public Module Sonne
         ghex(12) = 0
         SIF = 0
         pressurex = Math.Exp(-altitude / 8435.5)
-        magha = Turbidity.aot_scs(datadir, 12, latitude, longitude, altitude)
+        aotMonth = Turbidity.aot_scs(datadir, 12, latitude, longitude, altitude)
         ' Berechnung der taeglichen Truebung
         Dim tl01(365), st0 As Single, re As Single, re0 As Single, ras As Single
         st0 = 0.7 ' mean daily TL/ TL
@@ -950,9 +950,9 @@ Public Module Sonne
 
             If i > 0 Then Ln1 = tli(i - 1) : aot0 = aoti(i - 1) Else Ln1 = tli(11) : aot0 = aoti(11)
             If i < 11 Then Ln2 = tli(i + 1) : aot1 = aoti(i + 1) Else Ln2 = tli(0) : aot1 = aoti(0)
-            Ln3 = tli(i) : magha = aoti(i)
+            Ln3 = tli(i) : aotMonth = aoti(i)
             ndays = DaysPerMonth(i)
-            If KatI = 5 Then Ln3 = Ln3 + 0.5 : magha = magha * (Ln3 / (Ln3 - 0.5))
+            If KatI = 5 Then Ln3 = Ln3 + 0.5 : aotMonth = aotMonth * (Ln3 / (Ln3 - 0.5))
             If tli(i) < 10 Then
                 re = tli(i) * 0.25
             Else
@@ -964,15 +964,15 @@ Public Module Sonne
                 ghexdy(dofy) = 0
                 ' Interpolation zwischen den Monatswerten
                 If dofm >= 15 Then
-                    mxh = ((dofm - 15) / (tnr(i + 1, sy(i + 1)) - tnr(i, sy(i)))) * (Ln2 - Ln3) + Ln3
-                    aotd = ((dofm - 15) / (tnr(i + 1, sy(i + 1)) - tnr(i, sy(i)))) * (aot1 - magha) + magha
+                    tlDay = ((dofm - 15) / (tnr(i + 1, sy(i + 1)) - tnr(i, sy(i)))) * (Ln2 - Ln3) + Ln3
+                    aotd = ((dofm - 15) / (tnr(i + 1, sy(i + 1)) - tnr(i, sy(i)))) * (aot1 - aotMonth) + aotMonth
                 Else
                     If i > 0 Then
-                        mxh = ((dofm - 15) / (tnr(i, sy(i)) - tnr(i - 1, sy(i - 1)))) * (Ln3 - Ln1) + Ln3
-                        aotd = ((dofm - 15) / (tnr(i, sy(i)) - tnr(i - 1, sy(i - 1)))) * (magha - aot0) + magha
+                        tlDay = ((dofm - 15) / (tnr(i, sy(i)) - tnr(i - 1, sy(i - 1)))) * (Ln3 - Ln1) + Ln3
+                        aotd = ((dofm - 15) / (tnr(i, sy(i)) - tnr(i - 1, sy(i - 1)))) * (aotMonth - aot0) + aotMonth
                     Else
-                        mxh = ((dofm - 15) / 31) * (Ln3 - Ln1) + Ln3
-                        aotd = ((dofm - 15) / 31) * (magha - aot0) + magha
+                        tlDay = ((dofm - 15) / 31) * (Ln3 - Ln1) + Ln3
+                        aotd = ((dofm - 15) / 31) * (aotMonth - aot0) + aotMonth
 
                     End If
                 End If
@@ -985,39 +985,39 @@ Public Module Sonne
                     tl01(dofy) = 0
                 End If
                 If TL_varied Then
-                    tl_daily(dofy) = mxh + tl01(dofy)
-                    aot_daily(dofy) = aotd * (tl_daily(dofy) / mxh)
+                    tl_daily(dofy) = tlDay + tl01(dofy)
+                    aot_daily(dofy) = aotd * (tl_daily(dofy) / tlDay)
 
                 Else
-                    tl_daily(dofy) = mxh
+                    tl_daily(dofy) = tlDay
                     aot_daily(dofy) = aotd
                 End If
                 ' TL innerhalb der Grenzen um den Monatswert halten
-                If mxh < 12 Then   ' 0.7 and 1.4 range
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.7)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.4)
-                ElseIf mxh < 14 Then
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.75)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.3)
-                ElseIf mxh < 16 Then
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.8)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.15)
+                If tlDay < 12 Then   ' 0.7 and 1.4 range
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.7)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.4)
+                ElseIf tlDay < 14 Then
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.75)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.3)
+                ElseIf tlDay < 16 Then
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.8)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.15)
                 Else
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.8)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.1)
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.8)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.1)
                 End If
                 If aotd < 1.0 Then
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.7)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.4)
-                ElseIf mxh < 2 Then
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.75)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.3)
-                ElseIf mxh < 3 Then
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.8)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.15)
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.7)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.4)
+                ElseIf tlDay < 2 Then
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.75)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.3)
+                ElseIf tlDay < 3 Then
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.8)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.15)
                 Else
-                    tl_daily(dofy) = Math.Max(tl_daily(dofy), mxh * 0.8)
-                    tl_daily(dofy) = Math.Min(tl_daily(dofy), mxh * 1.1)
+                    tl_daily(dofy) = Math.Max(tl_daily(dofy), tlDay * 0.8)
+                    tl_daily(dofy) = Math.Min(tl_daily(dofy), tlDay * 1.1)
                 End If
                 tl_daily(dofy) = Math.Min(tl_daily(dofy), 19.9)
                 tldbi(i) += tl_daily(dofy)
