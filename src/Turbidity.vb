@@ -315,9 +315,9 @@ Public Module Turbidity
     ''' </summary>
     Public Function TLxx_lr(ByVal datadirX As Object, ByVal month As Object, ByVal lat As Object, ByVal lon As Object, ByVal myAltitude As Double) As Single
         Dim i As Short, ii As Short, filenr As Short, Lon2 As Short, Lat2 As Short
-        Dim tlm As Short
+        Dim topoAlt As Short
 
-        Dim tl(359) As Short
+        Dim topo(359) As Short
 
         Dim tl2(359) As Single
         Dim m_Tl As Single
@@ -348,25 +348,25 @@ Public Module Turbidity
                 Lat_s = 180
             End If
 
-            FileGet(filenr, tl, Lat_s)
+            FileGet(filenr, topo, Lat_s)
 
             FileClose(filenr)
 
-            tlm = tl(Lon2 - 1)
+            topoAlt = topo(Lon2 - 1)
 
-            If tlm < 0 Then
-                tlm = 0
+            If topoAlt < 0 Then
+                topoAlt = 0
             End If
 
         Catch
             FileClose(filenr)
-            tlm = 200
+            topoAlt = 200
         End Try
 
         Rem -------------- altitude correction
         Alt = CInt(myAltitude)
         ' For example, a cell at 200 m and a site at 800 m give exp(-600/6000) ≈ 0.905.
-        k = System.Math.Exp((tlm - Alt) / 6000)
+        k = System.Math.Exp((topoAlt - Alt) / 6000)
 
         '******************************************
         'Turbidities
