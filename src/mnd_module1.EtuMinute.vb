@@ -104,7 +104,7 @@ Partial Module mnd_module1
             Dim mon, mi As Short
             Dim i_h As Long
             Dim min_counter As Long
-            Dim time_s, time_d As Single
+            Dim snt_s1, snt_d1 As Single
 
             Dim TLxx As Single
             ' read TLxx-file
@@ -168,7 +168,7 @@ Partial Module mnd_module1
             Dim iru_h As Single
             Dim ird_h, prs_h As Single
             Dim ppt_h, bew_h As Single
-            Dim dholumm_h, dd_h, tt_s As Single
+            Dim dholumm_h, dd_h, snt_h As Single
 
 
             ' An empty name or "-999" applies no horizon. "auto" computes one; any other name is
@@ -238,7 +238,7 @@ Partial Module mnd_module1
                             bew_s1 = bew(dofy, hi + 1)
                             dd_s1 = dd(dofy, hi + 1)
                             dholumm_h1 = ghlum(dofy, hi + 1)
-                            time_s = snt(i_h + 1)
+                            snt_s1 = snt(i_h + 1)
                         Else
                             'test for final day
                             If sy(1) = -1 Then
@@ -253,7 +253,7 @@ Partial Module mnd_module1
                                     bew_s1 = bew(dofy + 1, 0)
                                     dd_s1 = dd(dofy + 1, 0)
                                     dholumm_h1 = ghlum(dofy + 1, 0)
-                                    time_s = snt(i_h + 1)
+                                    snt_s1 = snt(i_h + 1)
                                 Else
                                     ta_s1 = ta(dofy, hi)
                                     ff_s1 = ff(dofy, hi)
@@ -265,7 +265,7 @@ Partial Module mnd_module1
                                     bew_s1 = bew(dofy, hi)
                                     dd_s1 = dd(dofy, hi)
                                     dholumm_h1 = ghlum(dofy, hi)
-                                    time_s = snt(i_h)
+                                    snt_s1 = snt(i_h)
                                 End If
                             Else
                                 ' On day 364, the last day, there is no next day, so the hour's
@@ -281,7 +281,7 @@ Partial Module mnd_module1
                                     bew_s1 = bew(dofy + 1, 0)
                                     dd_s1 = dd(dofy + 1, 0)
                                     dholumm_h1 = ghlum(dofy + 1, 0)
-                                    time_s = snt(i_h + 1)
+                                    snt_s1 = snt(i_h + 1)
                                 Else
                                     ta_s1 = ta(dofy, hi)
                                     ff_s1 = ff(dofy, hi)
@@ -293,7 +293,7 @@ Partial Module mnd_module1
                                     bew_s1 = bew(dofy, hi)
                                     dd_s1 = dd(dofy, hi)
                                     dholumm_h1 = ghlum(dofy, hi)
-                                    time_s = snt(i_h)
+                                    snt_s1 = snt(i_h)
                                 End If
                             End If
 
@@ -312,7 +312,7 @@ Partial Module mnd_module1
                             dd_d1 = dd(dofy, hi - 1)
 
                             dholumm_d1 = ghlum(dofy, hi - 1)
-                            time_d = snt(i_h - 1)
+                            snt_d1 = snt(i_h - 1)
                         Else
                             'test for first day
                             If dofy > 0 Then
@@ -326,7 +326,7 @@ Partial Module mnd_module1
                                 bew_d1 = bew(dofy - 1, 23)
                                 dd_d1 = dd(dofy - 1, 23)
                                 dholumm_d1 = ghlum(dofy - 1, 23)
-                                time_d = snt(i_h - 1)
+                                snt_d1 = snt(i_h - 1)
                             Else
                                 ta_d1 = ta(dofy, hi)
                                 ff_d1 = ff(dofy, hi)
@@ -338,7 +338,7 @@ Partial Module mnd_module1
                                 bew_d1 = bew(dofy, hi)
                                 dd_d1 = dd(dofy, hi)
                                 dholumm_d1 = ghlum(dofy, hi)
-                                time_d = snt(i_h)
+                                snt_d1 = snt(i_h)
                             End If
                         End If
                         For mi = 0 To 59
@@ -363,7 +363,7 @@ Partial Module mnd_module1
                                 ' Direction is not interpolated; it takes the neighbouring hour's
                                 ' value for each half hour.
                                 dd_h = dd_s1
-                                tt_s = ((mi - 30) / 60) * (time_s - snt(i_h)) + snt(i_h)
+                                snt_h = ((mi - 30) / 60) * (snt_s1 - snt(i_h)) + snt(i_h)
                             Else
                                 ta_h = ((mi - 30) / 60) * (ta(dofy, hi) - ta_d1) + ta(dofy, hi)
                                 ff_h = ((mi - 30) / 60) * (ff(dofy, hi) - ff_d1) + ff(dofy, hi)
@@ -375,7 +375,7 @@ Partial Module mnd_module1
                                 bew_h = ((mi - 30) / 60) * (bew(dofy, hi) - bew_d1) + bew(dofy, hi)
                                 dholumm_h = ((mi - 30) / 60) * (ghlum(dofy, hi) - dholumm_d1) + ghlum(dofy, hi)
                                 dd_h = dd_d1
-                                tt_s = ((mi - 30) / 60) * (snt(i_h) - time_d) + snt(i_h)
+                                snt_h = ((mi - 30) / 60) * (snt(i_h) - snt_d1) + snt(i_h)
                             End If
                             ' The generated minute value is used only where it exists and global
                             ' irradiance is positive. Otherwise the interpolated hourly value is
@@ -402,7 +402,7 @@ Partial Module mnd_module1
                             result.fd(11, min_counter) = dholumm_h
                             result.fd(12, min_counter) = iru_h
                             result.fd(13, min_counter) = ird_h
-                            result.fd(14, min_counter) = tt_s
+                            result.fd(14, min_counter) = snt_h
                             ' RDTODG is 180/pi and converts radians to degrees.
                             result.fd(15, min_counter) = hs * RDTODG
                             result.fd(16, min_counter) = Azs * RDTODG
