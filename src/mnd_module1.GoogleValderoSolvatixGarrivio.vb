@@ -107,7 +107,7 @@ Partial Public Module mnd_module1
             DayNrofMonth_dll()
 
 
-            Dim fil12 As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            Dim TLxx As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
 
             scenX = 0
             set_location_params_dll()
@@ -239,7 +239,7 @@ Partial Public Module mnd_module1
             sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
 
-            Dim fil12 As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            Dim TLxx As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
 
             scenX = 0
             set_location_params_dll()
@@ -388,7 +388,7 @@ Partial Public Module mnd_module1
             DayNrofMonth_dll()
 
 
-            Dim fil12 As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            Dim TLxx As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
             scenX = 0
@@ -548,7 +548,7 @@ Partial Public Module mnd_module1
             sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
 
-            Dim fil12 As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            Dim TLxx As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
 
             scenX = 0
             set_location_params_dll()
