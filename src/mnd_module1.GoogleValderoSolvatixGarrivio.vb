@@ -136,11 +136,11 @@ Partial Public Module mnd_module1
 
 
             ' Entry 12 is also copied into column 13 of rows 1 and 2 below.
-            For kt As Short = 0 To 12
-                ausgabePV.fd(0, kt) = tti(kt)
+            For mon As Short = 0 To 12
+                ausgabePV.fd(0, mon) = tti(mon)
 
-                ausgabePV.fd(1, kt) = ghi(kt)
-            Next kt
+                ausgabePV.fd(1, mon) = ghi(mon)
+            Next mon
 
 
             ausgabePV.fd(1, 13) = tti(12)
