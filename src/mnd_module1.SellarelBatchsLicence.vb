@@ -122,7 +122,7 @@ Partial Public Module mnd_module1
             DayNrofMonth_dll()
             sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
-            Dim Zone As Short
+            Dim mon As Short
             Dim TLZ As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = scenario
             ' yearx keeps the default 2005 unless a climate scenario is chosen.
@@ -143,12 +143,12 @@ Partial Public Module mnd_module1
             End Try
 
             Dim ci As Integer = -1
-            For Zone = 0 To 11
-                dpm = DaysPerMonth(Zone)
+            For mon = 0 To 11
+                dpm = DaysPerMonth(mon)
                 For dofm = 0 To dpm - 1
                     ' tnr gives the offset of the month's first day in the year, so dofy is
                     ' the day of the year.
-                    dofy = dofm + tnr(Zone + 1, sy(Zone + 1))
+                    dofy = dofm + tnr(mon + 1, sy(mon + 1))
                     For hi = 0 To 23
                         ' ci runs across all months. For 365 days that is 12 months of 24
                         ' hours per day, giving indices 0-8759, so column 8760 is never
@@ -292,7 +292,7 @@ Partial Public Module mnd_module1
             DayNrofMonth_dll()
             sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
 
-            Dim Zone As Short
+            Dim mon As Short
             Dim TLZ As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = scenario
             If (scenX > 0) Then
@@ -309,35 +309,35 @@ Partial Public Module mnd_module1
             End Try
 
 
-            For Zone = 0 To 11
+            For mon = 0 To 11
                 j = 0
-                dpm = DaysPerMonth(Zone)
+                dpm = DaysPerMonth(mon)
                 For dofm = 0 To dpm - 1
-                    dofy = dofm + tnr(Zone + 1, sy(Zone + 1))
+                    dofy = dofm + tnr(mon + 1, sy(mon + 1))
                     For hi = 0 To 23
-                        G0Month(Zone) += g0h(dofy, hi)
+                        G0Month(mon) += g0h(dofy, hi)
                         j = j + 1
 
                     Next
                 Next
                 ' j counts the hours in the month, so this is the mean hourly g0h. For January
                 ' that is the sum over 31 × 24 = 744 hours divided by 744.
-                G0Month(Zone) /= j
-                G0Month(12) += G0Month(Zone)
+                G0Month(mon) /= j
+                G0Month(12) += G0Month(mon)
             Next
             ' The yearly value is the plain mean of the 12 monthly means, not weighted by
             ' month length. For example, months of 28 and 31 days count equally.
             G0Month(12) /= 12
-            ' Zone 12 is included to fill the yearly column, and column 13 keeps the status.
-            For Zone = 0 To 12
-                get_meteo_sellarel_m.fd(0, Zone) = tti(Zone)        '0
-                get_meteo_sellarel_m.fd(1, Zone) = rhi(Zone)        '1    
-                get_meteo_sellarel_m.fd(2, Zone) = ghi(Zone)        '2
-                get_meteo_sellarel_m.fd(3, Zone) = DhMonth(Zone)    '3
-                get_meteo_sellarel_m.fd(4, Zone) = G0Month(Zone)    '4
-                get_meteo_sellarel_m.fd(5, Zone) = ffi(Zone)        '5
-                get_meteo_sellarel_m.fd(6, Zone) = ddi(Zone)        '6
-                get_meteo_sellarel_m.fd(7, Zone) = rri(Zone)        '7
+            ' Index 12 is included to fill the yearly column, and column 13 keeps the status.
+            For mon = 0 To 12
+                get_meteo_sellarel_m.fd(0, mon) = tti(mon)        '0
+                get_meteo_sellarel_m.fd(1, mon) = rhi(mon)        '1    
+                get_meteo_sellarel_m.fd(2, mon) = ghi(mon)        '2
+                get_meteo_sellarel_m.fd(3, mon) = DhMonth(mon)    '3
+                get_meteo_sellarel_m.fd(4, mon) = G0Month(mon)    '4
+                get_meteo_sellarel_m.fd(5, mon) = ffi(mon)        '5
+                get_meteo_sellarel_m.fd(6, mon) = ddi(mon)        '6
+                get_meteo_sellarel_m.fd(7, mon) = rri(mon)        '7
             Next
 
             Call Interpolation_quality_mnd()
@@ -449,7 +449,7 @@ Partial Public Module mnd_module1
             Monatsname_dll()
             DayNrofMonth_dll()
 
-            Dim Zone As Short
+            Dim mon As Short
             Dim TLZ As Single = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = scenario
             If (scenX > 0) Then
@@ -480,15 +480,15 @@ Partial Public Module mnd_module1
                 End Select
             End If
 
-            For Zone = 0 To 12
-                get_meteo_batchs.fd(0, Zone) = tti(Zone)  '0
-                get_meteo_batchs.fd(1, Zone) = rhi(Zone)  '1
-                get_meteo_batchs.fd(2, Zone) = ghi(Zone)  '2
-                get_meteo_batchs.fd(3, Zone) = DhMonth(Zone) '3
-                get_meteo_batchs.fd(4, Zone) = BmMonth(Zone)  '4
-                get_meteo_batchs.fd(5, Zone) = ffi(Zone)  '5
-                get_meteo_batchs.fd(6, Zone) = rri(Zone)  '6
-                get_meteo_batchs.fd(7, Zone) = tdi(Zone)  '7
+            For mon = 0 To 12
+                get_meteo_batchs.fd(0, mon) = tti(mon)  '0
+                get_meteo_batchs.fd(1, mon) = rhi(mon)  '1
+                get_meteo_batchs.fd(2, mon) = ghi(mon)  '2
+                get_meteo_batchs.fd(3, mon) = DhMonth(mon) '3
+                get_meteo_batchs.fd(4, mon) = BmMonth(mon)  '4
+                get_meteo_batchs.fd(5, mon) = ffi(mon)  '5
+                get_meteo_batchs.fd(6, mon) = rri(mon)  '6
+                get_meteo_batchs.fd(7, mon) = tdi(mon)  '7
 
             Next
 
