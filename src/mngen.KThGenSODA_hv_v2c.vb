@@ -19,10 +19,10 @@ Partial Module mngen
 
         Dim etatd, etahd As Single
 
-        Dim maxGH, minGH As Single
+        Dim minGH, maxGH As Single
         Dim codVK As Single
         Dim codtmax As Single
-        Dim codhmin, codhmax As Single
+        Dim codhmax, codhmin As Single
         Dim limRel, limAbs As Object
 
         Dim sngCloudNess(23) As Single
@@ -101,8 +101,8 @@ Partial Module mngen
                                     Sumfakt = 0
                                     cfa = 0
                                     sunHours = 0
-                                    maxGH = 2
-                                    minGH = -1
+                                    minGH = 2
+                                    maxGH = -1
 
                                     For di = 0 To 23
                                         'generating cloudness factors
@@ -127,11 +127,11 @@ Partial Module mngen
                                             sngCloudNess(di) = sngVK(dofm) * sngADiff(di) + GCorr(dofm, di)
                                             Sumfakt = Sumfakt + 1
                                             sumCloudiness = sumCloudiness + sngCloudNess(di)
-                                            ' maxGH ends as the smallest hourly value, with its
-                                            ' random part and hour. minGH ends as the largest,
-                                            ' with its random part and hour.
-                                            If sngCloudNess(di) < maxGH Then maxGH = sngCloudNess(di) : codVK = sngADiff(di) : codhmax = di
-                                            If sngCloudNess(di) > minGH Then minGH = sngCloudNess(di) : codtmax = sngADiff(di) : codhmin = di
+                                            ' minGH ends as the smallest hourly value, with its
+                                            ' random part codVK and hour codhmin; maxGH as the
+                                            ' largest, with codtmax and codhmax.
+                                            If sngCloudNess(di) < minGH Then minGH = sngCloudNess(di) : codVK = sngADiff(di) : codhmin = di
+                                            If sngCloudNess(di) > maxGH Then maxGH = sngCloudNess(di) : codtmax = sngADiff(di) : codhmax = di
 
                                             cfa = cfa + sngCloudNess(di) * Etm * sinhs * sunpart
                                         Else
@@ -148,21 +148,21 @@ Partial Module mngen
                                     ' If any hour drops below 0.05 or exceeds 0.8, the random part
                                     ' is rescaled by cfez. Each hour is then clamped to between 8%
                                     ' and 110% of its clear-sky ratio.
-                                    If maxGH < 0.05 Or minGH > 0.8 Then
+                                    If minGH < 0.05 Or maxGH > 0.8 Then
 
                                         'loop cloudness integral is enforced
                                         cfa = 0
                                         cfez = 1
 
-                                        If maxGH < 0.05 And codVK < 0 Then
-                                            If 0.08 * GCorrNew(dofm, CInt(codhmax)) - GCorr(dofm, CInt(codhmax)) < 0 Then
-                                                cfez = CSng(Abs(0.08 * GCorrNew(dofm, CInt(codhmax)) - GCorr(dofm, CInt(codhmax))) / Abs(codVK))
+                                        If minGH < 0.05 And codVK < 0 Then
+                                            If 0.08 * GCorrNew(dofm, CInt(codhmin)) - GCorr(dofm, CInt(codhmin)) < 0 Then
+                                                cfez = CSng(Abs(0.08 * GCorrNew(dofm, CInt(codhmin)) - GCorr(dofm, CInt(codhmin))) / Abs(codVK))
                                             End If
                                         End If
 
-                                        If minGH > 0.8 And codtmax > 0 Then
-                                            If 1.1 * GCorrNew(dofm, CInt(codhmin)) - GCorr(dofm, CInt(codhmin)) > 0 Then
-                                                cfez = CSng(Abs(1.1 * GCorrNew(dofm, CInt(codhmin)) - GCorr(dofm, CInt(codhmin))) / codtmax)
+                                        If maxGH > 0.8 And codtmax > 0 Then
+                                            If 1.1 * GCorrNew(dofm, CInt(codhmax)) - GCorr(dofm, CInt(codhmax)) > 0 Then
+                                                cfez = CSng(Abs(1.1 * GCorrNew(dofm, CInt(codhmax)) - GCorr(dofm, CInt(codhmax))) / codtmax)
                                             End If
                                         End If
 
