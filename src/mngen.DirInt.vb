@@ -37,7 +37,7 @@ Partial Module mngen
         Static Ta2() = {19.0, 32.5, 47.5, 62.5, 75.0, 82.5}
         Static Alfa() = {0.75, 1.5, 2.5, 3.5}
 
-        Dim cosZ(2), G(2), m(2), mAirMasS(2), csi(2) As Single
+        Dim cosZ(2), G(2), m(2), ktPrime(2), csi(2) As Single
 
         'Test application range
         If G3(1) < 1.0 Or Z3(1) > Math.PI / 2.0 Then Return 0.0
@@ -50,18 +50,18 @@ Partial Module mngen
         iLast = 2
         If G3(0) < -990.0 Or Z3(0) < -990.0 Then
             iFirst = 1
-            mAirMasS(0) = -999.0
+            ktPrime(0) = -999.0
         End If
         If G3(2) < -990.0 Or Z3(2) < -990.0 Then
             iLast = 1
-            mAirMasS(2) = -999.0
+            ktPrime(2) = -999.0
         End If
         ' Only present neighbours are processed. A neighbour with the sun below the horizon is
         ' marked missing, like an absent one.
         For ii = iFirst To iLast
             cosZ(ii) = Cos(Z3(ii))
             If cosZ(ii) < 0.0 Then
-                mAirMasS(ii) = -999.0
+                ktPrime(ii) = -999.0
             Else
                 csi(ii) = Z3(ii) * RDTODG ' convert rad to degree
                 ' The cosine floor keeps the clearness ratio finite near the horizon.
@@ -71,7 +71,7 @@ Partial Module mngen
                 m(ii) = Min(15.25, 1 / (cosZ(ii) + 0.15 * (93.9 - csi(ii)) ^ -1.253))
                 ' Dividing by an airmass-dependent expected clearness makes the value depend less
                 ' on sun height. All the bins below are chosen from this value.
-                mAirMasS(ii) = G(ii) / (1.031 * Exp(-1.4 / (0.9 + 9.4 / (m(ii) * a))) + 0.1) 'parameterisation of Kasten mAirMasS for Link's turbidity
+                ktPrime(ii) = G(ii) / (1.031 * Exp(-1.4 / (0.9 + 9.4 / (m(ii) * a))) + 0.1) 'clearness corrected for the Kasten airmass, for Link's turbidity
             End If
         Next ii
 
@@ -103,19 +103,19 @@ Partial Module mngen
         End If
 
         'Determine zenith angle difference
-        If (mAirMasS(0) < -990.0 And mAirMasS(2) < -990.0) Then
+        If (ktPrime(0) < -990.0 And ktPrime(2) < -990.0) Then
             ' With both neighbours missing, the separate change bin 6 is used.
             mmm = 6
         Else
             ' A neighbour at or above 85 degrees zenith is left out. With both neighbours present,
             ' the two differences are averaged.
-            If mAirMasS(0) < -990.0 Or csi(0) >= 85.0 Then
-                dz = Abs(mAirMasS(2) - mAirMasS(1))
+            If ktPrime(0) < -990.0 Or csi(0) >= 85.0 Then
+                dz = Abs(ktPrime(2) - ktPrime(1))
             Else
-                If mAirMasS(2) < -990.0 Or csi(2) >= 85.0 Then
-                    dz = Abs(mAirMasS(1) - mAirMasS(0))
+                If ktPrime(2) < -990.0 Or csi(2) >= 85.0 Then
+                    dz = Abs(ktPrime(1) - ktPrime(0))
                 Else
-                    dz = (Abs(mAirMasS(1) - mAirMasS(0)) + Abs(mAirMasS(2) - mAirMasS(1))) / 2.0
+                    dz = (Abs(ktPrime(1) - ktPrime(0)) + Abs(ktPrime(2) - ktPrime(1))) / 2.0
                 End If
             End If
             mmm = 0
@@ -127,7 +127,7 @@ Partial Module mngen
         'Determine Link Turbidity
         jjj = 0
         ' Clearness bin 0 to 5. For example, 0.6 gives bin 3.
-        Do While jjj < 5 And mAirMasS(1) >= Tb(jjj)
+        Do While jjj < 5 And ktPrime(1) >= Tb(jjj)
             jjj = jjj + 1
         Loop
         iii = 0
@@ -151,10 +151,10 @@ Partial Module mngen
         End If
         ' For the two clearest bins, the factor is interpolated instead of read from a single bin.
         If jjj >= 4 Then
-            If mAirMasS(1) >= 0.75 Then
+            If ktPrime(1) >= 0.75 Then
                 ' Blend weight between clearness rows 4 and 5, rising from 0 at 0.75 to 1 at 0.82.
                 ' For example, 0.785 gives 0.5.
-                cz = Min(1, (mAirMasS(1) - 0.75) / 0.07)
+                cz = Min(1, (ktPrime(1) - 0.75) / 0.07)
             Else
                 cz = 0.0
             End If
@@ -253,7 +253,7 @@ Partial Module mngen
         Static Ta2() = {19.0, 32.5, 47.5, 62.5, 75.0, 82.5}
         Static Alfa() = {0.75, 1.5, 2.5, 3.5}
 
-        Dim cosZ(2), G(2), m(2), mAirMasS(2), csi(2) As Single
+        Dim cosZ(2), G(2), m(2), ktPrime(2), csi(2) As Single
 
         'Test application range
         If G3(1) < 1.0 Or Z3(1) > Math.PI / 2.0 Then
@@ -265,24 +265,24 @@ Partial Module mngen
             iLast = 2
             If G3(0) < -990.0 Or Z3(0) < -990.0 Then
                 iFirst = 1
-                mAirMasS(0) = -999.0
+                ktPrime(0) = -999.0
             End If
             If G3(2) < -990.0 Or Z3(2) < -990.0 Then
                 iLast = 1
-                mAirMasS(2) = -999.0
+                ktPrime(2) = -999.0
             End If
             For ii = iFirst To iLast
                 cosZ(ii) = Cos(Z3(ii))
                 If cosZ(ii) < 0.0 Then
-                    mAirMasS(ii) = -999.0
+                    ktPrime(ii) = -999.0
                 Else
                     csi(ii) = Z3(ii) * RDTODG ' convert rad to degree
                     G(ii) = G3(ii) / (INull * Math.Max(0.0521791, cosZ(ii)))
                     m(ii) = Min(15.25, 1 / (cosZ(ii) + 0.15 * (93.885 - csi(ii)) ^ -1.253))
-                    mAirMasS(ii) = G(ii) / (1.031 * Exp(-1.4 / (0.9 + 9.4 / (m(ii) * a))) + 0.1) 'parameterisation of Kasten mAirMasS for Link's turbidity
+                    ktPrime(ii) = G(ii) / (1.031 * Exp(-1.4 / (0.9 + 9.4 / (m(ii) * a))) + 0.1) 'clearness corrected for the Kasten airmass, for Link's turbidity
                     ' 0.82 is where the blend weight cz reaches 1, so higher clearness would not
                     ' change the result for the clearest bins.
-                    If mAirMasS(ii) > 0.82 Then mAirMasS(ii) = 0.82
+                    If ktPrime(ii) > 0.82 Then ktPrime(ii) = 0.82
                 End If
             Next ii
 
@@ -304,7 +304,7 @@ Partial Module mngen
                 B = -47.01 + g1 * (184.2 + g1 * (-222.0 + g1 * 73.81))
             End If
             Itl = GcsNow / (INull * Math.Max(0.0521791, cosZ(1)))
-            CS2 = Itl * mAirMasS(1) / G(1)
+            CS2 = Itl * ktPrime(1) / G(1)
             kk = 0.0121 + m3 * (-0.000653 + m3 * 0.000014)
             k = 0.866 + m3 * (-0.122 + m3 * kk)
             If B * m3 > 500.0F Then
@@ -328,19 +328,19 @@ Partial Module mngen
                     Esk2 = k - (A1 + A2 * Exp(B * m3))
 
                     'Determine zenith angle difference
-                    If (mAirMasS(0) < -990.0 And mAirMasS(2) < -990.0) Then
+                    If (ktPrime(0) < -990.0 And ktPrime(2) < -990.0) Then
                         mmm = 6
                         ' The clear-sky factor uses the smallest-change bin 0, unless both
                         ' neighbours are missing; then it uses bin 6.
                         kkk = 6
                     Else
-                        If mAirMasS(0) < -990.0 Or csi(0) >= 85.0 Then
-                            dz = Abs(mAirMasS(2) - mAirMasS(1))
+                        If ktPrime(0) < -990.0 Or csi(0) >= 85.0 Then
+                            dz = Abs(ktPrime(2) - ktPrime(1))
                         Else
-                            If mAirMasS(2) < -990.0 Or csi(2) >= 85.0 Then
-                                dz = Abs(mAirMasS(1) - mAirMasS(0))
+                            If ktPrime(2) < -990.0 Or csi(2) >= 85.0 Then
+                                dz = Abs(ktPrime(1) - ktPrime(0))
                             Else
-                                dz = (Abs(mAirMasS(1) - mAirMasS(0)) + Abs(mAirMasS(2) - mAirMasS(1))) / 2.0
+                                dz = (Abs(ktPrime(1) - ktPrime(0)) + Abs(ktPrime(2) - ktPrime(1))) / 2.0
                             End If
                         End If
                         mmm = 0
@@ -351,7 +351,7 @@ Partial Module mngen
                     End If
                     'Determine Link Turbidity
                     jjj = 0
-                    Do While jjj < 5 And mAirMasS(1) >= Tb(jjj)
+                    Do While jjj < 5 And ktPrime(1) >= Tb(jjj)
                         jjj = jjj + 1
                     Loop
                     lll = 5
@@ -370,8 +370,8 @@ Partial Module mngen
                         Loop
                     End If
                     If jjj >= 4 Then
-                        If mAirMasS(1) >= 0.75 Then
-                            cz = Min(1, (mAirMasS(1) - 0.75) / 0.07)
+                        If ktPrime(1) >= 0.75 Then
+                            cz = Min(1, (ktPrime(1) - 0.75) / 0.07)
                         Else
                             cz = 0.0
                         End If
