@@ -243,7 +243,7 @@ Partial Module mngen
         Dim dz, a, m3, g1, A1, A2, B, df, Td3 As Single
         Dim ii, iFirst, iLast, jjj, iii, mmm, nnn As Short
         Dim cz, ctd, fz, ftz, ftd, ftdz, fwn, fpp, upp, dwn, fmp, fmn, fpz, fpw, Esk As Single
-        Dim GcsNow, Itl, CS2, Esk2, Dir, direct, dfuse, fbiDebug As Single
+        Dim GcsNow, Itl, CS2, Esk2, EskClear, direct, directClear, fbiDebug As Single
         Dim kkk, lll As Short
 
         Static Tb() As Single = {0.24, 0.4, 0.56, 0.7, 0.8, 1.0}
@@ -421,11 +421,11 @@ Partial Module mngen
                         Esk = ftd * fpz + ftdz * fpw
                     Else
                         Esk = CM(jjj, iii, mmm, nnn)
-                        Dir = CM(5, iii, kkk, nnn)
+                        EskClear = CM(5, iii, kkk, nnn)
                     End If
                     direct = INull * df * Esk
-                    dfuse = INull * Esk2 * Dir
-                    DirIndex = direct / dfuse
+                    directClear = INull * Esk2 * EskClear
+                    DirIndex = direct / directClear
                     If DirIndex > 1.0# Then DirIndex = 1.0#
                     fbiDebug = (GlobalDefinitions.Gcs(GlobalDefinitions.dofy, GlobalDefinitions.hi) - GlobalDefinitions.gdif(GlobalDefinitions.dofy, GlobalDefinitions.hi)) / GlobalDefinitions.sinhs
                     DirIndex = direct
