@@ -132,8 +132,8 @@ Partial Public Module mnd_module1
                 ' reports 4.
                 ventout.fd(0, 525601) = 4 'kein Verzeichnis gefunden in ktmin_gen...
             End Try
-            Dim ind34 As Int64
-            ind34 = -1
+            Dim outIdx As Int64
+            outIdx = -1
             For iMon As Int16 = 0 To 11
                 dpm = DaysPerMonth(iMon)
                 For dofm = 0 To dpm - 1
@@ -183,9 +183,9 @@ Partial Public Module mnd_module1
                         ' 365 days of 1440 minutes fill indices 0..525599, so metadata begins
                         ' right after the last minute.
                         For m As Int16 = 0 To 59
-                            ind34 += 1
+                            outIdx += 1
                             ' The minute of the day runs from 0 to 1439 as hi * 60 + m.
-                            ventout.fd(0, ind34) = ghmi(dofy, hi * 60 + m)
+                            ventout.fd(0, outIdx) = ghmi(dofy, hi * 60 + m)
                             If m >= 30 Then
                                 ' Each hourly value is placed at minute 30 of its hour, and the
                                 ' other minutes ramp linearly to the neighbouring hour. Example:
@@ -200,9 +200,9 @@ Partial Public Module mnd_module1
                                 fei = (m - 30) / 60 * (ff(dofy, hi) - fmi) + ff(dofy, hi)
                                 dai = (m - 30) / 60 * (td(dofy, hi) - dai0) + td(dofy, hi)
                             End If
-                            ventout.fd(1, ind34) = tei
-                            ventout.fd(2, ind34) = fei
-                            ventout.fd(3, ind34) = rhcalc(dai, tei)
+                            ventout.fd(1, outIdx) = tei
+                            ventout.fd(2, outIdx) = fei
+                            ventout.fd(3, outIdx) = rhcalc(dai, tei)
                         Next
                     Next
                 Next
@@ -510,20 +510,20 @@ Partial Public Module mnd_module1
                 ventout.fd(5, 0) = Fix(ex.Message)
             End Try
 
-            Dim ind34 As Int64
-            ind34 = -1
+            Dim outIdx As Int64
+            outIdx = -1
             For iMon As Int16 = 0 To 11
                 dpm = DaysPerMonth(iMon)
                 For dofm = 0 To dpm - 1
                     dofy = CInt(dofm + tnr(iMon + 1, sy(iMon + 1)))
                     For hi = 0 To 23
                         ' 365 × 24 = 8760 fills indices 0..8759 and no more.
-                        ind34 += 1
-                        ventout.fd(0, ind34) = Bm(dofy, hi)
-                        ventout.fd(1, ind34) = dh(dofy, hi)
-                        ventout.fd(2, ind34) = ta(dofy, hi)
-                        ventout.fd(3, ind34) = prs(dofy, hi)
-                        ventout.fd(4, ind34) = mx(dofy, hi)
+                        outIdx += 1
+                        ventout.fd(0, outIdx) = Bm(dofy, hi)
+                        ventout.fd(1, outIdx) = dh(dofy, hi)
+                        ventout.fd(2, outIdx) = ta(dofy, hi)
+                        ventout.fd(3, outIdx) = prs(dofy, hi)
+                        ventout.fd(4, outIdx) = mx(dofy, hi)
                     Next
                 Next
             Next
