@@ -97,7 +97,7 @@ Partial Module mngen
                                     Call Sonne.SetHour(hi, True)
                                     DN(1) = Gh(dofy, hi)
                                     Zs2(1) = Zs
-                                    ' Turbidity values below -200 are passed on as missing (-999).
+                                    ' Dew points td below -200 are passed on in Taup as missing (-999).
                                     If td(dofy, hi) < -200.0! Then Taup = -999.0! Else Taup = td(dofy, hi)
                                     Select Case diffuse_model
                                         Case 0
