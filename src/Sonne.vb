@@ -249,13 +249,13 @@ Public Module Sonne
         ' Deklination als Fourierreihe im tropischen Jahr
         Dim wtrop As Object
         ' This is the angular rate per day over a tropical year.
-        wtrop = 2 * Math.PI / 365.2422
+        wtrop = TWOPI / 365.2422
         ' The phase moves by 0.2422 day per year, minus one day per four years. For 2021 this
         ' gives 78.8946 + 15.5008 - 16 = 78.3954.
         Dim mjdw As Object = 78.8946 + 0.2422 * (yearx - 1957) - Int((yearx - 1957) / 4)
 
         ' lonrad / (2 pi) is the site's longitude as a fraction of a day.
-        Dim ew As Object = -0.5 - lonrad / (2 * Math.PI) - mjdw
+        Dim ew As Object = -0.5 - lonrad / TWOPI - mjdw
 
         Dim wtropw As Object = wtrop * (jour + ew)
         d = 0.0064979 + 0.405906 * Math.Sin(wtropw) + 0.0020054 * Math.Sin(2 * wtropw) - 0.002988 * Math.Sin(3 * wtropw) - 0.0132296 * Math.Cos(wtropw) + 0.0063809 * Math.Cos(2 * wtropw) + 0.0003508 * Math.Cos(3 * wtropw)
@@ -279,7 +279,7 @@ Public Module Sonne
     Public Function ET(ByVal jouran As Single) As Single
         ' The result is the equation of time in hours; day 45 gives about -0.24 h, or -14.5
         ' minutes.
-        Dim jahr As Object = 2 * Math.PI * jouran / 365.25
+        Dim jahr As Object = TWOPI * jouran / 365.25
         ET = -0.128 * Math.Sin(jahr - 0.04887) - 0.165 * Math.Sin(2 * jahr + 0.34383)
     End Function
     '
