@@ -72,7 +72,7 @@ Module spectral
                 ba = ba * 10
                 beta = BeX(tlDay, ba)
                 Declination(dofy)
-                dayang = (dofy + 1) * 2 * Math.PI / 365.25
+                dayang = (dofy + 1) * TWOPI / 365.25
 
                 For hi = 0 To 23
                     Sonnenwinkel(hi, True)
@@ -197,7 +197,7 @@ Module spectral
                 ba = ba * 10
                 beta = BeX(tlDay, ba)
                 Declination(dofy)
-                dayang = (dofy + 1) * 2 * Math.PI / 365.25
+                dayang = (dofy + 1) * TWOPI / 365.25
                 For hi = 0 To 23
                     Sonnenwinkel(hi, True)
                     If hs > 0.01 Then
