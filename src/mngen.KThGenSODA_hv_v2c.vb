@@ -47,7 +47,7 @@ Partial Module mngen
                     ktm(ktz) = ghi(ktz) / ghex(ktz)
                     ds = CShort(Int((20 * ktm(ktz)) - 4.001))
                     If ktm(ktz) <= 0.3 Then ds = 1
-                    If ktm(ktz) > 0.7 Then ds = MAXREP
+                    If ktm(ktz) > 0.7 Then ds = 10
 
                     gz = 0
                     bc = 0
