@@ -37,7 +37,7 @@ Partial Module mngen
         'Program for the plane tilted with angle Beta and azimuth Gamma 
         'The arguments are in degrees where the south corresponds 0
 
-        Dim BetaRad As Single = CType(1.745329E-02 * BetaDeg, Single)
+        Dim BetaRad As Single = CType(DGTORD * BetaDeg, Single)
         Dim CosBeta As Single
         Dim GammaRad As Single
         ' Tilts above 89.9 degrees get a cosine of exactly zero, so a vertical plane sees 0.5 sky
@@ -48,7 +48,7 @@ Partial Module mngen
             CosBeta = CType(Math.Cos(CType(BetaRad, Double)), Single)
         End If
         Dim SinBeta As Single = CType(Math.Sin(CType(BetaRad, Double)), Single)
-        GammaRad = CType(1.745329E-02 * GammaDeg, Single)
+        GammaRad = CType(DGTORD * GammaDeg, Single)
         ' Sky view factor (1 + cos Beta)/2; at Beta = 60 it is 0.75. This local hides the
         ' module-level CosTheta, which stays unchanged.
         Dim CosTheta As Single = CType(0.5 * (1.0 + CosBeta), Single)
