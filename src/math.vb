@@ -349,10 +349,10 @@ Public Module math
             v2 = Rnd()
             If v1 <= 0 Then v1 = 0.001
             r = System.Math.Sqrt(-2 * System.Math.Log(v1))
-            Gauss = r * System.Math.Cos(2 * System.Math.PI * v2)
+            Gauss = r * System.Math.Cos(TWOPI * v2)
             iset = 0
         Else
-            Gauss = r * System.Math.Sin(2 * System.Math.PI * v2)
+            Gauss = r * System.Math.Sin(TWOPI * v2)
             iset = -1
         End If
     End Function
@@ -409,7 +409,7 @@ Public Module math
     Public Function factor(ByVal X) As Single
 
         ' X must be above 0.
-        factor = System.Math.Sqrt(2 * System.Math.PI * X) * X ^ X * System.Math.Exp(-X + 0.9 / (12 * X))
+        factor = System.Math.Sqrt(TWOPI * X) * X ^ X * System.Math.Exp(-X + 0.9 / (12 * X))
 
     End Function
 
