@@ -66,8 +66,8 @@ Public Module math
 
     Public Function AltitudeX_0125(ByVal Lat As Single, ByVal Lon As Single, ByVal datadir As String) As Single
         Dim dateiNr As Int16 = FreeFile()
-        Dim nLaenge As Int16
         Dim nBreite As Int16
+        Dim nLaenge As Int16
         Const recSize As Short = 2880
         Dim elevBuf(recSize - 1) As Int16
 
@@ -78,16 +78,16 @@ Public Module math
             ' 1/8-degree grid of 2880 columns from 180 W and 1440 rows from the north edge, one
             ' record per row. Example: lon 8.0, lat 47.0 give column 188*8+1 = 1505 and row
             ' 1440-137*8 = 344.
-            nBreite = Int((180 + Lon) * 8) + 1
-            nLaenge = 1440 - Int((90 + Lat) * 8)
+            nLaenge = Int((180 + Lon) * 8) + 1
+            nBreite = 1440 - Int((90 + Lat) * 8)
 
             ' Columns wrap around the 180° meridian.
-            If nBreite < 1 Then nBreite = nBreite + 2880
-            If nBreite > 2880 Then nBreite = nBreite - 2880
+            If nLaenge < 1 Then nLaenge = nLaenge + 2880
+            If nLaenge > 2880 Then nLaenge = nLaenge - 2880
             ' Only the southern edge is clamped; latitudes below -90 read the last row.
-            If nLaenge > 1440 Then nLaenge = 1440
+            If nBreite > 1440 Then nBreite = 1440
 
-            FileGet(dateiNr, elevBuf, nLaenge)
+            FileGet(dateiNr, elevBuf, nBreite)
             FileClose(dateiNr)
         Catch ex As Exception
             FileClose(dateiNr)
@@ -96,15 +96,15 @@ Public Module math
 
         ' Columns are 1-based and the buffer is 0-based. Negative stored values are returned
         ' unchanged here.
-        AltitudeX_0125 = elevBuf(nBreite - 1)
+        AltitudeX_0125 = elevBuf(nLaenge - 1)
 
     End Function
 
     Public Function AltitudeX_0125_smooth(ByVal Lat As Single, ByVal Lon As Single, _
                                           ByVal datadir As String) As Single
         Dim dateiNr As Int16 = FreeFile()
-        Dim nLaenge As Int16
         Dim nBreite As Int16
+        Dim nLaenge As Int16
         Const recSize As Short = 2880
         Dim elevBufc(recSize - 1) As Int16
         Dim elevBufn(recSize - 1) As Int16
@@ -119,17 +119,17 @@ Public Module math
             FileOpen(dateiNr, datadir & "world_0125g.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared,
                      recSize * 2)
 
-            nBreite = Int((180 + Lon) * 8) + 1
-            nLaenge = 1440 - Int((90 + Lat) * 8)
+            nLaenge = Int((180 + Lon) * 8) + 1
+            nBreite = 1440 - Int((90 + Lat) * 8)
 
-            If nBreite < 1 Then nBreite = nBreite + 2880
-            If nBreite > 2880 Then nBreite = nBreite - 2880
-            If nLaenge > 1440 Then nLaenge = 1440
+            If nLaenge < 1 Then nLaenge = nLaenge + 2880
+            If nLaenge > 2880 Then nLaenge = nLaenge - 2880
+            If nBreite > 1440 Then nBreite = 1440
 
             ' Three consecutive rows give the 3×3 block around the point.
-            FileGet(dateiNr, elevBufc, nLaenge)
-            FileGet(dateiNr, elevBufn, nLaenge + 1)
-            FileGet(dateiNr, elevBufs, nLaenge - 1)
+            FileGet(dateiNr, elevBufc, nBreite)
+            FileGet(dateiNr, elevBufn, nBreite + 1)
+            FileGet(dateiNr, elevBufs, nBreite - 1)
             FileClose(dateiNr)
         Catch ex As Exception
             FileClose(dateiNr)
@@ -138,15 +138,15 @@ Public Module math
 
         ' Row numbers grow southward, so third index 0 holds the row one cell south and index 2
         ' the row one cell north. The first index 0, 1, 2 is west, centre, east.
-        elevDat(0, 1) = elevBufc((nBreite + 2878) Mod 2880)
-        elevDat(1, 1) = elevBufc(nBreite - 1)
-        elevDat(2, 1) = elevBufc(nBreite Mod 2880)
-        elevDat(0, 0) = elevBufn((nBreite + 2878) Mod 2880)
-        elevDat(1, 0) = elevBufn(nBreite - 1)
-        elevDat(2, 0) = elevBufn(nBreite Mod 2880)
-        elevDat(0, 2) = elevBufs((nBreite + 2878) Mod 2880)
-        elevDat(1, 2) = elevBufs(nBreite - 1)
-        elevDat(2, 2) = elevBufs(nBreite Mod 2880)
+        elevDat(0, 1) = elevBufc((nLaenge + 2878) Mod 2880)
+        elevDat(1, 1) = elevBufc(nLaenge - 1)
+        elevDat(2, 1) = elevBufc(nLaenge Mod 2880)
+        elevDat(0, 0) = elevBufn((nLaenge + 2878) Mod 2880)
+        elevDat(1, 0) = elevBufn(nLaenge - 1)
+        elevDat(2, 0) = elevBufn(nLaenge Mod 2880)
+        elevDat(0, 2) = elevBufs((nLaenge + 2878) Mod 2880)
+        elevDat(1, 2) = elevBufs(nLaenge - 1)
+        elevDat(2, 2) = elevBufs(nLaenge Mod 2880)
 
         distx = (180 + Lon) * 8 - Int((180 + Lon) * 8)
         disty = (90 + Lat) * 8 - Int((90 + Lat) * 8)
@@ -216,7 +216,7 @@ Public Module math
         Dim dateiNr As Int16
         Const recSize As Short = 1201
         Dim nationsBuf(recSize - 1) As Int16
-        Dim nLaenge As Int16
+        Dim nBreite As Int16
         Dim laenge As Int16
         Dim nation As Int16 = 1
 
@@ -229,19 +229,19 @@ Public Module math
 
             ' 1/12-degree grid anchored at 27.6374 N and 31.2716 W, with rows counted from the
             ' north. Example: lat 47.0, lon 8.0 give row 651-232 = 419 and column 471.
-            nLaenge = 651 - Fix(12 * (latx - 27.6374))
+            nBreite = 651 - Fix(12 * (latx - 27.6374))
             laenge = Fix(12 * (lonx + 31.2716))
 
             ' These bounds keep laenge - 1 and laenge + 1 inside the buffer for the neighbour
             ' reads below.
-            If laenge < 1 Or laenge > (recSize - 3) Or nLaenge < 1 Or nLaenge > 649 Then
+            If laenge < 1 Or laenge > (recSize - 3) Or nBreite < 1 Or nBreite > 649 Then
                 nation = -999
                 FileClose(dateiNr)
                 Exit Try
             End If
 
 
-            FileGet(dateiNr, nationsBuf, nLaenge)
+            FileGet(dateiNr, nationsBuf, nBreite)
             ' A negative cell has no nation. The lookup tries east, then west, then the same
             ' column one row south and one row north, and stops at the first value of 0 or more.
             ' If all five are negative, the last one read is returned.
@@ -251,10 +251,10 @@ Public Module math
                 If nation < 0 Then
                     nation = nationsBuf(laenge - 1)
                     If nation < 0 Then
-                        FileGet(dateiNr, nationsBuf, nLaenge + 1)
+                        FileGet(dateiNr, nationsBuf, nBreite + 1)
                         nation = nationsBuf(laenge)
                         If nation < 0 Then
-                            FileGet(dateiNr, nationsBuf, nLaenge - 1)
+                            FileGet(dateiNr, nationsBuf, nBreite - 1)
                             nation = nationsBuf(laenge)
                         End If
                     End If
