@@ -20,7 +20,7 @@ Partial Public Module InterPolation
         Dim lat(120) As Single
         Dim alt(120) As Short
         Dim distance(120) As Single
-        Dim lon_diff(120) As Single
+        Dim lon(120) As Single
         Dim code2(120) As String
         Dim distance2(6), lat2(6) As Single
         Dim alt2(120) As Short
@@ -35,11 +35,11 @@ Partial Public Module InterPolation
         Dim month As Short
         ' Terrain offsets, indexed by the class returned from GetLageF. Any class outside 0..3
         ' throws, and the Catch then falls back to zonal means.
-        Dim plotradius(3) As Single
-        plotradius(0) = -1
-        plotradius(1) = 0
-        plotradius(2) = 1
-        plotradius(3) = 3
+        Dim terrainOffset(3) As Single
+        terrainOffset(0) = -1
+        terrainOffset(1) = 0
+        terrainOffset(2) = 1
+        terrainOffset(3) = 3
         Try
             reloadneeded = False
             Dim myTable As DataTable
@@ -223,13 +223,13 @@ VKS:
                         NumberStat = 1
                         GoTo KL8
                     ElseIf distanz < favv And ffgeo > -990 Then
-                        If NumberStat > UBound(code) Then ReDim Preserve code(NumberStat), lat(NumberStat), alt(NumberStat), distance(NumberStat), lon_diff(NumberStat), alt2(NumberStat)
+                        If NumberStat > UBound(code) Then ReDim Preserve code(NumberStat), lat(NumberStat), alt(NumberStat), distance(NumberStat), lon(NumberStat), alt2(NumberStat)
                         NumberStat = NumberStat + 1
                         code(NumberStat - 1) = FindRow2(rowIdx)("wmonr")
                         distance(NumberStat - 1) = distanz
                         lat(NumberStat - 1) = FindRow2(rowIdx)("lat")
                         alt(NumberStat - 1) = FindRow2(rowIdx)("alt")
-                        lon_diff(NumberStat - 1) = FindRow2(rowIdx)("lon")
+                        lon(NumberStat - 1) = FindRow2(rowIdx)("lon")
                     End If
                 Loop
             End If
@@ -287,13 +287,13 @@ VKB4:
             If NumberStat > 5 Then
                 Dim distanceOrdered(NumberStat - 1) As Single
                 Dim codeOrdered(NumberStat - 1) As String
-                Dim northOrWest As Short
+                Dim codeIdx As Short
                 Array.Copy(distance, distanceOrdered, NumberStat)
                 Array.Copy(code, codeOrdered, NumberStat)
                 Array.Sort(distanceOrdered, codeOrdered)
                 For i = 0 To NumberStat - 1
-                    northOrWest = Array.IndexOf(code, codeOrdered(i))
-                    alt2(i) = alt(northOrWest)
+                    codeIdx = Array.IndexOf(code, codeOrdered(i))
+                    alt2(i) = alt(codeIdx)
                 Next
                 ' At most 6 stations, because monate, lage2, distance2 and wmostat2 hold no more.
                 If NumberStat > 6 Then NumberStat = 6
@@ -349,8 +349,8 @@ VKB4:
                     If monate(i) > -100 And mp > 0 Then
                         ' The station's own terrain offset is removed before averaging, unless
                         ' that would leave 0.5 or less. The site offset is added back afterwards.
-                        If monate(i) - plotradius(lage2(i)) > 0.5 Then
-                            weight_sum = weight_sum + (monate(i) - plotradius(lage2(i))) * ((1 - mp) ^ 2 / mp ^ 2)
+                        If monate(i) - terrainOffset(lage2(i)) > 0.5 Then
+                            weight_sum = weight_sum + (monate(i) - terrainOffset(lage2(i))) * ((1 - mp) ^ 2 / mp ^ 2)
                         Else
                             weight_sum = weight_sum + monate(i) * ((1 - mp) ^ 2 / mp ^ 2)
                         End If
@@ -359,12 +359,12 @@ VKB4:
                 ' The direct value is used only when the first station in the list is closer than
                 ' 1.
                 If distance2(0) < 1 And monate(0) > -80 Then
-                    ffgeo = monate(0) + plotradius(lage)
+                    ffgeo = monate(0) + terrainOffset(lage)
                     ' The floor of 0.5 applies only when the site offset is negative.
-                    If (plotradius(lage)) < 0 And ffgeo < 0.5 Then ffgeo = 0.5
+                    If (terrainOffset(lage)) < 0 And ffgeo < 0.5 Then ffgeo = 0.5
                 ElseIf ni > 0 Then
-                    ffgeo = weight_sum / ni + plotradius(lage)
-                    If (plotradius(lage)) < 0 And ffgeo < 0.5 Then ffgeo = 0.5
+                    ffgeo = weight_sum / ni + terrainOffset(lage)
+                    If (terrainOffset(lage)) < 0 And ffgeo < 0.5 Then ffgeo = 0.5
                 Else
                     ffgeo = -999
                 End If
