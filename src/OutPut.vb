@@ -13,7 +13,7 @@ Module OutPut
         Try
 
             Dim sql As String
-            Dim wmoxi, wmoyi, wmozi, szi, sinlon0, coslon0, sz, cosz, coslat0 As Single
+            Dim wmoxi, wmoyi, sinlon1, coslon1, sinlon0, coslon0, sinlat1, coslat1, coslat0 As Single
             ' Single quotes in the station number are doubled so it stays inside the SQL string
             ' literal.
             sql = "SELECT * FROM mn80xt_stations WHERE wmonr = '" & Replace(nearestStation, "'", "''") & "'"
@@ -25,12 +25,12 @@ Module OutPut
                 wmoyi = dr("lon")
             End While
             ' DGTORD turns the degrees stored in the station table into radians.
-            wmozi = System.Math.Sin((wmoyi) * DGTORD)
-            szi = System.Math.Cos((wmoyi) * DGTORD)
+            sinlon1 = System.Math.Sin((wmoyi) * DGTORD)
+            coslon1 = System.Math.Cos((wmoyi) * DGTORD)
             sinlon0 = System.Math.Sin(lonrad)
             coslon0 = System.Math.Cos(lonrad)
-            sz = System.Math.Sin((wmoxi) * DGTORD)
-            cosz = System.Math.Cos((wmoxi) * DGTORD)
+            sinlat1 = System.Math.Sin((wmoxi) * DGTORD)
+            coslat1 = System.Math.Cos((wmoxi) * DGTORD)
             Dim sinlat0 As Single = System.Math.Sin(latrad)
             coslat0 = System.Math.Cos(latrad)
 
@@ -40,7 +40,7 @@ Module OutPut
             ' Chord between the two points taken as unit vectors (x = cos lat·sin lon, y = cos
             ' lat·cos lon, z = sin lat); the site side uses latrad and lonrad, so those must
             ' already be in radians.
-            dist = System.Math.Sqrt((cosz * wmozi - coslat0 * sinlon0) ^ 2 + (cosz * szi - coslat0 * coslon0) ^ 2 + (sz - sinlat0) ^ 2)  'dist./2s
+            dist = System.Math.Sqrt((coslat1 * sinlon1 - coslat0 * sinlon0) ^ 2 + (coslat1 * coslon1 - coslat0 * coslon0) ^ 2 + (sinlat1 - sinlat0) ^ 2)  'dist./2s
             ' A chord c becomes the central angle 2·asin(c/2), and times 6378 km gives kilometres,
             ' e.g. 1° of latitude apart gives 0.01745 rad, about 111 km.
             dran = 2 * System.Math.Asin(dist / 2)
@@ -62,7 +62,7 @@ Module OutPut
         Dim singledataf4_6 As mnd_class1.f4_6s
 
         Dim sql As String
-        Dim wmoxi, wmoyi, wmozi, szi, sinlon0, coslon0, sz, cosz, coslat0 As Single
+        Dim wmoxi, wmoyi, sinlon1, coslon1, sinlon0, coslon0, sinlat1, coslat1, coslat0 As Single
         Dim dist As Single
         Dim dran As Single
         Dim distee As Single
@@ -87,15 +87,15 @@ Module OutPut
                     wmoxi = dr("lat")
                     wmoyi = dr("lon")
                 End While
-                wmozi = System.Math.Sin((wmoyi) * DGTORD)
-                szi = System.Math.Cos((wmoyi) * DGTORD)
+                sinlon1 = System.Math.Sin((wmoyi) * DGTORD)
+                coslon1 = System.Math.Cos((wmoyi) * DGTORD)
                 sinlon0 = System.Math.Sin(lonrad)
                 coslon0 = System.Math.Cos(lonrad)
-                sz = System.Math.Sin((wmoxi) * DGTORD)
-                cosz = System.Math.Cos((wmoxi) * DGTORD)
+                sinlat1 = System.Math.Sin((wmoxi) * DGTORD)
+                coslat1 = System.Math.Cos((wmoxi) * DGTORD)
                 Dim sinlat0 As Single = System.Math.Sin(latrad)
                 coslat0 = System.Math.Cos(latrad)
-                dist = System.Math.Sqrt((cosz * wmozi - coslat0 * sinlon0) ^ 2 + (cosz * szi - coslat0 * coslon0) ^ 2 + (sz - sinlat0) ^ 2)  'dist./2s
+                dist = System.Math.Sqrt((coslat1 * sinlon1 - coslat0 * sinlon0) ^ 2 + (coslat1 * coslon1 - coslat0 * coslon0) ^ 2 + (sinlat1 - sinlat0) ^ 2)  'dist./2s
                 dran = 2 * System.Math.Asin(dist / 2)
                 If dran < 0 Then dran = -dran
                 If dran > System.Math.PI / 2 Then dran = dran - System.Math.PI / 2
@@ -124,7 +124,7 @@ Module OutPut
         Dim singledataf4_6 As mnd_class1.f4_6s
 
         Dim sql As String
-        Dim wmoxi, wmoyi, wmozi, szi, sinlon0, coslon0, sz, cosz, coslat0 As Single
+        Dim wmoxi, wmoyi, sinlon1, coslon1, sinlon0, coslon0, sinlat1, coslat1, coslat0 As Single
         Dim dist As Single
         Dim dran As Single
         Dim distee As Single
@@ -147,15 +147,15 @@ Module OutPut
                     wmoxi = dr("lat")
                     wmoyi = dr("lon")
                 End While
-                wmozi = System.Math.Sin((wmoyi) * DGTORD)
-                szi = System.Math.Cos((wmoyi) * DGTORD)
+                sinlon1 = System.Math.Sin((wmoyi) * DGTORD)
+                coslon1 = System.Math.Cos((wmoyi) * DGTORD)
                 sinlon0 = System.Math.Sin(lonrad)
                 coslon0 = System.Math.Cos(lonrad)
-                sz = System.Math.Sin((wmoxi) * DGTORD)
-                cosz = System.Math.Cos((wmoxi) * DGTORD)
+                sinlat1 = System.Math.Sin((wmoxi) * DGTORD)
+                coslat1 = System.Math.Cos((wmoxi) * DGTORD)
                 Dim sinlat0 As Single = System.Math.Sin(latrad)
                 coslat0 = System.Math.Cos(latrad)
-                dist = System.Math.Sqrt((cosz * wmozi - coslat0 * sinlon0) ^ 2 + (cosz * szi - coslat0 * coslon0) ^ 2 + (sz - sinlat0) ^ 2)  'dist./2s
+                dist = System.Math.Sqrt((coslat1 * sinlon1 - coslat0 * sinlon0) ^ 2 + (coslat1 * coslon1 - coslat0 * coslon0) ^ 2 + (sinlat1 - sinlat0) ^ 2)  'dist./2s
                 dran = 2 * System.Math.Asin(dist / 2)
                 If dran < 0 Then dran = -dran
                 If dran > System.Math.PI / 2 Then dran = dran - System.Math.PI / 2
