@@ -178,11 +178,11 @@ Module OutPut
     ''' region, albedo and tilt.
     ''' </summary>
     Sub Interpolation_quality_mnd()
-        Dim gh_ipol_wt, storedist1, dist1, dist2 As Single
+        Dim gh_ipol_wt, baseUncert, dist1, latUncert As Single
         Dim es As Short
         Dim mr2 As Short
         Dim eh As Short
-        Dim auicht(1079, 371) As Single
+        Dim albedoGrid(1079, 371) As Single
         Dim sol1, albw1 As Single
         Dim cr As Short
         ' STyp of 3 or below is treated as lying on a station, distance 0.
@@ -238,7 +238,7 @@ Module OutPut
                     ' the read fails, unread cells stay 0 and give albedo 0.
                     For mr2 = 0 To 371
                         For eh = 0 To 1079
-                            Input(es, auicht(eh, mr2))
+                            Input(es, albedoGrid(eh, mr2))
                         Next eh
                     Next mr2
                     FileClose(es)
@@ -254,15 +254,15 @@ Module OutPut
                 If cr > 1079 Then cr = cr - 1080
                 If cp < 0 Then cp = 0
                 If cp > 371 Then cp = 371
-                albw1 = auicht(cr, cp)
+                albw1 = albedoGrid(cr, cp)
 
-                If (longitude > -55 And longitude < 55) Then storedist1 = 0.03 Else storedist1 = 0.034
+                If (longitude > -55 And longitude < 55) Then baseUncert = 0.03 Else baseUncert = 0.034
 
-                If System.Math.Abs(latitude) <= 30 Then dist2 = storedist1
+                If System.Math.Abs(latitude) <= 30 Then latUncert = baseUncert
                 ' Grows by 1/1800 per degree beyond 30° on either side, e.g. latitude 60 with base
                 ' 0.03 gives 0.0467.
-                If latitude < -30 Then dist2 = -(30 + latitude) / 1800 + storedist1
-                If latitude > 30 Then dist2 = (latitude - 30) / 1800 + storedist1
+                If latitude < -30 Then latUncert = -(30 + latitude) / 1800 + baseUncert
+                If latitude > 30 Then latUncert = (latitude - 30) / 1800 + baseUncert
 
                 If albw1 < 0.2 Then sol1 = 0
                 ' Linear from 0 at albedo 0.2 to 0.08 at 0.8, meeting the flat values on both
@@ -271,9 +271,9 @@ Module OutPut
                 If albw1 > 0.8 Then sol1 = 0.08
 
                 ' Blends the albedo-based estimate, in percent, with the band value by weight,
-                ' e.g. sol1 0.04, dist2 0.0383, weight 0.5, band 5.4 gives 0.5·7.83 + 0.5·5.4 ≈
+                ' e.g. sol1 0.04, latUncert 0.0383, weight 0.5, band 5.4 gives 0.5·7.83 + 0.5·5.4 ≈
                 ' 6.6.
-                gh_quality_Ip = (sol1 + dist2) * 100 * (1 - gh_ipol_wt) + gh_quality_Ip * (gh_ipol_wt)
+                gh_quality_Ip = (sol1 + latUncert) * 100 * (1 - gh_ipol_wt) + gh_quality_Ip * (gh_ipol_wt)
             End If
         End If
         ' A negative gh_qualityM is replaced by 3 before use.
