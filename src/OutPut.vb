@@ -325,27 +325,27 @@ Module OutPut
     ''' is overwritten.
     ''' </summary>
     Sub Write_epw_output(ByVal hoursavename As String)
-        Dim month_of_year, sodomna As Short
-        Dim tbodomna(12) As Single
-        Dim mz, ms, mh, line1, line2, netcdfsodomna As String
+        Dim month_of_year, phaseMonth As Short
+        Dim groundTemp(12) As Single
+        Dim mz, ms, mh, line1, line2, stationCode As String
         ' For these STyp values only STyp 1 with SIndex above 270 gets a station code; the rest
         ' get 999.
         If STyp = 1 Or STyp = 4 Or STyp = 5 Or STyp = 6 Or STyp = 7 Then
             If STyp = 1 And SIndex > 270 Then
-                netcdfsodomna = Left(SKuerzel, 6)
+                stationCode = Left(SKuerzel, 6)
             Else
-                netcdfsodomna = "999"
+                stationCode = "999"
             End If
             'NetCDF-Grid
         Else
-            netcdfsodomna = Left(SIndex, 7)
+            stationCode = Left(SIndex, 7)
         End If
 
-        Dim ac, lsR, stem_wavem, ttx, fullline2, prog As String
-        Dim trbR As Single
-        Dim pafgn As Short
+        Dim ac, dnIllum, illumFields, ttx, weatherFields, precwField As String
+        Dim opaqueCover As Single
+        Dim commaPos As Short
         Dim jR As Short
-        Dim streps As String
+        Dim cloudFields As String
         Dim id As Integer
         Dim Writer2 As StreamWriter = Nothing
         Try
@@ -358,11 +358,11 @@ Module OutPut
             ' maximum at index 8, e.g. 10 and a difference of 20 give 4 and 16.
             For month_of_year = 0 To 11
                 If month_of_year < 5 Then
-                    sodomna = month_of_year + 7
+                    phaseMonth = month_of_year + 7
                 Else
-                    sodomna = month_of_year - 5
+                    phaseMonth = month_of_year - 5
                 End If
-                tbodomna(month_of_year) = tti(12) + (tti(7) - tti(1)) / 2 * 0.6 * System.Math.Sin(System.Math.PI * sodomna / 6)
+                groundTemp(month_of_year) = tti(12) + (tti(7) - tti(1)) / 2 * 0.6 * System.Math.Sin(System.Math.PI * phaseMonth / 6)
             Next
             ms = Right(SName, 3)
             ' A name ending in a space and two characters is split: those two go to the state
@@ -378,15 +378,15 @@ Module OutPut
 
             ' Commas are removed after cutting to 21 characters, because a comma would shift every
             ' following EPW field.
-            pafgn = InStr(mz, ",") 'delete commas in stationname
-            While pafgn > 0
-                ttx = Left(mz, pafgn - 1) & Right(mz, Len(mz) - pafgn)
-                pafgn = InStr(ttx, ",")
+            commaPos = InStr(mz, ",") 'delete commas in stationname
+            While commaPos > 0
+                ttx = Left(mz, commaPos - 1) & Right(mz, Len(mz) - commaPos)
+                commaPos = InStr(ttx, ",")
                 mz = ttx
             End While
             ' Field order: city, state, country "-", source, station code, then latitude,
             ' longitude, time zone, elevation.
-            mz = "LOCATION," & mz & "," & ms & ",-" & ",MN7," & netcdfsodomna & ","
+            mz = "LOCATION," & mz & "," & ms & ",-" & ",MN7," & stationCode & ","
             ms = KoTrm(latitude, 3) & "," & KoTrm(longitude, 3) & "," & CStr(IZZone) & "," & CStr(altitude)
 
             line1 = mz & ms
@@ -398,7 +398,7 @@ Module OutPut
             ' One depth at 1.0 m with empty soil properties, followed by the 12 monthly values.
             line1 = "GROUND TEMPERATURES,1,1.0,,,,"
             For month_of_year = 0 To 11
-                line1 = line1 & KoTrm(tbodomna(month_of_year), 1)
+                line1 = line1 & KoTrm(groundTemp(month_of_year), 1)
                 If month_of_year < 11 Then line1 = line1 & ","
             Next
             Writer2.WriteLine(line1)
@@ -413,18 +413,18 @@ Module OutPut
             Writer2.WriteLine(line1)
 
             ' Fills the single data source and uncertainty flags field that follows the minute.
-            Dim wri As String = "*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?,"
+            Dim sourceFlags As String = "*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?*?,"
 
             For month_of_year = 0 To 11
-                Dim taod_min As Single = Turbidity.aot_scs(datadir, month_of_year, latitude, longitude, altitude)
-                Dim trt As Single = Turbidity.TLxx_scs(datadir, month_of_year, latitude, longitude, altitude)
+                Dim aodMonth As Single = Turbidity.aot_scs(datadir, month_of_year, latitude, longitude, altitude)
+                Dim tlMonth As Single = Turbidity.TLxx_scs(datadir, month_of_year, latitude, longitude, altitude)
                 dpm = Sonne.DaysPerMonth(month_of_year)
                 For jR = 0 To dpm - 1
 
                     dofy = jR + tnr(month_of_year + 1, sy(month_of_year + 1))
                     ' The monthly aerosol optical depth scaled by the day's turbidity against the
                     ' monthly turbidity, e.g. 0.1 · 4.5/3 = 0.15.
-                    Dim lke60 As Single = taod_min * (tl_daily(dofy) / trt)
+                    Dim aodDay As Single = aodMonth * (tl_daily(dofy) / tlMonth)
                     For id = 0 To 23
                         hs = Sonne.get_hs(latitude, longitude, altitude, IZZone, IZRM, yearx, dofy, id, True)
                         mz = CStr(month_of_year + 1)
@@ -466,21 +466,21 @@ Module OutPut
                         ' global.
                         If hs > 0 Then
                             If ghlum(dofy, id) > dhlum(dofy, id) Then
-                                lsR = LnTrm0(Format((ghlum(dofy, id) - dhlum(dofy, id)) / System.Math.Sin(hs), "0"), 4)
+                                dnIllum = LnTrm0(Format((ghlum(dofy, id) - dhlum(dofy, id)) / System.Math.Sin(hs), "0"), 4)
                             Else
 
-                                lsR = "0"
+                                dnIllum = "0"
                             End If
                         Else
-                            lsR = "0"
+                            dnIllum = "0"
                         End If
 
                         ' A negative value in either illuminance writes the missing markers for
                         ' all three fields.
                         If ghlum(dofy, id) >= 0 And dhlum(dofy, id) >= 0 Then
-                            stem_wavem = Format(ghlum(dofy, id), "0") & "," & lsR & "," & Format(dhlum(dofy, id), "0") & ",9999,"
+                            illumFields = Format(ghlum(dofy, id), "0") & "," & dnIllum & "," & Format(dhlum(dofy, id), "0") & ",9999,"
                         Else
-                            stem_wavem = "999999,999999,999999,9999,"
+                            illumFields = "999999,999999,999999,9999,"
 
                         End If
 
@@ -489,52 +489,52 @@ Module OutPut
                         ' e.g. cover 4 at 60 % gives 3.444; both are scaled by 1.25 so 8 becomes
                         ' 10 tenths.
                         If rh(dofy, id) > 80 Then
-                            trbR = bew(dofy, id) * 0.965 - 0.187
+                            opaqueCover = bew(dofy, id) * 0.965 - 0.187
                         Else
                             If rh(dofy, id) > 5 Then
-                                trbR = bew(dofy, id) * 0.858 + 0.012
+                                opaqueCover = bew(dofy, id) * 0.858 + 0.012
                             Else
-                                trbR = bew(dofy, id) * 0.8995 - 0.061
+                                opaqueCover = bew(dofy, id) * 0.8995 - 0.061
                             End If
                         End If
-                        streps = Format(bew(dofy, id) * 1.25, "0") & "," & Format(trbR * 1.25, "0") & ",9999,99999,"
+                        cloudFields = Format(bew(dofy, id) * 1.25, "0") & "," & Format(opaqueCover * 1.25, "0") & ",9999,99999,"
                         ' Precipitation below 0.27, below 0.76, or above sets 0, 1 or 2 in the
                         ' weather code; a dew point above 0 puts it in the second digit, otherwise
                         ' the fourth; no precipitation keeps all 9s.
                         If td(dofy, id) > 0 Then
                             If ppt(dofy, id) = 0 Then
-                                fullline2 = "9,999999999,"
+                                weatherFields = "9,999999999,"
                             Else
                                 If ppt(dofy, id) < 0.27 Then
-                                    fullline2 = "9,909999999,"
+                                    weatherFields = "9,909999999,"
                                 Else
                                     If ppt(dofy, id) < 0.76 Then
-                                        fullline2 = "9,919999999,"
+                                        weatherFields = "9,919999999,"
                                     Else
-                                        fullline2 = "9,929999999,"
+                                        weatherFields = "9,929999999,"
                                     End If
                                 End If
                             End If
                         Else
                             If ppt(dofy, id) = 0 Then
-                                fullline2 = "9,999999999,"
+                                weatherFields = "9,999999999,"
                             Else
                                 If ppt(dofy, id) < 0.27 Then
-                                    fullline2 = "9,999099999,"
+                                    weatherFields = "9,999099999,"
                                 Else
                                     If ppt(dofy, id) < 0.76 Then
-                                        fullline2 = "9,999199999,"
+                                        weatherFields = "9,999199999,"
                                     Else
-                                        fullline2 = "9,999299999,"
+                                        weatherFields = "9,999299999,"
                                     End If
                                 End If
                             End If
                         End If
-                        prog = Format(precw(dofy, id), "0") & ","
+                        precwField = Format(precw(dofy, id), "0") & ","
                         ' Snow depth is snta divided by 10.
-                        line2 = KoTrm(lke60, 3) & "," & Format(snta(dofy, id) / 10, "0") & "," & Format(dsls(dofy, id), "0")
+                        line2 = KoTrm(aodDay, 3) & "," & Format(snta(dofy, id) / 10, "0") & "," & Format(dsls(dofy, id), "0")
 
-                        line1 = line1 & wri & ms & stem_wavem & mz & streps & fullline2 & prog & line2
+                        line1 = line1 & sourceFlags & ms & illumFields & mz & cloudFields & weatherFields & precwField & line2
                         Writer2.WriteLine(line1)
 
                     Next id
