@@ -563,22 +563,22 @@ Module OutPut
         Dim ms As String
         Dim ts2 As String
         Dim zuord As String
-        Dim Station, COUNTRY, HEIGHT, Hoi, Hour, sm1, sm2, BIrr, IGlobal, DIrr, DifImm, BIIl, DIIl, IGLuminH, HRsource, hrsourceglob, line0, sm, sSQL, line3, stbkla As String
+        Dim Station, stationName, HEIGHT, Hoi, Hour, sm1, sm2, BIrr, IGlobal, DIrr, DifImm, BIIl, DIIl, IGLuminH, HRsource, hrsourceglob, line0, sm, fieldBlock, line3, stationCode As String
 
         Dim delimte As String = ","
         Dim lauf As Integer
-        Dim Feuchti As String
+        Dim opaqueCover As String
 
         ' Same station code rule as the EPW writer, but up to 8 characters of SIndex.
         If STyp = 1 Or STyp = 4 Or STyp = 5 Or STyp = 6 Or STyp = 7 Then
             If STyp = 1 And SIndex > 270 Then
-                stbkla = Left(SKuerzel, 6)
+                stationCode = Left(SKuerzel, 6)
             Else
-                stbkla = "999"
+                stationCode = "999"
             End If
             'NetCDF-Grid
         Else
-            stbkla = Left(SIndex, 8)
+            stationCode = Left(SIndex, 8)
         End If
 
         Dim d2H As New FileStream(hoursavename, FileMode.Create, FileAccess.Write, FileShare.Write)
@@ -586,30 +586,30 @@ Module OutPut
 
         Try
             Dim zs As Single
-            Dim taod_min As Single
-            Dim trt As Single
-            Dim PticT As Single
+            Dim aodMonth As Single
+            Dim tlMonth As Single
+            Dim liquidPrecip As Single
 
             ms = Right(SName, 3)
 
             If Left(ms, 1) = " " Then
                 ms = Right(ms, 2)
-                COUNTRY = Left(SName, Len(SName) - 3)
+                stationName = Left(SName, Len(SName) - 3)
             Else
-                COUNTRY = SName
+                stationName = SName
                 ms = ""
             End If
             ' Commas and special signs are removed before truncating so the station line stays
             ' seven fields.
-            COUNTRY = clear_commas(clear_specialsigns(COUNTRY))
-            If Len(COUNTRY) > 21 Then COUNTRY = Left(COUNTRY, 21)
+            stationName = clear_commas(clear_specialsigns(stationName))
+            If Len(stationName) > 21 Then stationName = Left(stationName, 21)
             ' Elevation is truncated toward zero to whole metres.
             zs = Fix(altitude)
             HEIGHT = CStr(zs)
             HEIGHT = LnTrm(HEIGHT, 4)
 
             sm = Format(IZZone, "0")
-            Station = stbkla & delimte & COUNTRY & delimte & ms & delimte & sm & delimte & KoTrm(latitude, 3) & delimte & KoTrm(longitude, 3) & delimte & HEIGHT
+            Station = stationCode & delimte & stationName & delimte & ms & delimte & sm & delimte & KoTrm(latitude, 3) & delimte & KoTrm(longitude, 3) & delimte & HEIGHT
             Writer2.WriteLine(Station)
 
 
@@ -617,8 +617,8 @@ Module OutPut
             Writer2.WriteLine(Station)
 
             For month_of_year = 0 To 11
-                taod_min = Turbidity.aot_scs(datadir, month_of_year, latitude, longitude, altitude)
-                trt = Turbidity.TLxx_scs(datadir, month_of_year, latitude, longitude, altitude)
+                aodMonth = Turbidity.aot_scs(datadir, month_of_year, latitude, longitude, altitude)
+                tlMonth = Turbidity.TLxx_scs(datadir, month_of_year, latitude, longitude, altitude)
                 dpm = Sonne.DaysPerMonth(month_of_year)
                 For dofm = 0 To dpm - 1
 
@@ -675,50 +675,50 @@ Module OutPut
                         ' Cloud below -990 is treated as missing and written as -9990 for both
                         ' cover fields.
                         If (bew(dofy, lauf) < -990) Then
-                            sSQL = "-9990,0,0,"
+                            fieldBlock = "-9990,0,0,"
                             DIrr = "-9990,0,0,"
                         Else
-                            sSQL = Format(bew(dofy, lauf) * 1.25, "0") & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
+                            fieldBlock = Format(bew(dofy, lauf) * 1.25, "0") & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
                             If rh(dofy, lauf) > 80 Then
-                                Feuchti = bew(dofy, lauf) * 0.965 - 0.187
+                                opaqueCover = bew(dofy, lauf) * 0.965 - 0.187
                             Else
                                 If rh(dofy, lauf) > 5 Then
-                                    Feuchti = bew(dofy, lauf) * 0.858 + 0.012
+                                    opaqueCover = bew(dofy, lauf) * 0.858 + 0.012
                                 Else
-                                    Feuchti = bew(dofy, lauf) * 0.8995 - 0.061
+                                    opaqueCover = bew(dofy, lauf) * 0.8995 - 0.061
                                 End If
                             End If
                             ' Opaque cover is clamped at 0 here.
-                            If Feuchti < 0 Then Feuchti = 0
+                            If opaqueCover < 0 Then opaqueCover = 0
 
-                            DIrr = Format(Feuchti * 1.25, "0") & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
+                            DIrr = Format(opaqueCover * 1.25, "0") & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
 
                         End If
-                        ms = sSQL + DIrr
+                        ms = fieldBlock + DIrr
 
-                        sSQL = KoTrm(ta(dofy, lauf), 1) & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
+                        fieldBlock = KoTrm(ta(dofy, lauf), 1) & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
                         ts2 = KoTrm(td(dofy, lauf), 1) & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
                         sm2 = Format(rh(dofy, lauf), "0") & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
-                        sm = sSQL + ts2 + sm2
+                        sm = fieldBlock + ts2 + sm2
                         ' Pressure is written unscaled into the mbar column.
                         DIIl = Format(prs(dofy, lauf), "0") & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
                         HRsource = Format(dd(dofy, lauf), "0") & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
                         sm1 = KoTrm(ff(dofy, lauf), 1) & delimte & uncertaintyBH & delimte & uncertaintyN & delimte
                         ts2 = DIIl + HRsource + sm1
-                        sSQL = "-9990,0,0,-9990,0,0,"
+                        fieldBlock = "-9990,0,0,-9990,0,0,"
                         ' Divided by 10 to match the cm header.
-                        sSQL = sSQL + KoTrm(precw(dofy, lauf) / 10, 3) + delimte + uncertaintyBH + delimte + uncertaintyN + delimte
-                        sSQL = sSQL + KoTrm(aot_daily(dofy), 3) + delimte + uncertaintyBH + delimte + uncertaintyN + delimte
-                        sSQL = sSQL + KoTrm(albedo(dofy, lauf), 2) + delimte + uncertaintyBH + delimte + uncertaintyN + delimte
+                        fieldBlock = fieldBlock + KoTrm(precw(dofy, lauf) / 10, 3) + delimte + uncertaintyBH + delimte + uncertaintyN + delimte
+                        fieldBlock = fieldBlock + KoTrm(aot_daily(dofy), 3) + delimte + uncertaintyBH + delimte + uncertaintyN + delimte
+                        fieldBlock = fieldBlock + KoTrm(albedo(dofy, lauf), 2) + delimte + uncertaintyBH + delimte + uncertaintyN + delimte
 
                         ' Only liquid precipitation is reported; hours at or below 0 °C get 0.
-                        PticT = ppt(dofy, lauf)
-                        If ta(dofy, lauf) <= 0 Then PticT = 0
-                        sSQL = sSQL + KoTrm(PticT, 0) + ",-9990,0,0"
+                        liquidPrecip = ppt(dofy, lauf)
+                        If ta(dofy, lauf) <= 0 Then liquidPrecip = 0
+                        fieldBlock = fieldBlock + KoTrm(liquidPrecip, 0) + ",-9990,0,0"
 
                         ' Block order must match the header line; every block except the last ends
                         ' with a comma.
-                        line0 = Hoi + Hour + BIrr + BIIl + ms + sm + ts2 + sSQL
+                        line0 = Hoi + Hour + BIrr + BIIl + ms + sm + ts2 + fieldBlock
                         Writer2.WriteLine(line0)
                     Next lauf
                 Next
