@@ -9,7 +9,7 @@ Partial Public Module mnd_module1
 
 
     Public Function get_meteo_folsom_min(lat As Single, lon As Single, alt As Single, tzone As Single, lage As Short, Impdata As impdata4, datapath As String, randomseedx As Short, Minutemodel As Short, codex As String, key As String) As f525603_8s
-        Dim h1s, h2s, h1i, h2i, h1a, h2a, h1t, h2t, h1f, h2f, h1d, h2d, h1r, h2r, rh1g, rh2g, p1g, p2g, p1i, p2i As Single
+        Dim h1s, h2s, h1i, h2i, h1a, h2a, h1t, h2t, h1f, h2f, h1d, h2d, h1r, h2r, ff1, ff2, p1g, p2g, p1i, p2i As Single
         Dim ri, ri1, at1, at2 As Single
         Dim td1, td2 As Single
         Dim c1, c2, pcl As Single
@@ -265,19 +265,19 @@ Partial Public Module mnd_module1
                         ' hour. At dofy 0 hour 0, it likewise stands in for the previous hour.
                         If hi < 23 Then
                             at2 = ta(dofy, hi + 1)
-                            ' rh1g and rh2g carry the wind speed ff as neighbour values for ffm.
-                            rh2g = ff(dofy, hi + 1)
+                            ' ff1 and ff2 hold the wind speed of the previous and next hour for ffm.
+                            ff2 = ff(dofy, hi + 1)
                             td2 = td(dofy, hi + 1)
                             ppt1 = ppt(dofy, hi + 1)
                         Else
                             If dofy < 364 Then
                                 at2 = ta(dofy + 1, 0)
-                                rh2g = ff(dofy + 1, 0)
+                                ff2 = ff(dofy + 1, 0)
                                 td2 = td(dofy + 1, 0)
                                 ppt1 = ppt(dofy + 1, 0)
                             Else
                                 at2 = ta(dofy, hi)
-                                rh2g = ff(dofy, hi)
+                                ff2 = ff(dofy, hi)
                                 td2 = td(dofy, hi)
                                 ppt1 = ppt(dofy, hi)
                             End If
@@ -285,18 +285,18 @@ Partial Public Module mnd_module1
 
                         If hi > 0 Then
                             at1 = ta(dofy, hi - 1)
-                            rh1g = ff(dofy, hi - 1)
+                            ff1 = ff(dofy, hi - 1)
                             td1 = td(dofy, hi - 1)
                             ppts = ppt(dofy, hi - 1)
                         Else
                             If dofy > 0 Then
                                 at1 = ta(dofy - 1, 23)
-                                rh1g = ff(dofy - 1, 23)
+                                ff1 = ff(dofy - 1, 23)
                                 td1 = td(dofy - 1, 23)
                                 ppts = ppt(dofy - 1, 23)
                             Else
                                 at1 = ta(dofy, hi)
-                                rh1g = ff(dofy, hi)
+                                ff1 = ff(dofy, hi)
                                 td1 = td(dofy, hi)
                                 ppts = ppt(dofy, hi)
                             End If
@@ -312,7 +312,7 @@ Partial Public Module mnd_module1
                             ' 11 at minute 0, 12 at minute 30 and about 12.97 at minute 59.
                             If i < 30 Then
                                 tai = (i - 30) / 60 * (ta(dofy, hi) - at1) + ta(dofy, hi)
-                                ffm = (i - 30) / 60 * (ff(dofy, hi) - rh1g) + ff(dofy, hi)
+                                ffm = (i - 30) / 60 * (ff(dofy, hi) - ff1) + ff(dofy, hi)
                                 tdi = (i - 30) / 60 * (td(dofy, hi) - td1) + td(dofy, hi)
                                 If ppt1 > 0 And ppts > 0 Then
                                     ppti = ppt(dofy, hi) / 60
@@ -332,7 +332,7 @@ Partial Public Module mnd_module1
                                 End If
                             Else
                                 tai = (i - 30) / 60 * (at2 - ta(dofy, hi)) + ta(dofy, hi)
-                                ffm = (i - 30) / 60 * (rh2g - ff(dofy, hi)) + ff(dofy, hi)
+                                ffm = (i - 30) / 60 * (ff2 - ff(dofy, hi)) + ff(dofy, hi)
                                 tdi = (i - 30) / 60 * (td2 - td(dofy, hi)) + td(dofy, hi)
                                 If ppt1 > 0 And ppts > 0 Then
                                     ppti = ppt(dofy, hi) / 60
