@@ -101,8 +101,8 @@ Partial Public Module mnd_module1
             STypProv = STyp
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
-            Dim dc5_x As Single
-            dc5_x = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            Dim turbidity_dum As Single
+            turbidity_dum = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0
             set_location_params_dll()
             ' Set to success before the calculation so that only a failure overwrites it.
@@ -221,8 +221,8 @@ Partial Public Module mnd_module1
             FlAziDeg = azimuth
             FlNeigDeg = inclination
             Sonne.SetPlane(FlNeigDeg, FlAziDeg)
-            Dim dc5_x As Single
-            dc5_x = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            Dim turbidity_dum As Single
+            turbidity_dum = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0
             set_location_params_dll()
             result.fd(0, 13) = 0
@@ -371,8 +371,8 @@ Partial Public Module mnd_module1
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
             sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
-            Dim dc5_x As Single
-            dc5_x = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            Dim turbidity_dum As Single
+            turbidity_dum = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0
             set_location_params_dll()
             result.fd(0, 8760) = 0
@@ -491,8 +491,8 @@ Partial Public Module mnd_module1
             Sonne.Monatsname_dll()
             Sonne.DayNrofMonth_dll()
             sy = FillSYTable(0, yearx) ' the day table of yearx, not the one an earlier call left
-            Dim dc5_x As Single
-            dc5_x = TLxx_scs(datadir, 12, latitude, longitude, altitude)
+            Dim turbidity_dum As Single
+            turbidity_dum = TLxx_scs(datadir, 12, latitude, longitude, altitude)
             scenX = 0
             set_location_params_dll()
             result.fd(0, 8760) = 0
