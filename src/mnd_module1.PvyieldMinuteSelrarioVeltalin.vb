@@ -173,7 +173,7 @@ Partial Public Module mnd_module1
             Dim ffr As Single
             Dim tdr As Single
 
-            Dim ghmin As Single
+            Dim beamNormal As Single
 
 
             Try
@@ -266,13 +266,13 @@ Partial Public Module mnd_module1
                             ' it is set to 0, which also keeps the division away from zero and
                             ' negative values.
                             If globaldefinitions.sinhs > 0 Then
-                                ghmin = (globaldefinitions.ghmi(globaldefinitions.dofy, globaldefinitions.hi * 60 + mn) -
+                                beamNormal = (globaldefinitions.ghmi(globaldefinitions.dofy, globaldefinitions.hi * 60 + mn) -
                                          globaldefinitions.dhmi(globaldefinitions.dofy, globaldefinitions.hi * 60 + mn)) / globaldefinitions.sinhs
                             Else
-                                ghmin = 0
+                                beamNormal = 0
                             End If
 
-                            mn_fd.fd(2, i) = ghmin
+                            mn_fd.fd(2, i) = beamNormal
 
                             mn_fd.fd(3, i) = globaldefinitions.albedo(globaldefinitions.dofy, globaldefinitions.hi)
                             ' Each hourly temperature, wind speed and dew point is taken as the
