@@ -7,7 +7,7 @@ Partial Module mngen
     ''' 0-11) and yearly means (index 12).
     ''' </summary>
     Public Sub TiltHourDataHorizonMode()
-        Dim month As Short, BmaxV As Single, DAYS(12) As Short, BmV As Single
+        Dim month As Short, BmaxV As Single, validHours(12) As Short, BmV As Single
         Try
             Dim Ug, Bg, Tg As Single
             Dim ghw(2), anw(2) As Double
@@ -31,7 +31,7 @@ Partial Module mngen
             ghhmonth(12) = 0
             dhhmonth(12) = 0
             bkmonth(12) = 0
-            DAYS(12) = 0
+            validHours(12) = 0
 
             Call SetAlbedoN()
             For month = 0 To 11
@@ -46,7 +46,7 @@ Partial Module mngen
                 ghhmonth(month) = 0
                 dhhmonth(month) = 0
                 bkmonth(month) = 0
-                DAYS(month) = 0
+                validHours(month) = 0
                 dpm = DaysPerMonth(month)
                 For dofm = 0 To dpm - 1
                     dofy = dofm + tnr(month + 1, sy(month + 1))
@@ -212,8 +212,8 @@ Partial Module mngen
                             dhhmonth(month) = dhhmonth(month) + dhhori(dofy, hi)
                             DkMonth(month) = DkMonth(month) + Dkh(dofy, hi)
                             BmhMonth(month) = BmhMonth(month) + BMh(dofy, hi)
-                            DAYS(month) = DAYS(month) + 1
-                            DAYS(12) = DAYS(12) + 1
+                            validHours(month) = validHours(month) + 1
+                            validHours(12) = validHours(12) + 1
                             bkz(dofy, hi) = BMh(dofy, hi) * sinhs
                             bkmonth(month) = bkmonth(month) + bkz(dofy, hi)
                         End If
@@ -237,21 +237,20 @@ Partial Module mngen
                 DkMonth(12) = DkMonth(12) + DkMonth(month)
                 BmhMonth(12) = BmhMonth(12) + BmhMonth(month)
                 bkmonth(12) = bkmonth(12) + bkmonth(month)
-                ' DAYS counts valid hours, not days. A month needs more than 18 valid hours per
-                ' calendar day on average, or its means become -999. For a 30-day month that is
-                ' more than 540 of 720 hours.
-                If DAYS(month) > Sonne.DaysPerMonth(month) * 18 Then
-                    ghmonth(month) = ghmonth(month) / DAYS(month)
-                    ghhmonth(month) = ghhmonth(month) / DAYS(month)
-                    dhhmonth(month) = dhhmonth(month) / DAYS(month)
-                    DhMonth(month) = DhMonth(month) / DAYS(month)
-                    BmMonth(month) = BmMonth(month) / DAYS(month)
-                    gkmonth(month) = gkmonth(month) / DAYS(month)
-                    gknhmonth(month) = gknhmonth(month) / DAYS(month)
-                    DkNhMonth(month) = DkNhMonth(month) / DAYS(month)
-                    DkMonth(month) = DkMonth(month) / DAYS(month)
-                    BmhMonth(month) = BmhMonth(month) / DAYS(month)
-                    bkmonth(month) = bkmonth(month) / DAYS(month)
+                ' A month needs more than 18 valid hours per calendar day on average, or its means
+                ' become -999. For a 30-day month that is more than 540 of 720 hours.
+                If validHours(month) > Sonne.DaysPerMonth(month) * 18 Then
+                    ghmonth(month) = ghmonth(month) / validHours(month)
+                    ghhmonth(month) = ghhmonth(month) / validHours(month)
+                    dhhmonth(month) = dhhmonth(month) / validHours(month)
+                    DhMonth(month) = DhMonth(month) / validHours(month)
+                    BmMonth(month) = BmMonth(month) / validHours(month)
+                    gkmonth(month) = gkmonth(month) / validHours(month)
+                    gknhmonth(month) = gknhmonth(month) / validHours(month)
+                    DkNhMonth(month) = DkNhMonth(month) / validHours(month)
+                    DkMonth(month) = DkMonth(month) / validHours(month)
+                    BmhMonth(month) = BmhMonth(month) / validHours(month)
+                    bkmonth(month) = bkmonth(month) / validHours(month)
                 Else
                     ghmonth(month) = -999
                     ghhmonth(month) = -999
@@ -268,18 +267,18 @@ Partial Module mngen
             Next
             ' The yearly means need more than 7884 valid hours, which is 90 % of 8760. Otherwise
             ' all yearly values are set to -999.
-            If DAYS(12) > 7884 Then
-                ghmonth(12) = ghmonth(12) / DAYS(12)
-                ghhmonth(12) = ghhmonth(12) / DAYS(12)
-                dhhmonth(12) = dhhmonth(12) / DAYS(12)
-                DhMonth(12) = DhMonth(12) / DAYS(12)
-                BmMonth(12) = BmMonth(12) / DAYS(12)
-                gkmonth(12) = gkmonth(12) / DAYS(12)
-                gknhmonth(12) = gknhmonth(12) / DAYS(12)
-                DkNhMonth(12) = DkNhMonth(12) / DAYS(12)
-                DkMonth(12) = DkMonth(12) / DAYS(12)
-                BmhMonth(12) = BmhMonth(12) / DAYS(12)
-                bkmonth(12) = bkmonth(12) / DAYS(12)
+            If validHours(12) > 7884 Then
+                ghmonth(12) = ghmonth(12) / validHours(12)
+                ghhmonth(12) = ghhmonth(12) / validHours(12)
+                dhhmonth(12) = dhhmonth(12) / validHours(12)
+                DhMonth(12) = DhMonth(12) / validHours(12)
+                BmMonth(12) = BmMonth(12) / validHours(12)
+                gkmonth(12) = gkmonth(12) / validHours(12)
+                gknhmonth(12) = gknhmonth(12) / validHours(12)
+                DkNhMonth(12) = DkNhMonth(12) / validHours(12)
+                DkMonth(12) = DkMonth(12) / validHours(12)
+                BmhMonth(12) = BmhMonth(12) / validHours(12)
+                bkmonth(12) = bkmonth(12) / validHours(12)
             Else
                 ghmonth(12) = -999
                 ghhmonth(12) = -999
