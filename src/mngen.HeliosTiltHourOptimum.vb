@@ -435,11 +435,9 @@ Partial Module mngen
         Else
             FlAziDeg = daziAll
         End If
-        Dim JJ As Short
-        JJ = GkmOrd(126)
         ' Rerun for the winning plane so the plane and tilt state left behind belong to it rather
         ' than to the last plane tried.
-        get_stopt(JJ)
+        get_stopt(GkmOrd(126))
         If (FlNeigDeg > 0) Then
             For mm = 0 To 12
                 gkmonth(mm) = gkm(GkmOrd(126), mm)

@@ -293,8 +293,7 @@ Partial Module mngen
                 bkmonth(12) = -999
             End If
         Catch ex As Exception
-            Dim errstr As String = ex.Message
-            Throw New Exception(errstr)
+            Throw New Exception(ex.Message)
         End Try
     End Sub
 
