@@ -6,15 +6,15 @@ Partial Module mngen
     ''' azimuth -180 + j*45 and tilt k (30, 60 or 90).
     ''' </summary>
     Public Sub HeliosHourData24()
-        Static cy As [Single]() = New [Single](23) {}
-        Static da As [Single]() = New [Single](23) {}
+        Static planeAzi As [Single]() = New [Single](23) {}
+        Static planeTilt As [Single]() = New [Single](23) {}
         Dim j, k As Short
         Dim m0 As Short
         m0 = 0
         For j = 0 To 7
             For k = 30 To 90 Step 30
-                cy(m0) = -180 + j * 45
-                da(m0) = k
+                planeAzi(m0) = -180 + j * 45
+                planeTilt(m0) = k
                 m0 = m0 + 1
             Next k
         Next j
@@ -23,8 +23,8 @@ Partial Module mngen
 
         If ((STyp <> 1) Or SHF Or GkHel(1, 90, 12) < -990 Or GkHel(2, 270, 14) < -990) Then
             For m0 = 0 To 23
-                FlNeigDeg = da(m0)
-                FlAziDeg = cy(m0)
+                FlNeigDeg = planeTilt(m0)
+                FlAziDeg = planeAzi(m0)
                 Sonne.SetPlane(FlNeigDeg, FlAziDeg)
                 If (SHF) Then
 
