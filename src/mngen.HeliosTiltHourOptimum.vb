@@ -60,15 +60,15 @@ Partial Module mngen
         Dim dj As Object
         Dim Beam_max1, Bb As [Single]
         Dim mi() As Short
-        Dim S0dmm(), dirh() As Double
+        Dim ghw(), anw() As Double
         ReDim mi(12)
-        ReDim S0dmm(2), dirh(2)
-        S0dmm(0) = -999
-        S0dmm(1) = -999
-        S0dmm(2) = -999
-        dirh(0) = -999
-        dirh(1) = -999
-        dirh(2) = -999
+        ReDim ghw(2), anw(2)
+        ghw(0) = -999
+        ghw(1) = -999
+        ghw(2) = -999
+        anw(0) = -999
+        anw(1) = -999
+        anw(2) = -999
         Taup = -999
         ghmonth(12) = 0
         DhMonth(12) = 0
@@ -152,24 +152,24 @@ Partial Module mngen
                             Select Case hi
                                 Case 0 To 22
                                     Sonne.SetHour(hi + 1, True)
-                                    S0dmm(2) = Gh(dofy, hi + 1)
-                                    dirh(2) = Zs
+                                    ghw(2) = Gh(dofy, hi + 1)
+                                    anw(2) = Zs
                                 Case 23
                                     Sonne.SetDay(dofy + 1)
                                     Sonne.SetHour(0, True)
                                     ' The last day of the year reuses its own hour 0 as the next
                                     ' hour.
                                     If dofy < tnr(13, sy(13)) - 1 Then
-                                        S0dmm(2) = Gh(dofy + 1, 0)
+                                        ghw(2) = Gh(dofy + 1, 0)
                                     Else
-                                        S0dmm(2) = Gh(dofy, 0)
+                                        ghw(2) = Gh(dofy, 0)
                                     End If
-                                    dirh(2) = Zs
+                                    anw(2) = Zs
                                     Sonne.SetDay(dofy)
                             End Select
                             Sonne.SetHour(hi, True)
-                            S0dmm(1) = Gh(dofy, hi)
-                            dirh(1) = Zs
+                            ghw(1) = Gh(dofy, hi)
+                            anw(1) = Zs
                             ' -999 marks a missing td value for the split models.
                             If (td(dofy, hi) < -900) Then
                                 Taup = -999
@@ -178,21 +178,21 @@ Partial Module mngen
                             End If
                             Select Case diffuse_model
                                 Case 0
-                                    Bb = DirInt2(CSng(S0dmm(0)), CSng(S0dmm(1)), CSng(S0dmm(2)), CSng(dirh(0)), CSng(dirh(1)), CSng(dirh(2)), Taup, Sonne.I0(dofy))
+                                    Bb = DirInt2(CSng(ghw(0)), CSng(ghw(1)), CSng(ghw(2)), CSng(anw(0)), CSng(anw(1)), CSng(anw(2)), Taup, Sonne.I0(dofy))
 
                                 Case 1
-                                    Bb = Dir_aus(CSng(S0dmm(0)), CSng(S0dmm(1)), CSng(S0dmm(2)), CSng(dirh(0)), CSng(dirh(1)), CSng(dirh(2)), Taup, Sonne.I0(dofy))
+                                    Bb = Dir_aus(CSng(ghw(0)), CSng(ghw(1)), CSng(ghw(2)), CSng(anw(0)), CSng(anw(1)), CSng(anw(2)), Taup, Sonne.I0(dofy))
 
                                 Case 2
-                                    Bb = dirskart(CSng(S0dmm(0)), CSng(S0dmm(1)), CSng(S0dmm(2)), CSng(dirh(0)), CSng(dirh(1)), CSng(dirh(2)), Sonne.I0(dofy))
+                                    Bb = dirskart(CSng(ghw(0)), CSng(ghw(1)), CSng(ghw(2)), CSng(anw(0)), CSng(anw(1)), CSng(anw(2)), Sonne.I0(dofy))
                                 Case 3
-                                    Bb = Dir_eng(CSng(S0dmm(1)), CSng(dirh(1)), Sonne.I0(dofy), Gcs(dofy, hi))
+                                    Bb = Dir_eng(CSng(ghw(1)), CSng(anw(1)), Sonne.I0(dofy), Gcs(dofy, hi))
                             End Select
                             Beam_max1 = Sonne.Beam_max(sinhs)
                             If (Bb > Beam_max1) Then Bb = Beam_max1
                             ' Diffuse is rederived so that Gh = dh + Bb*sinhs still holds after
                             ' the beam cap.
-                            dh(dofy, hi) = S0dmm(1) - Bb * sinhs
+                            dh(dofy, hi) = ghw(1) - Bb * sinhs
 
                             Select Case Tilt_model
                                 Case 0
@@ -224,8 +224,8 @@ Partial Module mngen
                     ' window carries across days and months, so hour 0 sees the prior day's hour
                     ' 23; only the very first hour sees -999.
                     Sonne.SetHour(hi, True)
-                    S0dmm(0) = Gh(dofy, hi)
-                    dirh(0) = Zs
+                    ghw(0) = Gh(dofy, hi)
+                    anw(0) = Zs
                 Next hi
             Next dofm
             If (STyp = 7 And dhimp) Then
