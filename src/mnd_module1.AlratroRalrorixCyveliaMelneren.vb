@@ -175,7 +175,7 @@ Partial Public Module mnd_module1
                 Next dofm
             Next monat
 
-            'record 'average' temperature for whole year
+            'record the annual values (index 12) in column 8760
             result.fd(1, 8760) = ghi(12)
             ' Index 12 of each summary array is the annual value and indices 0 to 11 are the
             ' months. Row 0 of this column is left for the status.
@@ -366,7 +366,7 @@ Endofsub:
                 Next dofm
             Next monat
 
-            'record 'average' temperature for whole year
+            'record the annual values (index 12) in column 8760
             If SHF Then
                 ' With SHF set, the annual value is gkmonth for a positive inclination and
                 ' ghhmonth otherwise. Without SHF it is ghi.
@@ -539,7 +539,7 @@ Endofsub:
                 Next dofm
             Next monat
 
-            'record 'average' temperature for whole year
+            'record the annual values (index 12) in column 8760
             result.fd(1, 8760) = bkmonth(12)
             result.fd(2, 8760) = DhMonth(12)
             result.fd(3, 8760) = tti(12)
@@ -703,7 +703,7 @@ Endofsub:
                 Next dofm
             Next monat
 
-            'record 'average' temperature for whole year
+            'record the annual values (index 12) in column 8760
             result.fd(1, 8760) = ghi(12)
             result.fd(2, 8760) = DhMonth(12)
             result.fd(3, 8760) = tti(12)

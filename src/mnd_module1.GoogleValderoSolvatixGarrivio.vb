@@ -111,7 +111,7 @@ Partial Public Module mnd_module1
 
             scenX = 0
             set_location_params_dll()
-            ' Status turns 0 only here, so an early return keeps 12, 13 or 199.
+            ' Status turns 0 only here, so an early return keeps 12 or 13.
             ausgabePV.fd(0, 13) = 0
             Try
                 calculate_x()
