@@ -124,7 +124,7 @@ Partial Public Module InterPolation
                         ' GoTo 2 skips both the lookup and the weighting, leaving nearest = this
                         ' station.
                         If radiuss <= 5.0 Then
-                            nrghx(0) = rows(irow)("wmonr")
+                            nrx(0) = rows(irow)("wmonr")
                             distx(0) = radiuss
                             rdyG(0) = rows(irow)("wmonr")
                             rdyG(1) = rows(irow)("lon")
