@@ -266,7 +266,9 @@ Partial Public Module InterPolation
                 rdyG(j) = rtotg
             Next
         Catch ex As Exception
-
+            ' A failed read counts as no station found, so ReadStatistics takes the regional
+            ' record.
+            distx(0) = 100000.0#
         End Try
 2:
         ' distx(0) is the nearest station after sorting, or the direct hit.

@@ -1,8 +1,8 @@
 ' Temperature and irradiance extremes (Ta_extr, gh_extr with Ta_year, Gh_year and the
 ' winter/summer selectors). get_meteo_h leaves the year in the module arrays. The expected shifts
 ' come from the stand-in statistics of data/: tt_smm_v730 (station rows, yearly 10 %/90 % values
-' at mean -/+ 1.282 ttysd, monthly spreads sd), Extreme.rdm (regional spreads) and, with no
-' irradiance statistics table, ReadStatistics' own +-10 % / +-20 % bounds.
+' at mean -/+ 1.282 ttysd, monthly spreads sd) and Extreme.rdm (regional spreads, which with no
+' irradiance statistics table also set the irradiance bounds).
 Public Class ClimateShiftTests
 
     ' Arguments in the entry point's order: Ta_WiMo, Ta_SoMo, Gh_WiMo, Gh_SoMo, Ta_extr, gh_extr, Ta_year, Gh_year.
@@ -87,15 +87,19 @@ Public Class ClimateShiftTests
         Dim b = Ghi()
         Dim bt = Tti()
         Dim bh = TestSetup.HourlyMean(globaldefinitions.Gh)
-        ' Without an irradiance statistics table: the yearly choice is -/+10 %, the monthly -/+20 %.
+        ' Without an irradiance statistics table no station is reported, and the bounds come from
+        ' the regional record (Zürich reads 303, spread 9 %): the monthly choice is -/+1.282 * 9 %,
+        ' the yearly one 1.282 * (0.015 + 0.311 * mean(9 / Gh)) * Gh(year) %.
+        Assert.Equal(-999S, globaldefinitions.gh_dist_nearest_stats)
+        Dim yearly = 1.282 * (0.015 + 0.311 * Enumerable.Range(0, 12).Average(Function(m) 9 / b(m))) * b(12) / 100
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 1S, 1S, 0S, 1S, 0S, 2S}))
         Dim hi = Ghi()
-        TestSetup.Near(bh * 1.1, TestSetup.HourlyMean(globaldefinitions.Gh), 1)
+        TestSetup.Near(bh * (1 + yearly), TestSetup.HourlyMean(globaldefinitions.Gh), 1)
         Assert.Equal(0S, RunYear(47.38, 8.54, 556, 1, {1S, 1S, 2S, 0S, 0S, 1S, 0S, 1S}))
         Dim sel = Ghi()
         For m = 0 To 11
-            TestSetup.Near(b(m) * 1.1, hi(m), 0.05)
-            TestSetup.Near(b(m) * If(m >= 3 And m <= 8, 0.8, 1.2), sel(m), 0.05)
+            TestSetup.Near(b(m) * (1 + yearly), hi(m), 0.05)
+            TestSetup.Near(b(m) * (1 + If(m >= 3 And m <= 8, -1.282, 1.282) * 0.09), sel(m), 0.05)
             ' gh_extr alone leaves the monthly temperatures.
             Assert.Equal(bt(m), globaldefinitions.tti(m), 3)
         Next
