@@ -483,6 +483,9 @@ again:
             Next
 
         Catch ex As Exception
+            ' A failed read counts as no station found, so ReadStatistics takes the regional
+            ' record.
+            dist_tt1(0) = 100000
         End Try
 LL2:
 
