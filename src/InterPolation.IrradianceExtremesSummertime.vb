@@ -311,8 +311,10 @@ Partial Public Module InterPolation
                 If (chkld) Then ird(dofy, hi) = ird(dofy + 1, 0)
             Next
         Else
-            ' The southern window is taken from ts2 offset by 182 days.
-            For dofy = 182 + ts2 To 365
+            ' The southern window is the northern one moved by 182 days: from ts1 + 182 to the
+            ' end of the year, then from the start of the year to ts2 - 182. The first part
+            ' stops at day 364, as the arrays hold no day after 365.
+            For dofy = ts1 + 182 To 364
                 For hi = 0 To 22
                     If (chkgh) Then Gh(dofy, hi) = Gh(dofy, hi + 1)
                     If (chkdh) Then dh(dofy, hi) = dh(dofy, hi + 1)
