@@ -337,7 +337,6 @@ Partial Public Module InterPolation
                 If (chkld) Then ird(dofy, hi) = ird(dofy + 1, 0)
             Next
             For dofy = 0 To ts2 - 182 - 1
-                dofy = dofm + tnr(month + 1, sy(month + 1))
                 For hi = 0 To 22
                     If (chkgh) Then Gh(dofy, hi) = Gh(dofy, hi + 1)
                     If (chkdh) Then dh(dofy, hi) = dh(dofy, hi + 1)
