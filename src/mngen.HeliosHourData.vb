@@ -427,9 +427,9 @@ Partial Module mngen
         phiA(5) = 90
         phiA(6) = 135
         phiA(7) = 180
-        ReDim GkHel(8, 365, 24)
 
         If STyp <> 1 Or SHF Or GkHel(1, 90, 12) < -990 Or GkHel(2, 270, 14) < -990 Then
+            ReDim GkHel(8, 365, 24)
 
             c8 = 0
             Do
@@ -515,9 +515,9 @@ Partial Module mngen
             ' horizontal pass.
             phiA(c8) = -180 + (c8 + 1) * 22.5
         Next
-        ReDim GkHel(16, 365, 24)
 
         If STyp <> 1 Or SHF Or GkHel(1, 90, 12) < -990 Or GkHel(2, 270, 14) < -990 Then
+            ReDim GkHel(16, 365, 24)
 
             c8 = 0
             Do
@@ -609,9 +609,8 @@ Partial Module mngen
             Next
         Next
 
-        ReDim GkHel(152, 365, 24)
-
         If STyp <> 1 Or SHF Or GkHel(1, 90, 12) < -990 Or GkHel(2, 270, 14) < -990 Then
+            ReDim GkHel(152, 365, 24)
 
             i = 0
             Do

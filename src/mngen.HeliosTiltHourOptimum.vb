@@ -18,10 +18,11 @@ Partial Module mngen
                 m0 = m0 + 1
             Next k
         Next j
-        ' ReDim without Preserve clears GkHel to zeros on every call.
-        ReDim GkHel(23, 365, 23)
 
         If ((STyp <> 1) Or SHF Or GkHel(1, 90, 12) < -990 Or GkHel(2, 270, 14) < -990) Then
+            ' ReDim without Preserve clears GkHel to zeros, so it is done only when the planes are
+            ' computed again.
+            ReDim GkHel(23, 365, 23)
             For m0 = 0 To 23
                 FlNeigDeg = planeTilt(m0)
                 FlAziDeg = planeAzi(m0)
