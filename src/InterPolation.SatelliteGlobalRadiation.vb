@@ -144,14 +144,14 @@ Partial Public Module InterPolation
                 ghi = -999.0
             End If
             ' Results far from the clear-sky level are rejected, and near misses are clamped. With
-            ' gcsi = 200, 225 becomes 220, 25 becomes 30, and 250 becomes -999.
+            ' gcsi = 200, 225 becomes 220, 35 becomes 40, and 250 or 25 becomes -999.
             If ghi > -999 Then
                 If ghi = 0.0 Or ghi < 0.2 * globaldefinitions.gcsi(mo) Or ghi > 1.1 * globaldefinitions.gcsi(mo) Then
 
                     If ghi > 1.1 * globaldefinitions.gcsi(mo) And ghi < 1.15 * globaldefinitions.gcsi(mo) Then
                         ghi = 1.1 * globaldefinitions.gcsi(mo)
-                    ElseIf ghi > 0.1 * globaldefinitions.gcsi(mo) And ghi < 0.15 * globaldefinitions.gcsi(mo) Then
-                        ghi = 0.15 * globaldefinitions.gcsi(mo)
+                    ElseIf ghi > 0.15 * globaldefinitions.gcsi(mo) And ghi < 0.2 * globaldefinitions.gcsi(mo) Then
+                        ghi = 0.2 * globaldefinitions.gcsi(mo)
                     Else
                         ghi = -999.0
                     End If

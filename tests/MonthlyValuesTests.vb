@@ -169,6 +169,20 @@ Public Class MonthlyValuesTests
         Assert.InRange(tti(12), -60.0F, 0.0F)
     End Sub
 
+    ' A satellite month is checked against its clear-sky value: one just under the 20 % floor is
+    ' raised to the floor, as one just over 110 % is lowered to it, and one far under is rejected.
+    <Fact>
+    Public Sub Satellite_month_just_under_the_clear_sky_floor_is_raised_to_it()
+        SetLikeTheEntryPoints(47.38, 8.54, 556, 1, 1)
+        gcsi(5) = 1000
+        Dim sat = GhInt_Sat(5)
+        Assert.InRange(sat, 200, 1000)
+        gcsi(5) = sat / 0.18F
+        TestSetup.Near(0.2 * gcsi(5), GhInt_Sat(5), 0.01)
+        gcsi(5) = sat / 0.12F
+        Assert.Equal(-999, GhInt_Sat(5))
+    End Sub
+
     ' Runs the daily temperature distribution search for a site; False if it is still searching
     ' after a minute.
     Private Shared Function DistributionSearchEnds(lat As Single, lon As Single, tz As Single) As Boolean
