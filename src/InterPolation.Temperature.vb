@@ -726,7 +726,11 @@ dbok:
             ' single-station path and on error.
             NStatTaFlag = b
 
-            Exit Sub
+            ' A month that no station carried is -999, and then the zonal means below take the
+            ' whole year.
+            If Array.IndexOf(tti, -999.0F, 0, 12) < 0 Then Exit Sub
+            tti(12) = -999
+            GoTo ZonalCheck
 
 LabelHome:
             nearestTa = WmoArrTt(0)
@@ -767,16 +771,16 @@ LabelHome:
 
         End Try
 
-        ' Only the single-station path falls through to here. The interpolation path leaves at
-        ' Exit Sub above, and the Catch rethrows, so the zonal check below never sees interpolated
-        ' results.
+        ' The single-station path falls through to here, and the interpolation path comes here
+        ' only with a missing month. The Catch rethrows.
+ZonalCheck:
         NStatTaFlag = 99
 
         'calculate TT zonal mean
 
         If NotPossFlag Or (tti(12) = -999) Then
-            ' The annual mean equals -999 only when every month is -999. NStatTaFlag 0 then marks
-            ' a zonal-mean result instead of a station result.
+            ' The annual mean is -999 when every month is -999, or when the interpolation missed
+            ' a month. NStatTaFlag 0 then marks a zonal-mean result instead of a station result.
             ZonalMean_TT()
             NStatTaFlag = 0
         End If
