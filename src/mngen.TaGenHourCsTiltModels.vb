@@ -679,7 +679,7 @@ Partial Module mngen
             dirk = beam * CosTheta * VFFSB
             beam = beam * VFFSB
             RrK = rhox * RrIso0 * (Gh - beam * CosTheta * (1 - VFFSB))
-            DiffK = DH * RrK 'Pb
+            DiffK = DH * rdiso0 + RrK
             ghmin = dirk + DiffK
             dhmin = DiffK
             ' rriso and RrIso are the same name, since VB identifiers ignore case.
