@@ -364,6 +364,8 @@ Partial Module mngen
 
         gk = dirk + difk
         gkHori = dirkHori + difkHori
+        ' Without a horizon the horizon terms were never set, so the plain values are stored.
+        If Not MitHori Then gkHori = gk : difkHori = difk
 
         'Rückschreiben der orientierten Strahlungswerte in globaldefinitions-Arrays
         Gknh(dofy, hi) = gk

@@ -113,6 +113,24 @@ Public Class TiltedPlaneTests
         End Try
     End Sub
 
+    ' The horizon variant of Perez without a horizon (SHF off) stores the plain tilted values, not
+    ' horizon terms that were never set.
+    <Fact>
+    Public Sub Perez_horizon_variant_without_a_horizon_stores_the_plain_tilted_values()
+        Dim neig As Single = FlNeigDeg, azi As Single = FlAziDeg
+        Try
+            Sonne.SetDay(172) : Sonne.SetPlane(30, 0)
+            dofy = 172 : hi = 12 : sinhs = 0.9 : cosHs = Math.Sqrt(0.19) : Azs = 0 : Zs = Math.Acos(0.9) : am = 1.1
+            Bm(172, 12) = 600
+            mngen.TiltPerezHorizonMode(800, 260, 600, False, 0.2)
+            Assert.InRange(Gknh(172, 12), 700.0F, 1000.0F)
+            Assert.Equal(Gknh(172, 12), Gkh(172, 12))
+            Assert.Equal(Dknh(172, 12), Dkh(172, 12))
+        Finally
+            Sonne.SetPlane(neig, azi)
+        End Try
+    End Sub
+
     ' tiltskart with the sun on the horizon: the circumsolar term must not divide by sinhs = 0,
     ' which makes the tilted global infinite.
     <Fact>
