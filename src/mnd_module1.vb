@@ -174,7 +174,7 @@ Partial Public Module mnd_module1
                 Chain_algorithms.calculate_x()
             Catch ex As Exception
                 ' The message is read as a number and cut to a whole code. If the message is not
-                ' numeric, the conversion throws and the outer handler returns with fd(0) still 0.
+                ' numeric, the conversion throws and the outer handler returns with fd(0) = -999.
                 site_data.fd(0) = CSng(Fix(ex.Message))
             End Try
 
