@@ -795,6 +795,8 @@ Public Module mnd_module2
             Return fget0
 
         Catch ex As Exception
+            ' A failure in setup returns -999, unless code 13 was set first.
+            If fget0 = 0 Then fget0 = -999
             Return fget0
         End Try
     End Function
@@ -1683,6 +1685,8 @@ Public Module mnd_module2
 
 
         Catch ex As Exception
+            ' A failure in setup returns -999, unless code 13 was set first.
+            If fget0 = 0 Then fget0 = -999
             Exit Try
 
         End Try

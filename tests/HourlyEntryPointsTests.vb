@@ -60,9 +60,9 @@ Public Class HourlyEntryPointsTests
     End Sub
 
     ' A wrong access code stops before any calculation: 13 in the status cell of each layout,
-    ' the rest left at -999.
+    ' the rest left at -999. A failed setup (an ID that is no number) answers -999, not 0.
     <Fact>
-    Public Sub Wrong_access_code_gives_13()
+    Public Sub Wrong_access_code_gives_13_and_a_failed_setup_minus_999()
         Dim r = ShortHour(47.38, 8.54, 556, 1, "", "wrong")
         Assert.Equal(13, r.fd(0, 0))
         Assert.Equal(-999, r.fd(1, 100))
@@ -72,6 +72,12 @@ Public Class HourlyEntryPointsTests
         Dim st = mnd_module2.get_meteo_gk4_h("0", "t", 47.38, 8.54, 556, 1, 1, imp, TestSetup.DataPath, "", 1, False, 0, 0, -999,
                                              0, 0, True, tlmo, "", 0, 1, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0, 0, 0, 0, 1, "", 2005, -30, "wrong")
         Assert.Equal(13, st)
+        st = mnd_module2.get_meteo_gk4_h("x", "t", 47.38, 8.54, 556, 1, 1, imp, TestSetup.DataPath, "", 1, False, 0, 0, -999,
+                                         0, 0, True, tlmo, "", 0, 1, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0, 0, 0, 0, 1, "", 2005, -30, "YOUR-ACCESS-CODE")
+        Assert.Equal(-999, st)
+        st = mnd_module2.get_meteo_h("x", "t", 47.38, 8.54, 556, 1, 1, imp, TestSetup.DataPath, "", 1, False, 0, 0, -999,
+                                     0, 0, True, tlmo, "", 0, 1, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0, 0, 0, 0, 1, "", 2005, -30, "YOUR-ACCESS-CODE")
+        Assert.Equal(-999, st)
     End Sub
 
     ' Design temperatures: the lowest monthly minimum and the 98 % hourly temperature of the
